@@ -1,0 +1,38 @@
+Namespace VariabiliGlobali
+''' <summary>
+''' The fields are Shared, so one copy serves every request in the application, and the instance
+''' properties below only read and write that copy.
+''' </summary>
+Public Class Globals
+    Public Shared ChkInvioMail As Integer
+    Public Shared InvioMailErr As String
+    Public Shared InvioMailMessage As String
+
+    Public Property valore_ChkInvioMail() As Integer
+        Get
+            Return ChkInvioMail
+        End Get
+        Set(ByVal value As Integer)
+            ChkInvioMail = value
+        End Set
+    End Property
+
+    Public Property valore_InvioMailErr() As String
+        Get
+            Return InvioMailErr
+        End Get
+        Set(ByVal value As String)
+            InvioMailErr = value
+        End Set
+    End Property
+
+    Public Property valore_InvioMailMessage() As String
+        Get
+            Return InvioMailMessage
+        End Get
+        Set(ByVal value As String)
+            InvioMailMessage = value
+        End Set
+    End Property
+End Class
+End Namespace
