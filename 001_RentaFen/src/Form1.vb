@@ -613,7 +613,7 @@ Public Class Form1
             '
             Dim addrCC As MailboxAddress
             If ValidateEmail(IndirizzoDest_CC) Then '3aprile19
-                addrCC = New MailboxAddress(IndirizzoDest_CC)
+                addrCC = New MailboxAddress("", IndirizzoDest_CC)
             Else
                 IndirizzoDest_CC = ""
             End If

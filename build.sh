@@ -1,0 +1,41 @@
+#!/usr/bin/env bash
+# Installs what is missing, restores and builds every project.
+# ./build.sh test [Part ...]: also starts the stand-ins, runs the test projects (all, or those of the parts named) under Mono
+# with Xvfb, stops the stand-ins, and exits non-zero when a test fails.
+set -euo pipefail
+cd "$(dirname "$0")"
+need=()
+command -v mono >/dev/null || need+=(mono-complete)
+command -v xvfb-run >/dev/null || need+=(xvfb)
+command -v xauth >/dev/null || need+=(xauth)
+[ -f /usr/lib/x86_64-linux-gnu/gssntlmssp/gssntlmssp.so ] || [ -n "$(ls /usr/lib/*/gssntlmssp/gssntlmssp.so 2>/dev/null)" ] || need+=(gss-ntlmssp)
+/usr/bin/python3 -c 'import aiosmtpd' 2>/dev/null || need+=(python3-aiosmtpd)
+command -v locale-gen >/dev/null || need+=(locales)
+if [ ${#need[@]} -gt 0 ]; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null
+fi
+if ! locale -a 2>/dev/null | grep -qi '^it_IT.utf8$'; then
+  grep -q '^it_IT.UTF-8' /etc/locale.gen 2>/dev/null || echo 'it_IT.UTF-8 UTF-8' >>/etc/locale.gen
+  locale-gen >/dev/null
+fi
+export LANG=it_IT.UTF-8 MONO_IOMAP=all DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
+export NTLM_USER_FILE="$PWD/.run/ntlm_user"
+mkdir -p .run
+echo "WORKGROUP:$(id -un):x" >"$NTLM_USER_FILE"
+dotnet build BackEnd.sln -nologo -v q -clp:ErrorsOnly
+[ "${1:-}" = test ] || exit 0
+shift
+. stubs/standins.sh
+trap standins_down EXIT
+standins_up
+runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+fail=0
+for proj in */tests/*.Tests.vbproj */tests/*.Tests.csproj; do
+  [ -f "$proj" ] || continue
+  part=${proj%%/*}
+  if [ $# -gt 0 ] && ! printf '%s\n' "$@" | grep -qx -e "$part" -e "${part#*_}"; then continue; fi
+  name=$(basename "${proj%.*}")
+  echo "== $name"
+  xvfb-run -a mono "$runner" "$(dirname "$proj")/bin/Debug/net48/$name.dll" -noshadow || fail=1
+done
+exit $fail
