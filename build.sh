@@ -29,13 +29,18 @@ shift
 trap standins_down EXIT
 standins_up
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
-fail=0
+fail=0 total=0 failed=0
 for proj in */tests/*.Tests.vbproj */tests/*.Tests.csproj; do
   [ -f "$proj" ] || continue
   part=${proj%%/*}
   if [ $# -gt 0 ] && ! printf '%s\n' "$@" | grep -qx -e "$part" -e "${part#*_}"; then continue; fi
   name=$(basename "${proj%.*}")
   echo "== $name"
-  xvfb-run -a mono "$runner" "$(dirname "$proj")/bin/Debug/net48/$name.dll" -noshadow || fail=1
+  xvfb-run -a mono "$runner" "$(dirname "$proj")/bin/Debug/net48/$name.dll" -noshadow 2>&1 | tee .run/last-test.log || fail=1
+  read -r t f e <<<"$(sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\).*/\1 \3 \2/p' .run/last-test.log | tail -1)"
+  total=$((total + ${t:-0})); failed=$((failed + ${f:-0} + ${e:-0}))
+  [ -n "$t" ] || { fail=1; echo "$name: no test summary"; }
 done
+echo "$((total - failed)) passed, $failed failed"
+[ "$failed" -eq 0 ] || fail=1
 exit $fail

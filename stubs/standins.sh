@@ -11,7 +11,9 @@ start_bg() {
   port_up "$port" && return 0
   nohup "$@" >"$RUN/logs/$name.log" 2>&1 &
   echo $! >"$RUN/pids/$name"
+  STARTED="${STARTED:-} $name"
   wait_port "$port"
 }
 standins_up() { for f in "$ROOT"/stubs/*/up.sh; do [ -f "$f" ] && . "$f"; done; return 0; }
-standins_down() { for f in "$RUN"/pids/*; do [ -f "$f" ] && kill "$(cat "$f")" 2>/dev/null; rm -f "$f"; done; return 0; }
+# standins_down: stops the stand-ins that this shell started.
+standins_down() { for n in ${STARTED:-}; do kill "$(cat "$RUN/pids/$n")" 2>/dev/null; rm -f "$RUN/pids/$n"; done; return 0; }

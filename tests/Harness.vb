@@ -56,6 +56,13 @@ Public Module Harness
         Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0))
     End Function
 
+    ''' <summary>The mails the SMTP stand-in kept whose text holds the given string (each test marks its own).</summary>
+    Public Function Mails(containing As String) As List(Of String)
+        Dim dir = RunDir("mail")
+        If Not Directory.Exists(dir) Then Return New List(Of String)
+        Return Directory.GetFiles(dir, "*.eml").Select(Function(f) File.ReadAllText(f)).Where(Function(t) t.Contains(containing)).ToList()
+    End Function
+
     ''' <summary>Runs a program under Mono as start.sh does and returns its exit code; a run past the limit is killed and fails.</summary>
     Public Function Run(exePath As String, args As String, Optional timeoutMs As Integer = 120000) As Integer
         Dim psi As New ProcessStartInfo("mono", """" & exePath & """ " & args)
