@@ -416,7 +416,7 @@ Public Class frmMain
 
                                 ' Finito di scrivere il file di controllo lo copio nella stampante
                                 ' Modifica dell'04.11.2020
-                                If Not FS_CopyFile(sFileOnLocal, sPrinterPath & AddMySuffix("Scontr.on", sDataString), True) Then
+                                If Not FS_CopyFile(sFileOnLocal, sPrinterPath & Replace(sFileOnFakeName, ".on", "." & sEPSON_EstensioneFileControllo, 1, 1), True) Then
                                     err_msg = "Impossibile copiare il file di controllo dello scontrino nella directory di lavoro della stampante."
                                     fKillApplication = True
                                     Throw New ArgumentException(err_msg)

@@ -6,7 +6,7 @@ namespace Connectivity
     /// Label and address are held here. Token, user and secret pass through to the ethernet
     /// settings object.
     /// </summary>
-    internal sealed class ConnectionSettings
+    internal sealed partial class ConnectionSettings
     {
         private string label;
         private string address;

@@ -9,7 +9,7 @@ using System.Threading;
 
 namespace Custom.GarraTo
 {
-    sealed class ComSerial
+    sealed partial class ComSerial
     {
         /// <summary>
         /// Milliseconds to wait for a reply when the command has no entry of its own.

@@ -26,7 +26,12 @@ namespace Custom.GarraTo.Enums
 
         /// </summary>
 
-        Custom = 1
+        Custom = 1,
+
+        /// <summary>
+        /// Setting the printer's TCP/IP link as protocol type: each reply is its first byte
+        /// </summary>
+        Tcp_Ip = 2
 
 
 

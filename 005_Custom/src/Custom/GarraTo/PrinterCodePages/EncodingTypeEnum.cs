@@ -78,7 +78,12 @@ namespace Custom.GarraTo.PrinterCodePages
 
         /// </summary>
 
-        CP9999 = 9999
+        CP9999 = 9999,
+
+        /// <summary>
+        /// Interpoint 82 over TCP/IP: Latin 5 (ISO 8859-9)
+        /// </summary>
+        InterPoint_82_TCPIP__LATIN_5_Multilingual = 82
 
 
 

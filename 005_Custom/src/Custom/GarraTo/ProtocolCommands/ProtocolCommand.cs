@@ -8,7 +8,7 @@ namespace Custom.GarraTo.ProtocolCommands
     /// Class represents one command (SCPI or any other). If command sent to device has response, 
     /// command class stores sampled data from device.
     /// </summary>
-    public class ProtocolCommand
+    public partial class ProtocolCommand
     {
         #region Private variables
         /// <summary>
