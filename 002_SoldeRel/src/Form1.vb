@@ -738,8 +738,31 @@ Public Class Form1
                             If Not Nullo_Vuoto(drr.Item("ID_MyWellness")) Then ID_MyWellness = drr.Item("ID_MyWellness")
                             If Not Nullo_Vuoto(ID_MyWellness) Then
                                 ' ID_MyWellness is passed in place of a client code, because op 3
-                                ' treats its second argument as the permanent token.
-                                OpType = Gestione_Clienti(3, ID_MyWellness)
+                                ' treats its second argument as the permanent token. In chain mode
+                                ' each facility is signed in to first, as in command 3; nI1 keeps nI
+                                ' free as the progress counter.
+                                If Not Chain Then
+                                    OpType = Gestione_Clienti(3, ID_MyWellness)
+                                Else
+                                    For nI1 = 0 To UBound(FacilityUrlChain)
+                                        FacilityUrl = FacilityUrlChain(nI1)
+                                        BaseUrlApplication = BaseUrl + "/" + FacilityUrl + "/application/" & sProfessionalAppID & "/"
+                                        BaseUrlCoreFacility = BaseUrl + "/" + FacilityUrl + "/core/facility/"
+                                        BaseUrlCoreFacilityUser = BaseUrl + "/" + FacilityUrl + "/core/facilityuser/"
+                                        BaseUrlCoreStaff = BaseUrl + "/" + FacilityUrl + "/core/staff/"
+                                        BaseUrlCoreUser = BaseUrl + "/" + FacilityUrl + "/core/user/"
+                                        sw2.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
+                                        If Not Nullo_Vuoto(ErroreDescrizione) Then
+                                            LblMessaggi.Text = "Sincronizzazione non riuscita."
+                                            Application.DoEvents()
+                                            System.Threading.Thread.Sleep(3000)
+                                            Me.Close()
+                                            System.Environment.ExitCode = -1
+                                            Exit Sub
+                                        End If
+                                        OpType = Gestione_Clienti(3, ID_MyWellness)
+                                    Next
+                                End If
                                 If OpType = 0 Then
                                     sSql_Pers = "UPDATE MyWellness " & _
                                                 " SET Eliminato=1 " & _
@@ -1378,7 +1401,7 @@ Public Class Form1
                                     ResizedImage = ResizeImage(Image.FromFile(Foto), New Size(200, 200), True)
                                     ResizedImage.Save(mstream, System.Drawing.Imaging.ImageFormat.Jpeg)
                                     bt = mstream.ToArray
-                                    Convert.ToBase64String(bt)
+                                    facilityUserUpdate.PictureContent = Convert.ToBase64String(bt)
                                 End If
                             End If
                             facilityUserUpdate.AssignedStaffs = ListStaff

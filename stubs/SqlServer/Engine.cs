@@ -17,6 +17,7 @@ sealed class Catalog
     public readonly HashSet<string> DateColumns = new(StringComparer.OrdinalIgnoreCase);
     public readonly Dictionary<string, int> Scales = new(StringComparer.OrdinalIgnoreCase);
     public readonly List<TSqlStatement> Ddl = new();
+    public readonly Dictionary<string, List<CreateTriggerStatement>> InsertTriggers = new(StringComparer.OrdinalIgnoreCase);
 
     public static TSqlFragment Parse(string sql)
     {
@@ -40,9 +41,17 @@ sealed class Catalog
             case CreateFunctionStatement f: Functions[f.Name.BaseIdentifier.Value] = f; break;
             case CreateProcedureStatement p: Procs[p.ProcedureReference.Name.BaseIdentifier.Value] = p; break;
             case CreateViewStatement v when SimpleView(v) is string t: Views[v.SchemaObjectName.BaseIdentifier.Value] = t; break;
+            case CreateTriggerStatement tr when tr.TriggerActions.Any(a => a.TriggerActionType == TriggerActionType.Insert):
+                {
+                    var table = tr.TriggerObject.Name.BaseIdentifier.Value;
+                    if (!InsertTriggers.TryGetValue(table, out var l)) InsertTriggers[table] = l = new();
+                    l.Add(tr);
+                    break;
+                }
             case CreateTableStatement t:
                 foreach (var c in t.Definition.ColumnDefinitions)
                 {
+                    if (c.DataType == null) continue;
                     var k = TypeCodec.FromDeclared(Translator.TypeText(c.DataType));
                     if (k?.Kind == ColKind.DateTime) DateColumns.Add(c.ColumnIdentifier.Value);
                     if (k?.Kind == ColKind.Decimal) Scales[c.ColumnIdentifier.Value] = k.Scale;
@@ -86,16 +95,10 @@ sealed class Server
             if (fresh)
             {
                 var w = new TokenWriter();
-                try
+                foreach (var st in Catalog.Ddl)
                 {
-                    foreach (var st in Catalog.Ddl) s.Exec(st, s.Globals, w);
-                }
-                catch (Exception e)
-                {
-                    Console.Error.WriteLine("[" + db + "] schema: " + e.Message);
-                    s.Dispose();
-                    foreach (var f in new[] { "", "-wal", "-shm" }) File.Delete(path + f);
-                    throw;
+                    try { s.Exec(st, s.Globals, w); }
+                    catch (Exception e) { Console.Error.WriteLine("[" + db + "] schema statement at line " + st.StartLine + " skipped: " + e.Message); }
                 }
             }
             return s;
@@ -242,6 +245,18 @@ sealed class Session : IDisposable
                     Done(w, rows.Count);
                     break;
                 }
+            case InsertStatement ins when Cat.InsertTriggers.TryGetValue(Cat.Views.GetValueOrDefault(((NamedTableReference)ins.InsertSpecification.Target).SchemaObject.BaseIdentifier.Value,
+                    ((NamedTableReference)ins.InsertSpecification.Target).SchemaObject.BaseIdentifier.Value), out var triggers):
+                {
+                    // AFTER INSERT triggers of the schema: the new rows are the table 'inserted' while the trigger's statements run.
+                    var tr = new Translator(Cat, st);
+                    var table = tr.MappedTable(((NamedTableReference)ins.InsertSpecification.Target).SchemaObject);
+                    long before = Convert.ToInt64(Scalar("SELECT ifnull(max(rowid), 0) FROM " + table));
+                    Done(w, NonQuery(tr.Dml(), tr, vars));
+                    NonQuery("DROP TABLE IF EXISTS temp.inserted; CREATE TEMP TABLE inserted AS SELECT * FROM " + table + " WHERE rowid > " + before, null, vars);
+                    foreach (var t in triggers) ExecList(t.StatementList, new Dictionary<string, object>(), new TokenWriter());
+                    break;
+                }
             case InsertStatement or UpdateStatement or DeleteStatement:
                 {
                     var tr = new Translator(Cat, st);
@@ -294,7 +309,7 @@ sealed class Session : IDisposable
                     NonQuery("CREATE VIEW " + tr.TableName(cv.SchemaObjectName) + " AS " + tr.Emit(cv.SelectStatement), tr, vars);
                     break;
                 }
-            case CreateFunctionStatement or CreateProcedureStatement or CreateIndexStatement:
+            case CreateFunctionStatement or CreateProcedureStatement or CreateIndexStatement or CreateTriggerStatement:
                 break;
             case DropTableStatement dt:
                 {
@@ -336,6 +351,13 @@ sealed class Session : IDisposable
                 c.Parameters.AddWithValue("@" + v, val switch { null => DBNull.Value, bool b => b ? 1L : 0L, _ => val });
             }
         return c;
+    }
+
+    object Scalar(string sql)
+    {
+        using var c = Conn.CreateCommand();
+        c.CommandText = sql;
+        return c.ExecuteScalar();
     }
 
     long NonQuery(string sql, Translator tr, Dictionary<string, object> vars)

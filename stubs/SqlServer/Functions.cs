@@ -19,7 +19,7 @@ static class Functions
     static object Back(double v, object like) => like is long && v == Math.Floor(v) && Math.Abs(v) < 9e18 ? (long)v : v;
 
     static void F(SqliteConnection c, string name, Func<object[], object> f) =>
-        c.CreateFunction<object>(name, args => Out(f(args.Select(N).ToArray())));
+        c.CreateFunction<object>(name, args => Out(f(args.Select(N).ToArray())), name is not ("tsql_getdate" or "tsql_newid"));
 
     public static object Add(object a, object b)
     {

@@ -313,6 +313,11 @@ sealed class Translator
         foreach (var c in ct.Definition.ColumnDefinitions)
         {
             var col = Br(c.ColumnIdentifier.Value);
+            if (c.ComputedColumnExpression != null)
+            {
+                defs.Add(col + " AS (" + Emit(c.ComputedColumnExpression) + ")");
+                continue;
+            }
             var type = TypeText(c.DataType);
             var kind = TypeCodec.FromDeclared(type);
             string d = col + " " + (c.IdentityOptions != null ? "INTEGER PRIMARY KEY AUTOINCREMENT" : type.Replace("(max)", ""));
