@@ -352,8 +352,8 @@ CREATE TABLE Anagrafica_Abbonamenti (
     Scadenza_Fissa int NULL DEFAULT 0,
     SitoWeb nvarchar(255) NULL,
     Totale_Web int NULL DEFAULT 0,
-    Valido_A_Web nvarchar(255) NULL,
-    Valido_Da_Web nvarchar(255) NULL,
+    Valido_A_Web datetime NULL,
+    Valido_Da_Web datetime NULL,
     Vendita_Esclusiva int NULL DEFAULT 0,
     VideoLink nvarchar(255) NULL,
     Attivo int NULL DEFAULT 0,
@@ -429,8 +429,8 @@ CREATE TABLE Anagrafica_Pacchetti (
     Scadenza_Fissa int NULL DEFAULT 0,
     SitoWeb nvarchar(255) NULL,
     Totale_Web int NULL DEFAULT 0,
-    Valido_A_Web nvarchar(255) NULL,
-    Valido_Da_Web nvarchar(255) NULL,
+    Valido_A_Web datetime NULL,
+    Valido_Da_Web datetime NULL,
     VideoLink nvarchar(255) NULL,
     Attivo int NULL DEFAULT 0,
     Web int NULL DEFAULT 0,
@@ -470,8 +470,8 @@ CREATE TABLE Anagrafica_Pacchetti_Multipli (
     Scadenza_Fissa int NULL DEFAULT 0,
     SitoWeb nvarchar(255) NULL,
     Totale_Web int NULL DEFAULT 0,
-    Valido_A_Web nvarchar(255) NULL,
-    Valido_Da_Web nvarchar(255) NULL,
+    Valido_A_Web datetime NULL,
+    Valido_Da_Web datetime NULL,
     VideoLink nvarchar(255) NULL,
     Attivo int NULL DEFAULT 0,
     Web int NULL DEFAULT 0,
@@ -520,8 +520,7 @@ CREATE TABLE Gestione_Aggiunte (
     Pagato int NULL DEFAULT 0,
     Sconto float NULL DEFAULT 0,
     Web_Pren int NULL DEFAULT 0,
-    CampoPac nvarchar(255) NULL,
-    ID_Aggiunta int NULL DEFAULT 0
+    CampoPac nvarchar(255) NULL
 )
 GO
 CREATE TABLE Gestione_MyWellness (
@@ -653,7 +652,9 @@ CREATE TABLE Gestione_Pagamenti (
     ImportoT float NULL DEFAULT 0,
     NRicevuta nvarchar(255) NULL,
     Ricevuta nvarchar(255) NULL,
-    Inesigibile nvarchar(255) NULL
+    Inesigibile int NULL DEFAULT 0,
+    ID_PayPal1 nvarchar(255) NULL,
+    ID_PayPal2 nvarchar(255) NULL
 )
 GO
 CREATE TABLE Tabella_Pagamento (
@@ -847,8 +848,8 @@ CREATE TABLE Anagrafica_Articoli (
     SitoWeb nvarchar(255) NULL,
     Tipo_Gestione nvarchar(255) NULL,
     Totale_Web int NULL DEFAULT 0,
-    Valido_A_Web nvarchar(255) NULL,
-    Valido_Da_Web nvarchar(255) NULL,
+    Valido_A_Web datetime NULL,
+    Valido_Da_Web datetime NULL,
     VideoLink nvarchar(255) NULL,
     Cd_Magazzino_Web nvarchar(255) NULL,
     Web int NULL DEFAULT 0,
@@ -919,7 +920,12 @@ CREATE TABLE Anagrafica_Strutture (
     VideoLink nvarchar(255) NULL,
     WDay_Inizio_Web int NULL DEFAULT 0,
     Web_List int NULL DEFAULT 0,
-    Codice_Centro_Web nvarchar(255) NULL
+    Codice_Centro_Web nvarchar(255) NULL,
+    NoLista_Web int NULL DEFAULT 0,
+    Invio_SMS_Lista nvarchar(255) NULL,
+    Vis_Addetto_Web int NULL DEFAULT 0,
+    Invio_Email_Disd nvarchar(255) NULL,
+    Limite_Pren_Web int NULL DEFAULT 0
 )
 GO
 CREATE TABLE Anagrafica_Corsi (
@@ -992,7 +998,10 @@ CREATE TABLE Anagrafica_Corsi (
     Vis_Addetto_Web int NULL DEFAULT 0,
     WDay_Inizio_Web int NULL DEFAULT 0,
     Web_List int NULL DEFAULT 0,
-    Codice_Centro_Web nvarchar(255) NULL
+    Codice_Centro_Web nvarchar(255) NULL,
+    Invio_SMS_Lista nvarchar(255) NULL,
+    Invio_Email_Disd nvarchar(255) NULL,
+    Limite_Pren_Web int NULL DEFAULT 0
 )
 GO
 CREATE TABLE Anagrafica_Servizi (
@@ -1058,7 +1067,10 @@ CREATE TABLE Anagrafica_Servizi (
     Vis_Addetto_Web int NULL DEFAULT 0,
     WDay_Inizio_Web int NULL DEFAULT 0,
     Web_List int NULL DEFAULT 0,
-    Codice_Centro_Web nvarchar(255) NULL
+    Codice_Centro_Web nvarchar(255) NULL,
+    Invio_SMS_Lista nvarchar(255) NULL,
+    Invio_Email_Disd nvarchar(255) NULL,
+    Limite_Pren_Web int NULL DEFAULT 0
 )
 GO
 CREATE TABLE Anagrafica_Biglietti (
@@ -1082,8 +1094,8 @@ CREATE TABLE Anagrafica_Biglietti (
     MaxClienti int NULL DEFAULT 0,
     TipoDurata nvarchar(255) NULL,
     Validita nvarchar(255) NULL,
-    Valido_A nvarchar(255) NULL,
-    Valido_Da nvarchar(255) NULL
+    Valido_A datetime NULL,
+    Valido_Da datetime NULL
 )
 GO
 CREATE TABLE Anagrafica_DCard (
@@ -1097,6 +1109,7 @@ CREATE TABLE Tabella_MoneyCard (
     Cd_Iva nvarchar(10),
     Descrizi nvarchar(100) NULL,
     Codice_Centro nvarchar(255) NULL,
+    Notes nvarchar(4000) NULL,
     Attivo int NULL DEFAULT 0,
     Web_List int NULL DEFAULT 0,
     Vendita nvarchar(255) NULL,
@@ -2212,8 +2225,7 @@ CREATE TABLE Iscrizioni_Strutture (
     Tipologia int,
     Codice_Struttura_Sost nvarchar(255) NULL,
     Data_Fine_Orig datetime NULL,
-    Importo_Riga float NULL DEFAULT 0,
-    ID_Iscrizione int NULL DEFAULT 0
+    Importo_Riga float NULL DEFAULT 0
 )
 GO
 CREATE TABLE Log_Entrate (
@@ -2960,7 +2972,9 @@ CREATE TABLE wTmp_FatturatoIncassato_SQL (
     Sedute int NULL DEFAULT 0,
     Stato int NULL DEFAULT 0,
     Tipologia int NULL DEFAULT 0,
-    Versato float NULL DEFAULT 0
+    Versato float NULL DEFAULT 0,
+    Codice_Operatore nvarchar(255) NULL,
+    Tipo_Scadenza int NULL DEFAULT 0
 )
 GO
 CREATE TABLE wTmp_MovimentiPN_PF_SQL (
@@ -3115,10 +3129,7 @@ CREATE TABLE wTmp_Vendite_SQL (
     Note_Sconto float NULL DEFAULT 0,
     Sconto float NULL DEFAULT 0,
     Tipo int NULL DEFAULT 0,
-    Tipologia int NULL DEFAULT 0,
-    ID_Scadenza int NULL DEFAULT 0,
-    CodiceContatore nvarchar(255) NULL,
-    Documento nvarchar(4000) NULL
+    Tipologia int NULL DEFAULT 0
 )
 GO
 CREATE TABLE Abbonamenti_Strutture_Attivita (
@@ -3328,9 +3339,7 @@ CREATE TABLE Gestione_ScadenzeFisse_Associa (
 GO
 CREATE TABLE Gruppi_Dettaglio_Web (
     Cd_Gruppo int NULL DEFAULT 0,
-    Codice nvarchar(255) NULL,
-    Codice_Corso nvarchar(255) NULL,
-    Codice_Servizio nvarchar(255) NULL
+    Codice nvarchar(255) NULL
 )
 GO
 CREATE TABLE Impostazioni_Palestra (

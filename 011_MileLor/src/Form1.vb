@@ -1227,15 +1227,14 @@ Public Class Form1
                         Dim IDContatore As Integer = DLookupQ("ID", "Contatori_Fatture_Testate", "CodiceContatore=" & CChrQ(CodiceContatore))
                         Dim NumIns As Integer
 
-                        ' NomeFE holds the file name stored by an earlier run. Position 14 is the
-                        ' progressive digit only when CodiceFisc_Int is 11 characters long: "IT"
-                        ' plus 11 characters fills positions 1 to 13. The digit is raised only
+                        ' NomeFE holds the file name stored by an earlier run. The progressive
+                        ' digit follows "IT" and CodiceFisc_Int. The digit is raised only
                         ' when Data_Agg_FE is also set, and only a successful send in operation 2
                         ' writes that date. So rebuilding an unsent invoice reuses digit 0 and
                         ' overwrites the same file, while rebuilding a sent one produces a new
                         ' name.
                         If Not Nullo_Vuoto(NomeFE) And Not Nullo_Vuoto(Data_Miss) Then
-                            NumIns = Mid(NomeFE, 14, 1)
+                            NumIns = Mid(NomeFE, Len("IT" & CodiceFisc_Int) + 1, 1)
                             NumIns = NumIns + 1
                         Else
                             NumIns = 0

@@ -200,8 +200,8 @@ static class TypeCodec
     {
         null or DBNull => null,
         string s => ParseDate(s),
-        long l => new DateTime(1900, 1, 1).AddDays(l),
-        double d => new DateTime(1900, 1, 1).AddDays(d),
+        long l when Math.Abs(l) < 2958463 => new DateTime(1900, 1, 1).AddDays(l),
+        double d when Math.Abs(d) < 2958463 => new DateTime(1900, 1, 1).AddDays(d),
         DateTime dt => dt,
         _ => null,
     };

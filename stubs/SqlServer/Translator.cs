@@ -322,6 +322,7 @@ sealed class Translator
             var kind = TypeCodec.FromDeclared(type);
             string d = col + " " + (c.IdentityOptions != null ? "INTEGER PRIMARY KEY AUTOINCREMENT" : type.Replace("(max)", ""));
             if (kind?.Kind == ColKind.NVarChar) d += " COLLATE NOCASE";
+            if (kind?.Kind == ColKind.DateTime && c.IdentityOptions == null) d = d.Replace(type, type + " text");
             foreach (var k in c.Constraints)
             {
                 if (k is NullableConstraintDefinition n && !n.Nullable) d += " NOT NULL";
