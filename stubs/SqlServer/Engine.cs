@@ -209,10 +209,10 @@ sealed class Session : IDisposable
         foreach (var st in list.Statements) Exec(st, vars, w);
     }
 
-    void Done(TokenWriter w, long rows, bool count = true)
+    void Done(TokenWriter w, long rows, ushort curCmd = 0xC3)
     {
         rowCount = rows;
-        w.Done((ushort)(0x01 | (count ? 0x10 : 0)), rows, inProc ? (byte)0xFF : (byte)0xFD);
+        w.Done(0x11, rows, inProc ? (byte)0xFF : (byte)0xFD, curCmd);
     }
 
     public void Exec(TSqlStatement st, Dictionary<string, object> vars, TokenWriter w)
@@ -242,7 +242,7 @@ sealed class Session : IDisposable
                     var tr = new Translator(Cat, st);
                     var (cols, rows) = Query(tr.Emit(s), tr, vars);
                     w.Result(cols, rows);
-                    Done(w, rows.Count);
+                    Done(w, rows.Count, 0xC1);
                     break;
                 }
             case InsertStatement ins when Cat.InsertTriggers.TryGetValue(Cat.Views.GetValueOrDefault(((NamedTableReference)ins.InsertSpecification.Target).SchemaObject.BaseIdentifier.Value,

@@ -68,9 +68,10 @@ sealed class TokenWriter
         }));
     }
 
-    public void Done(ushort status, long rows, byte token = 0xFD)
+    // curCmd: 0xC1 SELECT (its count is not "rows affected"), 0xC3 INSERT, 0xC4 DELETE, 0xC5 UPDATE.
+    public void Done(ushort status, long rows, byte token = 0xFD, ushort curCmd = 0xC1)
     {
-        w.Write(token); w.Write(status); w.Write((ushort)0xC1); w.Write(rows);
+        w.Write(token); w.Write(status); w.Write(curCmd); w.Write(rows);
     }
 
     public void ReturnStatus(int v) { w.Write((byte)0x79); w.Write(v); }
