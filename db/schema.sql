@@ -10,42 +10,18 @@ CREATE TABLE Impostazioni_Funzionamento (
     SMTP_Pwd nvarchar(100),
     SMTP_Port int DEFAULT 0,
     SMTP_SSL int DEFAULT 0,
-    BaseURL_MyWellness nvarchar(255) NULL,
-    UserName_MyWellness nvarchar(100) NULL,
-    Pwd_MyWellness nvarchar(100) NULL,
-    FacilityURL_MyWellness nvarchar(100) NULL,
-    APIKey_MyWellness nvarchar(255) NULL,
-    APIKey_ServicePay nvarchar(255),
-    Merchant_ServicePay nvarchar(50),
-    SecretKey_ServicePay nvarchar(50),
-    URL_ServicePay nvarchar(255),
-    URL_SmallPay nvarchar(255),
-    ID_SmallPay nvarchar(50),
-    Merchant_SmallPay nvarchar(50),
-    Dominio_SmallPay nvarchar(100),
-    Cd_Iva nvarchar(10),
-    Obbligo_Doc_Associati int DEFAULT 0,
-    Cd_Iva_MoneyC nvarchar(10),
-    Codice_Operatore_Incassi nvarchar(20),
-    Codice_Cliente_Fittizio nvarchar(16),
-    Codice_Centro nvarchar(10),
-    EMail_Tipo int DEFAULT 0,
-    Cd_Modello_Invio_Doc int DEFAULT 0,
-    Multi_Cassa int DEFAULT 0,
-    Tempo_Attesa int,
-    MailChimpAPIKey nvarchar(255),
-    IP_Push nvarchar(255),
-    Centro_Push nvarchar(100),
-    User_FE nvarchar(50) NULL,
-    Pwd_FE nvarchar(50) NULL,
-    Licenza_FE nvarchar(50) NULL,
-    Path_FE nvarchar(255) NULL,
+    Canc_Web int NULL DEFAULT 0,
+    Carrello_Registra_Web int NULL DEFAULT 0,
+    APIKey_ServicePay nvarchar(255) NULL DEFAULT '',
+    SecretKey_ServicePay nvarchar(255) NULL DEFAULT '',
     APIKey_Gympass nvarchar(255),
-    AnticipoPren int,
-    DB_Unico int,
+    AnticipoPren int DEFAULT 0,
+    Cd_Iva nvarchar(255) DEFAULT 0,
+    Codice_Centro nvarchar(20),
+    DB_Unico int DEFAULT 0,
     Gestione_Entrate int,
     Gestisci_Foto int,
-    Giorni_Sospensione int,
+    Giorni_Sospensione int DEFAULT 0,
     IDGym_Gympass nvarchar(255),
     Intervallo_Presenze int,
     NoEntry10 int,
@@ -73,6 +49,7 @@ CREATE TABLE Impostazioni_Funzionamento (
     Path_Foto nvarchar(255),
     PrenComePres int,
     Struttura_Biglietti nvarchar(255),
+    Tempo_Attesa int,
     Tolleranza1 float,
     Tolleranza11 float,
     Tolleranza12 float,
@@ -93,10 +70,33 @@ CREATE TABLE Impostazioni_Funzionamento (
     TolleranzaU float,
     URL_Gympass nvarchar(255),
     Utilizza_CodBis int,
+    BaseURL_MyWellness nvarchar(255) NULL,
+    UserName_MyWellness nvarchar(100) NULL,
+    Pwd_MyWellness nvarchar(100) NULL,
+    FacilityURL_MyWellness nvarchar(100) NULL,
+    APIKey_MyWellness nvarchar(255) NULL,
+    Merchant_ServicePay nvarchar(50),
+    URL_ServicePay nvarchar(255),
+    URL_SmallPay nvarchar(255),
+    ID_SmallPay nvarchar(50),
+    Merchant_SmallPay nvarchar(50),
+    Dominio_SmallPay nvarchar(100),
+    Obbligo_Doc_Associati int DEFAULT 0,
+    Cd_Iva_MoneyC nvarchar(10),
+    Codice_Operatore_Incassi nvarchar(20),
+    Codice_Cliente_Fittizio nvarchar(16),
+    EMail_Tipo int DEFAULT 0,
+    Cd_Modello_Invio_Doc int DEFAULT 0,
+    Multi_Cassa int DEFAULT 0,
+    IP_Push nvarchar(255),
+    Centro_Push nvarchar(100),
+    User_FE nvarchar(50) NULL,
+    Pwd_FE nvarchar(50) NULL,
+    Licenza_FE nvarchar(50) NULL,
+    Path_FE nvarchar(255) NULL,
+    MailChimpAPIKey nvarchar(255),
     Attivita_Generica nvarchar(255) NULL,
     Biglietti_Giorni int NULL DEFAULT 0,
-    Canc_Web nvarchar(255) NULL,
-    Carrello_Registra_Web nvarchar(255) NULL,
     Cd_Azione_Web nvarchar(255) NULL,
     Cd_Fonte_Web nvarchar(255) NULL,
     Cd_Magazzino int NULL DEFAULT 0,
@@ -145,21 +145,31 @@ GO
 CREATE TABLE Anagrafica_Clienti (
     Codice_Cliente nvarchar(20),
     Email_CC nvarchar(100),
-    Nome nvarchar(100) NULL,
-    Cognome nvarchar(100) NULL,
-    Sesso tinyint NULL,
+    Codice_Bis nvarchar(255),
+    Codice_Consulente nvarchar(255),
+    Cognome nvarchar(255),
+    Controlli_Cliente int,
+    Data_Registrazione datetime,
+    Fido_Cliente float,
+    Foto nvarchar(255),
+    ID_Gympass nvarchar(255),
+    Indirizzo nvarchar(100),
+    Nome nvarchar(255),
+    Note_Accessi nvarchar(255),
+    Stato int DEFAULT 0,
+    Codice_Istruttore nvarchar(50),
+    Codice_Medico nvarchar(50),
+    Codice_Fisioterapista nvarchar(50),
+    Codice_Estetista nvarchar(50),
+    Sesso tinyint NULL DEFAULT 0,
     Data_Nascita datetime NULL,
     EMail nvarchar(255) NULL,
-    Indirizzo nvarchar(255) NULL,
     CAP nvarchar(10) NULL,
     Codice_Citta nvarchar(20) NULL,
     Provincia nvarchar(10) NULL,
     Telefono nvarchar(50) NULL,
     Cellulare nvarchar(50) NULL,
-    Foto nvarchar(255) NULL,
     Note_I nvarchar(4000) NULL,
-    Codice_Istruttore nvarchar(20) NULL,
-    Codice_Consulente nvarchar(20) NULL,
     ID_MyWellness nvarchar(255) NULL,
     Data_MyWellness datetime NULL,
     Cognome_G nvarchar(50),
@@ -173,21 +183,11 @@ CREATE TABLE Anagrafica_Clienti (
     Partita_IVA nvarchar(20),
     Invio_Doc int DEFAULT 0,
     Codice_Ente nvarchar(16),
-    Codice_Medico nvarchar(50),
-    Codice_Fisioterapista nvarchar(50),
-    Codice_Estetista nvarchar(50),
     Luogo_Nascita nvarchar(100),
     Provincia_2 nvarchar(50),
     Nazionalita int NULL,
     EMailPEC_FE nvarchar(100) NULL,
     Codice_Destinatario_FE nvarchar(7) NULL,
-    Codice_Bis nvarchar(255),
-    Controlli_Cliente int,
-    Data_Registrazione datetime,
-    Fido_Cliente float,
-    ID_Gympass nvarchar(255),
-    Note_Accessi nvarchar(255),
-    Stato int,
     Cd_Fonte int NULL DEFAULT 0,
     Cliente_Pwd nvarchar(255) NULL,
     Cliente_User nvarchar(255) NULL,
@@ -251,130 +251,20 @@ CREATE TABLE wTmp_ClientiEta_SQL (
 GO
 CREATE VIEW wTmp_ClientiEta AS SELECT * FROM wTmp_ClientiEta_SQL
 GO
-CREATE TABLE Tabella_Centri_MyWellness (
-    Cd_Centro int NOT NULL,
-    FacilityURL nvarchar(100) NULL
-)
-GO
-CREATE TABLE Anagrafica_Citta (
-    Codice_Citta nvarchar(20) NOT NULL PRIMARY KEY,
-    Descrizione nvarchar(100) NULL
-)
-GO
-CREATE TABLE Anagrafica_Istruttori (
-    Codice_Istruttore nvarchar(20) NOT NULL PRIMARY KEY,
-    Cognome nvarchar(100) NULL,
-    Nome nvarchar(100) NULL,
-    Data_Nascita datetime NULL,
-    Sesso tinyint NULL,
-    Indirizzo nvarchar(255) NULL,
-    Codice_Citta nvarchar(20) NULL,
-    CAP nvarchar(10) NULL,
-    Provincia nvarchar(10) NULL,
-    Telefono nvarchar(50) NULL,
-    Cellulare nvarchar(50) NULL,
-    Email nvarchar(255) NULL,
-    ID_MyWellness nvarchar(255) NULL,
-    Data_MyWellness datetime NULL,
-    Attivo int DEFAULT 1,
-    Codice_Bis nvarchar(255),
-    Foto nvarchar(255),
-    Ingresso int,
-    Web_User nvarchar(255) NULL,
-    Web_Pwd nvarchar(255) NULL,
-    PrimoAcc_Web datetime NULL,
-    Indisponibile int NULL DEFAULT 0,
-    Data_Indisponibile datetime NULL,
-    Codice_Fisc nvarchar(255) NULL,
-    CodiceIstruttore nvarchar(255) NULL
-)
-GO
-CREATE TABLE Anagrafica_Consulenti (
-    Codice_Consulente nvarchar(20) NOT NULL PRIMARY KEY,
-    Cognome nvarchar(100) NULL,
-    Nome nvarchar(100) NULL,
-    Data_Nascita datetime NULL,
-    Sesso tinyint NULL,
-    Indirizzo nvarchar(255) NULL,
-    Codice_Citta nvarchar(20) NULL,
-    CAP nvarchar(10) NULL,
-    Provincia nvarchar(10) NULL,
-    Telefono nvarchar(50) NULL,
-    Cellulare nvarchar(50) NULL,
-    Email nvarchar(255) NULL,
-    ID_MyWellness nvarchar(255) NULL,
-    Data_MyWellness datetime NULL,
-    Attivo int DEFAULT 1,
-    Codice_Bis nvarchar(255),
-    Foto nvarchar(255),
-    Ingresso int,
-    Web_User nvarchar(255) NULL,
-    Web_Pwd nvarchar(255) NULL,
-    PrimoAcc_Web datetime NULL,
-    Indisponibile int NULL DEFAULT 0,
-    Data_Indisponibile datetime NULL,
-    Codice_Fisc nvarchar(255) NULL
-)
-GO
-CREATE TABLE Anagrafica_Abbonamenti (
-    Codice_Abbonamento nvarchar(20) NOT NULL PRIMARY KEY,
-    MyWellness int DEFAULT 0,
-    Cd_Iva nvarchar(10),
-    Perc_Iva float DEFAULT 100,
-    Cd_Iva2 nvarchar(10),
-    Cd_Iva_S nvarchar(10),
-    Des_EF int DEFAULT 0,
-    Note_EF nvarchar(255) NULL,
-    Descrizione nvarchar(100) NULL,
-    FrequenzaDD int,
-    Giornaliero int,
-    Gympass int,
-    IDGym_Gympass nvarchar(255),
-    ID_Intervallo int,
-    Tempo_Permanenza int,
-    Can_Solo_Web int NULL DEFAULT 0,
-    Codice_AreaR nvarchar(255) NULL,
-    Codice_Centro nvarchar(255) NULL,
-    Costo_Abbonamento float NULL DEFAULT 0,
-    Foto nvarchar(255) NULL,
-    Gest_Sosp_Web int NULL DEFAULT 0,
-    Limite_Pren_Web int NULL DEFAULT 0,
-    Limite_Web int NULL DEFAULT 0,
-    Liv_AreaR nvarchar(255) NULL,
-    Max_Giorni_Sosp int NULL DEFAULT 0,
-    Max_Giorni_Sosp_U int NULL DEFAULT 0,
-    Max_Num_Sosp int NULL DEFAULT 0,
-    Min_Giorni_Sosp int NULL DEFAULT 0,
-    Note_Web nvarchar(255) NULL,
-    Pass int NULL DEFAULT 0,
-    Periodo_Attivazione int NULL DEFAULT 0,
-    Prezzo_Web float NULL DEFAULT 0,
-    Scadenza_Fissa int NULL DEFAULT 0,
-    SitoWeb nvarchar(255) NULL,
-    Totale_Web int NULL DEFAULT 0,
-    Valido_A_Web datetime NULL,
-    Valido_Da_Web datetime NULL,
-    Vendita_Esclusiva int NULL DEFAULT 0,
-    VideoLink nvarchar(255) NULL,
-    Attivo int NULL DEFAULT 0,
-    Web int NULL DEFAULT 0,
-    Codice_Centro_Web nvarchar(255) NULL
-)
-GO
 CREATE TABLE Gestione_Iscrizioni (
-    Codice_Iscrizione int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    Codice_Cliente nvarchar(20) NULL,
-    Codice_Abbonamento nvarchar(20) NULL,
+    Codice_Iscrizione nvarchar(20),
+    Codice_Abbonamento nvarchar(255),
+    Codice_Cliente nvarchar(255),
+    Data_Fine datetime,
+    Data_Inizio datetime,
+    Descrizione nvarchar(255),
+    Punti int DEFAULT 0,
+    Punti_Uti int DEFAULT 0,
     Scaduta int DEFAULT 0,
-    Data_Inizio datetime NULL,
-    Data_Fine datetime NULL,
     Data_Scadenza datetime NULL,
-    Cd_Iscrizione int,
+    Cd_Iscrizione int IDENTITY(1,1) NOT NULL DEFAULT 0,
     Rinnovo_Aut int DEFAULT 0,
     NRinnovo_Aut int DEFAULT 0,
-    Descrizione nvarchar(255),
-    Punti int,
-    Punti_Uti int,
     Automatico int NULL DEFAULT 0,
     Cambio int NULL DEFAULT 0,
     Cambio_Iscrizione nvarchar(255) NULL,
@@ -394,20 +284,340 @@ CREATE TABLE Gestione_Iscrizioni (
     Web_Pren int NULL DEFAULT 0
 )
 GO
-CREATE TABLE Anagrafica_Pacchetti (
-    Codice_Pacchetto nvarchar(20) NOT NULL PRIMARY KEY,
+CREATE TABLE Anagrafica_Corsi (
+    Intensita int NULL DEFAULT 0,
+    Invio_Email_Centro int NULL DEFAULT 0,
+    Invio_Email_Cliente int NULL DEFAULT 0,
+    Invio_Email_Disd int NULL DEFAULT 0,
+    Invio_SMS_Lista int NULL DEFAULT 0,
+    Limite_Disdetta int NULL DEFAULT 0,
+    Limite_Disdetta_Web int NULL DEFAULT 0,
+    Pren_Mul int NULL DEFAULT 0,
+    Presenze_Web int NULL DEFAULT 0,
+    Presenze_Web_Periodo int NULL DEFAULT 0,
+    Tipo_Attivita int NULL DEFAULT 0,
+    Tolleranza int NULL DEFAULT 0,
+    UM_Disdetta int NULL DEFAULT 0,
+    UM_Disdetta_Web int NULL DEFAULT 0,
+    Verifica_Capienza_Web int NULL DEFAULT 0,
+    APrenotazione int DEFAULT 0,
+    Codice_Area nvarchar(255),
+    Codice_Centro nvarchar(20),
+    Codice_Corso nvarchar(255),
+    Con_Accompagnatore int,
+    Descrizione nvarchar(255),
+    NoVerifica_Ingresso int,
+    Cd_Iva nvarchar(10) DEFAULT 0,
+    A_Mesi int NULL DEFAULT 0,
+    Attivo int NULL DEFAULT 0,
+    Codice_Struttura nvarchar(255) NULL,
+    Costo_Corso float NULL DEFAULT 0,
+    Costo_Corso2 float NULL DEFAULT 0,
+    Costo_Corso3 float NULL DEFAULT 0,
+    Costo_Corso4 float NULL DEFAULT 0,
+    Costo_Corso_Abb float NULL DEFAULT 0,
+    Costo_Corso_Abb2 float NULL DEFAULT 0,
+    Costo_Corso_Abb3 float NULL DEFAULT 0,
+    Costo_Corso_Abb4 float NULL DEFAULT 0,
+    Da_Mesi int NULL DEFAULT 0,
+    Data_Fine datetime NULL,
+    Data_Inizio datetime NULL,
+    DayAdd_Web int NULL DEFAULT 0,
+    Durata_Std int NULL DEFAULT 0,
+    Fascia_Web int NULL DEFAULT 0,
+    Giorni_Pren_Web int NULL DEFAULT 0,
+    Gratuito int NULL DEFAULT 0,
+    Intervallo_Pren int NULL DEFAULT 0,
+    Limite_Blocco int NULL DEFAULT 0,
+    Limite_Web int NULL DEFAULT 0,
+    Link_Folder nvarchar(255) NULL,
+    MaxClienti int NULL DEFAULT 0,
+    MaxClienti_Web int NULL DEFAULT 0,
+    Min_Pren_Blocco1 int NULL DEFAULT 0,
+    Mod_Scalo int NULL DEFAULT 0,
+    Msg1_Web nvarchar(255) NULL,
+    Msg2_Web nvarchar(255) NULL,
+    NoLista_Web int NULL DEFAULT 0,
+    OnDemand nvarchar(255) NULL,
+    Ora_Pren_Web datetime NULL,
+    OraFine_Can_Web datetime NULL,
+    OraFine_Pren datetime NULL,
+    OraFine_Pren_Web datetime NULL,
+    OraInizio_Can_Web datetime NULL,
+    OraInizio_Pren datetime NULL,
+    OraInizio_Pren_Web datetime NULL,
+    Perc_Pren_Web float NULL DEFAULT 0,
+    Pren_ADebito_Web int NULL DEFAULT 0,
+    SitoWeb nvarchar(255) NULL,
+    SN int NULL DEFAULT 0,
+    StartFascia_Web datetime NULL,
+    UM_Blocco int NULL DEFAULT 0,
+    Unita_Pagamento int NULL DEFAULT 0,
+    VideoLink nvarchar(255) NULL,
+    Vis_Addetto_Web int NULL DEFAULT 0,
+    WDay_Inizio_Web int NULL DEFAULT 0,
+    Web_List int NULL DEFAULT 0,
+    Codice_Centro_Web int NULL DEFAULT 0,
+    Limite_Pren_Web int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Anagrafica_Servizi (
+    Intensita int NULL DEFAULT 0,
+    Invio_Email_Centro int NULL DEFAULT 0,
+    Invio_Email_Cliente int NULL DEFAULT 0,
+    Invio_Email_Disd int NULL DEFAULT 0,
+    Invio_SMS_Lista int NULL DEFAULT 0,
+    Limite_Disdetta int NULL DEFAULT 0,
+    Limite_Disdetta_Web int NULL DEFAULT 0,
+    Pren_Mul int NULL DEFAULT 0,
+    Presenze_Web int NULL DEFAULT 0,
+    Presenze_Web_Periodo int NULL DEFAULT 0,
+    Tipo_Attivita int NULL DEFAULT 0,
+    Tolleranza int NULL DEFAULT 0,
+    UM_Disdetta int NULL DEFAULT 0,
+    UM_Disdetta_Web int NULL DEFAULT 0,
+    Verifica_Capienza_Web int NULL DEFAULT 0,
+    APrenotazione int DEFAULT 0,
+    Codice_Area nvarchar(255),
+    Codice_Centro nvarchar(20),
+    Codice_Servizio nvarchar(255),
+    Con_Accompagnatore int,
+    Data_Fine datetime,
+    Data_Inizio datetime,
+    Descrizione nvarchar(255),
+    NoVerifica_Ingresso int,
+    Cd_Iva nvarchar(10) DEFAULT 0,
+    Attivo int NULL DEFAULT 0,
+    Costo_Servizio float NULL DEFAULT 0,
+    Costo_Servizio2 float NULL DEFAULT 0,
+    Costo_Servizio3 float NULL DEFAULT 0,
+    Costo_Servizio4 float NULL DEFAULT 0,
+    Costo_Servizio_Abb float NULL DEFAULT 0,
+    Costo_Servizio_Abb2 float NULL DEFAULT 0,
+    Costo_Servizio_Abb3 float NULL DEFAULT 0,
+    Costo_Servizio_Abb4 float NULL DEFAULT 0,
+    DayAdd_Web int NULL DEFAULT 0,
+    Durata_Std int NULL DEFAULT 0,
+    Fascia_Web int NULL DEFAULT 0,
+    Giorni_Pren_Web int NULL DEFAULT 0,
+    Gratuito int NULL DEFAULT 0,
+    Intervallo_Pren int NULL DEFAULT 0,
+    Limite_Blocco int NULL DEFAULT 0,
+    Limite_Web int NULL DEFAULT 0,
+    MaxClienti int NULL DEFAULT 0,
+    MaxClienti_Web int NULL DEFAULT 0,
+    Min_Pren_Blocco1 int NULL DEFAULT 0,
+    Mod_Scalo int NULL DEFAULT 0,
+    Msg1_Web nvarchar(255) NULL,
+    NoLista_Web int NULL DEFAULT 0,
+    Ora_Pren_Web datetime NULL,
+    OraFine_Can_Web datetime NULL,
+    OraFine_Pren datetime NULL,
+    OraFine_Pren_Web datetime NULL,
+    OraInizio_Can_Web datetime NULL,
+    OraInizio_Pren datetime NULL,
+    OraInizio_Pren_Web datetime NULL,
+    Perc_Pren_Web float NULL DEFAULT 0,
+    Pren_ADebito_Web int NULL DEFAULT 0,
+    SitoWeb nvarchar(255) NULL,
+    StartFascia_Web datetime NULL,
+    UM_Blocco int NULL DEFAULT 0,
+    Unita_Pagamento int NULL DEFAULT 0,
+    VideoLink nvarchar(255) NULL,
+    Vis_Addetto_Web int NULL DEFAULT 0,
+    WDay_Inizio_Web int NULL DEFAULT 0,
+    Web_List int NULL DEFAULT 0,
+    Codice_Centro_Web int NULL DEFAULT 0,
+    Limite_Pren_Web int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Anagrafica_Strutture (
+    Invio_Email_Centro int NULL DEFAULT 0,
+    Invio_Email_Cliente int NULL DEFAULT 0,
+    Invio_Email_Disd int NULL DEFAULT 0,
+    Invio_SMS_Lista int NULL DEFAULT 0,
+    Limite_Disdetta int NULL DEFAULT 0,
+    Limite_Disdetta_Web int NULL DEFAULT 0,
+    Max_Biglietti int NULL DEFAULT 0,
+    Pren_Mul int NULL DEFAULT 0,
+    Presenze_Web int NULL DEFAULT 0,
+    Presenze_Web_Periodo int NULL DEFAULT 0,
+    Tolleranza int NULL DEFAULT 0,
+    UM_Disdetta int NULL DEFAULT 0,
+    UM_Disdetta_Web int NULL DEFAULT 0,
+    APrenotazione int DEFAULT 0,
+    Abilita_Ingresso int,
+    Codice_Area nvarchar(255),
+    Codice_Centro nvarchar(20),
+    Codice_Struttura nvarchar(255),
+    Con_Accompagnatore int,
+    Descrizione nvarchar(255),
+    Esterna int,
+    NoVerifica_Ingresso int,
+    Cd_Iva nvarchar(10) DEFAULT 0,
+    Attivo int NULL DEFAULT 0,
+    Costo_Struttura float NULL DEFAULT 0,
+    Costo_Struttura2 float NULL DEFAULT 0,
+    Costo_Struttura3 float NULL DEFAULT 0,
+    Costo_Struttura4 float NULL DEFAULT 0,
+    Costo_Struttura_Abb float NULL DEFAULT 0,
+    Costo_Struttura_Abb2 float NULL DEFAULT 0,
+    Costo_Struttura_Abb3 float NULL DEFAULT 0,
+    Costo_Struttura_Abb4 float NULL DEFAULT 0,
+    DayAdd_Web int NULL DEFAULT 0,
+    Durata_Std int NULL DEFAULT 0,
+    Fascia_Web int NULL DEFAULT 0,
+    Giorni_Pren_Web int NULL DEFAULT 0,
+    Gratuito int NULL DEFAULT 0,
+    Intervallo_Pren int NULL DEFAULT 0,
+    Limite_Blocco int NULL DEFAULT 0,
+    Limite_Web int NULL DEFAULT 0,
+    Link_Folder nvarchar(255) NULL,
+    MaxClienti int NULL DEFAULT 0,
+    MaxClienti_Web int NULL DEFAULT 0,
+    Min_Pren_Blocco1 int NULL DEFAULT 0,
+    Mod_Scalo int NULL DEFAULT 0,
+    Msg1_Web nvarchar(255) NULL,
+    Msg2_Web nvarchar(255) NULL,
+    Ora_Pren_Web datetime NULL,
+    OraFine_Can_Web datetime NULL,
+    OraFine_Pren datetime NULL,
+    OraFine_Pren_Web datetime NULL,
+    OraInizio_Can_Web datetime NULL,
+    OraInizio_Pren datetime NULL,
+    OraInizio_Pren_Web datetime NULL,
+    Perc_Pren_Web float NULL DEFAULT 0,
+    Pren_ADebito_Web int NULL DEFAULT 0,
+    SitoWeb nvarchar(255) NULL,
+    StartFascia_Web datetime NULL,
+    UM_Blocco int NULL DEFAULT 0,
+    Unita_Pagamento int NULL DEFAULT 0,
+    Video_OnDemand nvarchar(255) NULL,
+    VideoLink nvarchar(255) NULL,
+    WDay_Inizio_Web int NULL DEFAULT 0,
+    Web_List int NULL DEFAULT 0,
+    Codice_Centro_Web int NULL DEFAULT 0,
+    NoLista_Web int NULL DEFAULT 0,
+    Vis_Addetto_Web int NULL DEFAULT 0,
+    Limite_Pren_Web int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Gestione_Prenotazioni_Corsi (
+    DaLista_Aut int NULL DEFAULT 0,
+    Ingresso int NULL DEFAULT 0,
+    Codice_Abbonamento nvarchar(255),
+    Codice_Cliente nvarchar(255),
+    Codice_Corso nvarchar(255),
+    Codice_Iscrizione nvarchar(255),
+    Data_Prenotazione datetime,
+    Enroll int DEFAULT 0,
+    ID int IDENTITY(1,1) NOT NULL,
+    ID_Aggiunta int DEFAULT 0,
+    ID_Corso int DEFAULT 0,
+    ID_Iscrizione int DEFAULT 0,
+    ID_Pacchetto int DEFAULT 0,
+    Ingresso_Scalato int DEFAULT 0,
+    Punti_Uti int DEFAULT 0,
+    Usata int DEFAULT 0,
+    Codice_Centro nvarchar(255) NULL,
+    Codice_Operatore nvarchar(255) NULL,
+    Costo_Prenotazione float NULL DEFAULT 0,
+    ID_PrenotazioneOmaggio int NULL DEFAULT 0,
+    LastMin int NULL DEFAULT 0,
+    Omaggio int NULL DEFAULT 0,
+    Pagato int NULL DEFAULT 0,
+    Promo int NULL DEFAULT 0,
+    Web_Pren int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Gestione_Prenotazioni_Servizi (
+    DaLista_Aut int NULL DEFAULT 0,
+    Ingresso int NULL DEFAULT 0,
+    Codice_Abbonamento nvarchar(255),
+    Codice_Cliente nvarchar(255),
+    Codice_Iscrizione nvarchar(255),
+    Codice_Servizio nvarchar(255),
+    Data_Prenotazione datetime,
+    Enroll int DEFAULT 0,
+    ID int IDENTITY(1,1) NOT NULL,
+    ID_Aggiunta int DEFAULT 0,
+    ID_Iscrizione int DEFAULT 0,
+    ID_Pacchetto int DEFAULT 0,
+    ID_Servizio int DEFAULT 0,
+    Ingresso_Scalato int DEFAULT 0,
+    Punti_Uti int DEFAULT 0,
+    Usata int DEFAULT 0,
+    Codice_Centro nvarchar(255) NULL,
+    Codice_Operatore nvarchar(255) NULL,
+    Costo_Prenotazione float NULL DEFAULT 0,
+    ID_PrenotazioneOmaggio int NULL DEFAULT 0,
+    LastMin int NULL DEFAULT 0,
+    Omaggio int NULL DEFAULT 0,
+    Pagato int NULL DEFAULT 0,
+    Promo int NULL DEFAULT 0,
+    Web_Pren int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Anagrafica_Abbonamenti (
+    Scadenza_Fissa datetime NULL DEFAULT 0,
+    Codice_Abbonamento nvarchar(255),
+    Descrizione nvarchar(255),
+    FrequenzaDD int,
+    Giornaliero int DEFAULT 0,
+    Gympass int,
+    IDGym_Gympass nvarchar(255),
+    ID_Intervallo int,
+    Tempo_Permanenza int,
     MyWellness int DEFAULT 0,
-    Cd_Iva nvarchar(10),
+    Cd_Iva nvarchar(10) DEFAULT 0,
     Perc_Iva float DEFAULT 100,
-    Cd_Iva2 nvarchar(10),
-    Cd_Iva_S nvarchar(10),
+    Cd_Iva2 nvarchar(10) DEFAULT 0,
+    Cd_Iva_S nvarchar(10) DEFAULT 0,
     Des_EF int DEFAULT 0,
     Note_EF nvarchar(255) NULL,
-    Descrizione nvarchar(100) NULL,
+    Can_Solo_Web int NULL DEFAULT 0,
+    Codice_AreaR int NULL DEFAULT 0,
+    Codice_Centro nvarchar(255) NULL,
+    Costo_Abbonamento float NULL DEFAULT 0,
+    Foto nvarchar(255) NULL,
+    Gest_Sosp_Web int NULL DEFAULT 0,
+    Limite_Pren_Web int NULL DEFAULT 0,
+    Limite_Web int NULL DEFAULT 0,
+    Liv_AreaR int NULL DEFAULT 0,
+    Max_Giorni_Sosp int NULL DEFAULT 0,
+    Max_Giorni_Sosp_U int NULL DEFAULT 0,
+    Max_Num_Sosp int NULL DEFAULT 0,
+    Min_Giorni_Sosp int NULL DEFAULT 0,
+    Note_Web nvarchar(255) NULL,
+    Pass int NULL DEFAULT 0,
+    Periodo_Attivazione int NULL DEFAULT 0,
+    Prezzo_Web float NULL DEFAULT 0,
+    SitoWeb nvarchar(255) NULL,
+    Totale_Web int NULL DEFAULT 0,
+    Valido_A_Web datetime NULL,
+    Valido_Da_Web datetime NULL,
+    Vendita_Esclusiva int NULL DEFAULT 0,
+    VideoLink nvarchar(255) NULL,
+    Attivo int NULL DEFAULT 0,
+    Web int NULL DEFAULT 0,
+    Codice_Centro_Web int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Anagrafica_Pacchetti (
+    Scadenza_Fissa datetime NULL DEFAULT 0,
+    Codice_Pacchetto nvarchar(255),
     Codice_Struttura nvarchar(255),
+    Descrizione nvarchar(255),
     FrequenzaDD int,
     ID_Intervallo int,
     Tempo_Permanenza int,
+    MyWellness int DEFAULT 0,
+    Cd_Iva nvarchar(10) DEFAULT 0,
+    Perc_Iva float DEFAULT 100,
+    Cd_Iva2 nvarchar(10) DEFAULT 0,
+    Cd_Iva_S nvarchar(10) DEFAULT 0,
+    Des_EF int DEFAULT 0,
+    Note_EF nvarchar(255) NULL,
     Can_Solo_Web int NULL DEFAULT 0,
     Codice_Centro nvarchar(255) NULL,
     Costo_Pacchetto float NULL DEFAULT 0,
@@ -426,7 +636,6 @@ CREATE TABLE Anagrafica_Pacchetti (
     Pass int NULL DEFAULT 0,
     Periodo_Attivazione int NULL DEFAULT 0,
     Prezzo_Web float NULL DEFAULT 0,
-    Scadenza_Fissa int NULL DEFAULT 0,
     SitoWeb nvarchar(255) NULL,
     Totale_Web int NULL DEFAULT 0,
     Valido_A_Web datetime NULL,
@@ -434,23 +643,24 @@ CREATE TABLE Anagrafica_Pacchetti (
     VideoLink nvarchar(255) NULL,
     Attivo int NULL DEFAULT 0,
     Web int NULL DEFAULT 0,
-    Codice_Centro_Web nvarchar(255) NULL
+    Codice_Centro_Web int NULL DEFAULT 0
 )
 GO
 CREATE TABLE Anagrafica_Pacchetti_Multipli (
-    Codice_PacchettoM nvarchar(20) NOT NULL PRIMARY KEY,
-    MyWellness int DEFAULT 0,
-    Cd_Iva nvarchar(10),
-    Perc_Iva float DEFAULT 100,
-    Cd_Iva2 nvarchar(10),
-    Cd_Iva_S nvarchar(10),
-    Des_EF int DEFAULT 0,
-    Note_EF nvarchar(255) NULL,
-    Descrizione nvarchar(100) NULL,
+    Scadenza_Fissa datetime NULL DEFAULT 0,
+    Codice_PacchettoM nvarchar(255),
+    Descrizione nvarchar(255),
     FrequenzaDD int,
-    Giornaliero int,
+    Giornaliero int DEFAULT 0,
     ID_Intervallo int,
     Tempo_Permanenza int,
+    MyWellness int DEFAULT 0,
+    Cd_Iva nvarchar(10) DEFAULT 0,
+    Perc_Iva float DEFAULT 100,
+    Cd_Iva2 nvarchar(10) DEFAULT 0,
+    Cd_Iva_S nvarchar(10) DEFAULT 0,
+    Des_EF int DEFAULT 0,
+    Note_EF nvarchar(255) NULL,
     Can_Solo_Web int NULL DEFAULT 0,
     Codice_Centro nvarchar(255) NULL,
     Costo_PacchettoM float NULL DEFAULT 0,
@@ -467,7 +677,6 @@ CREATE TABLE Anagrafica_Pacchetti_Multipli (
     Pass int NULL DEFAULT 0,
     Periodo_Attivazione int NULL DEFAULT 0,
     Prezzo_Web float NULL DEFAULT 0,
-    Scadenza_Fissa int NULL DEFAULT 0,
     SitoWeb nvarchar(255) NULL,
     Totale_Web int NULL DEFAULT 0,
     Valido_A_Web datetime NULL,
@@ -475,35 +684,692 @@ CREATE TABLE Anagrafica_Pacchetti_Multipli (
     VideoLink nvarchar(255) NULL,
     Attivo int NULL DEFAULT 0,
     Web int NULL DEFAULT 0,
-    Codice_Centro_Web nvarchar(255) NULL
+    Codice_Centro_Web int NULL DEFAULT 0
+)
+GO
+CREATE TABLE ScadenzeFisse_Dettaglio (
+    Limite_Scadenza_Fissa datetime NULL DEFAULT 0,
+    Scadenza_Fissa datetime NULL DEFAULT 0,
+    ID_Scadenza int DEFAULT 0,
+    Cd_Iva nvarchar(10) DEFAULT 0,
+    ID_Ente int,
+    Scadenza nvarchar(100) NULL,
+    Codice_Centro nvarchar(255) NULL,
+    Durata_Std int NULL DEFAULT 0,
+    Importo float NULL DEFAULT 0,
+    Tipo_Scadenza int NULL DEFAULT 0,
+    UM_Durata int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Tabella_ScadenzeFisse (
+    Limite_Scadenza_Fissa datetime NULL DEFAULT 0,
+    Scadenza_Fissa datetime NULL DEFAULT 0,
+    Cd_Iva nvarchar(255) DEFAULT 0,
+    Durata_Std int DEFAULT 0,
+    Gestisci int DEFAULT 0,
+    Importo float DEFAULT 0,
+    Ingresso int,
+    Pagamento int,
+    Scadenza nvarchar(255),
+    Tipo_Scadenza int DEFAULT 0,
+    Cd_Scadenza int DEFAULT 0,
+    Blocco_Pren int NULL DEFAULT 0,
+    Codice_Scadenza int NULL DEFAULT 0,
+    No_Vendite int NULL DEFAULT 0,
+    Prog_Soci int NULL DEFAULT 0,
+    UM_Durata int NULL DEFAULT 0,
+    UnaTantum int NULL DEFAULT 0,
+    Validita_Nucleo int NULL DEFAULT 0,
+    Web_List int NULL DEFAULT 0,
+    Web_Rin int NULL DEFAULT 0
+)
+GO
+CREATE TABLE wTmp_Sospesi_Oggi_SQL (
+    Utilita5 datetime NULL,
+    Utilita6 datetime NULL,
+    ID_Sessione int NULL DEFAULT 0
+)
+GO
+CREATE TABLE WO_Esercizi (
+    Cd_Seduta int NULL DEFAULT 0,
+    Codice_Esercizio nvarchar(255) NULL,
+    ID_Esercizio int NULL DEFAULT 0,
+    Note_Istruttore nvarchar(4000) NULL,
+    NRiga int NULL DEFAULT 0,
+    Suggerimenti nvarchar(4000) NULL
+)
+GO
+CREATE TABLE Tabella_Gruppi (
+    Retention_Level int NULL DEFAULT 0,
+    Codice nvarchar(255) NULL,
+    DesGruppo nvarchar(255) NULL
+)
+GO
+CREATE TABLE wTmp_PF_Resoconto_Punti_SQL (
+    ID_Iscrizione int NULL DEFAULT 0,
+    ID_Presenza int NULL DEFAULT 0,
+    Cd_TipoImp int NULL DEFAULT 0,
+    Codice_Cliente nvarchar(255) NULL,
+    Codice_Cliente2 nvarchar(255) NULL,
+    CodiceN int NULL DEFAULT 0,
+    Data_Presenza datetime NULL,
+    DesVendita nvarchar(255) NULL,
+    ID_Sessione int NULL DEFAULT 0,
+    ID_Vendita int NULL DEFAULT 0,
+    Limite_Punti float NULL DEFAULT 0,
+    Punti int NULL DEFAULT 0,
+    Tipo int NULL DEFAULT 0
+)
+GO
+CREATE TABLE WO_Serie (
+    Esecuzione nvarchar(4000) NULL DEFAULT 0,
+    Tempo float NULL DEFAULT 0,
+    Freq_Card float NULL DEFAULT 0,
+    ID_Esercizio int NULL DEFAULT 0,
+    IDRiga_Esercizio int NULL DEFAULT 0,
+    Kmh_Rpm float NULL DEFAULT 0,
+    Livello int NULL DEFAULT 0,
+    NSerie int NULL DEFAULT 0,
+    Peso float NULL DEFAULT 0,
+    Recupero float NULL DEFAULT 0,
+    Ripetizioni int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Dettaglio_Terminali (
+    Indirizzo int NULL,
+    Codice_Struttura nvarchar(255),
+    Descrizione nvarchar(255),
+    Gestione_Personale int,
+    Gestione_Punti int,
+    Gestione_Uscita int,
+    Gestione_Uscita_Pers int,
+    ID int IDENTITY(1,1),
+    Indirizzo_IP nvarchar(255),
+    Monitor_Aggiuntivo int,
+    NRele_Uscita int,
+    NRele_Vai int,
+    Segnale_Stop int,
+    Segnale_Vai int,
+    Tipo_Terminale int,
+    Uscita int,
+    Uscita_Con_Entrata int
+)
+GO
+CREATE TABLE Stato_Terminali (
+    Indirizzo int NULL,
+    Abbonamento nvarchar(255),
+    Cd_SubStruttura int,
+    Codice_Cliente nvarchar(255),
+    Cognome nvarchar(255),
+    Data_Scadenza datetime,
+    ID int IDENTITY(1,1),
+    ID_Prenotazione int,
+    Inviato int DEFAULT 0,
+    Messaggio nvarchar(255),
+    Nome nvarchar(255),
+    Ora_Invio datetime,
+    Rinnovo int,
+    Stato int DEFAULT 0,
+    Tipo int
+)
+GO
+CREATE TABLE Agenda_Istruttore (
+    No_Verifica int NULL DEFAULT 0,
+    Codice_Istruttore nvarchar(50),
+    Data_Appuntamento datetime,
+    DaOre datetime,
+    AOre datetime,
+    Descrizione nvarchar(255),
+    Codice_Cliente nvarchar(50),
+    Attiva_Prom int,
+    Tempo_Prom int,
+    Codice2 nvarchar(255) NULL,
+    ID int IDENTITY(1,1),
+    ID_PivotPrenotazione int NULL DEFAULT 0,
+    IDProv int NULL DEFAULT 0,
+    Manuale int NULL DEFAULT 0,
+    Sostituto int NULL DEFAULT 0,
+    Codice_Sostituto nvarchar(255) NULL,
+    Tipologia int NULL DEFAULT 0,
+    Codice_Centro nvarchar(255) NULL,
+    IDPivot_Prenotazione int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Agenda_Medico (
+    No_Verifica int NULL DEFAULT 0,
+    Codice_Medico nvarchar(50),
+    Data_Appuntamento datetime,
+    DaOre datetime,
+    AOre datetime,
+    Descrizione nvarchar(255),
+    Codice_Cliente nvarchar(50),
+    Attiva_Prom int,
+    Tempo_Prom int,
+    Codice2 nvarchar(255) NULL,
+    ID int IDENTITY(1,1),
+    ID_PivotPrenotazione int NULL DEFAULT 0,
+    IDProv int NULL DEFAULT 0,
+    Manuale int NULL DEFAULT 0,
+    Sostituto int NULL DEFAULT 0,
+    Codice_Sostituto nvarchar(255) NULL,
+    Tipologia int NULL DEFAULT 0,
+    Codice_Centro nvarchar(255) NULL
+)
+GO
+CREATE TABLE Agenda_Fisioterapista (
+    No_Verifica int NULL DEFAULT 0,
+    Codice_Fisioterapista nvarchar(50),
+    Data_Appuntamento datetime,
+    DaOre datetime,
+    AOre datetime,
+    Descrizione nvarchar(255),
+    Codice_Cliente nvarchar(50),
+    Attiva_Prom int,
+    Tempo_Prom int,
+    Codice2 nvarchar(255) NULL,
+    ID int IDENTITY(1,1),
+    ID_PivotPrenotazione int NULL DEFAULT 0,
+    IDProv int NULL DEFAULT 0,
+    Manuale int NULL DEFAULT 0,
+    Sostituto int NULL DEFAULT 0,
+    Codice_Sostituto nvarchar(255) NULL,
+    Tipologia int NULL DEFAULT 0,
+    Codice_Centro nvarchar(255) NULL
+)
+GO
+CREATE TABLE Agenda_Estetista (
+    No_Verifica int NULL DEFAULT 0,
+    Codice_Estetista nvarchar(50),
+    Data_Appuntamento datetime,
+    DaOre datetime,
+    AOre datetime,
+    Descrizione nvarchar(255),
+    Codice_Cliente nvarchar(50),
+    Attiva_Prom int,
+    Tempo_Prom int,
+    Codice2 nvarchar(255) NULL,
+    ID int IDENTITY(1,1),
+    ID_PivotPrenotazione int NULL DEFAULT 0,
+    IDProv int NULL DEFAULT 0,
+    Manuale int NULL DEFAULT 0,
+    Sostituto int NULL DEFAULT 0,
+    Codice_Sostituto nvarchar(255) NULL,
+    Tipologia int NULL DEFAULT 0,
+    Codice_Centro nvarchar(255) NULL
+)
+GO
+CREATE TABLE Tabella_MoneyCard (
+    Vendita int NULL DEFAULT 0,
+    T1 float NULL DEFAULT 0,
+    T2 float NULL DEFAULT 0,
+    T3 float NULL DEFAULT 0,
+    T4 float NULL DEFAULT 0,
+    T5 float NULL DEFAULT 0,
+    Descrizi nvarchar(255),
+    ID_TipoMC int DEFAULT 0,
+    Cd_Iva nvarchar(10) DEFAULT 0,
+    Codice_Centro nvarchar(255) NULL,
+    Notes nvarchar(4000) NULL,
+    Attivo int NULL DEFAULT 0,
+    Web_List int NULL DEFAULT 0,
+    Codice_Centro_Web int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Booking_Clienti (
+    Ingresso int NULL DEFAULT 0,
+    Codice_Abbonamento nvarchar(255),
+    Codice_Cliente nvarchar(255),
+    Codice_Iscrizione nvarchar(255),
+    ID int IDENTITY(1,1) NOT NULL,
+    ID_Aggiunta int DEFAULT 0,
+    ID_Iscrizione int DEFAULT 0,
+    ID_Pacchetto int DEFAULT 0,
+    ID_PivotPrenotazione int DEFAULT 0,
+    Ingresso_Scalato int DEFAULT 0,
+    Punti_Uti int DEFAULT 0,
+    Usata int DEFAULT 0,
+    Codice_Centro nvarchar(255) NULL,
+    Costo_Prenotazione float NULL DEFAULT 0,
+    ID_PrenotazioneOmaggio int NULL DEFAULT 0,
+    LastMin int NULL DEFAULT 0,
+    Omaggio int NULL DEFAULT 0,
+    Promo int NULL DEFAULT 0,
+    Web_Pren int NULL DEFAULT 0
+)
+GO
+CREATE TABLE wTmp_AzioniGiornaliere_SQL (
+    ID int NULL DEFAULT 0,
+    Codice nvarchar(255) NULL,
+    Codice_Cliente nvarchar(255) NULL,
+    Cognome nvarchar(255) NULL,
+    Data_Azione datetime NULL,
+    Data_Effettuata datetime NULL,
+    Data_Efficacia datetime NULL,
+    Eseguita int NULL DEFAULT 0,
+    ID_Sessione int NULL DEFAULT 0,
+    IndTipologia nvarchar(255) NULL,
+    Modalita int NULL DEFAULT 0,
+    Nome nvarchar(255) NULL
+)
+GO
+CREATE TABLE wTmp_Presenze_SQL (
+    ID int NULL DEFAULT 0,
+    Codice_Cliente nvarchar(255) NULL,
+    Cognome nvarchar(255) NULL,
+    Data_Presenza datetime NULL,
+    ID_Presenza int NULL DEFAULT 0,
+    ID_Sessione int NULL DEFAULT 0,
+    IngressoRegolare int NULL DEFAULT 0,
+    Iscrizione nvarchar(255) NULL,
+    Nome nvarchar(255) NULL,
+    Ora_Presenza datetime NULL,
+    Struttura nvarchar(255) NULL
+)
+GO
+CREATE TABLE Abbonamenti_Strutture (
+    Codice_Abbonamento nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    FrequenzaDD int,
+    ID_Intervallo int,
+    Tempo_Permanenza int,
+    Limite_Rec int NULL DEFAULT 0,
+    Max_Rec int NULL DEFAULT 0
+)
+GO
+CREATE TABLE AnagraficaC_Clienti (
+    Codice_Cliente nvarchar(255),
+    Data_Rinnovo datetime,
+    Data_Scadenza datetime,
+    Pagato int DEFAULT 0,
+    Tipo_Certificato int DEFAULT 0,
+    ID int IDENTITY(1,1),
+    ID_Scadenza int DEFAULT 0,
+    Agonista int DEFAULT 0,
+    ID_Disciplina nvarchar(50) DEFAULT 0,
+    ID_Qualifica nvarchar(50),
+    ID_Assicurazione nvarchar(50),
+    Numero_Tessera nvarchar(50) DEFAULT 0,
+    Automatico int NULL DEFAULT 0,
+    Cd_Intestazione int NULL DEFAULT 0,
+    Codice nvarchar(255) NULL,
+    Codice_Centro nvarchar(255) NULL,
+    Codice_Nucleo nvarchar(255) NULL,
+    Codice_Operatore nvarchar(255) NULL,
+    Costo_Certificato float NULL DEFAULT 0,
+    DaConsegnare int NULL DEFAULT 0,
+    Data_Pagamento datetime NULL,
+    Data_Reg datetime NULL,
+    Fatto int NULL DEFAULT 0,
+    IDRif_Nucleo int NULL DEFAULT 0,
+    Last_Date datetime NULL,
+    Note_Sconto float NULL DEFAULT 0,
+    Sconto float NULL DEFAULT 0,
+    UnaTantum int NULL DEFAULT 0,
+    Web_Pren int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Anagrafica_Articoli (
+    Codice_Articolo nvarchar(255),
+    Codice_Bis nvarchar(255),
+    Cd_Iva nvarchar(10) DEFAULT 0,
+    Cd_Iva_S nvarchar(10),
+    Descrizione nvarchar(100) NULL,
+    Attivo int NULL DEFAULT 0,
+    Biglietti int NULL DEFAULT 0,
+    Codice_Area nvarchar(255) NULL,
+    EasyT int NULL DEFAULT 0,
+    Foto nvarchar(255) NULL,
+    Giacenza int NULL DEFAULT 0,
+    Limite_Web int NULL DEFAULT 0,
+    Noleggio nvarchar(255) NULL,
+    Note_Web nvarchar(255) NULL,
+    Notes nvarchar(4000) NULL,
+    Prezzo_Unitario float NULL DEFAULT 0,
+    Prezzo_Unitario_Abb float NULL DEFAULT 0,
+    Prezzo_Web float NULL DEFAULT 0,
+    SitoWeb nvarchar(255) NULL,
+    Tipo_Gestione nvarchar(255) NULL,
+    Totale_Web int NULL DEFAULT 0,
+    Valido_A_Web datetime NULL,
+    Valido_Da_Web datetime NULL,
+    VideoLink nvarchar(255) NULL,
+    Cd_Magazzino_Web nvarchar(255) NULL,
+    Web int NULL DEFAULT 0,
+    Codice_Centro_Web int NULL DEFAULT 0,
+    Codice_Centro nvarchar(255) NULL
+)
+GO
+CREATE TABLE Anagrafica_Biglietti (
+    Accessi_Multipli int,
+    Codice_Biglietto nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    Descrizione nvarchar(255),
+    Ingresso_A datetime,
+    Ingresso_Da datetime,
+    Tempo_Permanenza int,
+    Tipo_Gestione int,
+    Utilizzo_AltriGiorni int,
+    Cd_Iva nvarchar(10) DEFAULT 0,
+    Descrizione_E nvarchar(255) NULL,
+    Durata nvarchar(255) NULL,
+    EasyT int NULL DEFAULT 0,
+    Emissione_A datetime NULL,
+    Emissione_Da datetime NULL,
+    Fascia_Ingresso int NULL DEFAULT 0,
+    Importo float NULL DEFAULT 0,
+    MaxClienti int NULL DEFAULT 0,
+    TipoDurata nvarchar(255) NULL,
+    Validita nvarchar(255) NULL,
+    Valido_A datetime NULL,
+    Valido_Da datetime NULL
+)
+GO
+CREATE TABLE Anagrafica_Consulenti (
+    Codice_Bis nvarchar(255),
+    Codice_Consulente nvarchar(255),
+    Cognome nvarchar(255),
+    Foto nvarchar(255),
+    Ingresso int,
+    Nome nvarchar(255),
+    Data_Nascita datetime NULL,
+    Sesso tinyint NULL,
+    Indirizzo nvarchar(255) NULL,
+    Codice_Citta nvarchar(20) NULL,
+    CAP nvarchar(10) NULL,
+    Provincia nvarchar(10) NULL,
+    Telefono nvarchar(50) NULL,
+    Cellulare nvarchar(50) NULL,
+    Email nvarchar(255) NULL,
+    ID_MyWellness nvarchar(255) NULL,
+    Data_MyWellness datetime NULL,
+    Attivo int DEFAULT 1,
+    Web_User nvarchar(255) NULL,
+    Web_Pwd nvarchar(255) NULL,
+    PrimoAcc_Web datetime NULL,
+    Indisponibile int NULL DEFAULT 0,
+    Data_Indisponibile datetime NULL,
+    Codice_Fisc nvarchar(255) NULL
+)
+GO
+CREATE TABLE Anagrafica_Estetisti (
+    Codice_Bis nvarchar(255),
+    Codice_Estetista nvarchar(255),
+    Cognome nvarchar(255),
+    Foto nvarchar(255),
+    Ingresso int,
+    Nome nvarchar(255),
+    EMail nvarchar(255) NULL,
+    Cellulare nvarchar(255) NULL,
+    Attivo int NULL DEFAULT 0,
+    Web_User nvarchar(255) NULL,
+    Web_Pwd nvarchar(255) NULL,
+    PrimoAcc_Web datetime NULL,
+    Indisponibile int NULL DEFAULT 0,
+    Data_Indisponibile datetime NULL,
+    Codice_Fisc nvarchar(255) NULL
+)
+GO
+CREATE TABLE Anagrafica_Fisioterapisti (
+    Codice_Bis nvarchar(255),
+    Codice_Fisioterapista nvarchar(255),
+    Cognome nvarchar(255),
+    Foto nvarchar(255),
+    Ingresso int,
+    Nome nvarchar(255),
+    EMail nvarchar(255) NULL,
+    Cellulare nvarchar(255) NULL,
+    Attivo int NULL DEFAULT 0,
+    Web_User nvarchar(255) NULL,
+    Web_Pwd nvarchar(255) NULL,
+    PrimoAcc_Web datetime NULL,
+    Indisponibile int NULL DEFAULT 0,
+    Data_Indisponibile datetime NULL,
+    Codice_Fisc nvarchar(255) NULL
+)
+GO
+CREATE TABLE Anagrafica_Istruttori (
+    Codice_Bis nvarchar(255),
+    Codice_Istruttore nvarchar(255),
+    Cognome nvarchar(255),
+    Foto nvarchar(255),
+    Ingresso int,
+    Nome nvarchar(255),
+    Data_Nascita datetime NULL,
+    Sesso tinyint NULL,
+    Indirizzo nvarchar(255) NULL,
+    Codice_Citta nvarchar(20) NULL,
+    CAP nvarchar(10) NULL,
+    Provincia nvarchar(10) NULL,
+    Telefono nvarchar(50) NULL,
+    Cellulare nvarchar(50) NULL,
+    Email nvarchar(255) NULL,
+    ID_MyWellness nvarchar(255) NULL,
+    Data_MyWellness datetime NULL,
+    Attivo int DEFAULT 1,
+    Web_User nvarchar(255) NULL,
+    Web_Pwd nvarchar(255) NULL,
+    PrimoAcc_Web datetime NULL,
+    Indisponibile int NULL DEFAULT 0,
+    Data_Indisponibile datetime NULL,
+    Codice_Fisc nvarchar(255) NULL,
+    CodiceIstruttore nvarchar(255) NULL
+)
+GO
+CREATE TABLE Anagrafica_Medici (
+    Codice_Bis nvarchar(255),
+    Codice_Medico nvarchar(255),
+    Cognome nvarchar(255),
+    Foto nvarchar(255),
+    Ingresso int,
+    Nome nvarchar(255),
+    EMail nvarchar(255) NULL,
+    Cellulare nvarchar(255) NULL,
+    Attivo int NULL DEFAULT 0,
+    Web_User nvarchar(255) NULL,
+    Web_Pwd nvarchar(255) NULL,
+    PrimoAcc_Web datetime NULL,
+    Indisponibile int NULL DEFAULT 0,
+    Data_Indisponibile datetime NULL,
+    Codice_Fisc nvarchar(255) NULL
+)
+GO
+CREATE TABLE Anagrafica_Operatori (
+    Codice_Bis nvarchar(255),
+    Codice_Operatore nvarchar(255),
+    Cognome nvarchar(255),
+    Foto nvarchar(255),
+    Ingresso int,
+    Nome nvarchar(255),
+    EMail nvarchar(255) NULL,
+    Cellulare nvarchar(255) NULL,
+    Attivo int NULL DEFAULT 0,
+    Web_User nvarchar(255) NULL,
+    Web_Pwd nvarchar(255) NULL,
+    PrimoAcc_Web datetime NULL,
+    Indisponibile int NULL DEFAULT 0,
+    Data_Indisponibile datetime NULL,
+    Codice_Fisc nvarchar(255) NULL,
+    Codice nvarchar(255) NULL
+)
+GO
+CREATE TABLE Anagrafica_SubStrutture (
+    Cd_SubStruttura int DEFAULT 0,
+    Codice_Struttura nvarchar(255),
+    Descrizione nvarchar(4000) NULL,
+    Durata_Std int NULL DEFAULT 0,
+    OraFine_Pren datetime NULL,
+    OraInizio_Pren datetime NULL
+)
+GO
+CREATE TABLE Anagrafica_Visitatori (
+    Codice_Bis nvarchar(255),
+    Codice_Visitatore nvarchar(255)
+)
+GO
+CREATE TABLE Biglietti_FasceOrarie (
+    Codice_Biglietto nvarchar(255),
+    DDSettimana int DEFAULT 0,
+    Ingresso_A datetime,
+    Ingresso_Da datetime,
+    Tipo int DEFAULT 0,
+    Emissione_A datetime NULL,
+    Emissione_Da datetime NULL,
+    Importo float NULL DEFAULT 0
+)
+GO
+CREATE TABLE Biglietti_Terminali (
+    Codice_Biglietto nvarchar(255),
+    ID_Terminale int
+)
+GO
+CREATE TABLE Clienti_Frequenze_Corsi (
+    Codice_Cliente nvarchar(255),
+    Codice_Corso nvarchar(255),
+    Enroll int DEFAULT 0,
+    ID_Corso int DEFAULT 0,
+    InUso int DEFAULT 0,
+    Data_Reg datetime NULL,
+    Data_Scadenza datetime NULL,
+    ID int IDENTITY(1,1),
+    ID_Aggiunta int NULL DEFAULT 0,
+    ID_Iscrizione int NULL DEFAULT 0,
+    IDRif int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Clienti_Frequenze_Servizi (
+    Codice_Cliente nvarchar(255),
+    Codice_Servizio nvarchar(255),
+    ID_Servizio int
+)
+GO
+CREATE TABLE Clienti_Recuperi_Corsi (
+    Codice_Cliente nvarchar(255),
+    Codice_Corso nvarchar(255),
+    Codice_Iscrizione nvarchar(255),
+    Data_Fine datetime,
+    Data_Inizio datetime,
+    ID_Aggiunta int DEFAULT 0,
+    ID_Aggiunta2 int DEFAULT 0,
+    ID_Corso int DEFAULT 0,
+    ID_Iscrizione int DEFAULT 0,
+    Data_Reg datetime NULL,
+    Data_Scadenza datetime NULL,
+    Enroll int NULL DEFAULT 0,
+    ID int IDENTITY(1,1),
+    InUso int NULL DEFAULT 0,
+    Note_Recupero float NULL DEFAULT 0
+)
+GO
+CREATE TABLE Contatori (
+    Cd_Tipo int DEFAULT 0,
+    Contatore int,
+    ContatoreN int DEFAULT 0
+)
+GO
+CREATE TABLE Controllo_Fascia_Oraria (
+    AOre datetime,
+    Codice_Bis nvarchar(255),
+    Codice_Cliente nvarchar(255),
+    DaOre datetime,
+    Data_Presenza datetime,
+    ID int IDENTITY(1,1),
+    ID_Biglietto int,
+    ID_Entrata int,
+    ID_Presenza int,
+    IndTerminale int,
+    Modalita int,
+    Ora_Presenza datetime,
+    Punti int
+)
+GO
+CREATE TABLE Dettaglio_Terminali_Punti (
+    DDSettimana int,
+    Data_Validita datetime,
+    Fascia_Fin datetime,
+    Fascia_Ini datetime,
+    Fine_Validita datetime,
+    Fraz_Min int,
+    ID_Terminale int,
+    ID_Terminale_Entrata int,
+    Importo float,
+    Importo_Fraz float,
+    Punti int,
+    Punti_NoScalare int,
+    Punti_Pren int,
+    Tipo int,
+    Tolleranza int,
+    Unita_Min int,
+    Validita int
+)
+GO
+CREATE TABLE Dettaglio_Terminali_Sub (
+    Cd_SubStruttura int
+)
+GO
+CREATE TABLE Dettaglio_Terminali_Uscita (
+    ID int,
+    ID_Terminale int,
+    ID_Terminale_Entrata int
+)
+GO
+CREATE TABLE FasceOrarie_Abbonamenti (
+    Codice_Abbonamento nvarchar(255),
+    Codice_PacchettoM nvarchar(255),
+    Fascia_Fin datetime,
+    Fascia_Ini datetime
+)
+GO
+CREATE TABLE FasceOrarie_Abbonamenti_Righe (
+    Codice_Abbonamento nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    Fascia_Fin datetime,
+    Fascia_Ini datetime,
+    ID int IDENTITY(1,1)
+)
+GO
+CREATE TABLE FasceOrarie_Aggiunte_Righe (
+    Fascia_Fin datetime,
+    Fascia_Ini datetime,
+    ID_Aggiunta int DEFAULT 0,
+    ID_Prenotazione int,
+    ID int IDENTITY(1,1)
+)
+GO
+CREATE TABLE FasceOrarie_Pacchetti_Righe (
+    Codice_Pacchetto nvarchar(255),
+    Codice_PacchettoM nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    Fascia_Fin datetime,
+    Fascia_Ini datetime,
+    ID int IDENTITY(1,1)
 )
 GO
 CREATE TABLE Gestione_Aggiunte (
-    Codice_Cliente nvarchar(20) NULL,
-    Codice_Pacchetto nvarchar(20) NULL,
-    Codice_PacchettoM nvarchar(20) NULL,
-    Scaduta int DEFAULT 0,
-    ID int IDENTITY(1,1),
-    Codice_Struttura nvarchar(20) NULL,
-    Data_Inizio datetime NULL,
-    Data_Fine datetime NULL,
+    Codice_Cliente nvarchar(255),
+    Codice_Pacchetto nvarchar(255),
+    Codice_PacchettoM nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    Data_Fine datetime,
+    Data_Inizio datetime,
     Data_Scadenza datetime,
     FrequenzaDD int,
-    Giornaliero int,
+    Giornaliero int DEFAULT 0,
+    ID int IDENTITY(1,1) NOT NULL,
     ID_Intervallo int,
-    ID_Pacchetto int,
+    ID_Pacchetto int DEFAULT 0,
     ID_Prenotazione int,
     Pren_AOre datetime,
     Pren_DaOre datetime,
-    Prog_Riga int,
-    Punti int,
-    Punti_Uti int,
-    Sedute int,
-    SeduteFatte int,
-    Singola int,
-    Singola_Corsi int,
-    Singola_Servizi int,
-    Tipologia int,
+    Prog_Riga int DEFAULT 0,
+    Punti int DEFAULT 0,
+    Punti_Uti int DEFAULT 0,
+    Scaduta int DEFAULT 0,
+    Sedute int DEFAULT 0,
+    SeduteFatte int DEFAULT 0,
+    Singola int DEFAULT 0,
+    Singola_Corsi int DEFAULT 0,
+    Singola_Servizi int DEFAULT 0,
+    Tipologia int DEFAULT 0,
     Automatico int NULL DEFAULT 0,
     Cd_Intestazione int NULL DEFAULT 0,
     Codice nvarchar(255) NULL,
@@ -521,6 +1387,572 @@ CREATE TABLE Gestione_Aggiunte (
     Sconto float NULL DEFAULT 0,
     Web_Pren int NULL DEFAULT 0,
     CampoPac nvarchar(255) NULL
+)
+GO
+CREATE TABLE Gestione_Biglietti (
+    Codice_Biglietto nvarchar(255),
+    Codice_Cliente nvarchar(255),
+    Codice_Tessera nvarchar(255),
+    Data_Acquisto datetime,
+    Data_Fine datetime,
+    Data_Inizio datetime,
+    Data_Scadenza datetime,
+    ID int IDENTITY(1,1),
+    Scaduta int DEFAULT 0,
+    Sedute int DEFAULT 0,
+    SeduteFatte int,
+    Cd_Intestazione int NULL DEFAULT 0,
+    Cd_Iva int NULL DEFAULT 0,
+    Codice_Operatore nvarchar(255) NULL,
+    Codice_PayP nvarchar(255) NULL,
+    Codice_Vendita nvarchar(255) NULL,
+    Data_PayP datetime NULL,
+    Fascia_Ingresso int NULL DEFAULT 0,
+    ID_Dett int NULL DEFAULT 0,
+    Importo float NULL DEFAULT 0,
+    Importo_MC float NULL DEFAULT 0,
+    Notes nvarchar(4000) NULL,
+    Ora_Acquisto datetime NULL,
+    Sconto float NULL DEFAULT 0,
+    Tipo_Scadenza int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Gestione_Entrate (
+    Codice_Centro nvarchar(20),
+    Codice_Cliente nvarchar(255),
+    Data_Entrata datetime,
+    ID_Entrata int IDENTITY(1,1),
+    IndTerminale int,
+    Ora_Entrata datetime
+)
+GO
+CREATE TABLE Gestione_MoneyCard (
+    Cd_MoneyCard int DEFAULT 0,
+    Codice_Centro nvarchar(20),
+    Codice_Cliente nvarchar(255),
+    Data_Fine datetime,
+    Data_Inizio datetime,
+    ID int IDENTITY(1,1),
+    ID_TipoMC int DEFAULT 0,
+    Importo float DEFAULT 0,
+    Importo_Omaggio float DEFAULT 0,
+    Importo_Usato float DEFAULT 0,
+    Totale float,
+    Ultimo_Utilizzo datetime
+)
+GO
+CREATE TABLE Gestione_MoneyCard_Associa (
+    Codice nvarchar(255),
+    ID_TipoMC int DEFAULT 0
+)
+GO
+CREATE TABLE Gestione_Personale (
+    Codice nvarchar(255),
+    Data_EntrataUscita datetime,
+    ID int IDENTITY(1,1),
+    IndTerminale_E int,
+    IndTerminale_U int,
+    Ora_EntrataUscita datetime,
+    Ora_UscitaEntrata datetime,
+    Tipologia int
+)
+GO
+CREATE TABLE Gestione_Prenotazioni (
+    AOre datetime,
+    Cd_SubStruttura int DEFAULT 0,
+    Codice2 nvarchar(255),
+    DaOre datetime,
+    Data_Prenotazione datetime,
+    ID int IDENTITY(1,1) NOT NULL,
+    Codice_Centro nvarchar(255) NULL,
+    Codice_Operatore nvarchar(255) NULL,
+    Manuale int NULL DEFAULT 0,
+    Tipologia int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Gestione_QR_Code (
+    Codice_Cliente nvarchar(255),
+    Data_Reg datetime,
+    Disp_Code nvarchar(255),
+    Ora_Scad datetime,
+    QR_Code nvarchar(255),
+    Usato int,
+    Codice_Operatore nvarchar(255) NULL,
+    ResetDisp nvarchar(255) NULL,
+    Tipo int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Gestione_Sospensioni (
+    Codice_Iscrizione nvarchar(255),
+    Data_Fine_Sospensione datetime,
+    Data_Inizio_Sospensione datetime,
+    ID_Aggiunta int DEFAULT 0,
+    ID_Pacchetto int DEFAULT 0,
+    ID_Prenotazione int,
+    Codice_Operatore nvarchar(255) NULL,
+    DesSospensione nvarchar(255) NULL,
+    ID int IDENTITY(1,1),
+    NoRecupero float NULL DEFAULT 0
+)
+GO
+CREATE TABLE Gestione_Uscite (
+    Codice_Centro nvarchar(20),
+    Codice_Cliente nvarchar(255),
+    Codice_Tessera nvarchar(255),
+    Data_Uscita datetime,
+    Fuori_Orario int,
+    ID_Entrata int,
+    ID_Presenza int,
+    IndTerminale int,
+    Ora_Uscita datetime
+)
+GO
+CREATE TABLE Giornale (
+    Codice1_N int,
+    Codice1_S nvarchar(255),
+    Codice_Centro nvarchar(20),
+    Codice_Cliente nvarchar(255),
+    Data_Scadenza datetime,
+    ID int IDENTITY(1,1) NOT NULL,
+    Importo_DaPagare float,
+    Modalita int DEFAULT 0,
+    Codice nvarchar(255) NULL,
+    Codice2_N int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Giorni_DD_Fasce_Abbonamenti (
+    Codice_Abbonamento nvarchar(255),
+    Codice_PacchettoM nvarchar(255),
+    DDSettimana int,
+    Fascia_Fin datetime,
+    Fascia_Ini datetime
+)
+GO
+CREATE TABLE Giorni_DD_Fasce_Abbonamenti_Righe (
+    Codice_Abbonamento nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    DDSettimana int DEFAULT 0,
+    Fascia_Fin datetime,
+    Fascia_Ini datetime,
+    ID int IDENTITY(1,1)
+)
+GO
+CREATE TABLE Giorni_DD_Fasce_Aggiunte_Righe (
+    DDSettimana int DEFAULT 0,
+    Fascia_Fin datetime,
+    Fascia_Ini datetime,
+    ID_Aggiunta int DEFAULT 0,
+    ID_Prenotazione int,
+    ID int IDENTITY(1,1)
+)
+GO
+CREATE TABLE Giorni_DD_Fasce_Pacchetti_Righe (
+    Codice_Pacchetto nvarchar(255),
+    Codice_PacchettoM nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    DDSettimana int DEFAULT 0,
+    Fascia_Fin datetime,
+    Fascia_Ini datetime,
+    ID int IDENTITY(1,1)
+)
+GO
+CREATE TABLE Intervalli_DD (
+    DDIntervallo int DEFAULT 0,
+    Dom int DEFAULT 0,
+    Gio int DEFAULT 0,
+    ID int IDENTITY(1,1),
+    Lun int DEFAULT 0,
+    Mar int DEFAULT 0,
+    Mer int DEFAULT 0,
+    Periodo_SMA int DEFAULT 0,
+    Sab int DEFAULT 0,
+    Ven int DEFAULT 0
+)
+GO
+CREATE TABLE Iscrizioni_Strutture (
+    Chiusa int DEFAULT 0,
+    Codice_Abbonamento nvarchar(255),
+    Codice_Cliente nvarchar(255),
+    Codice_Iscrizione nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    Data_Fine datetime,
+    Data_Inizio datetime,
+    Data_Scadenza datetime,
+    Giornaliero int DEFAULT 0,
+    ID int IDENTITY(1,1),
+    Prog_Riga int DEFAULT 0,
+    Scaduta int DEFAULT 0,
+    Sedute int DEFAULT 0,
+    SeduteFatte int DEFAULT 0,
+    TipoSedute int,
+    Tipologia int DEFAULT 0,
+    Codice_Struttura_Sost nvarchar(255) NULL,
+    Data_Fine_Orig datetime NULL,
+    Importo_Riga float NULL DEFAULT 0
+)
+GO
+CREATE TABLE Log_Entrate (
+    Codice_Cliente nvarchar(255),
+    Cognome nvarchar(255),
+    Data_Presenza datetime,
+    DesIrregolari nvarchar(255),
+    DesIrregolari_Att nvarchar(255),
+    ID_Presenza int,
+    IndTerminale int,
+    Nome nvarchar(255),
+    Ora_Presenza datetime,
+    Semaforo1 int,
+    Semaforo2 int,
+    Semaforo3 int,
+    Struttura_Ingresso nvarchar(255),
+    Uscita int
+)
+GO
+CREATE TABLE Log_Punti_Clienti (
+    Codice_Cliente nvarchar(255),
+    Codice_Iscrizione nvarchar(255),
+    Codice_Servizio nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    Data_Log datetime,
+    Dati_Cliente nvarchar(255),
+    Dati_Struttura nvarchar(255),
+    Descrizi nvarchar(255),
+    ID_Pacchetto int DEFAULT 0,
+    Op int DEFAULT 0,
+    Ora_Log datetime,
+    Ora_Presenza datetime,
+    Punti int DEFAULT 0,
+    Codice_Operatore nvarchar(255) NULL,
+    Dati_Operatore nvarchar(255) NULL
+)
+GO
+CREATE TABLE Log_Terminali_Presenze (
+    Accompagnatore int,
+    Codice_Bis nvarchar(255),
+    Codice_Cliente nvarchar(255),
+    Codice_Tessera nvarchar(255),
+    Data_Presenza datetime,
+    IndTerminale int,
+    Ora_Presenza datetime,
+    Tipologia int
+)
+GO
+CREATE TABLE Messaggi_Clienti (
+    Bloccante int,
+    Codice_Cliente nvarchar(255),
+    Data_Messaggio datetime,
+    ID int IDENTITY(1,1),
+    Ricevuto int
+)
+GO
+CREATE TABLE Orario_Istruttori_Corsi (
+    AOre datetime,
+    Codice_Corso nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    DaOre datetime,
+    ID int IDENTITY(1,1) NOT NULL,
+    AData datetime NULL,
+    Cd_Fascia_Piscina int NULL DEFAULT 0,
+    Cd_LivNatatorio int NULL DEFAULT 0,
+    DaData datetime NULL,
+    GiornoSettimana int NULL DEFAULT 0,
+    MaxClienti int NULL DEFAULT 0,
+    Web int NULL DEFAULT 0,
+    Web_Vis int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Orario_Servizi (
+    AData datetime,
+    AOre datetime,
+    Codice_Servizio nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    DaData datetime,
+    DaOre datetime,
+    Data_Selezione datetime,
+    GiornoSettimana int DEFAULT 0,
+    ID int IDENTITY(1,1) NOT NULL,
+    Cd_Fascia_Piscina int NULL DEFAULT 0,
+    Cd_LivNatatorio int NULL DEFAULT 0,
+    MaxClienti int NULL DEFAULT 0,
+    Web int NULL DEFAULT 0,
+    Web_Vis int NULL DEFAULT 0
+)
+GO
+CREATE TABLE PN_Movimenti (
+    Automatico int DEFAULT 0,
+    Codice2N int DEFAULT 0,
+    CodiceN int DEFAULT 0,
+    Codice_Cliente nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    DareAvere int,
+    Data_Mov datetime,
+    Data_Pagamento datetime,
+    ID int IDENTITY(1,1),
+    ID_TipoMC int DEFAULT 0,
+    Importo float DEFAULT 0,
+    Ora_Mov datetime,
+    Ora_Pagamento datetime,
+    Pagato int DEFAULT 0,
+    Prezzo_Unitario float DEFAULT 0,
+    Qta float DEFAULT 1,
+    Tipologia int DEFAULT 0,
+    Totale float,
+    Codice_Abbonamento nvarchar(20),
+    Cd_Transazione int DEFAULT 0,
+    Cd_IVA nvarchar(10) DEFAULT 0,
+    Importo_Sconto money DEFAULT 0,
+    Causale nvarchar(500),
+    ID_Pacchetto int DEFAULT 0,
+    Tipo_Scadenza int DEFAULT 0,
+    ID_Scadenza int DEFAULT 0,
+    Cd_Intestazione int NULL DEFAULT 0,
+    Codice nvarchar(255) NULL,
+    Codice_Area nvarchar(255) NULL,
+    Codice_Centro nvarchar(255) NULL,
+    Codice_Operatore nvarchar(255) NULL,
+    ID_Conv int NULL DEFAULT 0,
+    Importo_MC float NULL DEFAULT 0,
+    Provvigione float NULL DEFAULT 0
+)
+GO
+CREATE TABLE Periodi_Esclusi (
+    Fine_Periodo datetime,
+    Inizio_Periodo datetime,
+    ID_Periodo int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Periodi_NonPrenotabili (
+    Codice nvarchar(255),
+    Data_Fine datetime,
+    Data_Inizio datetime,
+    GiornoSettimana int DEFAULT 0,
+    ID int IDENTITY(1,1) NOT NULL,
+    Motivo nvarchar(255),
+    Ora_Fine datetime,
+    Ora_Inizio datetime,
+    ID_Corso int NULL DEFAULT 0,
+    ID_Servizio int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Presenze (
+    Codice_Centro nvarchar(20),
+    Codice_Cliente nvarchar(255),
+    Codice_Tessera nvarchar(255),
+    Data_Presenza datetime,
+    Ex_Terminali int,
+    Fuori_Orario int DEFAULT 0,
+    ID_Presenza int DEFAULT 0,
+    IndTerminale int,
+    Iscrizione_Scaduta int DEFAULT 0,
+    Note_Tessera nvarchar(255),
+    Ora_Presenza datetime,
+    DaWeb int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Presenze_Strutture (
+    Codice_Centro nvarchar(20),
+    Codice_Cliente nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    Codice_Tessera nvarchar(255),
+    Costo_Presenza float DEFAULT 0,
+    ID int IDENTITY(1,1),
+    ID_Aggiunta int DEFAULT 0,
+    ID_Biglietto int,
+    ID_Entrata int,
+    ID_Pacchetto int DEFAULT 0,
+    ID_Presenza int DEFAULT 0,
+    IndTerminale int,
+    Iscrizione nvarchar(255),
+    Ora_Presenza datetime,
+    Pagato int DEFAULT 0,
+    Tipologia int DEFAULT 0,
+    Cd_SubStruttura int NULL DEFAULT 0,
+    DaWeb int NULL DEFAULT 0,
+    IDProv int NULL DEFAULT 0,
+    Manuale int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Semafori (
+    Cd_Semaforo int DEFAULT 0,
+    HostName nvarchar(255),
+    UserName nvarchar(255)
+)
+GO
+CREATE TABLE Strutture_Associate (
+    Codice_Struttura nvarchar(255),
+    Codice_Struttura_Associata nvarchar(255)
+)
+GO
+CREATE TABLE Strutture_Pacchetti_Multipli (
+    Codice_PacchettoM nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    FrequenzaDD int,
+    ID_Intervallo int,
+    Tempo_Permanenza int,
+    Limite_Rec int NULL DEFAULT 0,
+    Max_Rec int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Tabella_Festivi (
+    Club_Open int DEFAULT 0,
+    ID_Festivita datetime
+)
+GO
+CREATE TABLE Tessere_Aggiuntive (
+    Codice_Cliente nvarchar(255),
+    Codice_Tessera nvarchar(255),
+    Notes nvarchar(255)
+)
+GO
+CREATE TABLE wCab_Modalita_Verifiche (
+    Descrizi2 nvarchar(255),
+    Modalita int
+)
+GO
+CREATE TABLE wTmp_DatiAccessi_SQL (
+    ASeduta int DEFAULT 0,
+    CheckOut int DEFAULT 0,
+    Codice nvarchar(255),
+    Codice_Abbonamento nvarchar(255),
+    Codice_Consulente nvarchar(255),
+    Codice_Iscrizione nvarchar(255),
+    Codice_Tessera nvarchar(255),
+    Cognome nvarchar(255),
+    Completo int DEFAULT 0,
+    Data_Entrata datetime,
+    Data_Ultima_Entrata datetime,
+    DesAbbonamento nvarchar(255),
+    DesStato nvarchar(255),
+    Entrata nvarchar(255),
+    Foto nvarchar(255),
+    ID int IDENTITY(1,1),
+    Indirizzo int DEFAULT 0,
+    Messaggio nvarchar(255),
+    Monitor_Aggiuntivo int DEFAULT 0,
+    Nome nvarchar(255),
+    Ora_Entrata datetime,
+    Ora_Ultima_Entrata datetime,
+    Scadenza nvarchar(255),
+    Sem1 int DEFAULT 0,
+    Sem2 int DEFAULT 0,
+    Sem3 int DEFAULT 0,
+    Sospeso int DEFAULT 0,
+    Stato int DEFAULT 0,
+    Struttura_Ingresso nvarchar(255),
+    Terminale int DEFAULT 0,
+    TestoIrr nvarchar(255),
+    TestoIrr_Push nvarchar(255)
+)
+GO
+CREATE TABLE wTmp_ModPrezzi_SQL (
+    Codice nvarchar(255),
+    Descrizione nvarchar(255),
+    ID int IDENTITY(1,1),
+    Prezzo_Orig float DEFAULT 0
+)
+GO
+CREATE TABLE wTmp_OrarioUscita_SQL (
+    AOre datetime,
+    Codice_Cliente nvarchar(255),
+    Data_Presenza datetime
+)
+GO
+CREATE TABLE wTmp_Presenze_Irregolarita_SQL (
+    [Check] int DEFAULT 0,
+    CodiceN int DEFAULT 0,
+    CodiceS nvarchar(255),
+    Codice_Cliente nvarchar(255),
+    Data_Scadenza datetime,
+    ID int DEFAULT 0,
+    Modalita int DEFAULT 0
+)
+GO
+CREATE TABLE wTmp_Presenze_Strutture_SQL (
+    AOre datetime,
+    APrenotazione int DEFAULT 0,
+    Codice_Abbonamento nvarchar(255),
+    Codice_Cliente nvarchar(255),
+    Codice_Iscrizione nvarchar(255),
+    Codice_Pacchetto nvarchar(255),
+    Codice_PacchettoM nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    Con_Accompagnatore int DEFAULT 0,
+    Conferma int DEFAULT 0,
+    DaOre datetime,
+    Data_Fine datetime,
+    Data_Inizio datetime,
+    Data_Scadenza datetime,
+    Esterna int DEFAULT 0,
+    Giornaliero int DEFAULT 0,
+    GiornalieroT int DEFAULT 0,
+    Gympass int DEFAULT 0,
+    IDGym_Gympass nvarchar(255),
+    IDK int IDENTITY(1,1),
+    ID_Iscrizione int DEFAULT 0,
+    ID_Pacchetto int DEFAULT 0,
+    ID_Prenotazione int DEFAULT 0,
+    Ingresso_Scalato int DEFAULT 0,
+    NoVerifica int DEFAULT 0,
+    Origine nvarchar(255),
+    Pagato int DEFAULT 0,
+    Pass int DEFAULT 0,
+    Pren_AOre datetime,
+    Pren_DaOre datetime,
+    Prog_Riga int DEFAULT 0,
+    Scaduta int DEFAULT 0,
+    Sedute int DEFAULT 0,
+    Sedute_Fatte int DEFAULT 0,
+    Singola int DEFAULT 0,
+    Tempo_Permanenza int DEFAULT 0,
+    Terminale int DEFAULT 0,
+    Tipo_Pren int DEFAULT 0,
+    Tipologia int DEFAULT 0
+)
+GO
+CREATE TABLE wTmp_Punti_SQL (
+    Codice_Iscrizione nvarchar(255),
+    Codice_Struttura nvarchar(255),
+    ID_Aggiunta int DEFAULT 0,
+    Punti_Uti int DEFAULT 0,
+    Tipo int DEFAULT 0
+)
+GO
+CREATE TABLE wTmp_Strutture_SQL (
+    Codice_Attivita nvarchar(255),
+    Codice_Struttura nvarchar(255)
+)
+GO
+CREATE VIEW wTmp_DatiAccessi AS SELECT * FROM wTmp_DatiAccessi_SQL
+GO
+CREATE VIEW wTmp_OrarioUscita AS SELECT * FROM wTmp_OrarioUscita_SQL
+GO
+CREATE VIEW wTmp_Presenze_Irregolarita AS SELECT * FROM wTmp_Presenze_Irregolarita_SQL
+GO
+CREATE VIEW wTmp_Presenze_Strutture AS SELECT * FROM wTmp_Presenze_Strutture_SQL
+GO
+CREATE VIEW wTmp_Punti AS SELECT * FROM wTmp_Punti_SQL
+GO
+CREATE VIEW wTmp_Strutture AS SELECT * FROM wTmp_Strutture_SQL
+GO
+CREATE VIEW Q_ClientiFuturi AS SELECT DISTINCT Codice_Cliente FROM Gestione_Iscrizioni WHERE Data_Inizio > GETDATE()
+GO
+CREATE FUNCTION dbo.Set_Data(@d datetime) RETURNS datetime AS BEGIN RETURN CONVERT(datetime, CONVERT(date, @d)) END
+GO
+CREATE PROCEDURE Stato_Cliente @op int, @Codice_Cliente nvarchar(255), @Data_Oggi nvarchar(10), @Data_Sospensione nvarchar(10) AS BEGIN SELECT CASE WHEN EXISTS (SELECT 1 FROM Gestione_Sospensioni INNER JOIN Gestione_Iscrizioni ON Gestione_Sospensioni.Codice_Iscrizione = Gestione_Iscrizioni.Codice_Iscrizione WHERE Gestione_Iscrizioni.Codice_Cliente = @Codice_Cliente AND Gestione_Sospensioni.Data_Inizio_Sospensione <= CONVERT(datetime, @Data_Oggi, 110) AND Gestione_Sospensioni.Data_Fine_Sospensione >= CONVERT(datetime, @Data_Sospensione, 110)) THEN 2 WHEN EXISTS (SELECT 1 FROM Gestione_Iscrizioni WHERE Codice_Cliente = @Codice_Cliente AND Scaduta = 0 AND Data_Inizio <= CONVERT(datetime, @Data_Oggi, 110)) THEN 1 ELSE 0 END AS Stato END
+GO
+CREATE TABLE Dettaglio_Terminali_PC (
+    Nome_PC nvarchar(100),
+    ID_Terminale int
+)
+GO
+CREATE TABLE Tabella_Centri_MyWellness (
+    Cd_Centro int NOT NULL,
+    FacilityURL nvarchar(100) NULL
+)
+GO
+CREATE TABLE Anagrafica_Citta (
+    Codice_Citta nvarchar(20) NOT NULL PRIMARY KEY,
+    Descrizione nvarchar(100) NULL
 )
 GO
 CREATE TABLE Gestione_MyWellness (
@@ -570,32 +2002,13 @@ CREATE TABLE wTmp_Centri_MyWellness_SQL (
 GO
 CREATE VIEW wTmp_Centri_MyWellness AS SELECT * FROM wTmp_Centri_MyWellness_SQL
 GO
-CREATE TABLE Anagrafica_Operatori (
-    Codice_Operatore nvarchar(20) NOT NULL PRIMARY KEY,
-    Nome nvarchar(50),
-    Cognome nvarchar(50),
-    Codice_Bis nvarchar(255),
-    Foto nvarchar(255),
-    Ingresso int,
-    EMail nvarchar(255) NULL,
-    Cellulare nvarchar(255) NULL,
-    Attivo int NULL DEFAULT 0,
-    Web_User nvarchar(255) NULL,
-    Web_Pwd nvarchar(255) NULL,
-    PrimoAcc_Web datetime NULL,
-    Indisponibile int NULL DEFAULT 0,
-    Data_Indisponibile datetime NULL,
-    Codice_Fisc nvarchar(255) NULL,
-    Codice nvarchar(255) NULL
-)
-GO
 CREATE TABLE ImpostazioniBW (
     Version nvarchar(20)
 )
 GO
 CREATE TABLE Gestione_Vendite (
     ID int IDENTITY(1,1) PRIMARY KEY,
-    Cd_Transazione int,
+    Cd_Transazione int DEFAULT 0,
     Codice_Cliente nvarchar(16),
     Data_Transazione datetime,
     DesVendita nvarchar(255),
@@ -612,11 +2025,11 @@ CREATE TABLE Gestione_Vendite (
     ID_Pacchetto int DEFAULT 0,
     Importo money DEFAULT 0,
     Sconto float DEFAULT 0,
-    Note_Sconto nvarchar(255),
-    Cd_Iva nvarchar(10),
-    Cd_Iva2 nvarchar(10),
+    Note_Sconto nvarchar(255) DEFAULT 0,
+    Cd_Iva nvarchar(10) DEFAULT 0,
+    Cd_Iva2 nvarchar(10) DEFAULT 0,
     Perc_Iva float DEFAULT 100,
-    Cd_Iva_S nvarchar(10),
+    Cd_Iva_S nvarchar(10) DEFAULT 0,
     Codice_Area nvarchar(255) NULL,
     Codice_Operatore nvarchar(255) NULL,
     CodiceContatore_FA nvarchar(255) NULL,
@@ -631,10 +2044,10 @@ CREATE TABLE Gestione_Vendite (
 GO
 CREATE TABLE Gestione_Pagamenti (
     ID int IDENTITY(1,1) PRIMARY KEY,
-    Cd_Transazione int,
+    Cd_Transazione int DEFAULT 0,
     Codice_Cliente nvarchar(16),
     Tipologia int DEFAULT 0,
-    Tipo_Scadenza int,
+    Tipo_Scadenza int DEFAULT 0,
     Costo_Pagamento money DEFAULT 0,
     Scadenza_Pagamento datetime,
     Scadenza_Pagamento_Orig datetime,
@@ -642,7 +2055,7 @@ CREATE TABLE Gestione_Pagamenti (
     Data_Pagamento datetime,
     Ora_Pagamento datetime,
     Codice_Operatore nvarchar(20),
-    Cd_IVA nvarchar(10),
+    Cd_IVA nvarchar(10) DEFAULT 0,
     ID_ServicePay bigint DEFAULT 0,
     Stato_ServicePay int DEFAULT 0,
     ID_SmallPay int,
@@ -658,7 +2071,7 @@ CREATE TABLE Gestione_Pagamenti (
 )
 GO
 CREATE TABLE Tabella_Pagamento (
-    Cd_Pagamento int NOT NULL PRIMARY KEY,
+    Cd_Pagamento int NOT NULL PRIMARY KEY DEFAULT 0,
     Pagamento nvarchar(60),
     Tipo_Integrazione int DEFAULT 0,
     Servizio_SmallPay nvarchar(50),
@@ -689,45 +2102,8 @@ CREATE TABLE wCab_TipiMovimenti (
     Descrizione nvarchar(100)
 )
 GO
-CREATE TABLE PN_Movimenti (
-    ID int IDENTITY(1,1) PRIMARY KEY,
-    Data_Mov datetime,
-    Data_Pagamento datetime,
-    Codice_Cliente nvarchar(16),
-    Tipologia int DEFAULT 0,
-    Codice_Struttura nvarchar(20),
-    Qta float DEFAULT 1,
-    Importo money DEFAULT 0,
-    Codice_Abbonamento nvarchar(20),
-    Cd_Transazione int DEFAULT 0,
-    CodiceN int DEFAULT 0,
-    Codice2N int DEFAULT 0,
-    Prezzo_Unitario money DEFAULT 0,
-    Cd_IVA nvarchar(10),
-    Importo_Sconto money DEFAULT 0,
-    Causale nvarchar(500),
-    ID_Pacchetto int DEFAULT 0,
-    Tipo_Scadenza int,
-    Pagato bit DEFAULT 0,
-    ID_Scadenza int DEFAULT 0,
-    ID_TipoMC int DEFAULT 0,
-    Automatico int,
-    DareAvere int,
-    Ora_Mov datetime,
-    Ora_Pagamento datetime,
-    Totale float,
-    Cd_Intestazione int NULL DEFAULT 0,
-    Codice nvarchar(255) NULL,
-    Codice_Area nvarchar(255) NULL,
-    Codice_Centro nvarchar(255) NULL,
-    Codice_Operatore nvarchar(255) NULL,
-    ID_Conv int NULL DEFAULT 0,
-    Importo_MC float NULL DEFAULT 0,
-    Provvigione float NULL DEFAULT 0
-)
-GO
 CREATE TABLE Anagrafica_Intestazioni_FA (
-    Cd_Intestazione int NOT NULL PRIMARY KEY,
+    Cd_Intestazione int NOT NULL PRIMARY KEY DEFAULT 0,
     Descrizione nvarchar(255),
     Merchant_ServicePay nvarchar(50),
     Gestione_Fatture int DEFAULT 0,
@@ -757,18 +2133,18 @@ CREATE TABLE Vendite_Doc (
 )
 GO
 CREATE TABLE Gestione_Documenti (
-    Tipologia int,
+    Tipologia int DEFAULT 0,
     Codice nvarchar(20),
-    ID_Scadenza int,
+    ID_Scadenza int DEFAULT 0,
     Documento int,
     CodiceContatore nvarchar(10)
 )
 GO
 CREATE TABLE Gestione_Ragioni_Sociali (
-    Tipologia int,
+    Tipologia int DEFAULT 0,
     Codice nvarchar(20),
-    ID_Scadenza int,
-    Cd_Intestazione int
+    ID_Scadenza int DEFAULT 0,
+    Cd_Intestazione int DEFAULT 0
 )
 GO
 CREATE TABLE Contatori_Fatture_Testate (
@@ -796,348 +2172,22 @@ CREATE TABLE Tabella_Modelli_SMS (
     Oggetto_Messaggio nvarchar(255)
 )
 GO
-CREATE TABLE Tabella_ScadenzeFisse (
-    Cd_Scadenza int NOT NULL PRIMARY KEY,
-    Scadenza nvarchar(100),
-    Cd_Iva nvarchar(10),
-    Tipo_Scadenza int,
-    Durata_Std int,
-    Gestisci int,
-    Importo float,
-    Ingresso int,
-    Pagamento int,
-    Blocco_Pren int NULL DEFAULT 0,
-    Codice_Scadenza int NULL DEFAULT 0,
-    Limite_Scadenza_Fissa int NULL DEFAULT 0,
-    No_Vendite int NULL DEFAULT 0,
-    Prog_Soci int NULL DEFAULT 0,
-    Scadenza_Fissa int NULL DEFAULT 0,
-    UM_Durata int NULL DEFAULT 0,
-    UnaTantum int NULL DEFAULT 0,
-    Validita_Nucleo int NULL DEFAULT 0,
-    Web_List int NULL DEFAULT 0,
-    Web_Rin int NULL DEFAULT 0
-)
-GO
 CREATE TABLE Tabella_Iva (
-    Cd_Iva nvarchar(10) NOT NULL PRIMARY KEY,
+    Cd_Iva nvarchar(10) NOT NULL PRIMARY KEY DEFAULT 0,
     Aliquota float DEFAULT 0,
     Descrizi nvarchar(255),
     Natura_FE nvarchar(5)
 )
 GO
-CREATE TABLE Anagrafica_Articoli (
-    Codice_Articolo nvarchar(20) NOT NULL PRIMARY KEY,
-    Cd_Iva nvarchar(10),
-    Cd_Iva_S nvarchar(10),
-    Descrizione nvarchar(100) NULL,
-    Codice_Bis nvarchar(255),
-    Attivo int NULL DEFAULT 0,
-    Biglietti int NULL DEFAULT 0,
-    Codice_Area nvarchar(255) NULL,
-    EasyT int NULL DEFAULT 0,
-    Foto nvarchar(255) NULL,
-    Giacenza int NULL DEFAULT 0,
-    Limite_Web int NULL DEFAULT 0,
-    Noleggio nvarchar(255) NULL,
-    Note_Web nvarchar(255) NULL,
-    Notes nvarchar(4000) NULL,
-    Prezzo_Unitario float NULL DEFAULT 0,
-    Prezzo_Unitario_Abb float NULL DEFAULT 0,
-    Prezzo_Web float NULL DEFAULT 0,
-    SitoWeb nvarchar(255) NULL,
-    Tipo_Gestione nvarchar(255) NULL,
-    Totale_Web int NULL DEFAULT 0,
-    Valido_A_Web datetime NULL,
-    Valido_Da_Web datetime NULL,
-    VideoLink nvarchar(255) NULL,
-    Cd_Magazzino_Web nvarchar(255) NULL,
-    Web int NULL DEFAULT 0,
-    Codice_Centro_Web nvarchar(255) NULL,
-    Codice_Centro nvarchar(255) NULL
-)
-GO
-CREATE TABLE Anagrafica_Strutture (
-    Codice_Struttura nvarchar(20) NOT NULL PRIMARY KEY,
-    Cd_Iva nvarchar(10),
-    Descrizione nvarchar(100) NULL,
-    APrenotazione int,
-    Abilita_Ingresso int,
-    Codice_Area nvarchar(255),
-    Codice_Centro nvarchar(20),
-    Con_Accompagnatore int,
-    Esterna int,
-    NoVerifica_Ingresso int,
-    Tolleranza int,
-    Attivo int NULL DEFAULT 0,
-    Costo_Struttura float NULL DEFAULT 0,
-    Costo_Struttura2 float NULL DEFAULT 0,
-    Costo_Struttura3 float NULL DEFAULT 0,
-    Costo_Struttura4 float NULL DEFAULT 0,
-    Costo_Struttura_Abb float NULL DEFAULT 0,
-    Costo_Struttura_Abb2 float NULL DEFAULT 0,
-    Costo_Struttura_Abb3 float NULL DEFAULT 0,
-    Costo_Struttura_Abb4 float NULL DEFAULT 0,
-    DayAdd_Web int NULL DEFAULT 0,
-    Durata_Std int NULL DEFAULT 0,
-    Fascia_Web int NULL DEFAULT 0,
-    Giorni_Pren_Web int NULL DEFAULT 0,
-    Gratuito int NULL DEFAULT 0,
-    Intervallo_Pren int NULL DEFAULT 0,
-    Invio_Email_Centro nvarchar(255) NULL,
-    Invio_Email_Cliente nvarchar(255) NULL,
-    Limite_Blocco int NULL DEFAULT 0,
-    Limite_Disdetta nvarchar(255) NULL,
-    Limite_Disdetta_Web nvarchar(255) NULL,
-    Limite_Web int NULL DEFAULT 0,
-    Link_Folder nvarchar(255) NULL,
-    Max_Biglietti nvarchar(255) NULL,
-    MaxClienti int NULL DEFAULT 0,
-    MaxClienti_Web int NULL DEFAULT 0,
-    Min_Pren_Blocco1 int NULL DEFAULT 0,
-    Mod_Scalo int NULL DEFAULT 0,
-    Msg1_Web nvarchar(255) NULL,
-    Msg2_Web nvarchar(255) NULL,
-    Ora_Pren_Web datetime NULL,
-    OraFine_Can_Web datetime NULL,
-    OraFine_Pren datetime NULL,
-    OraFine_Pren_Web datetime NULL,
-    OraInizio_Can_Web datetime NULL,
-    OraInizio_Pren datetime NULL,
-    OraInizio_Pren_Web datetime NULL,
-    Perc_Pren_Web float NULL DEFAULT 0,
-    Pren_ADebito_Web int NULL DEFAULT 0,
-    Pren_Mul nvarchar(255) NULL,
-    Presenze_Web nvarchar(255) NULL,
-    Presenze_Web_Periodo nvarchar(255) NULL,
-    SitoWeb nvarchar(255) NULL,
-    StartFascia_Web datetime NULL,
-    UM_Blocco int NULL DEFAULT 0,
-    UM_Disdetta nvarchar(255) NULL,
-    UM_Disdetta_Web nvarchar(255) NULL,
-    Unita_Pagamento int NULL DEFAULT 0,
-    Video_OnDemand nvarchar(255) NULL,
-    VideoLink nvarchar(255) NULL,
-    WDay_Inizio_Web int NULL DEFAULT 0,
-    Web_List int NULL DEFAULT 0,
-    Codice_Centro_Web nvarchar(255) NULL,
-    NoLista_Web int NULL DEFAULT 0,
-    Invio_SMS_Lista nvarchar(255) NULL,
-    Vis_Addetto_Web int NULL DEFAULT 0,
-    Invio_Email_Disd nvarchar(255) NULL,
-    Limite_Pren_Web int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Anagrafica_Corsi (
-    Codice_Corso nvarchar(20) NOT NULL PRIMARY KEY,
-    Cd_Iva nvarchar(10),
-    Descrizione nvarchar(100) NULL,
-    APrenotazione int,
-    Codice_Area nvarchar(255),
-    Codice_Centro nvarchar(20),
-    Con_Accompagnatore int,
-    NoVerifica_Ingresso int,
-    Tolleranza int,
-    A_Mesi int NULL DEFAULT 0,
-    Attivo int NULL DEFAULT 0,
-    Codice_Struttura nvarchar(255) NULL,
-    Costo_Corso float NULL DEFAULT 0,
-    Costo_Corso2 float NULL DEFAULT 0,
-    Costo_Corso3 float NULL DEFAULT 0,
-    Costo_Corso4 float NULL DEFAULT 0,
-    Costo_Corso_Abb float NULL DEFAULT 0,
-    Costo_Corso_Abb2 float NULL DEFAULT 0,
-    Costo_Corso_Abb3 float NULL DEFAULT 0,
-    Costo_Corso_Abb4 float NULL DEFAULT 0,
-    Da_Mesi int NULL DEFAULT 0,
-    Data_Fine datetime NULL,
-    Data_Inizio datetime NULL,
-    DayAdd_Web int NULL DEFAULT 0,
-    Durata_Std int NULL DEFAULT 0,
-    Fascia_Web int NULL DEFAULT 0,
-    Giorni_Pren_Web int NULL DEFAULT 0,
-    Gratuito int NULL DEFAULT 0,
-    Intensita nvarchar(255) NULL,
-    Intervallo_Pren int NULL DEFAULT 0,
-    Invio_Email_Centro nvarchar(255) NULL,
-    Invio_Email_Cliente nvarchar(255) NULL,
-    Limite_Blocco int NULL DEFAULT 0,
-    Limite_Disdetta nvarchar(255) NULL,
-    Limite_Disdetta_Web nvarchar(255) NULL,
-    Limite_Web int NULL DEFAULT 0,
-    Link_Folder nvarchar(255) NULL,
-    MaxClienti int NULL DEFAULT 0,
-    MaxClienti_Web int NULL DEFAULT 0,
-    Min_Pren_Blocco1 int NULL DEFAULT 0,
-    Mod_Scalo int NULL DEFAULT 0,
-    Msg1_Web nvarchar(255) NULL,
-    Msg2_Web nvarchar(255) NULL,
-    NoLista_Web int NULL DEFAULT 0,
-    OnDemand nvarchar(255) NULL,
-    Ora_Pren_Web datetime NULL,
-    OraFine_Can_Web datetime NULL,
-    OraFine_Pren datetime NULL,
-    OraFine_Pren_Web datetime NULL,
-    OraInizio_Can_Web datetime NULL,
-    OraInizio_Pren datetime NULL,
-    OraInizio_Pren_Web datetime NULL,
-    Perc_Pren_Web float NULL DEFAULT 0,
-    Pren_ADebito_Web int NULL DEFAULT 0,
-    Pren_Mul nvarchar(255) NULL,
-    Presenze_Web nvarchar(255) NULL,
-    Presenze_Web_Periodo nvarchar(255) NULL,
-    SitoWeb nvarchar(255) NULL,
-    SN int NULL DEFAULT 0,
-    StartFascia_Web datetime NULL,
-    Tipo_Attivita nvarchar(255) NULL,
-    UM_Blocco int NULL DEFAULT 0,
-    UM_Disdetta nvarchar(255) NULL,
-    UM_Disdetta_Web nvarchar(255) NULL,
-    Unita_Pagamento int NULL DEFAULT 0,
-    VideoLink nvarchar(255) NULL,
-    Vis_Addetto_Web int NULL DEFAULT 0,
-    WDay_Inizio_Web int NULL DEFAULT 0,
-    Web_List int NULL DEFAULT 0,
-    Codice_Centro_Web nvarchar(255) NULL,
-    Invio_SMS_Lista nvarchar(255) NULL,
-    Invio_Email_Disd nvarchar(255) NULL,
-    Limite_Pren_Web int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Anagrafica_Servizi (
-    Codice_Servizio nvarchar(20) NOT NULL PRIMARY KEY,
-    Cd_Iva nvarchar(10),
-    Descrizione nvarchar(100) NULL,
-    APrenotazione int,
-    Codice_Area nvarchar(255),
-    Codice_Centro nvarchar(20),
-    Con_Accompagnatore int,
-    Data_Fine datetime,
-    Data_Inizio datetime,
-    NoVerifica_Ingresso int,
-    Tolleranza int,
-    Attivo int NULL DEFAULT 0,
-    Costo_Servizio float NULL DEFAULT 0,
-    Costo_Servizio2 float NULL DEFAULT 0,
-    Costo_Servizio3 float NULL DEFAULT 0,
-    Costo_Servizio4 float NULL DEFAULT 0,
-    Costo_Servizio_Abb float NULL DEFAULT 0,
-    Costo_Servizio_Abb2 float NULL DEFAULT 0,
-    Costo_Servizio_Abb3 float NULL DEFAULT 0,
-    Costo_Servizio_Abb4 float NULL DEFAULT 0,
-    DayAdd_Web int NULL DEFAULT 0,
-    Durata_Std int NULL DEFAULT 0,
-    Fascia_Web int NULL DEFAULT 0,
-    Giorni_Pren_Web int NULL DEFAULT 0,
-    Gratuito int NULL DEFAULT 0,
-    Intensita nvarchar(255) NULL,
-    Intervallo_Pren int NULL DEFAULT 0,
-    Invio_Email_Centro nvarchar(255) NULL,
-    Invio_Email_Cliente nvarchar(255) NULL,
-    Limite_Blocco int NULL DEFAULT 0,
-    Limite_Disdetta nvarchar(255) NULL,
-    Limite_Disdetta_Web nvarchar(255) NULL,
-    Limite_Web int NULL DEFAULT 0,
-    MaxClienti int NULL DEFAULT 0,
-    MaxClienti_Web int NULL DEFAULT 0,
-    Min_Pren_Blocco1 int NULL DEFAULT 0,
-    Mod_Scalo int NULL DEFAULT 0,
-    Msg1_Web nvarchar(255) NULL,
-    NoLista_Web int NULL DEFAULT 0,
-    Ora_Pren_Web datetime NULL,
-    OraFine_Can_Web datetime NULL,
-    OraFine_Pren datetime NULL,
-    OraFine_Pren_Web datetime NULL,
-    OraInizio_Can_Web datetime NULL,
-    OraInizio_Pren datetime NULL,
-    OraInizio_Pren_Web datetime NULL,
-    Perc_Pren_Web float NULL DEFAULT 0,
-    Pren_ADebito_Web int NULL DEFAULT 0,
-    Pren_Mul nvarchar(255) NULL,
-    Presenze_Web nvarchar(255) NULL,
-    Presenze_Web_Periodo nvarchar(255) NULL,
-    SitoWeb nvarchar(255) NULL,
-    StartFascia_Web datetime NULL,
-    Tipo_Attivita nvarchar(255) NULL,
-    UM_Blocco int NULL DEFAULT 0,
-    UM_Disdetta nvarchar(255) NULL,
-    UM_Disdetta_Web nvarchar(255) NULL,
-    Unita_Pagamento int NULL DEFAULT 0,
-    VideoLink nvarchar(255) NULL,
-    Vis_Addetto_Web int NULL DEFAULT 0,
-    WDay_Inizio_Web int NULL DEFAULT 0,
-    Web_List int NULL DEFAULT 0,
-    Codice_Centro_Web nvarchar(255) NULL,
-    Invio_SMS_Lista nvarchar(255) NULL,
-    Invio_Email_Disd nvarchar(255) NULL,
-    Limite_Pren_Web int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Anagrafica_Biglietti (
-    Codice_Biglietto nvarchar(20) NOT NULL PRIMARY KEY,
-    Cd_Iva nvarchar(10),
-    Accessi_Multipli int,
-    Codice_Struttura nvarchar(255),
-    Descrizione nvarchar(255),
-    Ingresso_A datetime,
-    Ingresso_Da datetime,
-    Tempo_Permanenza int,
-    Tipo_Gestione int,
-    Utilizzo_AltriGiorni int,
-    Descrizione_E nvarchar(255) NULL,
-    Durata nvarchar(255) NULL,
-    EasyT int NULL DEFAULT 0,
-    Emissione_A datetime NULL,
-    Emissione_Da datetime NULL,
-    Fascia_Ingresso int NULL DEFAULT 0,
-    Importo float NULL DEFAULT 0,
-    MaxClienti int NULL DEFAULT 0,
-    TipoDurata nvarchar(255) NULL,
-    Validita nvarchar(255) NULL,
-    Valido_A datetime NULL,
-    Valido_Da datetime NULL
-)
-GO
 CREATE TABLE Anagrafica_DCard (
-    Codice_DCard nvarchar(20) NOT NULL PRIMARY KEY,
+    Codice_DCard nvarchar(20) NOT NULL PRIMARY KEY DEFAULT 0,
     Cd_Iva nvarchar(10),
     Descrizione nvarchar(4000) NULL
 )
 GO
-CREATE TABLE Tabella_MoneyCard (
-    ID_TipoMC int NOT NULL PRIMARY KEY,
-    Cd_Iva nvarchar(10),
-    Descrizi nvarchar(100) NULL,
-    Codice_Centro nvarchar(255) NULL,
-    Notes nvarchar(4000) NULL,
-    Attivo int NULL DEFAULT 0,
-    Web_List int NULL DEFAULT 0,
-    Vendita nvarchar(255) NULL,
-    T1 nvarchar(255) NULL,
-    T2 nvarchar(255) NULL,
-    T3 nvarchar(255) NULL,
-    T4 nvarchar(255) NULL,
-    T5 nvarchar(255) NULL,
-    Codice_Centro_Web nvarchar(255) NULL
-)
-GO
-CREATE TABLE ScadenzeFisse_Dettaglio (
-    ID_Scadenza int NOT NULL PRIMARY KEY,
-    Cd_Iva nvarchar(10),
-    ID_Ente int,
-    Scadenza nvarchar(100) NULL,
-    Codice_Centro nvarchar(255) NULL,
-    Durata_Std int NULL DEFAULT 0,
-    Importo float NULL DEFAULT 0,
-    Limite_Scadenza_Fissa int NULL DEFAULT 0,
-    Scadenza_Fissa int NULL DEFAULT 0,
-    Tipo_Scadenza int NULL DEFAULT 0,
-    UM_Durata int NULL DEFAULT 0
-)
-GO
 CREATE TABLE Gestione_MoneyCard_Ricarica (
-    ID int NOT NULL PRIMARY KEY,
-    Cd_MoneyCard int,
+    ID int IDENTITY(1,1) NOT NULL,
+    Cd_MoneyCard int DEFAULT 0,
     Cd_Intestazione int NULL DEFAULT 0,
     Codice_Cliente nvarchar(255) NULL,
     Data_Ricarica datetime NULL,
@@ -1148,53 +2198,6 @@ CREATE TABLE Gestione_MoneyCard_Ricarica (
     Ricarica_BE int NULL DEFAULT 0,
     Ricarica_Omaggio int NULL DEFAULT 0,
     Sconto float NULL DEFAULT 0,
-    Web_Pren int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Gestione_MoneyCard (
-    Cd_MoneyCard int NOT NULL PRIMARY KEY,
-    ID_TipoMC int,
-    Codice_Centro nvarchar(20),
-    Codice_Cliente nvarchar(255),
-    Data_Fine datetime,
-    Data_Inizio datetime,
-    ID int IDENTITY(1,1),
-    Importo float,
-    Importo_Omaggio float,
-    Importo_Usato float,
-    Totale float,
-    Ultimo_Utilizzo datetime
-)
-GO
-CREATE TABLE AnagraficaC_Clienti (
-    ID int NOT NULL PRIMARY KEY,
-    ID_Scadenza int,
-    Codice_Cliente nvarchar(50),
-    Data_Rinnovo datetime,
-    Agonista int,
-    ID_Disciplina nvarchar(50),
-    ID_Qualifica nvarchar(50),
-    ID_Assicurazione nvarchar(50),
-    Numero_Tessera nvarchar(50),
-    Data_Scadenza datetime NULL,
-    Pagato int,
-    Tipo_Certificato int,
-    Automatico int NULL DEFAULT 0,
-    Cd_Intestazione int NULL DEFAULT 0,
-    Codice nvarchar(255) NULL,
-    Codice_Centro nvarchar(255) NULL,
-    Codice_Nucleo nvarchar(255) NULL,
-    Codice_Operatore nvarchar(255) NULL,
-    Costo_Certificato float NULL DEFAULT 0,
-    DaConsegnare int NULL DEFAULT 0,
-    Data_Pagamento datetime NULL,
-    Data_Reg datetime NULL,
-    Fatto int NULL DEFAULT 0,
-    IDRif_Nucleo int NULL DEFAULT 0,
-    Last_Date datetime NULL,
-    Note_Sconto float NULL DEFAULT 0,
-    Sconto float NULL DEFAULT 0,
-    UnaTantum int NULL DEFAULT 0,
     Web_Pren int NULL DEFAULT 0
 )
 GO
@@ -1284,7 +2287,7 @@ CREATE TABLE Righe_FA (
     ID_Pagamento int DEFAULT 0,
     ID_Prov int DEFAULT 0,
     Cd_Iva nvarchar(10),
-    Aliquota_Iva float,
+    Aliquota_Iva float DEFAULT 0,
     Cd_Iva_S nvarchar(10),
     Aliquota_Iva_S float DEFAULT 0,
     Cd_Transazione int DEFAULT 0,
@@ -1292,14 +2295,25 @@ CREATE TABLE Righe_FA (
     Importo_Sconto money DEFAULT 0,
     Codice_Cliente nvarchar(16),
     ID_Pacchetto int DEFAULT 0,
-    Imponibile AS (Qta*Prezzo_Unitario*(100.00-Sconto)/100.00/(1+(Aliquota_Iva/100.00))),
-    Iva AS (Qta*Prezzo_Unitario*(100.00-Sconto)/100.00-(Qta*Prezzo_Unitario*(100.00-Sconto)/100.00/(1+(Aliquota_Iva/100.00)))),
-    Iva_S AS (Qta*Prezzo_Unitario*(100.00-Sconto)/100.00-(Qta*Prezzo_Unitario*(100.00-Sconto)/100.00/(1+(Aliquota_Iva_S/100.00)))),
-    Imponibile_L AS (Qta*Prezzo_Unitario/(1+(Aliquota_Iva/100.00))),
-    Iva_L AS (Qta*Prezzo_Unitario-(Qta*Prezzo_Unitario/(1+(Aliquota_Iva/100.00)))),
+    Imponibile money,
+    Iva money,
+    Iva_S money,
+    Imponibile_L money,
+    Iva_L money,
     Codice_Prov nvarchar(20) NULL,
     CodiceContatore_Prov nvarchar(10) NULL
 )
+GO
+CREATE TRIGGER Righe_FA_Iva ON Righe_FA AFTER INSERT AS
+BEGIN
+    UPDATE Righe_FA SET
+        Imponibile = (Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)/(1+(Aliquota_Iva/100.00)),
+        Iva = (Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)-((Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)/(1+(Aliquota_Iva/100.00))),
+        Iva_S = (Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)-((Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)/(1+(Aliquota_Iva_S/100.00))),
+        Imponibile_L = (Qta*Prezzo_Unitario)/(1+(Aliquota_Iva/100.00)),
+        Iva_L = (Qta*Prezzo_Unitario)-((Qta*Prezzo_Unitario)/(1+(Aliquota_Iva/100.00)))
+    WHERE ID IN (SELECT ID FROM inserted)
+END
 GO
 CREATE TABLE Gestione_Cassa (
     ID int IDENTITY(1,1) PRIMARY KEY,
@@ -1319,7 +2333,7 @@ CREATE TABLE Log_Operatore (
     Dati_Operatore nvarchar(100),
     Codice_Cliente nvarchar(16),
     Dati_Cliente nvarchar(255),
-    Op int,
+    Op int DEFAULT 0,
     Descrizi nvarchar(1000),
     Data_Log datetime,
     Ora_Log datetime,
@@ -1329,7 +2343,7 @@ CREATE TABLE Log_Operatore (
 GO
 CREATE TABLE Clienti_Mailing (
     Codice_Cliente nvarchar(16),
-    Tipo_Mailing int,
+    Tipo_Mailing int DEFAULT 0,
     Codice_Operatore nvarchar(20),
     Data_Invio datetime,
     TestoSMS nvarchar(4000),
@@ -1341,18 +2355,12 @@ CREATE TABLE Clienti_Mailing (
     Tipologia int NULL DEFAULT 0
 )
 GO
-CREATE TABLE Semafori (
-    Cd_Semaforo int NOT NULL UNIQUE,
-    UserName nvarchar(50),
-    HostName nvarchar(255)
-)
-GO
 CREATE TABLE wTmp_VenditeIncas_SQL (
-    Cd_Transazione int,
+    Cd_Transazione int DEFAULT 0,
     Cd_Intestazione int DEFAULT 0,
-    ID_Sessione int,
-    IDRif bigint,
-    Tipologia int,
+    ID_Sessione int DEFAULT 0,
+    IDRif bigint DEFAULT 0,
+    Tipologia int DEFAULT 0,
     Codice nvarchar(50),
     Codice_Cliente nvarchar(16),
     Codice_Abbonamento nvarchar(255) NULL,
@@ -1368,20 +2376,20 @@ GO
 CREATE VIEW wTmp_VenditeIncas AS SELECT * FROM wTmp_VenditeIncas_SQL
 GO
 CREATE TABLE wTmp_MovimentiPN_SQL (
-    ID int,
+    ID int DEFAULT 0,
     Data_Mov datetime,
     Codice_Cliente nvarchar(16),
-    Tipologia int,
+    Tipologia int DEFAULT 0,
     DesTipologia nvarchar(100),
     Codice_Struttura nvarchar(20),
-    Qta float,
-    Importo money,
+    Qta float DEFAULT 0,
+    Importo money DEFAULT 0,
     Selezionato int DEFAULT 0,
     Codice_Abbonamento nvarchar(20),
     Scorporo int,
     Cd_Transazione int,
-    CodiceN int,
-    Codice2N int,
+    CodiceN int DEFAULT 0,
+    Codice2N int DEFAULT 0,
     Prezzo_Unitario money,
     Cd_IVA nvarchar(10),
     Cd_Iva2 nvarchar(10),
@@ -1393,8 +2401,8 @@ CREATE TABLE wTmp_MovimentiPN_SQL (
     Cognome nvarchar(50),
     Nome nvarchar(50),
     Codice_Ente nvarchar(16),
-    ID_Pacchetto int,
-    Tipo_Scadenza int,
+    ID_Pacchetto int DEFAULT 0,
+    Tipo_Scadenza int DEFAULT 0,
     IDRif int,
     DesVendita nvarchar(255),
     Codice nvarchar(10),
@@ -1495,8 +2503,8 @@ GO
 CREATE VIEW wTmp_Vendite_Cassa AS SELECT * FROM wTmp_Vendite_Cassa_SQL
 GO
 CREATE TABLE wTmp_Vendite2_SQL (
-    Cd_Transazione int,
-    Importo money,
+    Cd_Transazione int DEFAULT 0,
+    Importo money DEFAULT 0,
     Sconto float,
     Descrizione nvarchar(255),
     Tipologia int,
@@ -1520,158 +2528,8 @@ CREATE VIEW wTmp_Vendite3 AS SELECT * FROM wTmp_Vendite3_SQL
 GO
 CREATE FUNCTION dbo.Conversione_Euro_Dett(@v float) RETURNS money AS BEGIN RETURN ROUND(@v, 2) END
 GO
-CREATE TABLE wTmp_DatiAccessi_SQL (
-    ID int IDENTITY(1,1) PRIMARY KEY,
-    Codice nvarchar(50),
-    Cognome nvarchar(100),
-    Nome nvarchar(100),
-    Foto nvarchar(255),
-    Scadenza datetime,
-    DesAbbonamento nvarchar(255),
-    Sem1 int DEFAULT 0,
-    Sem2 int DEFAULT 0,
-    Sem3 int DEFAULT 0,
-    Struttura_Ingresso nvarchar(100),
-    TestoIrr nvarchar(255),
-    Codice_Consulente nvarchar(50),
-    Terminale int,
-    ASeduta int DEFAULT 0,
-    CheckOut int DEFAULT 0,
-    Codice_Abbonamento nvarchar(255),
-    Codice_Iscrizione nvarchar(255),
-    Codice_Tessera nvarchar(255),
-    Completo int DEFAULT 0,
-    Data_Entrata datetime,
-    Data_Ultima_Entrata datetime,
-    DesStato nvarchar(255),
-    Entrata nvarchar(255),
-    Indirizzo int DEFAULT 0,
-    Messaggio nvarchar(255),
-    Monitor_Aggiuntivo int DEFAULT 0,
-    Ora_Entrata datetime,
-    Ora_Ultima_Entrata datetime,
-    Sospeso int DEFAULT 0,
-    Stato int DEFAULT 0,
-    TestoIrr_Push nvarchar(255)
-)
-GO
-CREATE VIEW wTmp_DatiAccessi AS SELECT * FROM wTmp_DatiAccessi_SQL
-GO
-CREATE TABLE Dettaglio_Terminali_PC (
-    Nome_PC nvarchar(100),
-    ID_Terminale int
-)
-GO
-CREATE TABLE Dettaglio_Terminali (
-    ID int,
-    Indirizzo int,
-    Codice_Struttura nvarchar(255),
-    Descrizione nvarchar(255),
-    Gestione_Personale int,
-    Gestione_Punti int,
-    Gestione_Uscita int,
-    Gestione_Uscita_Pers int,
-    Indirizzo_IP nvarchar(255),
-    Monitor_Aggiuntivo int,
-    NRele_Uscita int,
-    NRele_Vai int,
-    Segnale_Stop int,
-    Segnale_Vai int,
-    Tipo_Terminale int,
-    Uscita int,
-    Uscita_Con_Entrata int
-)
-GO
-CREATE TABLE wTmp_ModPrezzi_SQL (
-    Codice nvarchar(20),
-    Descrizione nvarchar(255)
-)
-GO
-CREATE VIEW wTmp_ModPrezzi AS SELECT * FROM wTmp_ModPrezzi_SQL
-GO
 CREATE TABLE Agenda_Consulente (
     Codice_Consulente nvarchar(50),
-    Data_Appuntamento datetime,
-    DaOre datetime,
-    AOre datetime,
-    Descrizione nvarchar(255),
-    Codice_Cliente nvarchar(50),
-    Attiva_Prom int,
-    Tempo_Prom int,
-    Codice2 nvarchar(255) NULL,
-    ID int IDENTITY(1,1),
-    ID_PivotPrenotazione int NULL DEFAULT 0,
-    IDProv int NULL DEFAULT 0,
-    Manuale int NULL DEFAULT 0,
-    Sostituto int NULL DEFAULT 0,
-    Codice_Sostituto nvarchar(255) NULL,
-    Tipologia int NULL DEFAULT 0,
-    Codice_Centro nvarchar(255) NULL
-)
-GO
-CREATE TABLE Agenda_Estetista (
-    Codice_Estetista nvarchar(50),
-    Data_Appuntamento datetime,
-    DaOre datetime,
-    AOre datetime,
-    Descrizione nvarchar(255),
-    Codice_Cliente nvarchar(50),
-    Attiva_Prom int,
-    Tempo_Prom int,
-    Codice2 nvarchar(255) NULL,
-    ID int IDENTITY(1,1),
-    ID_PivotPrenotazione int NULL DEFAULT 0,
-    IDProv int NULL DEFAULT 0,
-    Manuale int NULL DEFAULT 0,
-    Sostituto int NULL DEFAULT 0,
-    Codice_Sostituto nvarchar(255) NULL,
-    Tipologia int NULL DEFAULT 0,
-    Codice_Centro nvarchar(255) NULL
-)
-GO
-CREATE TABLE Agenda_Fisioterapista (
-    Codice_Fisioterapista nvarchar(50),
-    Data_Appuntamento datetime,
-    DaOre datetime,
-    AOre datetime,
-    Descrizione nvarchar(255),
-    Codice_Cliente nvarchar(50),
-    Attiva_Prom int,
-    Tempo_Prom int,
-    Codice2 nvarchar(255) NULL,
-    ID int IDENTITY(1,1),
-    ID_PivotPrenotazione int NULL DEFAULT 0,
-    IDProv int NULL DEFAULT 0,
-    Manuale int NULL DEFAULT 0,
-    Sostituto int NULL DEFAULT 0,
-    Codice_Sostituto nvarchar(255) NULL,
-    Tipologia int NULL DEFAULT 0,
-    Codice_Centro nvarchar(255) NULL
-)
-GO
-CREATE TABLE Agenda_Istruttore (
-    Codice_Istruttore nvarchar(50),
-    Data_Appuntamento datetime,
-    DaOre datetime,
-    AOre datetime,
-    Descrizione nvarchar(255),
-    Codice_Cliente nvarchar(50),
-    Attiva_Prom int,
-    Tempo_Prom int,
-    Codice2 nvarchar(255) NULL,
-    ID int IDENTITY(1,1),
-    ID_PivotPrenotazione int NULL DEFAULT 0,
-    IDProv int NULL DEFAULT 0,
-    Manuale int NULL DEFAULT 0,
-    Sostituto int NULL DEFAULT 0,
-    Codice_Sostituto nvarchar(255) NULL,
-    Tipologia int NULL DEFAULT 0,
-    Codice_Centro nvarchar(255) NULL,
-    IDPivot_Prenotazione int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Agenda_Medico (
-    Codice_Medico nvarchar(50),
     Data_Appuntamento datetime,
     DaOre datetime,
     AOre datetime,
@@ -1749,771 +2607,7 @@ CREATE TABLE wTmp_VenditeTrans_SQL (
 GO
 CREATE VIEW wTmp_VenditeTrans AS SELECT * FROM wTmp_VenditeTrans_SQL
 GO
-CREATE TABLE Abbonamenti_Strutture (
-    Codice_Abbonamento nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    FrequenzaDD int,
-    ID_Intervallo int,
-    Tempo_Permanenza int,
-    Limite_Rec int NULL DEFAULT 0,
-    Max_Rec int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Anagrafica_Estetisti (
-    Codice_Bis nvarchar(255),
-    Codice_Estetista nvarchar(255),
-    Cognome nvarchar(255),
-    Foto nvarchar(255),
-    Ingresso int,
-    Nome nvarchar(255),
-    EMail nvarchar(255) NULL,
-    Cellulare nvarchar(255) NULL,
-    Attivo int NULL DEFAULT 0,
-    Web_User nvarchar(255) NULL,
-    Web_Pwd nvarchar(255) NULL,
-    PrimoAcc_Web datetime NULL,
-    Indisponibile int NULL DEFAULT 0,
-    Data_Indisponibile datetime NULL,
-    Codice_Fisc nvarchar(255) NULL
-)
-GO
-CREATE TABLE Anagrafica_Fisioterapisti (
-    Codice_Bis nvarchar(255),
-    Codice_Fisioterapista nvarchar(255),
-    Cognome nvarchar(255),
-    Foto nvarchar(255),
-    Ingresso int,
-    Nome nvarchar(255),
-    EMail nvarchar(255) NULL,
-    Cellulare nvarchar(255) NULL,
-    Attivo int NULL DEFAULT 0,
-    Web_User nvarchar(255) NULL,
-    Web_Pwd nvarchar(255) NULL,
-    PrimoAcc_Web datetime NULL,
-    Indisponibile int NULL DEFAULT 0,
-    Data_Indisponibile datetime NULL,
-    Codice_Fisc nvarchar(255) NULL
-)
-GO
-CREATE TABLE Anagrafica_Medici (
-    Codice_Bis nvarchar(255),
-    Codice_Medico nvarchar(255),
-    Cognome nvarchar(255),
-    Foto nvarchar(255),
-    Ingresso int,
-    Nome nvarchar(255),
-    EMail nvarchar(255) NULL,
-    Cellulare nvarchar(255) NULL,
-    Attivo int NULL DEFAULT 0,
-    Web_User nvarchar(255) NULL,
-    Web_Pwd nvarchar(255) NULL,
-    PrimoAcc_Web datetime NULL,
-    Indisponibile int NULL DEFAULT 0,
-    Data_Indisponibile datetime NULL,
-    Codice_Fisc nvarchar(255) NULL
-)
-GO
-CREATE TABLE Anagrafica_SubStrutture (
-    Cd_SubStruttura int,
-    Codice_Struttura nvarchar(255),
-    Descrizione nvarchar(4000) NULL,
-    Durata_Std int NULL DEFAULT 0,
-    OraFine_Pren datetime NULL,
-    OraInizio_Pren datetime NULL
-)
-GO
-CREATE TABLE Anagrafica_Visitatori (
-    Codice_Bis nvarchar(255),
-    Codice_Visitatore nvarchar(255)
-)
-GO
-CREATE TABLE Biglietti_FasceOrarie (
-    Codice_Biglietto nvarchar(255),
-    DDSettimana int,
-    Ingresso_A datetime,
-    Ingresso_Da datetime,
-    Tipo int,
-    Emissione_A datetime NULL,
-    Emissione_Da datetime NULL,
-    Importo float NULL DEFAULT 0
-)
-GO
-CREATE TABLE Biglietti_Terminali (
-    Codice_Biglietto nvarchar(255),
-    ID_Terminale int
-)
-GO
-CREATE TABLE Booking_Clienti (
-    Codice_Abbonamento nvarchar(255),
-    Codice_Cliente nvarchar(255),
-    Codice_Iscrizione nvarchar(255),
-    ID int,
-    ID_Aggiunta int,
-    ID_Iscrizione int,
-    ID_Pacchetto int,
-    ID_PivotPrenotazione int,
-    Ingresso_Scalato int,
-    Punti_Uti int,
-    Usata int,
-    Codice_Centro nvarchar(255) NULL,
-    Costo_Prenotazione float NULL DEFAULT 0,
-    ID_PrenotazioneOmaggio int NULL DEFAULT 0,
-    Ingresso nvarchar(255) NULL,
-    LastMin int NULL DEFAULT 0,
-    Omaggio int NULL DEFAULT 0,
-    Promo int NULL DEFAULT 0,
-    Web_Pren int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Clienti_Frequenze_Corsi (
-    Codice_Cliente nvarchar(255),
-    Codice_Corso nvarchar(255),
-    Enroll int,
-    ID_Corso int,
-    InUso int,
-    Data_Reg datetime NULL,
-    Data_Scadenza datetime NULL,
-    ID int IDENTITY(1,1),
-    ID_Aggiunta int NULL DEFAULT 0,
-    ID_Iscrizione int NULL DEFAULT 0,
-    IDRif int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Clienti_Frequenze_Servizi (
-    Codice_Cliente nvarchar(255),
-    Codice_Servizio nvarchar(255),
-    ID_Servizio int
-)
-GO
-CREATE TABLE Clienti_Recuperi_Corsi (
-    Codice_Cliente nvarchar(255),
-    Codice_Corso nvarchar(255),
-    Codice_Iscrizione nvarchar(255),
-    Data_Fine datetime,
-    Data_Inizio datetime,
-    ID_Aggiunta int,
-    ID_Aggiunta2 int,
-    ID_Corso int,
-    ID_Iscrizione int,
-    Data_Reg datetime NULL,
-    Data_Scadenza datetime NULL,
-    Enroll int NULL DEFAULT 0,
-    ID int IDENTITY(1,1),
-    InUso int NULL DEFAULT 0,
-    Note_Recupero float NULL DEFAULT 0
-)
-GO
-CREATE TABLE Contatori (
-    Cd_Tipo int,
-    Contatore int,
-    ContatoreN int
-)
-GO
-CREATE TABLE Controllo_Fascia_Oraria (
-    AOre datetime,
-    Codice_Bis nvarchar(255),
-    Codice_Cliente nvarchar(255),
-    DaOre datetime,
-    Data_Presenza datetime,
-    ID int IDENTITY(1,1),
-    ID_Biglietto int,
-    ID_Entrata int,
-    ID_Presenza int,
-    IndTerminale int,
-    Modalita int,
-    Ora_Presenza datetime,
-    Punti int
-)
-GO
-CREATE TABLE Dettaglio_Terminali_Punti (
-    DDSettimana int,
-    Data_Validita datetime,
-    Fascia_Fin datetime,
-    Fascia_Ini datetime,
-    Fine_Validita datetime,
-    Fraz_Min int,
-    ID_Terminale int,
-    ID_Terminale_Entrata int,
-    Importo float,
-    Importo_Fraz float,
-    Punti int,
-    Punti_NoScalare int,
-    Punti_Pren int,
-    Tipo int,
-    Tolleranza int,
-    Unita_Min int,
-    Validita int
-)
-GO
-CREATE TABLE Dettaglio_Terminali_Sub (
-    Cd_SubStruttura int
-)
-GO
-CREATE TABLE Dettaglio_Terminali_Uscita (
-    ID int,
-    ID_Terminale int,
-    ID_Terminale_Entrata int
-)
-GO
-CREATE TABLE FasceOrarie_Abbonamenti (
-    Codice_Abbonamento nvarchar(255),
-    Codice_PacchettoM nvarchar(255),
-    Fascia_Fin datetime,
-    Fascia_Ini datetime
-)
-GO
-CREATE TABLE FasceOrarie_Abbonamenti_Righe (
-    Codice_Abbonamento nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    Fascia_Fin datetime,
-    Fascia_Ini datetime,
-    ID int IDENTITY(1,1)
-)
-GO
-CREATE TABLE FasceOrarie_Aggiunte_Righe (
-    Fascia_Fin datetime,
-    Fascia_Ini datetime,
-    ID_Aggiunta int,
-    ID_Prenotazione int,
-    ID int IDENTITY(1,1)
-)
-GO
-CREATE TABLE FasceOrarie_Pacchetti_Righe (
-    Codice_Pacchetto nvarchar(255),
-    Codice_PacchettoM nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    Fascia_Fin datetime,
-    Fascia_Ini datetime,
-    ID int IDENTITY(1,1)
-)
-GO
-CREATE TABLE Gestione_Biglietti (
-    Codice_Biglietto nvarchar(255),
-    Codice_Cliente nvarchar(255),
-    Codice_Tessera nvarchar(255),
-    Data_Acquisto datetime,
-    Data_Fine datetime,
-    Data_Inizio datetime,
-    Data_Scadenza datetime,
-    ID int,
-    Scaduta int,
-    Sedute int,
-    SeduteFatte int,
-    Cd_Intestazione int NULL DEFAULT 0,
-    Cd_Iva int NULL DEFAULT 0,
-    Codice_Operatore nvarchar(255) NULL,
-    Codice_PayP nvarchar(255) NULL,
-    Codice_Vendita nvarchar(255) NULL,
-    Data_PayP datetime NULL,
-    Fascia_Ingresso int NULL DEFAULT 0,
-    ID_Dett int NULL DEFAULT 0,
-    Importo float NULL DEFAULT 0,
-    Importo_MC float NULL DEFAULT 0,
-    Notes nvarchar(4000) NULL,
-    Ora_Acquisto datetime NULL,
-    Sconto float NULL DEFAULT 0,
-    Tipo_Scadenza int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Gestione_Entrate (
-    Codice_Centro nvarchar(20),
-    Codice_Cliente nvarchar(255),
-    Data_Entrata datetime,
-    ID_Entrata int IDENTITY(1,1),
-    IndTerminale int,
-    Ora_Entrata datetime
-)
-GO
-CREATE TABLE Gestione_MoneyCard_Associa (
-    Codice nvarchar(255),
-    ID_TipoMC int
-)
-GO
-CREATE TABLE Gestione_Personale (
-    Codice nvarchar(255),
-    Data_EntrataUscita datetime,
-    ID int IDENTITY(1,1),
-    IndTerminale_E int,
-    IndTerminale_U int,
-    Ora_EntrataUscita datetime,
-    Ora_UscitaEntrata datetime,
-    Tipologia int
-)
-GO
-CREATE TABLE Gestione_Prenotazioni (
-    AOre datetime,
-    Cd_SubStruttura int,
-    Codice2 nvarchar(255),
-    DaOre datetime,
-    Data_Prenotazione datetime,
-    ID int,
-    Codice_Centro nvarchar(255) NULL,
-    Codice_Operatore nvarchar(255) NULL,
-    Manuale int NULL DEFAULT 0,
-    Tipologia int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Gestione_Prenotazioni_Corsi (
-    Codice_Abbonamento nvarchar(255),
-    Codice_Cliente nvarchar(255),
-    Codice_Corso nvarchar(255),
-    Codice_Iscrizione nvarchar(255),
-    Data_Prenotazione datetime,
-    Enroll int,
-    ID int,
-    ID_Aggiunta int,
-    ID_Corso int,
-    ID_Iscrizione int,
-    ID_Pacchetto int,
-    Ingresso_Scalato int,
-    Punti_Uti int,
-    Usata int,
-    Codice_Centro nvarchar(255) NULL,
-    Codice_Operatore nvarchar(255) NULL,
-    Costo_Prenotazione float NULL DEFAULT 0,
-    ID_PrenotazioneOmaggio int NULL DEFAULT 0,
-    Ingresso nvarchar(255) NULL,
-    LastMin int NULL DEFAULT 0,
-    Omaggio int NULL DEFAULT 0,
-    Pagato int NULL DEFAULT 0,
-    Promo int NULL DEFAULT 0,
-    Web_Pren int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Gestione_Prenotazioni_Servizi (
-    Codice_Abbonamento nvarchar(255),
-    Codice_Cliente nvarchar(255),
-    Codice_Iscrizione nvarchar(255),
-    Codice_Servizio nvarchar(255),
-    Data_Prenotazione datetime,
-    Enroll int,
-    ID int,
-    ID_Aggiunta int,
-    ID_Iscrizione int,
-    ID_Pacchetto int,
-    ID_Servizio int,
-    Ingresso_Scalato int,
-    Punti_Uti int,
-    Usata int,
-    Codice_Centro nvarchar(255) NULL,
-    Codice_Operatore nvarchar(255) NULL,
-    Costo_Prenotazione float NULL DEFAULT 0,
-    ID_PrenotazioneOmaggio int NULL DEFAULT 0,
-    Ingresso nvarchar(255) NULL,
-    LastMin int NULL DEFAULT 0,
-    Omaggio int NULL DEFAULT 0,
-    Pagato int NULL DEFAULT 0,
-    Promo int NULL DEFAULT 0,
-    Web_Pren int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Gestione_QR_Code (
-    Codice_Cliente nvarchar(255),
-    Data_Reg datetime,
-    Disp_Code nvarchar(255),
-    Ora_Scad datetime,
-    QR_Code nvarchar(255),
-    Usato int,
-    Codice_Operatore nvarchar(255) NULL,
-    ResetDisp nvarchar(255) NULL,
-    Tipo int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Gestione_Sospensioni (
-    Codice_Iscrizione nvarchar(255),
-    Data_Fine_Sospensione datetime,
-    Data_Inizio_Sospensione datetime,
-    ID_Aggiunta int,
-    ID_Pacchetto int,
-    ID_Prenotazione int,
-    Codice_Operatore nvarchar(255) NULL,
-    DesSospensione nvarchar(255) NULL,
-    ID int IDENTITY(1,1),
-    NoRecupero float NULL DEFAULT 0
-)
-GO
-CREATE TABLE Gestione_Uscite (
-    Codice_Centro nvarchar(20),
-    Codice_Cliente nvarchar(255),
-    Codice_Tessera nvarchar(255),
-    Data_Uscita datetime,
-    Fuori_Orario int,
-    ID_Entrata int,
-    ID_Presenza int,
-    IndTerminale int,
-    Ora_Uscita datetime
-)
-GO
-CREATE TABLE Giornale (
-    Codice1_N int,
-    Codice1_S nvarchar(255),
-    Codice_Centro nvarchar(20),
-    Codice_Cliente nvarchar(255),
-    Data_Scadenza datetime,
-    ID int,
-    Importo_DaPagare float,
-    Modalita int,
-    Codice nvarchar(255) NULL,
-    Codice2_N nvarchar(255) NULL
-)
-GO
-CREATE TABLE Giorni_DD_Fasce_Abbonamenti (
-    Codice_Abbonamento nvarchar(255),
-    Codice_PacchettoM nvarchar(255),
-    DDSettimana int,
-    Fascia_Fin datetime,
-    Fascia_Ini datetime
-)
-GO
-CREATE TABLE Giorni_DD_Fasce_Abbonamenti_Righe (
-    Codice_Abbonamento nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    DDSettimana int,
-    Fascia_Fin datetime,
-    Fascia_Ini datetime,
-    ID int IDENTITY(1,1)
-)
-GO
-CREATE TABLE Giorni_DD_Fasce_Aggiunte_Righe (
-    DDSettimana int,
-    Fascia_Fin datetime,
-    Fascia_Ini datetime,
-    ID_Aggiunta int,
-    ID_Prenotazione int,
-    ID int IDENTITY(1,1)
-)
-GO
-CREATE TABLE Giorni_DD_Fasce_Pacchetti_Righe (
-    Codice_Pacchetto nvarchar(255),
-    Codice_PacchettoM nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    DDSettimana int,
-    Fascia_Fin datetime,
-    Fascia_Ini datetime,
-    ID int IDENTITY(1,1)
-)
-GO
-CREATE TABLE Intervalli_DD (
-    DDIntervallo int,
-    Dom int,
-    Gio int,
-    ID int,
-    Lun int,
-    Mar int,
-    Mer int,
-    Periodo_SMA int,
-    Sab int,
-    Ven int
-)
-GO
-CREATE TABLE Iscrizioni_Strutture (
-    Chiusa int,
-    Codice_Abbonamento nvarchar(255),
-    Codice_Cliente nvarchar(255),
-    Codice_Iscrizione nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    Data_Fine datetime,
-    Data_Inizio datetime,
-    Data_Scadenza datetime,
-    Giornaliero int,
-    ID int,
-    Prog_Riga int,
-    Scaduta int,
-    Sedute int,
-    SeduteFatte int,
-    TipoSedute int,
-    Tipologia int,
-    Codice_Struttura_Sost nvarchar(255) NULL,
-    Data_Fine_Orig datetime NULL,
-    Importo_Riga float NULL DEFAULT 0
-)
-GO
-CREATE TABLE Log_Entrate (
-    Codice_Cliente nvarchar(255),
-    Cognome nvarchar(255),
-    Data_Presenza datetime,
-    DesIrregolari nvarchar(255),
-    DesIrregolari_Att nvarchar(255),
-    ID_Presenza int,
-    IndTerminale int,
-    Nome nvarchar(255),
-    Ora_Presenza datetime,
-    Semaforo1 int,
-    Semaforo2 int,
-    Semaforo3 int,
-    Struttura_Ingresso nvarchar(255),
-    Uscita int
-)
-GO
-CREATE TABLE Log_Punti_Clienti (
-    Codice_Cliente nvarchar(255),
-    Codice_Iscrizione nvarchar(255),
-    Codice_Servizio nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    Data_Log datetime,
-    Dati_Cliente nvarchar(255),
-    Dati_Struttura nvarchar(255),
-    Descrizi nvarchar(255),
-    ID_Pacchetto int,
-    Op int,
-    Ora_Log datetime,
-    Ora_Presenza datetime,
-    Punti int,
-    Codice_Operatore nvarchar(255) NULL,
-    Dati_Operatore nvarchar(255) NULL
-)
-GO
-CREATE TABLE Log_Terminali_Presenze (
-    Accompagnatore int,
-    Codice_Bis nvarchar(255),
-    Codice_Cliente nvarchar(255),
-    Codice_Tessera nvarchar(255),
-    Data_Presenza datetime,
-    IndTerminale int,
-    Ora_Presenza datetime,
-    Tipologia int
-)
-GO
-CREATE TABLE Messaggi_Clienti (
-    Bloccante int,
-    Codice_Cliente nvarchar(255),
-    Data_Messaggio datetime,
-    ID int IDENTITY(1,1),
-    Ricevuto int
-)
-GO
-CREATE TABLE Orario_Istruttori_Corsi (
-    AOre datetime,
-    Codice_Corso nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    DaOre datetime,
-    ID int,
-    AData datetime NULL,
-    Cd_Fascia_Piscina int NULL DEFAULT 0,
-    Cd_LivNatatorio int NULL DEFAULT 0,
-    DaData datetime NULL,
-    GiornoSettimana int NULL DEFAULT 0,
-    MaxClienti int NULL DEFAULT 0,
-    Web int NULL DEFAULT 0,
-    Web_Vis int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Orario_Servizi (
-    AData datetime,
-    AOre datetime,
-    Codice_Servizio nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    DaData datetime,
-    DaOre datetime,
-    Data_Selezione datetime,
-    GiornoSettimana int,
-    ID int,
-    Cd_Fascia_Piscina int NULL DEFAULT 0,
-    Cd_LivNatatorio int NULL DEFAULT 0,
-    MaxClienti int NULL DEFAULT 0,
-    Web int NULL DEFAULT 0,
-    Web_Vis int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Periodi_Esclusi (
-    Fine_Periodo datetime,
-    Inizio_Periodo datetime,
-    ID_Periodo int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Periodi_NonPrenotabili (
-    Codice nvarchar(255),
-    Data_Fine datetime,
-    Data_Inizio datetime,
-    GiornoSettimana int,
-    ID int,
-    Motivo nvarchar(255),
-    Ora_Fine datetime,
-    Ora_Inizio datetime,
-    ID_Corso int NULL DEFAULT 0,
-    ID_Servizio int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Presenze (
-    Codice_Centro nvarchar(20),
-    Codice_Cliente nvarchar(255),
-    Codice_Tessera nvarchar(255),
-    Data_Presenza datetime,
-    Ex_Terminali int,
-    Fuori_Orario int,
-    ID_Presenza int,
-    IndTerminale int,
-    Iscrizione_Scaduta int,
-    Note_Tessera nvarchar(255),
-    Ora_Presenza datetime,
-    DaWeb int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Presenze_Strutture (
-    Codice_Centro nvarchar(20),
-    Codice_Cliente nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    Codice_Tessera nvarchar(255),
-    Costo_Presenza float,
-    ID int IDENTITY(1,1),
-    ID_Aggiunta int,
-    ID_Biglietto int,
-    ID_Entrata int,
-    ID_Pacchetto int,
-    ID_Presenza int,
-    IndTerminale int,
-    Iscrizione nvarchar(255),
-    Ora_Presenza datetime,
-    Pagato int,
-    Tipologia int,
-    Cd_SubStruttura nvarchar(255) NULL,
-    DaWeb int NULL DEFAULT 0,
-    IDProv int NULL DEFAULT 0,
-    Manuale int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Stato_Terminali (
-    Abbonamento nvarchar(255),
-    Cd_SubStruttura int,
-    Codice_Cliente nvarchar(255),
-    Cognome nvarchar(255),
-    Data_Scadenza datetime,
-    ID int IDENTITY(1,1),
-    ID_Prenotazione int,
-    Indirizzo int,
-    Inviato int DEFAULT 0,
-    Messaggio nvarchar(255),
-    Nome nvarchar(255),
-    Ora_Invio datetime,
-    Rinnovo int,
-    Stato int,
-    Tipo int
-)
-GO
-CREATE TABLE Strutture_Associate (
-    Codice_Struttura nvarchar(255),
-    Codice_Struttura_Associata nvarchar(255)
-)
-GO
-CREATE TABLE Strutture_Pacchetti_Multipli (
-    Codice_PacchettoM nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    FrequenzaDD int,
-    ID_Intervallo int,
-    Tempo_Permanenza int,
-    Limite_Rec int NULL DEFAULT 0,
-    Max_Rec int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Tabella_Festivi (
-    Club_Open int,
-    ID_Festivita datetime
-)
-GO
-CREATE TABLE Tessere_Aggiuntive (
-    Codice_Cliente nvarchar(255),
-    Codice_Tessera nvarchar(255),
-    Notes nvarchar(255)
-)
-GO
-CREATE TABLE wCab_Modalita_Verifiche (
-    Descrizi2 nvarchar(255),
-    Modalita int
-)
-GO
-CREATE TABLE wTmp_ModPrezzi (
-    Codice nvarchar(255),
-    Descrizione nvarchar(255),
-    ID int IDENTITY(1,1),
-    Prezzo_Orig float DEFAULT 0
-)
-GO
-CREATE TABLE wTmp_OrarioUscita_SQL (
-    AOre datetime,
-    Codice_Cliente nvarchar(255),
-    Data_Presenza datetime
-)
-GO
-CREATE TABLE wTmp_Presenze_Irregolarita_SQL (
-    [Check] int DEFAULT 0,
-    CodiceN int DEFAULT 0,
-    CodiceS nvarchar(255),
-    Codice_Cliente nvarchar(255),
-    Data_Scadenza datetime,
-    ID int DEFAULT 0,
-    Modalita int DEFAULT 0
-)
-GO
-CREATE TABLE wTmp_Presenze_Strutture_SQL (
-    AOre datetime,
-    APrenotazione int DEFAULT 0,
-    Codice_Abbonamento nvarchar(255),
-    Codice_Cliente nvarchar(255),
-    Codice_Iscrizione nvarchar(255),
-    Codice_Pacchetto nvarchar(255),
-    Codice_PacchettoM nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    Con_Accompagnatore int DEFAULT 0,
-    Conferma int DEFAULT 0,
-    DaOre datetime,
-    Data_Fine datetime,
-    Data_Inizio datetime,
-    Data_Scadenza datetime,
-    Esterna int DEFAULT 0,
-    Giornaliero int DEFAULT 0,
-    GiornalieroT int DEFAULT 0,
-    Gympass int DEFAULT 0,
-    IDGym_Gympass nvarchar(255),
-    IDK int IDENTITY(1,1),
-    ID_Iscrizione int DEFAULT 0,
-    ID_Pacchetto int DEFAULT 0,
-    ID_Prenotazione int DEFAULT 0,
-    Ingresso_Scalato int DEFAULT 0,
-    NoVerifica int DEFAULT 0,
-    Origine nvarchar(255),
-    Pagato int DEFAULT 0,
-    Pass int DEFAULT 0,
-    Pren_AOre datetime,
-    Pren_DaOre datetime,
-    Prog_Riga int DEFAULT 0,
-    Scaduta int DEFAULT 0,
-    Sedute int DEFAULT 0,
-    Sedute_Fatte int DEFAULT 0,
-    Singola int DEFAULT 0,
-    Tempo_Permanenza int DEFAULT 0,
-    Terminale int DEFAULT 0,
-    Tipo_Pren int DEFAULT 0,
-    Tipologia int DEFAULT 0
-)
-GO
-CREATE TABLE wTmp_Punti_SQL (
-    Codice_Iscrizione nvarchar(255),
-    Codice_Struttura nvarchar(255),
-    ID_Aggiunta int DEFAULT 0,
-    Punti_Uti int DEFAULT 0,
-    Tipo int DEFAULT 0
-)
-GO
-CREATE TABLE wTmp_Strutture_SQL (
-    Codice_Attivita nvarchar(255),
-    Codice_Struttura nvarchar(255)
-)
-GO
-CREATE VIEW wTmp_OrarioUscita AS SELECT * FROM wTmp_OrarioUscita_SQL
-GO
-CREATE VIEW wTmp_Presenze_Irregolarita AS SELECT * FROM wTmp_Presenze_Irregolarita_SQL
-GO
-CREATE VIEW wTmp_Presenze_Strutture AS SELECT * FROM wTmp_Presenze_Strutture_SQL
-GO
-CREATE VIEW wTmp_Punti AS SELECT * FROM wTmp_Punti_SQL
-GO
-CREATE VIEW wTmp_Strutture AS SELECT * FROM wTmp_Strutture_SQL
-GO
-CREATE VIEW Q_ClientiFuturi AS SELECT DISTINCT Codice_Cliente FROM Gestione_Iscrizioni WHERE Data_Inizio > GETDATE()
-GO
-CREATE FUNCTION dbo.Set_Data(@d datetime) RETURNS datetime AS BEGIN RETURN CONVERT(datetime, CONVERT(date, @d)) END
-GO
-CREATE PROCEDURE Stato_Cliente @op int, @Codice_Cliente nvarchar(255), @Data_Oggi datetime, @Data_Sospensione datetime AS BEGIN SELECT CASE WHEN EXISTS (SELECT 1 FROM Gestione_Sospensioni INNER JOIN Gestione_Iscrizioni ON Gestione_Sospensioni.Codice_Iscrizione = Gestione_Iscrizioni.Codice_Iscrizione WHERE Gestione_Iscrizioni.Codice_Cliente = @Codice_Cliente AND Gestione_Sospensioni.Data_Inizio_Sospensione <= @Data_Oggi AND Gestione_Sospensioni.Data_Fine_Sospensione >= @Data_Sospensione) THEN 2 WHEN EXISTS (SELECT 1 FROM Gestione_Iscrizioni WHERE Codice_Cliente = @Codice_Cliente AND Scaduta = 0 AND Data_Inizio <= @Data_Oggi) THEN 1 ELSE 0 END AS Stato END
+CREATE VIEW wTmp_ModPrezzi AS SELECT * FROM wTmp_ModPrezzi_SQL
 GO
 CREATE TABLE AnagraficaM_Consulenti (
     Codice_Cliente nvarchar(255) NULL,
@@ -2779,7 +2873,7 @@ GO
 CREATE TABLE SubStrutture_Costi (
     A_Data datetime NULL,
     A_Eta int NULL DEFAULT 0,
-    Cd_SubStruttura nvarchar(255) NULL,
+    Cd_SubStruttura int NULL DEFAULT 0,
     Codice_Attivita nvarchar(255) NULL,
     Costo_Frequenza float NULL DEFAULT 0,
     Costo_SubStruttura float NULL DEFAULT 0,
@@ -2810,14 +2904,6 @@ CREATE TABLE Video_WebCom (
     VideoLink nvarchar(255) NULL
 )
 GO
-CREATE TABLE WO_Esercizi (
-    Codice_Esercizio nvarchar(255) NULL,
-    ID_Esercizio int NULL DEFAULT 0,
-    Note_Istruttore nvarchar(4000) NULL,
-    NRiga int NULL DEFAULT 0,
-    Suggerimenti nvarchar(4000) NULL
-)
-GO
 CREATE TABLE WO_Piani_Lavoro (
     Cd_Piano int NULL DEFAULT 0,
     Codice_Cliente nvarchar(255) NULL,
@@ -2829,20 +2915,6 @@ CREATE TABLE WO_Piani_Lavoro (
     [Note] nvarchar(4000) NULL,
     Scheda_Semplice int NULL DEFAULT 0,
     VideoLink nvarchar(255) NULL
-)
-GO
-CREATE TABLE WO_Serie (
-    Esecuzione int NULL DEFAULT 0,
-    Freq_Card float NULL DEFAULT 0,
-    ID_Esercizio int NULL DEFAULT 0,
-    IDRiga_Esercizio int NULL DEFAULT 0,
-    Kmh_Rpm float NULL DEFAULT 0,
-    Livello int NULL DEFAULT 0,
-    NSerie int NULL DEFAULT 0,
-    Peso float NULL DEFAULT 0,
-    Recupero float NULL DEFAULT 0,
-    Ripetizioni int NULL DEFAULT 0,
-    Tempo nvarchar(255) NULL
 )
 GO
 CREATE TABLE wTmp_Abbonati_Oggi_SQL (
@@ -2899,23 +2971,8 @@ CREATE TABLE wTmp_Analisi_Iscrizioni_SQL (
     TipoAbb_Prec nvarchar(255) NULL
 )
 GO
-CREATE TABLE wTmp_AzioniGiornaliere_SQL (
-    Codice nvarchar(255) NULL,
-    Codice_Cliente nvarchar(255) NULL,
-    Cognome nvarchar(255) NULL,
-    Data_Azione datetime NULL,
-    Data_Effettuata datetime NULL,
-    Data_Efficacia datetime NULL,
-    Eseguita int NULL DEFAULT 0,
-    ID int IDENTITY(1,1),
-    ID_Sessione int NULL DEFAULT 0,
-    IndTipologia nvarchar(255) NULL,
-    Modalita int NULL DEFAULT 0,
-    Nome nvarchar(255) NULL
-)
-GO
 CREATE TABLE wTmp_Bloccati_SQL (
-    CodiceN nvarchar(255) NULL,
+    CodiceN int NULL DEFAULT 0,
     Fascia_Ingresso int NULL DEFAULT 0,
     ID_Sessione int NULL DEFAULT 0,
     Livello int NULL DEFAULT 0,
@@ -2925,7 +2982,7 @@ CREATE TABLE wTmp_Bloccati_SQL (
 )
 GO
 CREATE TABLE wTmp_Booking_SQL (
-    CodiceN nvarchar(255) NULL,
+    CodiceN int NULL DEFAULT 0,
     Costo float NULL DEFAULT 0,
     CostoTmp float NULL DEFAULT 0,
     ID_Sessione int NULL DEFAULT 0
@@ -2982,7 +3039,7 @@ CREATE TABLE wTmp_MovimentiPN_PF_SQL (
     Codice_Abbonamento nvarchar(255) NULL,
     Codice_Cliente nvarchar(255) NULL,
     Codice_Struttura nvarchar(255) NULL,
-    CodiceN nvarchar(255) NULL,
+    CodiceN int NULL DEFAULT 0,
     Data_Mov datetime NULL,
     Data_Pagamento datetime NULL,
     ID_Pacchetto int NULL DEFAULT 0,
@@ -3025,39 +3082,11 @@ CREATE TABLE wTmp_OrariConsentitiWeb_SQL (
     VSessione nvarchar(255) NULL
 )
 GO
-CREATE TABLE wTmp_PF_Resoconto_Punti_SQL (
-    Cd_TipoImp int NULL DEFAULT 0,
-    Codice_Cliente nvarchar(255) NULL,
-    Codice_Cliente2 nvarchar(255) NULL,
-    CodiceN nvarchar(255) NULL,
-    Data_Presenza datetime NULL,
-    DesVendita nvarchar(255) NULL,
-    ID_Sessione int NULL DEFAULT 0,
-    ID_Vendita int NULL DEFAULT 0,
-    Limite_Punti float NULL DEFAULT 0,
-    Punti int NULL DEFAULT 0,
-    Tipo int NULL DEFAULT 0
-)
-GO
 CREATE TABLE wTmp_Presenze_PF_SQL (
     Codice_Cliente nvarchar(255) NULL,
     Data_Presenza datetime NULL,
     ID_Sessione int NULL DEFAULT 0,
     Ora_Presenza datetime NULL
-)
-GO
-CREATE TABLE wTmp_Presenze_SQL (
-    Codice_Cliente nvarchar(255) NULL,
-    Cognome nvarchar(255) NULL,
-    Data_Presenza datetime NULL,
-    ID int IDENTITY(1,1),
-    ID_Presenza int NULL DEFAULT 0,
-    ID_Sessione int NULL DEFAULT 0,
-    IngressoRegolare int NULL DEFAULT 0,
-    Iscrizione nvarchar(255) NULL,
-    Nome nvarchar(255) NULL,
-    Ora_Presenza datetime NULL,
-    Struttura nvarchar(255) NULL
 )
 GO
 CREATE TABLE wTmp_PromoWeb_SQL (
@@ -3081,12 +3110,6 @@ CREATE TABLE wTmp_PromoWeb_SQL (
     Tipo_Promo int NULL DEFAULT 0,
     Tipologia int NULL DEFAULT 0,
     Vendite int NULL DEFAULT 0
-)
-GO
-CREATE TABLE wTmp_Sospesi_Oggi_SQL (
-    ID_Sessione int NULL DEFAULT 0,
-    Utilita5 nvarchar(255) NULL,
-    Utilita6 nvarchar(255) NULL
 )
 GO
 CREATE TABLE wTmp_Storico_Archivi1_SQL (
@@ -3230,7 +3253,7 @@ CREATE TABLE Attivita_Personale (
 )
 GO
 CREATE TABLE Attivita_Strutture (
-    Cd_SubStruttura nvarchar(255) NULL,
+    Cd_SubStruttura int NULL DEFAULT 0,
     Codice nvarchar(255) NULL,
     Durata_Std int NULL DEFAULT 0,
     Durata_Std2 int NULL DEFAULT 0
@@ -3294,7 +3317,7 @@ CREATE TABLE Corsi_Recuperi (
 )
 GO
 CREATE TABLE Corsi_Strutture (
-    Cd_SubStruttura nvarchar(255) NULL,
+    Cd_SubStruttura int NULL DEFAULT 0,
     ID_Corso int NULL DEFAULT 0
 )
 GO
@@ -3402,7 +3425,7 @@ CREATE TABLE Servizi_Personale_Righe (
 )
 GO
 CREATE TABLE Servizi_Strutture_Righe (
-    Cd_SubStruttura nvarchar(255) NULL,
+    Cd_SubStruttura int NULL DEFAULT 0,
     ID_Servizio int NULL DEFAULT 0
 )
 GO
@@ -3410,11 +3433,6 @@ CREATE TABLE Tabella_Centri_Web (
     Codice_Centro nvarchar(255) NULL,
     Descrizi nvarchar(4000) NULL,
     NoMobile int NULL DEFAULT 0
-)
-GO
-CREATE TABLE Tabella_Gruppi (
-    Codice nvarchar(255) NULL,
-    DesGruppo nvarchar(255) NULL
 )
 GO
 CREATE TABLE Tabella_Gruppi_Articoli (
@@ -3479,7 +3497,7 @@ CREATE TABLE wTmp_Bigliettazione_Carrello_SQL (
 )
 GO
 CREATE TABLE Agenda_Struttura (
-    Cd_SubStruttura nvarchar(255) NULL,
+    Cd_SubStruttura int NULL DEFAULT 0,
     Data_Prenotazione datetime NULL,
     DaOre datetime NULL,
     AOre datetime NULL,

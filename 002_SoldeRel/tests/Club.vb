@@ -45,8 +45,8 @@ Public Module Club
     End Sub
 
     Public Sub Enrol(db As String, code As String, abb As String, expired As Boolean, start As String, ends As String, Optional expiry As String = Nothing)
-        Seed(db, "INSERT INTO Gestione_Iscrizioni (Codice_Cliente, Codice_Abbonamento, Scaduta, Data_Inizio, Data_Fine, Data_Scadenza) " &
-                 "VALUES ('" & code & "', '" & abb & "', " & If(expired, 1, 0) & ", '" & start & "', '" & ends & "', " & If(expiry Is Nothing, "NULL", "'" & expiry & "'") & ")")
+        Seed(db, "INSERT INTO Gestione_Iscrizioni (Codice_Iscrizione, Codice_Cliente, Codice_Abbonamento, Scaduta, Data_Inizio, Data_Fine, Data_Scadenza) " &
+                 "VALUES ('" & code & abb & start & "', '" & code & "', '" & abb & "', " & If(expired, 1, 0) & ", '" & start & "', '" & ends & "', " & If(expiry Is Nothing, "NULL", "'" & expiry & "'") & ")")
     End Sub
 
     Public Function SoldeRel(db As String, args As String) As Integer

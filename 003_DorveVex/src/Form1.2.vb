@@ -956,7 +956,7 @@ Partial Public Class Form1
                                 drTemp.Close()
                                 drTemp = Nothing
 
-                                If DCountQ("*", "Gestione_Pagamenti", "Cd_Transazione=" & Num_SqlQ(IDRifTrans) & " AND Tipo_Integrazione=5", 0) > 0 Then
+                                If DCountQ("*", "Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento", "Cd_Transazione=" & Num_SqlQ(IDRifTrans) & " AND Tipo_Integrazione=5", 0) > 0 Then
                                     sepa = True
                                 End If
                                 strSQL = "SELECT Cognome, Nome, EMail, Cognome_G, Nome_G " &
@@ -1174,6 +1174,7 @@ Partial Public Class Form1
                                         ' the closing amount.
                                         strSQL = " SELECT SUM(Costo_Pagamento) AS TotImporto FROM Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento " &
                                             " WHERE Data_Pagamento=" & Data_SqlQ(drTemp2!Data_Apertura) & " AND Tabella_Pagamento.Tipo_Integrazione IN (2,5) AND Pagato<>0"
+                                        Importo = 0
                                         drTemp1 = GetReaderFromSQL(strSQL, 30)
                                         If drTemp1.HasRows Then
                                             Do While drTemp1.Read()

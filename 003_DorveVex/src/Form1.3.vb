@@ -450,7 +450,7 @@ Partial Public Class Form1
                                     End If
 
                                     Dim psInfo As New ProcessStartInfo
-                                    psInfo.FileName = Application.StartupPath & "\RentaFen.exe"
+                                    psInfo.FileName = IO.Path.Combine(Application.StartupPath, "RentaFen.exe")
                                     psInfo.Arguments = """" + connStr + """"
                                     psInfo.UseShellExecute = False
                                     psInfo.WindowStyle = ProcessWindowStyle.Normal
@@ -1210,6 +1210,36 @@ Partial Public Class Form1
 
                                     End If
 
+                                    If Stato_SmallPay = 2 Then
+
+                                        ' Each instalment takes its own state, and one the service
+                                        ' reports PAGATO is then marked paid in the same pass.
+                                        strSQL = "UPDATE Gestione_Pagamenti " _
+                                            & " SET Stato_SmallPay=" & Num_SqlQ(Stato_SmallPay_dil) _
+                                            & " WHERE Cd_Transazione=" & Num_SqlQ(IDTrans) _
+                                            & " AND ID_SmallPay=" & Num_SqlQ(ID_SmallPay_DB) _
+                                            & " AND Stato_SmallPay<>" & Num_SqlQ(Stato_SmallPay_dil)
+                                        RunCommandFromSQL(strSQL, 30)
+
+                                        strSQL = "UPDATE Gestione_Pagamenti " _
+                                            & " SET Pagato=1, Data_Pagamento=" & Data_SqlQ(Date.Now) _
+                                            & ", Ora_Pagamento=" & Ora_SqlG(Date.Now)
+                                        ' The operator is overwritten only when one is known;
+                                        ' otherwise each row keeps its own.
+                                        If Nullo_Vuoto(Codice_Operatore) = False Then
+
+                                            strSQL = strSQL _
+                                                & ", Codice_Operatore=" & CChrQ(Codice_Operatore)
+
+                                        End If
+                                        strSQL = strSQL _
+                                            & " WHERE Cd_Transazione=" & Num_SqlQ(IDTrans) _
+                                            & " AND ID_SmallPay=" & Num_SqlQ(ID_SmallPay_DB) _
+                                            & " AND Stato_SmallPay=2 AND Pagato=0"
+                                        RunCommandFromSQL(strSQL, 30)
+
+                                    End If
+
                                 Next
 
                                 ' la vendita è andata a buon fine ma la prima rata è stata pagata automaticamente con contanti o carta ecc.
@@ -1224,37 +1254,6 @@ Partial Public Class Form1
                                         & " WHERE Cd_Transazione=" & Num_SqlQ(IDTrans) _
                                         & " AND Tipo_Scadenza=" & Num_SqlQ(Tipo_Scadenza) _
                                         & " AND Pagato=0 AND ID_SmallPay Is Null"
-                                    RunCommandFromSQL(strSQL, 30)
-
-                                End If
-
-                                If Stato_SmallPay = 2 Then
-
-                                    ' After the loop, ID_SmallPay_DB holds the installmentId of
-                                    ' the last element of installments, so these two updates
-                                    ' address that instalment only.
-                                    strSQL = "UPDATE Gestione_Pagamenti " _
-                                        & " SET Stato_ServicePay=" & Num_SqlQ(Stato_SmallPay) _
-                                        & " WHERE Cd_Transazione=" & Num_SqlQ(IDTrans) _
-                                        & " AND ID_SmallPay=" & Num_SqlQ(ID_SmallPay_DB) _
-                                        & " AND Stato_SmallPay<>" & Num_SqlQ(Stato_SmallPay)
-                                    RunCommandFromSQL(strSQL, 30)
-
-                                    strSQL = "UPDATE Gestione_Pagamenti " _
-                                        & " SET Pagato=1, Data_Pagamento=" & Data_SqlQ(Date.Now) _
-                                        & ", Ora_Pagamento=" & Ora_SqlG(Date.Now)
-                                    ' The operator is overwritten only when one is known;
-                                    ' otherwise each row keeps its own.
-                                    If Nullo_Vuoto(Codice_Operatore) = False Then
-
-                                        strSQL = strSQL _
-                                            & ", Codice_Operatore=" & CChrQ(Codice_Operatore)
-
-                                    End If
-                                    strSQL = strSQL _
-                                        & " WHERE Cd_Transazione=" & Num_SqlQ(IDTrans) _
-                                        & " AND ID_SmallPay=" & Num_SqlQ(ID_SmallPay_DB) _
-                                        & " AND Stato_SmallPay=2 AND Pagato=0"
                                     RunCommandFromSQL(strSQL, 30)
 
                                 End If

@@ -1190,6 +1190,7 @@ Partial Public Class Form1
                                 If My.Computer.FileSystem.FileExists(NomeFile) Then
                                     DesTipoDoc = "ricevuta"
                                     OggettoMex = "Invio " & DesTipoDoc & " n. " & CodiceDoc & " del " & Format(DataReg, "dd/MM/yyyy")
+                                    DesMailing = DesModello
                                     If InStr(1, DesModello, "%nome%") > 1 Or InStr(1, DesModello, "%cognome%") Then
                                         DesMailing = Replace(DesModello, "%nome%", AnaNomeDoc)
                                         DesMailing = Replace(DesMailing, "%cognome%", AnaCognomeDoc)
@@ -1211,7 +1212,7 @@ Partial Public Class Form1
                                         DB_Name = Strings.Left(ConnString, intSplitPtr - 1)
                                     End If
                                     psiInvioRI = New ProcessStartInfo
-                                    psiInvioRI.FileName = Application.StartupPath & "\RentaFen.exe"
+                                    psiInvioRI.FileName = IO.Path.Combine(Application.StartupPath, "RentaFen.exe")
                                     psiInvioRI.Arguments = """" & DB_Name & """ """ & NomeFile & """"
                                     psiInvioRI.UseShellExecute = False
                                     psiInvioRI.WindowStyle = ProcessWindowStyle.Normal
@@ -1582,6 +1583,7 @@ Partial Public Class Form1
                                 If My.Computer.FileSystem.FileExists(NomeFile) Then
                                     DesTipoDoc = "fattura"
                                     OggettoMex = "Invio " & DesTipoDoc & " n. " & CodiceContatoreDoc & " del " & Format(DataReg_FA, "dd/MM/yyyy")
+                                    DesMailing = DesModello
                                     If InStr(1, DesModello, "%nome%") > 1 Or InStr(1, DesModello, "%cognome%") Then
                                         DesMailing = Replace(DesModello, "%nome%", AnaNomeDoc)
                                         DesMailing = Replace(DesMailing, "%cognome%", AnaCognomeDoc)
@@ -1596,7 +1598,7 @@ Partial Public Class Form1
                                         DB_Name = Strings.Left(ConnString, intSplitPtr - 1)
                                     End If
                                     psiInvioFA = New ProcessStartInfo
-                                    psiInvioFA.FileName = Application.StartupPath & "\RentaFen.exe"
+                                    psiInvioFA.FileName = IO.Path.Combine(Application.StartupPath, "RentaFen.exe")
                                     psiInvioFA.Arguments = """" & DB_Name & """ """ & NomeFile & """"
                                     psiInvioFA.UseShellExecute = False
                                     psiInvioFA.WindowStyle = ProcessWindowStyle.Normal

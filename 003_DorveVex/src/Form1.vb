@@ -287,7 +287,7 @@ Partial Public Class Form1
                 End If
             End If
             If Aspe > 100 Then
-                If Nullo_Vuoto(uniqueId_SmallPay) = True Or Nullo_Vuoto(BaseUrl) = True Or Nullo_Vuoto(Merchant_SmallPay) = True Or Nullo_Vuoto(Dominio_SmallPay) = True Then
+                If Nullo_Vuoto(uniqueId_SmallPay) = True Or Nullo_Vuoto(BaseUrl_SmallPay) = True Or Nullo_Vuoto(Merchant_SmallPay) = True Or Nullo_Vuoto(Dominio_SmallPay) = True Then
                     WriteToFile(Date.Now.ToString & " - " & "Impossibile avviare ALDELIX Pay" & vbCrLf & "Verificare le impostazioni.", LogFile)
                     Environment.ExitCode = -1
                     Close()

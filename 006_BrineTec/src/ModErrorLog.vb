@@ -31,6 +31,28 @@ Module ModErrorLog
 
     End Sub
 
+    'Error text for a service reply: time, message and the code lines of the trace (no file, no box)
+    Public Function GetErrorLog(ByRef ex As Exception) As String
+        On Error Resume Next
+
+        Dim trace As StackTrace = New StackTrace(ex, True)
+        Dim i As Integer
+        Dim lineNumber As Integer = 0
+        Dim msg As String = Nothing
+
+        For i = 0 To trace.FrameCount - 1
+            lineNumber = 0
+            lineNumber = trace.GetFrame(i).GetFileLineNumber
+
+            If lineNumber <> 0 Then
+                msg &= "(CodeLine=" & lineNumber & " in Method <" & trace.GetFrame(i).GetMethod.Name & ">) "
+            End If
+        Next
+
+        GetErrorLog = AddSpaceToString(Now(), 20) & "> SERVICE ERROR:" & ex.Message.ToString & msg & vbCrLf
+
+    End Function
+
     'Manage error on std app log file (try to find folders for log file) and MsgBox for visual log
     Public Sub WriteLog(ByVal LogString As String, Optional ByVal WriteOnlyOnFile As Boolean = False)
         Dim MsgStyle As Microsoft.VisualBasic.MsgBoxStyle

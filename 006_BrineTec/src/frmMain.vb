@@ -42,41 +42,41 @@ Public Class frmMain
 
         Try
 
-            If Nullo_Vuoto(Configuration.ConfigurationManager.AppSettings("ID_Centro")) Then
+            If Nullo_Vuoto(System.Configuration.ConfigurationManager.AppSettings("ID_Centro")) Then
                 MsgBox("Inserire l'identificativo del centro nel file di configurazione.", MsgBoxStyle.Critical, TITOLO)
                 End
             End If
             'Codice centro
-            ID_Centro = Configuration.ConfigurationManager.AppSettings("ID_Centro").ToString
+            ID_Centro = System.Configuration.ConfigurationManager.AppSettings("ID_Centro").ToString
 
 
-            If Nullo_Vuoto(Configuration.ConfigurationManager.AppSettings("Tipo_Dispositivo")) Then
+            If Nullo_Vuoto(System.Configuration.ConfigurationManager.AppSettings("Tipo_Dispositivo")) Then
                 MsgBox("Inserire il tipo di lettori nel file di configurazione.", MsgBoxStyle.Critical, TITOLO)
                 End
             End If
             'codice terminali
-            TipoDispositivo = CType(Configuration.ConfigurationManager.AppSettings("Tipo_Dispositivo"), Integer)
+            TipoDispositivo = CType(System.Configuration.ConfigurationManager.AppSettings("Tipo_Dispositivo"), Integer)
 
             'Controllo limitazione lettori
-            If Nullo_Vuoto(Configuration.ConfigurationManager.AppSettings("Lettori_Collegati")) = False Then
-                Lettori_Collegati = Configuration.ConfigurationManager.AppSettings("Lettori_Collegati").ToString
+            If Nullo_Vuoto(System.Configuration.ConfigurationManager.AppSettings("Lettori_Collegati")) = False Then
+                Lettori_Collegati = System.Configuration.ConfigurationManager.AppSettings("Lettori_Collegati").ToString
             End If
 
-            If Nullo_Vuoto(Configuration.ConfigurationManager.AppSettings("httpurl")) Then
+            If Nullo_Vuoto(System.Configuration.ConfigurationManager.AppSettings("httpurl")) Then
                 MsgBox("Inserire l'indirizzo IP nel file di configurazione.", MsgBoxStyle.Critical, TITOLO)
                 End
             End If
 
-            HTTPURL = Configuration.ConfigurationManager.AppSettings("httpurl").ToString
+            HTTPURL = System.Configuration.ConfigurationManager.AppSettings("httpurl").ToString
             HTTPURL = "/" & HTTPURL & "/?"
 
 
-            If Nullo_Vuoto(Configuration.ConfigurationManager.AppSettings("ServiceURL")) Then
+            If Nullo_Vuoto(System.Configuration.ConfigurationManager.AppSettings("ServiceURL")) Then
                 MsgBox("Inserire l'indirizzo del web service nel file di configurazione.", MsgBoxStyle.Critical, TITOLO)
                 End
             End If
             'imposta l'URL del web service
-            ServiceURL = Configuration.ConfigurationManager.AppSettings("ServiceURL").ToString
+            ServiceURL = System.Configuration.ConfigurationManager.AppSettings("ServiceURL").ToString
 
             'Pulisci il DataTable
             Me.MessaggiDataSet.Tables("tblMessaggi").Clear()

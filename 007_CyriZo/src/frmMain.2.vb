@@ -52,6 +52,8 @@ Partial Public Class frmMain
 
                 UpdateLoadingBar("Caricamento Audience in corso...", 2)
                 LoadAudienceListTable()
+                ' The audience combos show the first audience once the table is filled.
+                If cmbAudienceList.Items.Count > 0 Then cmbAudienceList.SelectedIndex = 0 : cmbAudienceList2.SelectedIndex = 0 : cmbAudienceList3.SelectedIndex = 0
 
                 UpdateLoadingBar("Caricamento Contatori Contatti in corso...", 3)
                 ShowAllCounterContacts(lblArchived, lblCleaned, lblPending, lblSubscribers, lblUnsubscribed, cmbAudienceList)
@@ -150,7 +152,9 @@ Partial Public Class frmMain
                             'UNMARCO I CLIENTI GIA' MARKED
                             MarkMailingCustomers(idMailinListCustomer, False)
                         End If
-
+                    Else
+                        'Contatto non importato: UNMARCO IL CLIENTE GIA' MARKED
+                        MarkMailingCustomers(idMailinListCustomer, False)
                     End If
                 Next
 

@@ -234,8 +234,8 @@ Partial Public Class frmMain
                 ' the labels below stay blank while the buttons stay enabled.
                 wbCampaign.Navigate(New Uri(dgvCampaigns.CurrentRow.Cells("ArchiveUrl").Value.ToString()))
                 ' The preview is shown but disabled, so clicks inside the archive page are not
-                ' followed.
-                wbCampaign.Enabled = False
+                ' followed. Under Mono the browser control refuses Enabled; the preview then stays enabled.
+                Try : wbCampaign.Enabled = False : Catch nse As NotSupportedException : End Try
                 lblDetailAudience.Text = dgvCampaigns.CurrentRow.Cells("ListName").Value.ToString()
                 lblDetailCreateTime.Text = dgvCampaigns.CurrentRow.Cells("CreateTime").Value.ToString
                 lblDetailRecipientCount.Text = dgvCampaigns.CurrentRow.Cells("RecipientCount").Value.ToString & " Destinatari"

@@ -361,14 +361,14 @@ Partial Public Class frmMain
                         ' DataView date literals between # are read month/day/year whatever the
                         ' system locale. 00:00:00 AM and 11:59:59 PM make both end days fully
                         ' included.
-                        sFilterData = "SendTime >= #" & Month(dtLastDate) & "/" & Day(dtLastDate) & "/" & Year(dtLastDate) & " 00:00:00 AM#"
-                        sFilterData = sFilterData & " AND SendTime <= #" & Month(Today()) & "/" & Day(Today()) & "/" & Year(Today()) & " 11:59:59 PM#"
+                        sFilterData = "SendTime >= #" & Month(dtLastDate) & "/" & DateAndTime.Day(dtLastDate) & "/" & Year(dtLastDate) & " 00:00:00 AM#"
+                        sFilterData = sFilterData & " AND SendTime <= #" & Month(Today()) & "/" & DateAndTime.Day(Today()) & "/" & Year(Today()) & " 11:59:59 PM#"
 
                     Case "Intervallo di Date..."
                         dtDaData = dtpDaData.Value
                         dtAData = dtpAData.Value
-                        sFilterData = "SendTime >= #" & Month(dtDaData) & "/" & Day(dtDaData) & "/" & Year(dtDaData) & " 00:00:00 AM#"
-                        sFilterData = sFilterData & " AND SendTime <= #" & Month(dtAData) & "/" & Day(dtAData) & "/" & Year(dtAData) & " 11:59:59 PM#"
+                        sFilterData = "SendTime >= #" & Month(dtDaData) & "/" & DateAndTime.Day(dtDaData) & "/" & Year(dtDaData) & " 00:00:00 AM#"
+                        sFilterData = sFilterData & " AND SendTime <= #" & Month(dtAData) & "/" & DateAndTime.Day(dtAData) & "/" & Year(dtAData) & " 11:59:59 PM#"
 
                 End Select
             End If
@@ -552,6 +552,7 @@ Partial Public Class frmMain
         Cursor.Current = Cursors.WaitCursor
 
         ShowAldelixContactList()
+        lblContactSel.Text = dgvAldelixContactsList.Rows.Count
 
         Cursor.Current = Cursors.Default
 
@@ -621,7 +622,7 @@ Partial Public Class frmMain
         Dim dtContacts As DataTable = MailChimpDataSet.Tables("tblContact")
         ' Only rows with the Subscribed status description are matched. The search uses the
         ' CDTOMMYS code alone, with no list condition.
-        Dim sSearchString As String = "CDTOMMYS = '" + Replace(CdAldelix, "'", "''") + "' AND Status='" + modMain.GetContactStatusDescription(Status.Subscribed) + "'"
+        Dim sSearchString As String = "CDTOMMYS = '" + Replace(CdAldelix, "'", "''") + "' AND Status='" + modMain.GetContactStatusDescription(Global.MailChimp.Net.Models.Status.Subscribed) + "'"
 
         Dim sTrovato As String = Nothing
 
@@ -668,8 +669,7 @@ Partial Public Class frmMain
 
                 rows(0)("Id") = vbNull '------------------------------------------------
                 'impossibile da server non indicato.
-                rows(0)("ListId") = vbNull '-----------------------------------------
-                'impossibile da server non indicato.
+                rows(0)("ListId") = cmbAudienceList.SelectedItem.Item("ID").ToString
                 rows(0)("Status") = MemberStatus
 
                 rows(0)("MemberRating") = vbNull
@@ -708,8 +708,7 @@ Partial Public Class frmMain
 
             rwNewContactList("Id") = vbNull '-----------------------------------------------
             ' impossibile da server non indicato.
-            rwNewContactList("ListId") = vbNull '-----------------------------------------
-            'impossibile da server non indicato.
+            rwNewContactList("ListId") = cmbAudienceList.SelectedItem.Item("ID").ToString
             rwNewContactList("Status") = MemberStatus
 
             rwNewContactList("MemberRating") = vbNull

@@ -510,8 +510,8 @@ Partial Class frmMain
         '
         'cmbAudienceList
         '
-        Me.cmbAudienceList.DataSource = Me.MailChimpDataSet
-        Me.cmbAudienceList.DisplayMember = "tblAudience.Name"
+        Me.cmbAudienceList.DataSource = Me.DataTable1
+        Me.cmbAudienceList.DisplayMember = "Name"
         Me.cmbAudienceList.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.cmbAudienceList.Font = New System.Drawing.Font("Calibri Light", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.cmbAudienceList.FormattingEnabled = True
@@ -1090,8 +1090,8 @@ Partial Class frmMain
         '
         'cmbAudienceList2
         '
-        Me.cmbAudienceList2.DataSource = Me.MailChimpDataSet
-        Me.cmbAudienceList2.DisplayMember = "tblAudience.Name"
+        Me.cmbAudienceList2.DataSource = Me.DataTable1
+        Me.cmbAudienceList2.DisplayMember = "Name"
         Me.cmbAudienceList2.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.cmbAudienceList2.Font = New System.Drawing.Font("Calibri Light", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.cmbAudienceList2.FormattingEnabled = True
@@ -1700,8 +1700,8 @@ Partial Class frmMain
         '
         'cmbAudienceList3
         '
-        Me.cmbAudienceList3.DataSource = Me.MailChimpDataSet
-        Me.cmbAudienceList3.DisplayMember = "tblAudience.Name"
+        Me.cmbAudienceList3.DataSource = Me.DataTable1
+        Me.cmbAudienceList3.DisplayMember = "Name"
         Me.cmbAudienceList3.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.cmbAudienceList3.Enabled = False
         Me.cmbAudienceList3.Font = New System.Drawing.Font("Calibri Light", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
@@ -1915,8 +1915,8 @@ Partial Class frmMain
         Me.dgvCampaigns.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize
         Me.dgvCampaigns.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {Me.Title, Me.IDDataGridViewTextBoxColumn, Me.SubjectLine, Me.PreviewText, Me.Status, Me.ListName, Me.ListIsActive, Me.CreateTime, Me.SendTime, Me.ArchiveUrl, Me.LongArchiveUrl, Me.ListId, Me.FromName, Me.ReplyTo, Me.TemplateId, Me.RecipientCount, Me.TemplateThumbnail, Me.SegmentID, Me.SegmentText, Me.Clicks, Me.ClickRate, Me.Opens, Me.OpenRate})
         Me.dgvCampaigns.ContextMenuStrip = Me.tsGeneral
-        Me.dgvCampaigns.DataMember = "tblCampaign"
-        Me.dgvCampaigns.DataSource = Me.MailChimpDataSet
+        Me.dgvCampaigns.DataMember = ""
+        Me.dgvCampaigns.DataSource = Me.DataTable2
         Me.dgvCampaigns.Location = New System.Drawing.Point(252, 97)
         Me.dgvCampaigns.MultiSelect = False
         Me.dgvCampaigns.Name = "dgvCampaigns"

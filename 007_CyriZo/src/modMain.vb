@@ -1974,7 +1974,7 @@ Module modMain
         Try
             IsAvail = False
             If My.Computer.Network.IsAvailable Then
-                My.Computer.Network.Ping("www.google.it")
+                My.Computer.Network.Ping(ConfigurationManager.AppSettings("PingHost"))
                 IsAvail = True
             End If
         Catch ex As PingException

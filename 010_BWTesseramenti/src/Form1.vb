@@ -42,6 +42,7 @@ Public Class Form1
             End Select
         Next
 
+        LogFile = "BWTesseramenti.log"
         If Nullo_Vuoto(Server) Or Nullo_Vuoto(DataBase) Or Nullo_Vuoto(IDRifScadenza) Then
             WriteToFile(Now.ToString + " - Impossibile avviare ALDELIX Tesseramenti" + vbCrLf, LogFile)
             Environment.ExitCode = -1
@@ -277,7 +278,7 @@ Public Class Form1
                     Qualifica_Tess = QUALIFICA
 
                     TTT = "N"
-                    II = Day(inistag)
+                    II = DateAndTime.Day(inistag)
                     MM = Month(inistag)
 
                     ' dateg is the season opening in the year of DataScad. Example with the season

@@ -1135,7 +1135,7 @@ Partial Public Class Service1
                                 Descrizione = "USCITA NON CONSENTITA. CREDITO ESAURITO"
                             Else
                                 ' Shows the end of the entry band the person went past.
-                                Descrizione = "USCITA CONSENTITA ORE: " & Format(OraDa_Irr, "hh:mm")
+                                Descrizione = "USCITA CONSENTITA ORE: " & Format(OraDa_Irr, "HH:mm")
                             End If
                         End If
 

@@ -24,12 +24,12 @@ Partial Public Class Service1
 
     Private Function Log_Punti(
         ByVal op As Integer,
-        ByVal Codice_Cliente,
-        ByVal Codice_Struttura,
-        ByVal Punti,
-        ByVal Codice_Iscrizione,
-        ByVal ID_Pacchetto,
-        Optional ByVal Codice_Servizio = Nothing
+        ByVal Codice_Cliente As Object,
+        ByVal Codice_Struttura As Object,
+        ByVal Punti As Object,
+        ByVal Codice_Iscrizione As Object,
+        ByVal ID_Pacchetto As Object,
+        Optional ByVal Codice_Servizio As Object = Nothing
         )
 
         Try

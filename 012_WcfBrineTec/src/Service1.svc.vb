@@ -92,8 +92,8 @@ Partial Public Class Service1
                     rs.Close()
 
                     If Len(wCodice_Cliente) > 7 Then
-                        wCodice_Cliente = Left(wCodice_Cliente, 7)
                         wCodice_Tessera = Mid(wCodice_Cliente, 8, Len(wCodice_Cliente))
+                        wCodice_Cliente = Left(wCodice_Cliente, 7)
                     Else
                         wCodice_Tessera = Nothing
                     End If

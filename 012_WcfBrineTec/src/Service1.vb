@@ -360,7 +360,7 @@ Partial Public Class Service1
                         'terminale marcato in uscita: controllo se c'è un punteggio da applicare
                         SQL = "SELECT TOP 1 Dettaglio_Terminali_Punti.DDSettimana, Dettaglio_Terminali_Punti.Importo " &
                                 " FROM Dettaglio_Terminali_Punti INNER JOIN Dettaglio_Terminali ON Dettaglio_Terminali_Punti.ID_Terminale=Dettaglio_Terminali.ID " &
-                                " WHERE Dettaglio_Terminali_Punti.Tipo=3 AND Dettaglio_Terminali.Indirizzo=" & Num_SqlQ(IdTerminaleUscita) &
+                                " WHERE Dettaglio_Terminali_Punti.Tipo=3 AND Dettaglio_Terminali.ID=" & Num_SqlQ(IdTerminaleUscita) &
                                 " AND Dettaglio_Terminali_Punti.Fascia_Ini<=" & Ora_SqlG(OraEntrata) & " AND Dettaglio_Terminali_Punti.Fascia_Fin>=" & Ora_SqlG(OraEntrata) &
                                 " AND Dettaglio_Terminali_Punti.Data_Validita<=" & Data_SqlQ(Today) &
                                 " AND (Dettaglio_Terminali_Punti.Fine_Validita Is Null OR Dettaglio_Terminali_Punti.Fine_Validita>=" & Data_SqlQ(Today) & ") " &

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' This page has no event handlers, so it only renders its markup.
 ''' </summary>
-Class _Default
+Public Class _Default
     Inherits System.Web.UI.Page
 
 End Class

@@ -43,11 +43,11 @@ Partial Public Class clsWebClass
             TuttoOK = 1
 
             ' A positive IDOrario selects by IDProv; zero or a negative value falls back to
-            ' IDPivot_Prenotazione.
+            ' ID_PivotPrenotazione.
             If IDOrario > 0 Then
-                sWhere = " And Agenda_Istruttore.IDProv=" & Num_SqlQ(IDOrario)
+                sWhere = " And IDProv=" & Num_SqlQ(IDOrario)
             Else
-                sWhere = " And Agenda_Istruttore.IDPivot_Prenotazione=" & Num_SqlQ(IDPivot)
+                sWhere = " And ID_PivotPrenotazione=" & Num_SqlQ(IDPivot)
             End If
 
             ' The inner join drops agenda rows with no matching staff record, and Sostituto=0

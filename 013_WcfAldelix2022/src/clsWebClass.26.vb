@@ -118,7 +118,6 @@ Partial Public Class clsWebClass
                     ", Provincia=" & CChrQ(Provincia) &
                     ", Cap=" & CChrQ(Cap) &
                     ", Cellulare=" & CChrQ(Cellulare) &
-                    ", Telefono=" & CChrQ(Telefono) &
                     ", EMail=" & CChrQ(EMail)
 
                     If Not Nullo_Vuoto(Note) Then

@@ -323,7 +323,6 @@ Partial Public Class clsWebClass
 
         Finally
 
-            WR_XML = "<NUOVOUT>"
             WR_XML = WR_XML & "<ESITO>" & BW_CStr(TuttoOK) & "</ESITO>"
             WR_XML = WR_XML & "<ERRMSG><![CDATA[" & MsgErrore & "]]></ERRMSG>"
             WR_XML = WR_XML & "</NUOVOUT>"

@@ -52,7 +52,7 @@ Partial Public Class clsWebClass
         ' explicitly instead.
         WStr = " ID_Sessione=" & ID_Sessione
 
-        Dim Datarif_Date As Date = Format(Today, "dd/MM/yyyy")
+        Dim Datarif_Date As Date = Strings.Format(Today, "dd/MM/yyyy")
 
         ' The connection is opened before the Try, so a failure to open reaches the caller without
         ' the XML envelope.
@@ -494,8 +494,8 @@ Partial Public Class clsWebClass
             strRitorno = strRitorno & "<TOTABB>" & BW_CStr(TotAbb) & "</TOTABB>"
             ' Format uses the current culture's separators, so 1234.5 comes out as "1,234.50"
             ' under en-US and "1.234,50" under it-IT.
-            strRitorno = strRitorno & "<VENDUTO>" & Format(Venduto, "#,##0.00") & "</VENDUTO>"
-            strRitorno = strRitorno & "<INCASSATO>" & Format(Incassato, "#,##0.00") & "</INCASSATO>"
+            strRitorno = strRitorno & "<VENDUTO>" & Strings.Format(Venduto, "#,##0.00") & "</VENDUTO>"
+            strRitorno = strRitorno & "<INCASSATO>" & Strings.Format(Incassato, "#,##0.00") & "</INCASSATO>"
             strRitorno = strRitorno & "<TOTNUOVI>" & BW_CStr(Nuovi) & "</TOTNUOVI>"
             strRitorno = strRitorno & "<TOTRINNOVI>" & BW_CStr(Rinnovi) & "</TOTRINNOVI>"
             strRitorno = strRitorno & "<TOTCAMBI>" & BW_CStr(Cambi) & "</TOTCAMBI>"

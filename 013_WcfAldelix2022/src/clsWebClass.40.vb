@@ -303,7 +303,7 @@ Partial Public Class clsWebClass
 
                             If IDAgg > 0 Then
 
-                                Esiste = GetReaderFromSQL("SELECT TOP 1 ID, Sedute, SeduteFatte, Giornaliero, Codice_Pacchetto Codice_PacchettoM, Prog_Riga " & _
+                                Esiste = GetReaderFromSQL("SELECT TOP 1 ID, Sedute, SeduteFatte, Giornaliero, Codice_Pacchetto, Codice_PacchettoM, Prog_Riga " & _
                                                  " FROM Gestione_Aggiunte " & _
                                                  " WHERE ID=" & IDAgg & " AND Codice_Cliente=" & CChrQ(Cliente) & _
                                                  " AND (Singola=0 And Singola_Corsi=0 And Singola_Servizi=0) AND (Scaduta=0)", Nothing, 30)
@@ -1171,7 +1171,7 @@ Partial Public Class clsWebClass
                             End If
                             If IDAgg > 0 Then
 
-                                Esiste = GetReaderFromSQL("SELECT TOP 1 ID, Sedute, SeduteFatte, Giornaliero, Codice_Pacchetto Codice_PacchettoM " & _
+                                Esiste = GetReaderFromSQL("SELECT TOP 1 ID, Sedute, SeduteFatte, Giornaliero, Codice_Pacchetto, Codice_PacchettoM " & _
                                              " FROM Gestione_Aggiunte " & _
                                              " WHERE ID=" & IDAgg & " AND Codice_Cliente=" & CChrQ(Cliente) & _
                                              " AND (Singola=0 And Singola_Corsi=0 And Singola_Servizi=0) And Data_Inizio<=" & Data_SqlQ(Datarif) & _

@@ -317,7 +317,7 @@ Partial Public Class clsWebClass
             ' The text goes in the query string, so it is URL-encoded.
             Dim METODO As String = URLEncode(TestoSMS)
             xmlHTTP = CreateObject("MSXML2.ServerXMLHTTP")
-            Dim newURL As String = "https://extranet.itmts.net/Trend/SENDSMS?login=" & SMS_User & "&password=" & SMS_PWD & "&message_type=" & SMS_Tipologia & "&recipient=" & numerocellulare & "&message=" & METODO & "&sender=" & SMS_Mittente
+            Dim newURL As String = System.Configuration.ConfigurationManager.AppSettings("smsGatewayUrl") & "/SENDSMS?login=" & SMS_User & "&password=" & SMS_PWD & "&message_type=" & SMS_Tipologia & "&recipient=" & numerocellulare & "&message=" & METODO & "&sender=" & SMS_Mittente
             xmlHTTP.Open("GET", newURL)
             xmlHTTP.setRequestHeader("Content-Type", "application/x-www-form-urlencoded")
             xmlHTTP.Send("")

@@ -111,7 +111,7 @@ Partial Public Class clsWebClass
             ' For example, today 15/03/2023 with 20 gives 04/04/2023, so later days in the window
             ' are not emitted. With 0, or no settings row, the whole window is reported.
             If DaElaborare > 0 Then
-                wwDati = DateAdd(DateInterval.Day, DaElaborare, WW_Data_Daily)
+                wwDati = DateAdd(DateInterval.Day, CDbl(DaElaborare), CDate(WW_Data_Daily))
                 If CDate(wwDati) > CDate(WW_Data_A) Then
                     wwDati = WW_Data_A
                 End If

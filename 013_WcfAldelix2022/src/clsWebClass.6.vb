@@ -24,7 +24,7 @@ Partial Public Class clsWebClass
 
             Dim sRequest As String
             Dim sResponse As String
-            sRequest = "https://extranet.itmts.net/Trend/CREDITS?login=" & IDCliente & "&password=" & Pwd
+            sRequest = System.Configuration.ConfigurationManager.AppSettings("smsGatewayUrl") & "/CREDITS?login=" & IDCliente & "&password=" & Pwd
             'Apre la pagina http
             xmlHttp.Open("GET", sRequest)
 

@@ -64,6 +64,15 @@ Partial Public Class clsWebClass
                 Loop
             End If
             oReader.Close()
+            oReader = GetReaderFromSQL("SELECT TOP 1 Validita_Nucleo, UnaTantum, Prog_Soci FROM Tabella_ScadenzeFisse WHERE Tipo_Scadenza=" & Num_SqlQ(TipoS), Nothing, 30)
+            Do While oReader.Read
+                Codice_Tessera = oReader.Item("Validita_Nucleo")
+                If Codice_Tessera = 0 Then Codice_Tessera = Nothing
+                FlagUnaTantum = oReader.Item("UnaTantum")
+                Prog_Lotto = oReader.Item("Prog_Soci")
+                Exit Do
+            Loop
+            oReader.Close()
             If CDate(Datarif) < CDate(cOggi) Then
                 MDaA = cOggi
             Else

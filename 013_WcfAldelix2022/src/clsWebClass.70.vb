@@ -212,7 +212,7 @@ Partial Public Class clsWebClass
 
                     If VenditeEsclusive > 0 Then
 
-                        Ritorno = Abbonamenti_Iscrizioni_Vendita_Esclusiva(VenditeEsclusive, Cliente, Codice, ImportoVendita)
+                        Ritorno = Controllo_Vendita_Esclusiva(VenditeEsclusive, Cliente, Codice, DataOggi)
                         Select Case Ritorno
                             Case "0"
                                 TuttoOK = 0

@@ -55,6 +55,11 @@ Partial Public Class clsWebClass
             End If
             RDR.Close()
 
+            MyStruct = Attivita
+            MM = DLookUpQ("Descrizione", "Anagrafica_Corsi", "Codice_Corso=" & CChrQ(Attivita))
+            DOrario = DLookUpQ("DaOre", "Orario_Istruttori_Corsi", "ID=" & Num_SqlQ(IDOrario))
+            DInst = Format(Today, "dd/MM/yyyy")
+            OraInst = Format(Now, "HH:mm")
             Txt = "<RECUPERO>" '3.0.0.7 del 18/04/2022 (1)
             Select Case op
                 Case "1"
@@ -217,6 +222,7 @@ SkipRecupero:
                           " AND Data_Fine>=" & Data_SqlQ(Datarif) '3.0.0.7 del 18/04/2022 (1)
                     If Not Nullo_Vuoto(ID_Iscrizione) Then SQL = SQL & " AND ID_Iscrizione=" & Val(ID_Iscrizione) '3.0.0.7 del 18/04/2022 (1)
                     If Not Nullo_Vuoto(ID_Aggiunta) Then SQL = SQL & " AND ID_Aggiunta=" & Val(ID_Aggiunta) '3.0.0.7 del 18/04/2022 (1)
+                    IDRec = ZeroSeNullo(DLookUpQ("ID_Aggiunta2", "Clienti_Recuperi_Corsi", Mid(SQL, InStr(SQL, " WHERE ") + 7)))
                     RunCommandFromSQL(SQL)
                     MsgRis = "Recupero su " & MM & " del " & Format(CDate(Datarif), "dd/MM/yyyy") & " alle " & Format(CDate(DOrario), "HH:mm") '3.0.0.7 del 18/04/2022 (1)
                     SQL = "INSERT INTO Log_Operatore (Codice_Operatore, Dati_Operatore, Codice_Cliente, Dati_Cliente, Op, Descrizi, Data_Log, Ora_Log) " & _

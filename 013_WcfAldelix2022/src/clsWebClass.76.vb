@@ -501,7 +501,7 @@ Partial Public Class clsWebClass
 
                     ListaGestita = 0
                     If Enroll <> 0 Then
-                        If NoLista = 1 Then
+                        If NoLista = 0 Then
                             Prenotati = DCountQ("*", Tabella_Pren, "Enroll<>0 And " & CampoID & "=" & IDOrario & " And " & CampoCodice & "=" & CChrQ(Codice) & " And Data_Prenotazione=" & Data_SqlQ(DataPren), 0)
                             If Capienza > 0 And Prenotati < Capienza Then
                                 sSQL = "SELECT " & Tabella_Pren & ".ID, " & Tabella_Pren & ".Codice_Cliente, Anagrafica_Clienti.Cognome, Anagrafica_Clienti.Nome, Anagrafica_Clienti.EMail, Anagrafica_Clienti.Telefono, Anagrafica_Clienti.Cellulare, Anagrafica_Clienti.Cliente_User, Anagrafica_Clienti.Cliente_Pwd " & _
@@ -1109,8 +1109,7 @@ Partial Public Class clsWebClass
                         sSQL = "SELECT TOP 1 Prog_Riga " & _
                             " FROM Iscrizioni_Strutture " & _
                             " WHERE Codice_Cliente=" & CChrQ(Cliente) & _
-                            " AND ID=" & IDIscrizione & _
-                            " AND Scaduta=0"
+                            " AND ID=" & IDIscrizione
                         myReaderCorsi = GetReaderFromSQL(sSQL, Nothing, 30)
                         If myReaderCorsi.HasRows() Then
                             Do While myReaderCorsi.Read()
@@ -1146,8 +1145,7 @@ Partial Public Class clsWebClass
                         sSQL = "SELECT TOP 1 Prog_Riga " & _
                             " FROM Gestione_Aggiunte " & _
                             " WHERE Codice_Cliente=" & CChrQ(Cliente) & _
-                            " AND ID=" & IDAggiunte & _
-                            " AND Scaduta=0"
+                            " AND ID=" & IDAggiunte
                         myReaderCorsi = GetReaderFromSQL(sSQL, Nothing, 30)
                         If myReaderCorsi.HasRows() Then
                             Do While myReaderCorsi.Read()
@@ -1179,7 +1177,7 @@ Partial Public Class clsWebClass
                 End If
             End If
 
-            Report_Ordini_Cliente = Report_Ordini_Cliente & "<EMAILCLIENTE></EMAILCLIENTE>"
+            Report_Ordini_Cliente = Report_Ordini_Cliente & "<EMAILCLIENTE><![CDATA[" & StringaZeroSeNullo(DLookUpQ("EMail", "Anagrafica_Clienti", "Codice_Cliente=" & CChrQ(Cliente))) & "]]></EMAILCLIENTE>"
             Report_Ordini_Cliente = Report_Ordini_Cliente & "<EMAILCENTRO><![CDATA[" & StringaZeroSeNullo(EmailCentro) & "]]></EMAILCENTRO>"
             Report_Ordini_Cliente = Report_Ordini_Cliente & "<FLAGEMAIL>" & BW_CStr(FlagEmail) & "</FLAGEMAIL>"
         Catch ex As Exception

@@ -97,6 +97,8 @@ Partial Public Class clsWebClass
                     ' Attendo 10 secondi per aggiornare il canale.
                 Loop Until P.WaitForExit(10000)
                 errLevel = P.ExitCode
+                ' Under Mono an exit code arrives as 0-255, so -1 reads 255.
+                If errLevel > 127 Then errLevel = errLevel - 256
                 ' Only negative exit codes count as failure. Zero and positive codes are treated
                 ' as success.
                 If errLevel < 0 Then

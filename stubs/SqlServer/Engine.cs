@@ -15,6 +15,7 @@ sealed class Catalog
     public readonly Dictionary<string, CreateFunctionStatement> Functions = new(StringComparer.OrdinalIgnoreCase);
     public readonly Dictionary<string, ProcedureStatementBody> Procs = new(StringComparer.OrdinalIgnoreCase);
     public readonly HashSet<string> DateColumns = new(StringComparer.OrdinalIgnoreCase);
+    public readonly HashSet<string> TextColumns = new(StringComparer.OrdinalIgnoreCase);
     public readonly Dictionary<string, int> Scales = new(StringComparer.OrdinalIgnoreCase);
     public readonly List<TSqlStatement> Ddl = new();
     public readonly Dictionary<string, List<CreateTriggerStatement>> InsertTriggers = new(StringComparer.OrdinalIgnoreCase);
@@ -54,6 +55,7 @@ sealed class Catalog
                     if (c.DataType == null) continue;
                     var k = TypeCodec.FromDeclared(Translator.TypeText(c.DataType));
                     if (k?.Kind == ColKind.DateTime) DateColumns.Add(c.ColumnIdentifier.Value);
+                    if (k?.Kind == ColKind.NVarChar) TextColumns.Add(c.ColumnIdentifier.Value);
                     if (k?.Kind == ColKind.Decimal) Scales[c.ColumnIdentifier.Value] = k.Scale;
                 }
                 Ddl.Add(st);

@@ -30,6 +30,10 @@ static class Functions
         {
             var n = Num(da ? b : a);
             if (n != null) return TypeCodec.Dt(D(da ? a : b).Value.AddDays(n.Value));
+            // a text added to a datetime is read as a datetime too ('' and ' ' are 1900-01-01)
+            var o = Str(da ? b : a);
+            var od = o.Trim() == "" ? Base : D(o);
+            if (od != null) return TypeCodec.Dt(Base + (D(da ? a : b).Value - Base) + (od.Value - Base));
             return Str(a) + Str(b);
         }
         if (a is byte[] x && b is byte[] y) return x.Concat(y).ToArray();
@@ -194,6 +198,7 @@ static class Functions
         F(c, "tsql_add", a => Add(a[0], a[1]));
         F(c, "tsql_sub", a => Sub(a[0], a[1]));
         F(c, "tsql_dt", a => Dt(a[0]));
+        F(c, "tsql_num", a => a[0] is string t && Num(t) is double v ? Back(v, 0L) : a[0]);
         F(c, "tsql_convert", a => Convert(((string)a[0]).ToLowerInvariant(), a[1], a.Length > 2 ? a[2] : null));
         F(c, "tsql_getdate", a => TypeCodec.Dt(DateTime.Now));
         F(c, "tsql_len", a => a[0] == null ? null : (long)Str(a[0]).TrimEnd(' ').Length);

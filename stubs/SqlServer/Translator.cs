@@ -46,6 +46,19 @@ sealed class Translator
 
     bool IsDateCol(ScalarExpression e) => e is ColumnReferenceExpression c && c.MultiPartIdentifier != null && cat.DateColumns.Contains(c.MultiPartIdentifier.Identifiers[^1].Value);
 
+    // A text column compared with a number: SQL Server compares as numbers.
+    bool IsTextCol(ScalarExpression e) => e is ColumnReferenceExpression c && c.MultiPartIdentifier != null && cat.TextColumns.Contains(c.MultiPartIdentifier.Identifiers[^1].Value);
+    static bool IsNumber(ScalarExpression e) => e switch
+    {
+        IntegerLiteral or NumericLiteral or RealLiteral or MoneyLiteral => true,
+        UnaryExpression u => IsNumber(u.Expression),
+        ParenthesisExpression p => IsNumber(p.Expression),
+        ConvertCall c => TypeCodec.FromDeclared(TypeText(c.DataType))?.Kind is ColKind.Float or ColKind.Int4 or ColKind.Int8 or ColKind.Decimal or ColKind.Real or ColKind.Int2 or ColKind.Int1,
+        CastCall c => TypeCodec.FromDeclared(TypeText(c.DataType))?.Kind is ColKind.Float or ColKind.Int4 or ColKind.Int8 or ColKind.Decimal or ColKind.Real or ColKind.Int2 or ColKind.Int1,
+        _ => false,
+    };
+    bool TextVsNumber(BooleanComparisonExpression b) => (IsTextCol(b.FirstExpression) && IsNumber(b.SecondExpression)) || (IsTextCol(b.SecondExpression) && IsNumber(b.FirstExpression));
+
     bool IsSpecial(TSqlFragment f) => f switch
     {
         FunctionCall or LeftFunctionCall or RightFunctionCall or ConvertCall or CastCall or TryConvertCall or TryCastCall or ParameterlessCall
@@ -55,7 +68,7 @@ sealed class Translator
         QuerySpecification q => q.TopRowFilter != null,
         ColumnReferenceExpression c => c.MultiPartIdentifier?.Count >= 3,
         SelectScalarExpression s => s.ColumnName != null && s.ColumnName.FirstTokenIndex < s.Expression.FirstTokenIndex,
-        BooleanComparisonExpression b => IsDateCol(b.FirstExpression) != IsDateCol(b.SecondExpression),
+        BooleanComparisonExpression b => IsDateCol(b.FirstExpression) != IsDateCol(b.SecondExpression) || TextVsNumber(b),
         BooleanTernaryExpression t => IsDateCol(t.FirstExpression),
         _ => false,
     };
@@ -180,6 +193,12 @@ sealed class Translator
                 }
             case SelectScalarExpression s: return Emit(s.Expression) + " AS " + Br(s.ColumnName.Value);
             case SelectSetVariable v: return Emit(v.Expression);
+            case BooleanComparisonExpression b when TextVsNumber(b):
+                {
+                    string l = Emit(b.FirstExpression), r = Emit(b.SecondExpression);
+                    if (IsTextCol(b.FirstExpression)) l = "tsql_num(" + l + ")"; else r = "tsql_num(" + r + ")";
+                    return l + " " + Op(b.ComparisonType) + " " + r;
+                }
             case BooleanComparisonExpression b:
                 {
                     bool firstDate = IsDateCol(b.FirstExpression);

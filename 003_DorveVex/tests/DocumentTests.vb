@@ -1,0 +1,82 @@
+' Genera_Documenti, run by the cash-desk operations (7 for ServicePay, 107 for SmallPay): each payment made today
+' gets a numbered receipt or invoice with its VAT breakdown and stamp duty, a PDF and a mail through RentaFen.exe.
+Public Class DocumentTests
+
+    ''' <summary>Sale 101 (subscription AB1, 600.00 at the VAT code given) with one card instalment of 300.00 paid
+    ''' today, their movements, and the automatic counters R1 (receipts) and F1 (invoices).</summary>
+    Private Shared Function PaidToday(Optional cdIva As String = "22", Optional fatture As Boolean = False) As String
+        Dim db = NewShop()
+        Sale(db, 101, 2, "300 2026-02-10")
+        Seed(db, "UPDATE Gestione_Vendite SET Cd_Iva='" & cdIva & "'",
+                 "UPDATE Gestione_Pagamenti SET Pagato=1, Data_Pagamento=" & Today() & ", Ora_Pagamento='1900-01-01 10:00:00'",
+                 "INSERT INTO PN_Movimenti (Data_Mov, Data_Pagamento, Codice_Cliente, Tipologia, Qta, Importo, Prezzo_Unitario, Cd_Transazione, CodiceN, Pagato) " &
+                 "SELECT " & Today() & ", " & Today() & ", 'CL1', 8, 1, 300, 300, 101, ID, 1 FROM Gestione_Pagamenti",
+                 "INSERT INTO PN_Movimenti (Data_Mov, Codice_Cliente, Tipologia, Codice_Abbonamento, Qta, Importo, Prezzo_Unitario, Cd_Transazione, CodiceN) VALUES ('2026-01-10', 'CL1', 4, 'AB1', 1, 600, 600, 101, 7)",
+                 "INSERT INTO Anagrafica_Abbonamenti (Codice_Abbonamento, Cd_Iva, Perc_Iva) VALUES ('AB1', '" & cdIva & "', 100)",
+                 "INSERT INTO wCab_TipiMovimenti (Codice_Tipo, Descrizione) VALUES (4, 'Abbonamento')",
+                 "INSERT INTO wCab_TipiMovimenti (Codice_Tipo, Descrizione) VALUES (8, 'Pagamento rata')",
+                 "INSERT INTO Contatori_Fatture_Testate (TipoFattura, CodiceContatore, [Default], Gen_Aut, Note, Note_Stampa) VALUES ('RI', 'R1', -1, -1, '', 'Grazie')",
+                 "INSERT INTO Contatori_Fatture_Testate (TipoFattura, CodiceContatore, [Default], Gen_Aut, Note, Note_Stampa) VALUES ('FA', 'F1', -1, -1, '', 'Grazie')")
+        If fatture Then Seed(db, "UPDATE Anagrafica_Intestazioni_FA SET Gestione_Ricevute=0, Gestione_Fatture=2")
+        Return db
+    End Function
+
+    Private Shared Function Pdf(name As String) As String
+        Return Path.Combine(Path.GetDirectoryName(Exe("003_DorveVex", "DorveVex")), name)
+    End Function
+
+    <Fact>
+    Public Sub Receipt_NumberedWithVatSplit_PdfAndMail()
+        Dim db = PaidToday()
+        File.Delete(Pdf("Ricevuta.pdf"))
+
+        Assert.Equal(0, DorveVex(db, "7 0 0 OP1"))
+
+        Dim year = Date.Today.ToString("yy")
+        Assert.Equal("1_" & year & "|R1|1|CL1|0", Rows(db, "SELECT Codice, CodiceContatore, Numero, Codice_Cliente, Bollo_Importo FROM Ricevute"))
+        Assert.Equal("300|245.9|54.1", Rows(db, "SELECT Importo, ROUND(Imponibile, 2), ROUND(Iva, 2) FROM Righe_Ricevute"))
+        Assert.Equal("RI|R1|1|" & Date.Today.Year, Rows(db, "SELECT TipoFattura, CodiceContatore, Contatore, Anno FROM Contatori_Fatture"))
+        Assert.Equal("%PDF", Encoding.ASCII.GetString(File.ReadAllBytes(Pdf("Ricevuta.pdf")), 0, 4))
+        Dim mail = Assert.Single(MailsTo(db & "@example.it"))
+        Assert.Contains("Ricevuta.pdf", mail)
+        Assert.Equal("3", Rows(db, "SELECT Tipo_Mailing FROM Clienti_Mailing WHERE Codice_Cliente='CL1'"))
+
+        ' a payment already on a receipt gets no second one
+        Assert.Equal(0, DorveVex(db, "7 0 0 OP1"))
+        Assert.Equal(1, CInt(Scalar(db, "SELECT Count(*) FROM Ricevute")))
+    End Sub
+
+    <Fact>
+    Public Sub Receipt_ExemptAmountOverThreshold_CarriesStampDuty()
+        Dim db = PaidToday("E10")
+        ' the payment movement carries its own (exempt) VAT code
+        Seed(db, "UPDATE PN_Movimenti SET Cd_IVA='E10' WHERE Tipologia=8")
+        Assert.Equal(0, DorveVex(db, "7 0 0 OP1"))
+        Assert.Equal("300|0", Rows(db, "SELECT Imponibile, Iva FROM Righe_Ricevute"))
+        Assert.Equal("2|Imposta di bollo", Rows(db, "SELECT Bollo_Importo, Bollo_Des FROM Ricevute"))
+    End Sub
+
+    <Fact>
+    Public Sub Invoice_NumberedAfterTheLastOne_WithVatSplit()
+        Dim db = PaidToday(fatture:=True)
+        Seed(db, "INSERT INTO Contatori_Fatture (TipoFattura, CodiceContatore, Contatore, Anno) VALUES ('FA', 'F1', 41, " & Date.Today.Year & ")")
+        File.Delete(Pdf("Fattura.pdf"))
+
+        Assert.Equal(0, DorveVex(db, "7 0 0 OP1"))
+
+        Assert.Equal("42_" & Date.Today.ToString("yy") & "|F1|42|CL1", Rows(db, "SELECT Codice, CodiceContatore, Numero, Codice_Cliente FROM Testate_FA"))
+        Assert.Equal("245.9|54.1", Rows(db, "SELECT ROUND(Imponibile, 2), ROUND(Iva, 2) FROM Righe_FA"))
+        Assert.Equal("%PDF", Encoding.ASCII.GetString(File.ReadAllBytes(Pdf("Fattura.pdf")), 0, 4))
+        Assert.Contains("Fattura.pdf", Assert.Single(MailsTo(db & "@example.it")))
+    End Sub
+
+    <Fact>
+    Public Sub SmallPayDesk_DocumentsThePaymentsMadeToday()
+        Dim db = PaidToday()
+        Seed(db, "UPDATE Gestione_Pagamenti SET Tipo_Scadenza=4")
+        Assert.Equal(0, DorveVex(db, "107 0 0 OP1"))
+        Assert.Equal("R1|1", Rows(db, "SELECT CodiceContatore, Numero FROM Ricevute"))
+        Assert.Equal(1, CInt(Scalar(db, "SELECT Count(*) FROM Gestione_Cassa WHERE Data_Chiusura Is Null")))
+    End Sub
+
+End Class

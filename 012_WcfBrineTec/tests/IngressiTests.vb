@@ -1,0 +1,115 @@
+''' <summary>Fixture: a site whose database holds the base seed (settings, terminals 1 entry and 2 exit, ST001).</summary>
+Public Class SitoBase
+    Inherits Sito
+    Public Sub New()
+        MyBase.New()
+        Dati.Base(Me)
+    End Sub
+End Class
+
+''' <summary>Badge reads through Elabora_Messaggi: clients, staff and day tickets at the entry, then the exit.</summary>
+Public Class IngressiTests
+    Implements IClassFixture(Of SitoBase)
+
+    Private ReadOnly S As Sito
+
+    Public Sub New(sito As SitoBase)
+        S = sito
+        S.Seed("DELETE FROM Stato_Terminali")
+    End Sub
+
+    Private Function Leggi(codice As String, terminale As Integer) As Integer
+        Dim err As String = Nothing
+        Dim r = S.Client().Elabora_Messaggi("001", 1, codice, terminale, 1, err)
+        Assert.True(String.IsNullOrEmpty(err), err)
+        Return r
+    End Function
+
+    Private Function Coda(terminale As Integer) As String
+        Dim t = Table(S.Db, "SELECT Messaggio FROM Stato_Terminali WHERE Indirizzo=" & terminale & " AND Not Messaggio Is Null ORDER BY ID")
+        Return String.Join("/", t.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString().Replace(Chr(12), "")))
+    End Function
+
+    <Fact>
+    Public Sub Cliente_con_abbonamento_entra()
+        Dati.Cliente(S, "CL10001", "AB001")
+        Leggi("CL10001", 1)
+        Assert.Equal("relay=1/OK|ABILITATO", Coda(1))
+        Dim p = Table(S.Db, "SELECT Presenze.ID_Presenza, Presenze.IndTerminale, Presenze_Strutture.Codice_Struttura, Presenze_Strutture.Iscrizione FROM Presenze INNER JOIN Presenze_Strutture ON Presenze.ID_Presenza=Presenze_Strutture.ID_Presenza WHERE Presenze.Codice_Cliente='CL10001'")
+        Assert.Equal(1, p.Rows.Count)
+        Assert.Equal(1, CInt(p.Rows(0)("IndTerminale")))
+        Assert.Equal("ST001", p.Rows(0)("Codice_Struttura"))
+        Assert.Equal("ISCL10001", p.Rows(0)("Iscrizione"))
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM Log_Entrate WHERE Codice_Cliente='CL10001' AND Uscita=0")))
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM wTmp_DatiAccessi WHERE Codice='CL10001'")))
+    End Sub
+
+    <Fact>
+    Public Sub Codice_Bis_e_codice_sconosciuto()
+        Dati.Cliente(S, "CL10002", "AB001", "0004401234")
+        Leggi(";0004401234?", 1)
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM Presenze WHERE Codice_Cliente='CL10002'")))
+        S.Seed("DELETE FROM Stato_Terminali")
+        Leggi("NESSUNO", 1)
+        Assert.Equal("relay=2/STOP|NON ABILITATO", Coda(1))
+    End Sub
+
+    <Fact>
+    Public Sub Frequenza_una_volta_al_giorno_rifiuta_il_secondo_ingresso()
+        Dati.Cliente(S, "CL10003", "AB002")
+        Leggi("CL10003", 1)
+        S.Seed("DELETE FROM Stato_Terminali")
+        Leggi("CL10003", 1)
+        Assert.Contains("STOP|NON ABILITATO", Coda(1))
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM Presenze WHERE Codice_Cliente='CL10003'")))
+    End Sub
+
+    <Fact>
+    Public Sub Personale_entra_e_poi_esce()
+        S.Seed("INSERT INTO Anagrafica_Consulenti (Codice_Consulente, Cognome, Nome, Ingresso) VALUES ('CO00001', 'BIANCHI', 'ANNA', -1)")
+        Leggi("CO00001", 1)
+        Assert.Equal("ENTRATA|REGISTRATA/OK|ABILITATO/relay=1", Coda(1))
+        Assert.Equal("VENDITORE", Scalar(S.Db, "SELECT DesIrregolari FROM Log_Entrate WHERE Codice_Cliente='CO00001'"))
+        Leggi("CO00001", 1)
+        Dim g = Table(S.Db, "SELECT IndTerminale_E, IndTerminale_U FROM Gestione_Personale WHERE Codice='CO00001'")
+        Assert.Equal(1, g.Rows.Count)
+        Assert.Equal(1, CInt(g.Rows(0)("IndTerminale_U")))
+    End Sub
+
+    <Fact>
+    Public Sub Biglietto_giornaliero_entra_ed_esce()
+        S.Seed("INSERT INTO Anagrafica_Biglietti (Codice_Biglietto, Descrizione, Codice_Struttura, Accessi_Multipli, Utilizzo_AltriGiorni, Tipo_Gestione, Tempo_Permanenza) VALUES ('BG01', 'INGRESSO SINGOLO', 'ST001', 1, 2, 0, 0)",
+               "INSERT INTO Gestione_Biglietti (Codice_Biglietto, Codice_Tessera, Data_Acquisto, Data_Inizio, Sedute, SeduteFatte, Scaduta) VALUES ('BG01', 'TK000701', GETDATE(), DATEADD(day, -1, GETDATE()), 1, 0, 0)")
+        Dim id = CInt(Scalar(S.Db, "SELECT ID FROM Gestione_Biglietti WHERE Codice_Tessera='TK000701'"))
+        Leggi("TK000701", 1)
+        Assert.Equal(4, CInt(Scalar(S.Db, "SELECT Tipologia FROM Presenze_Strutture WHERE ID_Biglietto=" & id)))
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM Presenze WHERE Codice_Tessera='TK000701'")))
+        Assert.Equal("relay=1", Coda(1))
+        Leggi("TK000701", 2)
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM Gestione_Uscite WHERE Codice_Tessera='TK000701' AND IndTerminale=2")))
+        Assert.Equal(0, CInt(Scalar(S.Db, "SELECT Count(*) FROM Controllo_Fascia_Oraria WHERE ID_Biglietto=" & id)))
+    End Sub
+
+    <Fact>
+    Public Sub Biglietto_sulla_tessera_cliente_usa_il_biglietto_indicato()
+        Dati.Cliente(S, "CL10004", "AB001")
+        S.Seed("INSERT INTO Anagrafica_Biglietti (Codice_Biglietto, Descrizione, Codice_Struttura, Accessi_Multipli, Utilizzo_AltriGiorni, Tipo_Gestione, Tempo_Permanenza) VALUES ('BG02', 'DIECI INGRESSI', 'ST001', 0, 2, 0, 0)",
+               "INSERT INTO Gestione_Biglietti (Codice_Biglietto, Codice_Cliente, Data_Acquisto, Data_Inizio, Sedute, SeduteFatte, Scaduta) VALUES ('BG02', 'CL10004', GETDATE(), DATEADD(day, -1, GETDATE()), 10, 0, 0)",
+               "INSERT INTO Gestione_Biglietti (Codice_Biglietto, Codice_Cliente, Data_Acquisto, Data_Inizio, Sedute, SeduteFatte, Scaduta) VALUES ('BG02', 'CL10004', GETDATE(), DATEADD(day, -1, GETDATE()), 10, 0, 0)")
+        ' the card carries the client code and then the ID of the second ticket
+        Dim id = CInt(Scalar(S.Db, "SELECT Max(ID) FROM Gestione_Biglietti WHERE Codice_Cliente='CL10004'"))
+        Leggi("CL10004" & id, 1)
+        Assert.Equal(id, CInt(Scalar(S.Db, "SELECT ID_Biglietto FROM Presenze_Strutture WHERE Codice_Cliente='CL10004'")))
+    End Sub
+
+    <Fact>
+    Public Sub Uscita_dopo_ingresso()
+        Dati.Cliente(S, "CL10005", "AB001")
+        Leggi("CL10005", 1)
+        Leggi("CL10005", 2)
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM Gestione_Uscite WHERE Codice_Cliente='CL10005' AND IndTerminale=2")))
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM Log_Entrate WHERE Codice_Cliente='CL10005' AND Uscita=1")))
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM Log_Terminali_Presenze WHERE Codice_Cliente='CL10005' AND Tipologia=2")))
+    End Sub
+
+End Class
