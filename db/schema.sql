@@ -16,7 +16,7 @@ CREATE TABLE Impostazioni_Funzionamento (
     SecretKey_ServicePay nvarchar(255) NULL DEFAULT '',
     APIKey_Gympass nvarchar(255),
     AnticipoPren int DEFAULT 0,
-    Cd_Iva nvarchar(255) DEFAULT 0,
+    Cd_Iva nvarchar(255),
     Codice_Centro nvarchar(20),
     DB_Unico int DEFAULT 0,
     Gestione_Entrate int,
@@ -262,7 +262,7 @@ CREATE TABLE Gestione_Iscrizioni (
     Punti_Uti int DEFAULT 0,
     Scaduta int DEFAULT 0,
     Data_Scadenza datetime NULL,
-    Cd_Iscrizione int IDENTITY(1,1) NOT NULL DEFAULT 0,
+    Cd_Iscrizione int IDENTITY(1,1) NOT NULL,
     Rinnovo_Aut int DEFAULT 0,
     NRinnovo_Aut int DEFAULT 0,
     Automatico int NULL DEFAULT 0,
@@ -282,6 +282,12 @@ CREATE TABLE Gestione_Iscrizioni (
     Sconto float NULL DEFAULT 0,
     UMTemporale_Omaggio int NULL DEFAULT 0,
     Web_Pren int NULL DEFAULT 0
+)
+GO
+CREATE TABLE Contatori (
+    Contatore nvarchar(255),
+    Cd_Tipo int DEFAULT 0,
+    ContatoreN int DEFAULT 0
 )
 GO
 CREATE TABLE Anagrafica_Corsi (
@@ -307,7 +313,7 @@ CREATE TABLE Anagrafica_Corsi (
     Con_Accompagnatore int,
     Descrizione nvarchar(255),
     NoVerifica_Ingresso int,
-    Cd_Iva nvarchar(10) DEFAULT 0,
+    Cd_Iva nvarchar(10),
     A_Mesi int NULL DEFAULT 0,
     Attivo int NULL DEFAULT 0,
     Codice_Struttura nvarchar(255) NULL,
@@ -386,7 +392,7 @@ CREATE TABLE Anagrafica_Servizi (
     Data_Inizio datetime,
     Descrizione nvarchar(255),
     NoVerifica_Ingresso int,
-    Cd_Iva nvarchar(10) DEFAULT 0,
+    Cd_Iva nvarchar(10),
     Attivo int NULL DEFAULT 0,
     Costo_Servizio float NULL DEFAULT 0,
     Costo_Servizio2 float NULL DEFAULT 0,
@@ -454,7 +460,7 @@ CREATE TABLE Anagrafica_Strutture (
     Descrizione nvarchar(255),
     Esterna int,
     NoVerifica_Ingresso int,
-    Cd_Iva nvarchar(10) DEFAULT 0,
+    Cd_Iva nvarchar(10),
     Attivo int NULL DEFAULT 0,
     Costo_Struttura float NULL DEFAULT 0,
     Costo_Struttura2 float NULL DEFAULT 0,
@@ -559,7 +565,7 @@ CREATE TABLE Gestione_Prenotazioni_Servizi (
 )
 GO
 CREATE TABLE Anagrafica_Abbonamenti (
-    Scadenza_Fissa datetime NULL DEFAULT 0,
+    Scadenza_Fissa datetime NULL,
     Codice_Abbonamento nvarchar(255),
     Descrizione nvarchar(255),
     FrequenzaDD int,
@@ -569,10 +575,10 @@ CREATE TABLE Anagrafica_Abbonamenti (
     ID_Intervallo int,
     Tempo_Permanenza int,
     MyWellness int DEFAULT 0,
-    Cd_Iva nvarchar(10) DEFAULT 0,
+    Cd_Iva nvarchar(10),
     Perc_Iva float DEFAULT 100,
-    Cd_Iva2 nvarchar(10) DEFAULT 0,
-    Cd_Iva_S nvarchar(10) DEFAULT 0,
+    Cd_Iva2 nvarchar(10),
+    Cd_Iva_S nvarchar(10),
     Des_EF int DEFAULT 0,
     Note_EF nvarchar(255) NULL,
     Can_Solo_Web int NULL DEFAULT 0,
@@ -604,7 +610,7 @@ CREATE TABLE Anagrafica_Abbonamenti (
 )
 GO
 CREATE TABLE Anagrafica_Pacchetti (
-    Scadenza_Fissa datetime NULL DEFAULT 0,
+    Scadenza_Fissa datetime NULL,
     Codice_Pacchetto nvarchar(255),
     Codice_Struttura nvarchar(255),
     Descrizione nvarchar(255),
@@ -612,10 +618,10 @@ CREATE TABLE Anagrafica_Pacchetti (
     ID_Intervallo int,
     Tempo_Permanenza int,
     MyWellness int DEFAULT 0,
-    Cd_Iva nvarchar(10) DEFAULT 0,
+    Cd_Iva nvarchar(10),
     Perc_Iva float DEFAULT 100,
-    Cd_Iva2 nvarchar(10) DEFAULT 0,
-    Cd_Iva_S nvarchar(10) DEFAULT 0,
+    Cd_Iva2 nvarchar(10),
+    Cd_Iva_S nvarchar(10),
     Des_EF int DEFAULT 0,
     Note_EF nvarchar(255) NULL,
     Can_Solo_Web int NULL DEFAULT 0,
@@ -647,7 +653,7 @@ CREATE TABLE Anagrafica_Pacchetti (
 )
 GO
 CREATE TABLE Anagrafica_Pacchetti_Multipli (
-    Scadenza_Fissa datetime NULL DEFAULT 0,
+    Scadenza_Fissa datetime NULL,
     Codice_PacchettoM nvarchar(255),
     Descrizione nvarchar(255),
     FrequenzaDD int,
@@ -655,10 +661,10 @@ CREATE TABLE Anagrafica_Pacchetti_Multipli (
     ID_Intervallo int,
     Tempo_Permanenza int,
     MyWellness int DEFAULT 0,
-    Cd_Iva nvarchar(10) DEFAULT 0,
+    Cd_Iva nvarchar(10),
     Perc_Iva float DEFAULT 100,
-    Cd_Iva2 nvarchar(10) DEFAULT 0,
-    Cd_Iva_S nvarchar(10) DEFAULT 0,
+    Cd_Iva2 nvarchar(10),
+    Cd_Iva_S nvarchar(10),
     Des_EF int DEFAULT 0,
     Note_EF nvarchar(255) NULL,
     Can_Solo_Web int NULL DEFAULT 0,
@@ -688,10 +694,10 @@ CREATE TABLE Anagrafica_Pacchetti_Multipli (
 )
 GO
 CREATE TABLE ScadenzeFisse_Dettaglio (
-    Limite_Scadenza_Fissa datetime NULL DEFAULT 0,
-    Scadenza_Fissa datetime NULL DEFAULT 0,
+    Limite_Scadenza_Fissa datetime NULL,
+    Scadenza_Fissa datetime NULL,
     ID_Scadenza int DEFAULT 0,
-    Cd_Iva nvarchar(10) DEFAULT 0,
+    Cd_Iva nvarchar(10),
     ID_Ente int,
     Scadenza nvarchar(100) NULL,
     Codice_Centro nvarchar(255) NULL,
@@ -702,9 +708,9 @@ CREATE TABLE ScadenzeFisse_Dettaglio (
 )
 GO
 CREATE TABLE Tabella_ScadenzeFisse (
-    Limite_Scadenza_Fissa datetime NULL DEFAULT 0,
-    Scadenza_Fissa datetime NULL DEFAULT 0,
-    Cd_Iva nvarchar(255) DEFAULT 0,
+    Limite_Scadenza_Fissa datetime NULL,
+    Scadenza_Fissa datetime NULL,
+    Cd_Iva nvarchar(255),
     Durata_Std int DEFAULT 0,
     Gestisci int DEFAULT 0,
     Importo float DEFAULT 0,
@@ -762,7 +768,7 @@ CREATE TABLE wTmp_PF_Resoconto_Punti_SQL (
 )
 GO
 CREATE TABLE WO_Serie (
-    Esecuzione nvarchar(4000) NULL DEFAULT 0,
+    Esecuzione nvarchar(4000) NULL,
     Tempo float NULL DEFAULT 0,
     Freq_Card float NULL DEFAULT 0,
     ID_Esercizio int NULL DEFAULT 0,
@@ -907,7 +913,7 @@ CREATE TABLE Tabella_MoneyCard (
     T5 float NULL DEFAULT 0,
     Descrizi nvarchar(255),
     ID_TipoMC int DEFAULT 0,
-    Cd_Iva nvarchar(10) DEFAULT 0,
+    Cd_Iva nvarchar(10),
     Codice_Centro nvarchar(255) NULL,
     Notes nvarchar(4000) NULL,
     Attivo int NULL DEFAULT 0,
@@ -985,10 +991,10 @@ CREATE TABLE AnagraficaC_Clienti (
     ID int IDENTITY(1,1),
     ID_Scadenza int DEFAULT 0,
     Agonista int DEFAULT 0,
-    ID_Disciplina nvarchar(50) DEFAULT 0,
+    ID_Disciplina nvarchar(50),
     ID_Qualifica nvarchar(50),
     ID_Assicurazione nvarchar(50),
-    Numero_Tessera nvarchar(50) DEFAULT 0,
+    Numero_Tessera nvarchar(50),
     Automatico int NULL DEFAULT 0,
     Cd_Intestazione int NULL DEFAULT 0,
     Codice nvarchar(255) NULL,
@@ -1011,7 +1017,7 @@ GO
 CREATE TABLE Anagrafica_Articoli (
     Codice_Articolo nvarchar(255),
     Codice_Bis nvarchar(255),
-    Cd_Iva nvarchar(10) DEFAULT 0,
+    Cd_Iva nvarchar(10),
     Cd_Iva_S nvarchar(10),
     Descrizione nvarchar(100) NULL,
     Attivo int NULL DEFAULT 0,
@@ -1049,7 +1055,7 @@ CREATE TABLE Anagrafica_Biglietti (
     Tempo_Permanenza int,
     Tipo_Gestione int,
     Utilizzo_AltriGiorni int,
-    Cd_Iva nvarchar(10) DEFAULT 0,
+    Cd_Iva nvarchar(10),
     Descrizione_E nvarchar(255) NULL,
     Durata nvarchar(255) NULL,
     EasyT int NULL DEFAULT 0,
@@ -1258,12 +1264,6 @@ CREATE TABLE Clienti_Recuperi_Corsi (
     ID int IDENTITY(1,1),
     InUso int NULL DEFAULT 0,
     Note_Recupero float NULL DEFAULT 0
-)
-GO
-CREATE TABLE Contatori (
-    Cd_Tipo int DEFAULT 0,
-    Contatore int,
-    ContatoreN int DEFAULT 0
 )
 GO
 CREATE TABLE Controllo_Fascia_Oraria (
@@ -1699,7 +1699,7 @@ CREATE TABLE PN_Movimenti (
     Totale float,
     Codice_Abbonamento nvarchar(20),
     Cd_Transazione int DEFAULT 0,
-    Cd_IVA nvarchar(10) DEFAULT 0,
+    Cd_IVA nvarchar(10),
     Importo_Sconto money DEFAULT 0,
     Causale nvarchar(500),
     ID_Pacchetto int DEFAULT 0,
@@ -2025,11 +2025,11 @@ CREATE TABLE Gestione_Vendite (
     ID_Pacchetto int DEFAULT 0,
     Importo money DEFAULT 0,
     Sconto float DEFAULT 0,
-    Note_Sconto nvarchar(255) DEFAULT 0,
-    Cd_Iva nvarchar(10) DEFAULT 0,
-    Cd_Iva2 nvarchar(10) DEFAULT 0,
+    Note_Sconto nvarchar(255),
+    Cd_Iva nvarchar(10),
+    Cd_Iva2 nvarchar(10),
     Perc_Iva float DEFAULT 100,
-    Cd_Iva_S nvarchar(10) DEFAULT 0,
+    Cd_Iva_S nvarchar(10),
     Codice_Area nvarchar(255) NULL,
     Codice_Operatore nvarchar(255) NULL,
     CodiceContatore_FA nvarchar(255) NULL,
@@ -2055,7 +2055,7 @@ CREATE TABLE Gestione_Pagamenti (
     Data_Pagamento datetime,
     Ora_Pagamento datetime,
     Codice_Operatore nvarchar(20),
-    Cd_IVA nvarchar(10) DEFAULT 0,
+    Cd_IVA nvarchar(10),
     ID_ServicePay bigint DEFAULT 0,
     Stato_ServicePay int DEFAULT 0,
     ID_SmallPay int,
@@ -2173,14 +2173,14 @@ CREATE TABLE Tabella_Modelli_SMS (
 )
 GO
 CREATE TABLE Tabella_Iva (
-    Cd_Iva nvarchar(10) NOT NULL PRIMARY KEY DEFAULT 0,
+    Cd_Iva nvarchar(10) NOT NULL PRIMARY KEY,
     Aliquota float DEFAULT 0,
     Descrizi nvarchar(255),
     Natura_FE nvarchar(5)
 )
 GO
 CREATE TABLE Anagrafica_DCard (
-    Codice_DCard nvarchar(20) NOT NULL PRIMARY KEY DEFAULT 0,
+    Codice_DCard nvarchar(20) NOT NULL PRIMARY KEY,
     Cd_Iva nvarchar(10),
     Descrizione nvarchar(4000) NULL
 )
@@ -2295,25 +2295,14 @@ CREATE TABLE Righe_FA (
     Importo_Sconto money DEFAULT 0,
     Codice_Cliente nvarchar(16),
     ID_Pacchetto int DEFAULT 0,
-    Imponibile money,
-    Iva money,
-    Iva_S money,
-    Imponibile_L money,
-    Iva_L money,
+    Imponibile AS ((Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)/(1+(Aliquota_Iva/100.00))),
+    Iva AS ((Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)-((Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)/(1+(Aliquota_Iva/100.00)))),
+    Iva_S AS ((Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)-((Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)/(1+(Aliquota_Iva_S/100.00)))),
+    Imponibile_L AS ((Qta*Prezzo_Unitario)/(1+(Aliquota_Iva/100.00))),
+    Iva_L AS ((Qta*Prezzo_Unitario)-((Qta*Prezzo_Unitario)/(1+(Aliquota_Iva/100.00)))),
     Codice_Prov nvarchar(20) NULL,
     CodiceContatore_Prov nvarchar(10) NULL
 )
-GO
-CREATE TRIGGER Righe_FA_Iva ON Righe_FA AFTER INSERT AS
-BEGIN
-    UPDATE Righe_FA SET
-        Imponibile = (Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)/(1+(Aliquota_Iva/100.00)),
-        Iva = (Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)-((Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)/(1+(Aliquota_Iva/100.00))),
-        Iva_S = (Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)-((Qta*Prezzo_Unitario*(100.00-Sconto)/100.00)/(1+(Aliquota_Iva_S/100.00))),
-        Imponibile_L = (Qta*Prezzo_Unitario)/(1+(Aliquota_Iva/100.00)),
-        Iva_L = (Qta*Prezzo_Unitario)-((Qta*Prezzo_Unitario)/(1+(Aliquota_Iva/100.00)))
-    WHERE ID IN (SELECT ID FROM inserted)
-END
 GO
 CREATE TABLE Gestione_Cassa (
     ID int IDENTITY(1,1) PRIMARY KEY,
@@ -2382,7 +2371,7 @@ CREATE TABLE wTmp_MovimentiPN_SQL (
     Tipologia int DEFAULT 0,
     DesTipologia nvarchar(100),
     Codice_Struttura nvarchar(20),
-    Qta float DEFAULT 0,
+    Qta float,
     Importo money DEFAULT 0,
     Selezionato int DEFAULT 0,
     Codice_Abbonamento nvarchar(20),

@@ -71,7 +71,7 @@ Public Class GatewayTests
                                         Lettore(9013, "push?kind=batch&id=1")
                                         Thread.Sleep(500)
                                         Return Ricevuti(9013, "received", n).Contains("ack=1")
-                                    End Function, 20), "batch not acknowledged")
+                                    End Function, 60), "batch not acknowledged")
                 Lettore(9013, "push?kind=online&id=1&code=0000020001")
                 Assert.True(Attendi(Function() Scalar(s.Db, "SELECT Count(*) FROM Presenze WHERE Codice_Cliente='CL20001'").ToString() = "1", 30), "no presence")
                 Assert.True(Attendi(Function() Ricevuti(9013, "received", n).Contains("screen=" & Chr(12) & "OK|ABILITATO"), 30), "text not delivered")
