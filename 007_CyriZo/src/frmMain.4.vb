@@ -769,11 +769,9 @@ Partial Public Class frmMain
             'cancella il file di log
             If MsgBox("Cancellare tutto il contenuto del file di log?", _
                       MsgBoxStyle.Question + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                ' Nothing happens when the file does not exist. The file goes to the Recycle Bin
-                ' through the shell dialogs rather than being deleted outright.
-                My.Computer.FileSystem.DeleteFile(pdLogFile, _
-                                                  FileIO.UIOption.AllDialogs, _
-                                                  FileIO.RecycleOption.SendToRecycleBin)
+                ' Nothing happens when the file does not exist. (Mono's runtime cannot send a file to a
+                ' Recycle Bin through shell dialogs, so the file is deleted outright.)
+                My.Computer.FileSystem.DeleteFile(pdLogFile)
             End If
         End If
     End Sub

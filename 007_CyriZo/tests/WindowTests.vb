@@ -229,4 +229,17 @@ Public Class WindowTests
         Assert.Equal(at, CDate(c("SendTime")))
     End Sub
 
+    <Fact>
+    Public Sub ClearLog_DeletesTheLogFile()
+        Dim db = MailingDb()
+        NewStore({})
+        Dim log = Path.Combine(Path.GetDirectoryName(GetType(frmMain).Assembly.Location), "CyriZo.log")
+        Using w As New Window(db)
+            File.AppendAllText(log, "riga" & vbCrLf)
+            w.Do(Sub() w.Form.smPulisciLog.PerformClick())
+            Assert.Contains(w.Messages, Function(m) m.StartsWith("Cancellare tutto il contenuto"))
+            Assert.False(File.Exists(log))
+        End Using
+    End Sub
+
 End Class
