@@ -33,7 +33,11 @@ fail=0 total=0 failed=0
 for proj in */tests/*.Tests.vbproj */tests/*.Tests.csproj; do
   [ -f "$proj" ] || continue
   part=${proj%%/*}
-  if [ $# -gt 0 ] && ! printf '%s\n' "$@" | grep -qx -e "$part" -e "${part#*_}"; then continue; fi
+  if [ $# -gt 0 ]; then
+    want=0
+    for a in "$@"; do [ "$a" = "$part" ] || [ "$a" = "${part#*_}" ] && want=1; done
+    [ $want = 1 ] || continue
+  fi
   name=$(basename "${proj%.*}")
   echo "== $name"
   xvfb-run -a mono "$runner" "$(dirname "$proj")/bin/Debug/net48/$name.dll" -noshadow 2>&1 | tee .run/last-test.log || fail=1

@@ -1,15 +1,11 @@
 ' Shared test harness, linked into every part's test project: paths, the stand-ins' addresses, databases and runs.
-Imports System.Data
-Imports System.Data.SqlClient
-Imports System.Diagnostics
-Imports System.IO
 
 Public Module Harness
 
     ''' <summary>The repository root (the folder that holds BackEnd.sln).</summary>
     Public Function Root() As String
-        Dim d As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until File.Exists(Path.Combine(d.FullName, "BackEnd.sln"))
+        Dim d As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until IO.File.Exists(IO.Path.Combine(d.FullName, "BackEnd.sln"))
             d = d.Parent
         Loop
         Return d.FullName
@@ -17,12 +13,12 @@ Public Module Harness
 
     ''' <summary>Where the stand-ins keep what they were sent (.run/mail, .run/services, ...).</summary>
     Public Function RunDir(name As String) As String
-        Return Path.Combine(Root(), ".run", name)
+        Return IO.Path.Combine(Root(), ".run", name)
     End Function
 
     ''' <summary>The built program of a part, e.g. Exe("001_RentaFen", "RentaFen").</summary>
     Public Function Exe(part As String, name As String) As String
-        Return Path.Combine(Root(), part, "src", "bin", "Debug", "net48", name & ".exe")
+        Return IO.Path.Combine(Root(), part, "src", "bin", "Debug", "net48", name & ".exe")
     End Function
 
     ''' <summary>A database name not used before: the SQL stand-in creates it from db/schema.sql on first use.</summary>
@@ -35,9 +31,9 @@ Public Module Harness
     End Function
 
     Public Sub Exec(db As String, sql As String)
-        Using cn As New SqlConnection(ConnStr(db))
+        Using cn As New SqlClient.SqlConnection(ConnStr(db))
             cn.Open()
-            Using cmd As New SqlCommand(sql, cn)
+            Using cmd As New SqlClient.SqlCommand(sql, cn)
                 cmd.ExecuteNonQuery()
             End Using
         End Using
@@ -45,7 +41,7 @@ Public Module Harness
 
     Public Function Table(db As String, sql As String) As DataTable
         Dim dt As New DataTable
-        Using da As New SqlDataAdapter(sql, ConnStr(db))
+        Using da As New SqlClient.SqlDataAdapter(sql, ConnStr(db))
             da.Fill(dt)
         End Using
         Return dt
@@ -59,19 +55,19 @@ Public Module Harness
     ''' <summary>The mails the SMTP stand-in kept whose text holds the given string (each test marks its own).</summary>
     Public Function Mails(containing As String) As List(Of String)
         Dim dir = RunDir("mail")
-        If Not Directory.Exists(dir) Then Return New List(Of String)
-        Return Directory.GetFiles(dir, "*.eml").Select(Function(f) File.ReadAllText(f)).Where(Function(t) t.Contains(containing)).ToList()
+        If Not IO.Directory.Exists(dir) Then Return New List(Of String)
+        Return IO.Directory.GetFiles(dir, "*.eml").Select(Function(f) IO.File.ReadAllText(f)).Where(Function(t) t.Contains(containing)).ToList()
     End Function
 
     ''' <summary>Runs a program under Mono as start.sh does and returns its exit code; a run past the limit is killed and fails.</summary>
     Public Function Run(exePath As String, args As String, Optional timeoutMs As Integer = 120000) As Integer
         Dim psi As New ProcessStartInfo("mono", """" & exePath & """ " & args)
         psi.UseShellExecute = False
-        psi.WorkingDirectory = Path.GetDirectoryName(exePath)
+        psi.WorkingDirectory = IO.Path.GetDirectoryName(exePath)
         Using p = Process.Start(psi)
             If Not p.WaitForExit(timeoutMs) Then
                 p.Kill()
-                Throw New TimeoutException(Path.GetFileName(exePath) & " " & args & " did not end")
+                Throw New TimeoutException(IO.Path.GetFileName(exePath) & " " & args & " did not end")
             End If
             Return p.ExitCode
         End Using

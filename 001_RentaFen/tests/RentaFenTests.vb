@@ -1,5 +1,3 @@
-Imports System.IO
-Imports Xunit
 
 Public Class RentaFenTests
 

@@ -956,7 +956,7 @@ Partial Public Class Form1
                                 drTemp.Close()
                                 drTemp = Nothing
 
-                                If DCountQ("*", "Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento", "Cd_Transazione=" & Num_SqlQ(IDRifTrans) & " AND Tipo_Integrazione=5", 0) > 0 Then
+                                If ParamRun("SELECT Count(*) FROM Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento WHERE Cd_Transazione=@p0 AND Tipo_Integrazione=5", IDRifTrans) > 0 Then
                                     sepa = True
                                 End If
                                 strSQL = "SELECT Cognome, Nome, EMail, Cognome_G, Nome_G " &

@@ -1215,28 +1215,28 @@ Partial Public Class Form1
                                         ' Each instalment takes its own state, and one the service
                                         ' reports PAGATO is then marked paid in the same pass.
                                         strSQL = "UPDATE Gestione_Pagamenti " _
-                                            & " SET Stato_SmallPay=" & Num_SqlQ(Stato_SmallPay_dil) _
-                                            & " WHERE Cd_Transazione=" & Num_SqlQ(IDTrans) _
-                                            & " AND ID_SmallPay=" & Num_SqlQ(ID_SmallPay_DB) _
-                                            & " AND Stato_SmallPay<>" & Num_SqlQ(Stato_SmallPay_dil)
-                                        RunCommandFromSQL(strSQL, 30)
+                                            & " SET Stato_SmallPay=@p0" _
+                                            & " WHERE Cd_Transazione=@p1" _
+                                            & " AND ID_SmallPay=@p2" _
+                                            & " AND Stato_SmallPay<>@p0"
+                                        ParamRun(strSQL, Stato_SmallPay_dil, IDTrans, ID_SmallPay_DB)
 
                                         strSQL = "UPDATE Gestione_Pagamenti " _
-                                            & " SET Pagato=1, Data_Pagamento=" & Data_SqlQ(Date.Now) _
-                                            & ", Ora_Pagamento=" & Ora_SqlG(Date.Now)
+                                            & " SET Pagato=1, Data_Pagamento=@p0" _
+                                            & ", Ora_Pagamento=@p1"
                                         ' The operator is overwritten only when one is known;
                                         ' otherwise each row keeps its own.
                                         If Nullo_Vuoto(Codice_Operatore) = False Then
 
                                             strSQL = strSQL _
-                                                & ", Codice_Operatore=" & CChrQ(Codice_Operatore)
+                                                & ", Codice_Operatore=@p4"
 
                                         End If
                                         strSQL = strSQL _
-                                            & " WHERE Cd_Transazione=" & Num_SqlQ(IDTrans) _
-                                            & " AND ID_SmallPay=" & Num_SqlQ(ID_SmallPay_DB) _
+                                            & " WHERE Cd_Transazione=@p2" _
+                                            & " AND ID_SmallPay=@p3" _
                                             & " AND Stato_SmallPay=2 AND Pagato=0"
-                                        RunCommandFromSQL(strSQL, 30)
+                                        ParamRun(strSQL, Date.Today, TimeBW(Date.Now), IDTrans, ID_SmallPay_DB, If(Codice_Operatore, ""))
 
                                     End If
 

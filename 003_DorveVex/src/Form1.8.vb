@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
@@ -53,6 +52,25 @@ Partial Public Class Form1
     Public Function Descrizione_Riga_FA(Codice_Prodotto As Object, Tipologia As Integer, ID_Movimento As Integer, DesManuale As Object) As String
         If Not Nullo_Vuoto(DesManuale) Then Return DesManuale.ToString
         Return Descrizione_Riga_RI(Codice_Prodotto, Tipologia, ID_Movimento)
+    End Function
+
+    ''' <summary>
+    ''' Runs one statement of the new code on dbConnection, its values bound in order as @p0, @p1, ...: a SELECT gives its
+    ''' first value, any other statement the rows it affected. Errors are logged as DCountQ and RunCommandFromSQL log theirs.
+    ''' </summary>
+    Private Function ParamRun(strSQL As String, ParamArray values() As Object) As Object
+        Try
+            Using Sql As New SqlCommand(strSQL, dbConnection)
+                For i As Integer = 0 To UBound(values)
+                    Sql.Parameters.AddWithValue("@p" & i, values(i))
+                Next
+                If strSQL.StartsWith("SELECT") Then Return Sql.ExecuteScalar()
+                Return Sql.ExecuteNonQuery()
+            End Using
+
+        Catch ex As Exception
+            WriteToFile(Now.ToString & " - Errore funzione " & System.Reflection.MethodBase.GetCurrentMethod.ToString & ": " & ex.Message & vbNewLine, LogFile)
+        End Try
     End Function
 
 

@@ -1,6 +1,5 @@
 ' Test data for CyriZo: the settings row and mailing rows in a fresh database, and the mailing platform's store
 ' (stubs/MailChimp.Net) in a file of its own, named to the program through MAILCHIMP_STORE_FILE.
-Imports CyriZo
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 

@@ -1,8 +1,6 @@
 ' Test aid: runs CyriZo's window in this process through the program's own entry point (modStart.Main), on a UI thread
 ' of its own, and works it as a user would: clicks run on that thread, message boxes are answered as told, a dialog the
 ' program opens is filled in and confirmed.
-Imports System.Reflection
-Imports CyriZo
 
 Public Class Window
     Implements IDisposable

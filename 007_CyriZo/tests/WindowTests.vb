@@ -1,6 +1,5 @@
 ' The interactive jobs, through CyriZo's own window run in this process (see Window.vb): each test starts the program on
 ' a fresh database and store, works the window as a user, and checks the window, the database and the store.
-Imports CyriZo
 
 Public Class WindowTests
 

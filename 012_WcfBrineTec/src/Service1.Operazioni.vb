@@ -97,9 +97,9 @@ Partial Public Class Service1
             If Not Dati Is Nothing AndAlso Dati.ContainsKey("lettori") Then
                 For Each Lettore As Dictionary(Of String, Object) In Dati("lettori")
                     Dim Indirizzo As Integer = Lettore("indirizzo")
-                    If DExistsQ("*", "Stato_Terminali", "Indirizzo=" & Num_SqlQ(Indirizzo) & " AND Messaggio Is Null") = 0 Then
-                        SQL = "INSERT INTO Stato_Terminali (Indirizzo, Inviato) VALUES (" & Num_SqlQ(Indirizzo) & ", 0)"
-                        RunCommandFromSQL(SQL, 30)
+                    If ParamCommand("SELECT TOP 1 1 FROM Stato_Terminali WHERE Indirizzo=@p0 AND Messaggio Is Null", Indirizzo).ExecuteScalar() Is Nothing Then
+                        SQL = "INSERT INTO Stato_Terminali (Indirizzo, Inviato) VALUES (@p0, 0)"
+                        ParamCommand(SQL, Indirizzo).ExecuteNonQuery()
                     End If
                     Stato_Terminali += 1
                 Next
@@ -120,27 +120,32 @@ Partial Public Class Service1
                 'INVIO AI MONITOR E PULIZIA DEI MESSAGGI INVIATI
                 Buffer_Terminali(0)
 
+                '@p0 = ORA ATTUALE, @p1... = LETTORI
+                Dim Valori As New List(Of Object) From {TimeBW()}
                 Dim CondLettori As String = ""
                 If Not Lista_Lettori Is Nothing AndAlso Lista_Lettori.Length > 0 Then
                     For Each Lettore As String In Lista_Lettori
-                        If IsNumeric(Lettore) Then CondLettori &= IIf(CondLettori = "", "", ",") & Num_SqlQ(Lettore)
+                        If IsNumeric(Lettore) Then
+                            CondLettori &= IIf(CondLettori = "", "", ",") & "@p" & Valori.Count
+                            Valori.Add(CDbl(Lettore))
+                        End If
                     Next
                     If CondLettori <> "" Then CondLettori = " AND Indirizzo IN (" & CondLettori & ")"
                 End If
 
                 SQL = "SELECT DISTINCT Indirizzo " &
                       " FROM Stato_Terminali " &
-                      " WHERE Ora_Invio<=" & Ora_SqlG(TimeOfDay) & " AND Indirizzo > 0 AND Not Messaggio Is Null AND Inviato=0" & CondLettori &
+                      " WHERE Ora_Invio<=@p0 AND Indirizzo > 0 AND Not Messaggio Is Null AND Inviato=0" & CondLettori &
                       " ORDER BY Indirizzo"
-                Dim rsI As SqlDataReader = GetReaderFromSQL(SQL, 30)
+                Dim rsI As SqlDataReader = ParamCommand(SQL, Valori.ToArray).ExecuteReader()
                 If rsI.HasRows Then
                     Do While rsI.Read
                         SQL = "SELECT TOP 1 ID, Indirizzo, Messaggio " &
                               " FROM Stato_Terminali " &
-                              " WHERE Ora_Invio<=" & Ora_SqlG(TimeOfDay) & " AND Indirizzo > 0 AND Not Messaggio Is Null AND Inviato=0" &
-                              " AND Indirizzo=" & Num_SqlQ(rsI("Indirizzo")) &
+                              " WHERE Ora_Invio<=@p0 AND Indirizzo > 0 AND Not Messaggio Is Null AND Inviato=0" &
+                              " AND Indirizzo=@p1" &
                               " ORDER BY ID "
-                        Dim rs As SqlDataReader = GetReaderFromSQL(SQL, 30)
+                        Dim rs As SqlDataReader = ParamCommand(SQL, TimeBW(), rsI("Indirizzo")).ExecuteReader()
                         Do While rs.Read
                             Dim Comando As New Dictionary(Of String, Object)
                             Comando("messaggio") = rs("Messaggio").ToString
@@ -172,8 +177,8 @@ Partial Public Class Service1
             If op = 1 Then
                 SQL = "UPDATE Stato_Terminali " &
                       " SET Inviato=1 " &
-                      " WHERE ID=" & Num_SqlQ(ID_Riga)
-                Aggiorna_Stato_Terminali = RunCommandFromSQL(SQL, 30)
+                      " WHERE ID=@p0"
+                Aggiorna_Stato_Terminali = ParamCommand(SQL, ID_Riga).ExecuteNonQuery()
             End If
         Catch ex As Exception
             sError_Glo &= GetErrorLog(ex)
@@ -213,8 +218,8 @@ Partial Public Class Service1
                     ElseIf Nullo_Vuoto(Codice) Then
                         If SegnaleStop Then Ritorno = Attiva_Rele(2, TipoTerminale)
                         If TipoTerminale = 1 Or TipoTerminale = 2 Or TipoTerminale = 6 Then Ritorno = Buffer_Terminali(1, nTerm, Chr(12) & "STOP|NON ABILITATO", 2, Nothing, 0, 0)
-                    ElseIf DExistsQ("*", "AnagraficaC_Clienti INNER JOIN Tabella_ScadenzeFisse ON AnagraficaC_Clienti.Tipo_Certificato=Tabella_ScadenzeFisse.Tipo_Scadenza",
-                                    "Tabella_ScadenzeFisse.Ingresso<>0 AND AnagraficaC_Clienti.Codice_Cliente=" & CChrQ(Codice)) > 0 Then
+                    ElseIf ParamCommand("SELECT TOP 1 1 FROM AnagraficaC_Clienti INNER JOIN Tabella_ScadenzeFisse ON AnagraficaC_Clienti.Tipo_Certificato=Tabella_ScadenzeFisse.Tipo_Scadenza" &
+                                        " WHERE Tabella_ScadenzeFisse.Ingresso<>0 AND AnagraficaC_Clienti.Codice_Cliente=@p0", Codice).ExecuteScalar() IsNot Nothing Then
                         Elabora_Messaggi = Ingresso_ScadenzeFisse(Codice, Messaggio)
                     Else
                         Ritorno = Log_Terminali(Codice, nTerm, Nothing, Codice_Tessera_Glo, 1)
@@ -294,8 +299,8 @@ Partial Public Class Service1
         NReleUscita = 0
         TerminaleUscita = False
         If nTerm <> 0 Then
-            SQL = "SELECT TOP 1 * FROM Dettaglio_Terminali WHERE Indirizzo=" & Num_SqlQ(nTerm)
-            Dim rs As SqlDataReader = GetReaderFromSQL(SQL, 30)
+            SQL = "SELECT TOP 1 * FROM Dettaglio_Terminali WHERE Indirizzo=@p0"
+            Dim rs As SqlDataReader = ParamCommand(SQL, nTerm).ExecuteReader()
             If rs.HasRows Then
                 Do While rs.Read
                     TipoTerminale = ZeroSeNullo(rs("Tipo_Terminale"))
@@ -324,13 +329,22 @@ Partial Public Class Service1
         End Try
     End Sub
 
+    'COMANDO SULLA CONNESSIONE DEL SERVIZIO CON I VALORI COME PARAMETRI @p0, @p1, ... (Nothing = Null)
+    Private Function ParamCommand(ByVal SQLScript As String, ByVal ParamArray Valori() As Object) As SqlCommand
+        ParamCommand = New SqlCommand(SQLScript, dbConnection)
+        ParamCommand.CommandTimeout = 30
+        For i As Integer = 0 To Valori.Length - 1
+            ParamCommand.Parameters.AddWithValue("@p" & i, If(Valori(i), DBNull.Value))
+        Next
+    End Function
+
     'LA TESSERA E' UN BIGLIETTO: CODICE SCONOSCIUTO O CODICE CLIENTE SEGUITO DALL'ID BIGLIETTO
     Private Function Biglietto(ByVal Codice As Object) As Boolean
         Dim wCodice As String = Codice_Tessera_Glo
         If Left(wCodice, 1) = ";" And InStr(1, wCodice, "?") > 2 Then wCodice = Mid(wCodice, 2, InStr(1, wCodice, "?") - 2)
         If Left(wCodice, 2) = "CL" And Len(wCodice) > 7 Then Return True
         If Nullo_Vuoto(Codice) Then
-            Return DExistsQ("*", "Gestione_Biglietti", "Scaduta=0 AND (Codice_Tessera=" & CChrQ(wCodice) & " OR Codice_Cliente=" & CChrQ(wCodice) & ")") > 0
+            Return ParamCommand("SELECT TOP 1 1 FROM Gestione_Biglietti WHERE Scaduta=0 AND (Codice_Tessera=@p0 OR Codice_Cliente=@p0)", "" & wCodice).ExecuteScalar() IsNot Nothing
         End If
         Return False
     End Function
@@ -388,18 +402,19 @@ Partial Public Class Service1
         Try
             Select Case op
                 Case 0, 1
-                    Giorno_Festivo = DExistsQ("*", "Tabella_Festivi", "ID_Festivita=" & Data_SqlQ(CampoData) & " AND Club_Open=0") > 0
+                    Giorno_Festivo = ParamCommand("SELECT TOP 1 1 FROM Tabella_Festivi WHERE ID_Festivita=@p0 AND Club_Open=0", CampoData).ExecuteScalar() IsNot Nothing
                     If Not Giorno_Festivo Then
-                        Giorno_Festivo = DExistsQ("*", "Periodi_Esclusi", "Inizio_Periodo<=" & Data_SqlQ(CampoData) & " AND Fine_Periodo>=" & Data_SqlQ(CampoData)) > 0
+                        Giorno_Festivo = ParamCommand("SELECT TOP 1 1 FROM Periodi_Esclusi WHERE Inizio_Periodo<=@p0 AND Fine_Periodo>=@p0", CampoData).ExecuteScalar() IsNot Nothing
                     End If
                     If op = 1 And Not Giorno_Festivo Then
-                        Giorno_Festivo = DExistsQ("*", "Periodi_NonPrenotabili", "(Codice=" & CChrQ(Attivita) & " OR Codice='00000')" &
-                                                  " AND (GiornoSettimana=0 OR GiornoSettimana=" & Weekday(CampoData, FirstDayOfWeek.Monday) & ")" &
-                                                  " AND Data_Inizio<=" & Data_SqlQ(CampoData) & " AND Data_Fine>=" & Data_SqlQ(CampoData) &
-                                                  " AND Ora_Inizio<=" & Ora_SqlG(CampoOra) & " AND Ora_Fine>" & Ora_SqlG(CampoOra)) > 0
+                        Giorno_Festivo = ParamCommand("SELECT TOP 1 1 FROM Periodi_NonPrenotabili WHERE (Codice=@p0 OR Codice='00000')" &
+                                                      " AND (GiornoSettimana=0 OR GiornoSettimana=@p1)" &
+                                                      " AND Data_Inizio<=@p2 AND Data_Fine>=@p2" &
+                                                      " AND Ora_Inizio<=@p3 AND Ora_Fine>@p3",
+                                                      "" & Attivita, Weekday(CampoData, FirstDayOfWeek.Monday), CampoData, CampoOra).ExecuteScalar() IsNot Nothing
                     End If
                 Case 2
-                    Giorno_Festivo = DExistsQ("*", "Tabella_Festivi", "ID_Festivita=" & Data_SqlQ(CampoData) & " AND Club_Open<>0") > 0
+                    Giorno_Festivo = ParamCommand("SELECT TOP 1 1 FROM Tabella_Festivi WHERE ID_Festivita=@p0 AND Club_Open<>0", CampoData).ExecuteScalar() IsNot Nothing
             End Select
         Catch ex As Exception
             sError_Glo &= GetErrorLog(ex)
@@ -411,9 +426,9 @@ Partial Public Class Service1
     'Periodo_SMA 1 giorni, 2 settimane, 3 mesi, 4 anni)
     Private Function Cerca_Data_Inizio(ByVal Intervallo As Object) As Object
         Try
-            Dim Elementi As Integer = ZeroSeNullo(DLookupQ("DDIntervallo", "Intervalli_DD", "ID=" & Num_SqlQ(Intervallo), Nothing))
+            Dim Elementi As Integer = ZeroSeNullo(ParamCommand("SELECT TOP 1 DDIntervallo FROM Intervalli_DD WHERE ID=@p0", Intervallo).ExecuteScalar())
             Dim temp As Date
-            Select Case ZeroSeNullo(DLookupQ("Periodo_SMA", "Intervalli_DD", "ID=" & Num_SqlQ(Intervallo), Nothing))
+            Select Case ZeroSeNullo(ParamCommand("SELECT TOP 1 Periodo_SMA FROM Intervalli_DD WHERE ID=@p0", Intervallo).ExecuteScalar())
                 Case 1
                     Cerca_Data_Inizio = DateAdd(DateInterval.Day, -Elementi + 1, Today)
                 Case 2
@@ -434,7 +449,7 @@ Partial Public Class Service1
     'FINE DEL PERIODO CHE CONTIENE OGGI: OGGI, DOMENICA, ULTIMO DEL MESE O 31/12
     Private Function Cerca_Data_Fine(ByVal Intervallo As Object) As Object
         Try
-            Select Case ZeroSeNullo(DLookupQ("Periodo_SMA", "Intervalli_DD", "ID=" & Num_SqlQ(Intervallo), Nothing))
+            Select Case ZeroSeNullo(ParamCommand("SELECT TOP 1 Periodo_SMA FROM Intervalli_DD WHERE ID=@p0", Intervallo).ExecuteScalar())
                 Case 1
                     Cerca_Data_Fine = Today
                 Case 2
@@ -453,9 +468,9 @@ Partial Public Class Service1
     Private Function Conta_Presenze_Prenotazioni_Periodo(Cliente, IDIntervallo, Data1, Data2, Iscrizione, Aggiunta, Optional Codice_Struttura = Nothing, Optional ID_Pacchetto = 0)
         Try
             Dim Contatore As Integer = ZeroSeNullo(Conta_Presenze_Periodo(Cliente, IDIntervallo, Data1, Data2, Iscrizione, Aggiunta, Codice_Struttura, ID_Pacchetto))
-            Dim Cond As String = "Codice_Cliente=" & CChrQ(Cliente) & " AND Data_Prenotazione Between " & Data_SqlQ(Data1) & " And " & Data_SqlQ(Data2) & " AND Ingresso=0"
-            Contatore += DCountQ("*", "Gestione_Prenotazioni_Corsi", Cond)
-            Contatore += DCountQ("*", "Gestione_Prenotazioni_Servizi", Cond)
+            Dim Cond As String = " WHERE Codice_Cliente=@p0 AND Data_Prenotazione Between @p1 And @p2 AND Ingresso=0"
+            Contatore += ParamCommand("SELECT Count(*) FROM Gestione_Prenotazioni_Corsi" & Cond, "" & Cliente, Data1, Data2).ExecuteScalar()
+            Contatore += ParamCommand("SELECT Count(*) FROM Gestione_Prenotazioni_Servizi" & Cond, "" & Cliente, Data1, Data2).ExecuteScalar()
             Conta_Presenze_Prenotazioni_Periodo = Contatore
         Catch ex As Exception
             sError_Glo &= GetErrorLog(ex)
@@ -487,49 +502,48 @@ Partial Public Class Service1
         Try
             Ritorno = Semaphore(103, True)
             ID_Presenza = Num_Contatore(2, 22) + 1
-            SQL = "UPDATE Contatori SET ContatoreN = " & Num_SqlQ(ID_Presenza) & " WHERE Cd_Tipo = 22"
-            RunCommandFromSQL(SQL, 30)
+            SQL = "UPDATE Contatori SET ContatoreN = @p0 WHERE Cd_Tipo = 22"
+            ParamCommand(SQL, ID_Presenza).ExecuteNonQuery()
             Ritorno = Semaphore(103, False)
 
             If GestioneUscita Then
                 SQL = "INSERT INTO Gestione_Entrate (Codice_Cliente, Data_Entrata, Ora_Entrata, IndTerminale, Codice_Centro) " &
-                      " VALUES (" & CChrQ(Codice) & ", " & Data_SqlQ(Data_Presenza) & ", " & Ora_SqlG(Ora_Presenza) & ", " & Num_SqlQ(IndTerminale) & ", " & CChrQ(Codice_Centro_DB) & ")"
-                RunCommandFromSQL(SQL, 30)
-                ID_Entrata = ZeroSeNullo(DMaxQ("ID_Entrata", "Gestione_Entrate", "Codice_Cliente=" & CChrQ(Codice) & " And Data_Entrata=" & Data_SqlQ(Data_Presenza)))
+                      " VALUES (@p0, @p1, @p2, @p3, @p4)"
+                ParamCommand(SQL, "" & Codice, Data_Presenza, Ora_Presenza, IndTerminale, "" & Codice_Centro_DB).ExecuteNonQuery()
+                ID_Entrata = ZeroSeNullo(ParamCommand("SELECT Max(ID_Entrata) FROM Gestione_Entrate WHERE Codice_Cliente=@p0 And Data_Entrata=@p1", "" & Codice, Data_Presenza).ExecuteScalar())
             End If
 
             SQL = "INSERT INTO Presenze (ID_Presenza, Codice_Cliente, Data_Presenza, Ora_Presenza, Fuori_Orario, Iscrizione_Scaduta, Ex_Terminali, Codice_Centro, IndTerminale, Codice_Tessera, Note_Tessera) " &
-                  " VALUES (" & Num_SqlQ(ID_Presenza) & ", " & CChrQ(Codice) & ", " & Data_SqlQ(Data_Presenza) & ", " & Ora_SqlG(Ora_Presenza) & ", " &
-                  IIf(FuoriOrario, -1, 0) & ", " & IIf(IngressiScaduti, -1, 0) & ", -1, " & CChrQ(Codice_Centro_DB) & ", " & Num_SqlQ(IndTerminale) & ", " & CChrQ(Codice_Tessera_Glo) & ", " & CChrQ(Note_Tessera_Glo) & ")"
-            RunCommandFromSQL(SQL, 30)
+                  " VALUES (@p0, @p1, @p2, @p3, @p4, @p5, -1, @p6, @p7, @p8, @p9)"
+            ParamCommand(SQL, ID_Presenza, "" & Codice, Data_Presenza, Ora_Presenza, IIf(FuoriOrario, -1, 0), IIf(IngressiScaduti, -1, 0),
+                         "" & Codice_Centro_DB, IndTerminale, "" & Codice_Tessera_Glo, "" & Note_Tessera_Glo).ExecuteNonQuery()
 
             SQL = "INSERT INTO Presenze_Strutture (ID_Presenza, Codice_Cliente, Codice_Struttura, Tipologia, Pagato, Costo_Presenza, Ora_Presenza, IndTerminale, Codice_Centro, ID_Entrata, Codice_Tessera, Iscrizione, ID_Aggiunta, ID_Pacchetto) " &
-                  " SELECT " & Num_SqlQ(ID_Presenza) & ", Codice_Cliente, Codice_Struttura, Tipologia, Pagato, 0, " & Ora_SqlG(Ora_Presenza) & ", " & Num_SqlQ(IndTerminale) & ", " & CChrQ(Codice_Centro_DB) & ", " & Num_SqlQ(ID_Entrata) & ", " & CChrQ(Codice_Tessera_Glo) & ", Codice_Iscrizione, " &
+                  " SELECT @p0, Codice_Cliente, Codice_Struttura, Tipologia, Pagato, 0, @p1, @p2, @p3, @p4, @p5, Codice_Iscrizione, " &
                   " CASE WHEN Origine='Aggiunta' THEN ID_Prenotazione ELSE 0 END, ID_Pacchetto " &
-                  " FROM wTmp_Presenze_Strutture WHERE Codice_Cliente=" & CChrQ(Codice) & " AND Conferma<>0"
-            RunCommandFromSQL(SQL, 30)
+                  " FROM wTmp_Presenze_Strutture WHERE Codice_Cliente=@p6 AND Conferma<>0"
+            ParamCommand(SQL, ID_Presenza, Ora_Presenza, IndTerminale, "" & Codice_Centro_DB, ID_Entrata, "" & Codice_Tessera_Glo, "" & Codice).ExecuteNonQuery()
 
             'SEDUTE UTILIZZATE
             SQL = "UPDATE Iscrizioni_Strutture SET SeduteFatte=SeduteFatte+1 " &
-                  " WHERE Sedute>0 AND ID IN (SELECT ID_Iscrizione FROM wTmp_Presenze_Strutture WHERE Codice_Cliente=" & CChrQ(Codice) & " AND Conferma<>0 AND Origine='Abbonamento')"
-            RunCommandFromSQL(SQL, 30)
+                  " WHERE Sedute>0 AND ID IN (SELECT ID_Iscrizione FROM wTmp_Presenze_Strutture WHERE Codice_Cliente=@p0 AND Conferma<>0 AND Origine='Abbonamento')"
+            ParamCommand(SQL, "" & Codice).ExecuteNonQuery()
             SQL = "UPDATE Gestione_Aggiunte SET SeduteFatte=SeduteFatte+1 " &
-                  " WHERE Sedute>0 AND ID IN (SELECT ID_Prenotazione FROM wTmp_Presenze_Strutture WHERE Codice_Cliente=" & CChrQ(Codice) & " AND Conferma<>0 AND Origine='Aggiunta')"
-            RunCommandFromSQL(SQL, 30)
+                  " WHERE Sedute>0 AND ID IN (SELECT ID_Prenotazione FROM wTmp_Presenze_Strutture WHERE Codice_Cliente=@p0 AND Conferma<>0 AND Origine='Aggiunta')"
+            ParamCommand(SQL, "" & Codice).ExecuteNonQuery()
 
             If GestioneUscita Then
-                Dim OraUscita As Object = DLookupQ("AOre", "wTmp_OrarioUscita", "Codice_Cliente=" & CChrQ(Codice), Nothing)
+                Dim OraUscita As Object = ParamCommand("SELECT TOP 1 AOre FROM wTmp_OrarioUscita WHERE Codice_Cliente=@p0", "" & Codice).ExecuteScalar()
                 SQL = "INSERT INTO Controllo_Fascia_Oraria (Modalita, Codice_Cliente, Codice_Bis, Data_Presenza, Ora_Presenza, AOre, IndTerminale, ID_Presenza, ID_Entrata, Punti) " &
-                      " VALUES (2, " & CChrQ(Codice) & ", " & CChrQ(Codice_Tessera_Glo) & ", " & Data_SqlQ(Data_Presenza) & ", " & Ora_SqlG(Ora_Presenza) & ", " & Ora_SqlG(OraUscita) & ", " &
-                      Num_SqlQ(IndTerminale) & ", " & Num_SqlQ(ID_Presenza) & ", " & Num_SqlQ(ID_Entrata) & ", 0)"
-                RunCommandFromSQL(SQL, 30)
+                      " VALUES (2, @p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, 0)"
+                ParamCommand(SQL, "" & Codice, "" & Codice_Tessera_Glo, Data_Presenza, Ora_Presenza, OraUscita, IndTerminale, ID_Presenza, ID_Entrata).ExecuteNonQuery()
             End If
 
             SQL = "INSERT INTO Log_Entrate (Codice_Cliente, Cognome, Nome, Data_Presenza, Ora_Presenza, Semaforo1, Semaforo2, Semaforo3, ID_Presenza, DesIrregolari, DesIrregolari_Att, IndTerminale, Uscita, Struttura_Ingresso) " &
-                  " VALUES (" & CChrQ(Codice) & ", " & CChrQ(Cognome) & ", " & CChrQ(Nome) & ", " & Data_SqlQ(Data_Presenza) & ", " & Ora_SqlG(Ora_Presenza) & ", " &
-                  IIf(FuoriOrario, 1, 0) & ", " & IIf(ClienteSosp, 1, 0) & ", " & Num_SqlQ(Irregolare) & ", " & Num_SqlQ(ID_Presenza) & ", " & CChrQ(Left(DesProdotto, 255)) & ", " &
-                  CChrQ(IIf(Irregolare = 1, "INGRESSO NON CONSENTITO", "INGRESSO")) & ", " & Num_SqlQ(IndTerminale) & ", 0, " & CChrQ(DLookupQ("Descrizione", "Dettaglio_Terminali", "Indirizzo=" & Num_SqlQ(IndTerminale), Nothing)) & ")"
-            RunCommandFromSQL(SQL, 30)
+                  " VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, 0, @p12)"
+            Dim Descrizione As Object = ParamCommand("SELECT TOP 1 Descrizione FROM Dettaglio_Terminali WHERE Indirizzo=@p0", IndTerminale).ExecuteScalar()
+            ParamCommand(SQL, "" & Codice, "" & Cognome, "" & Nome, Data_Presenza, Ora_Presenza, IIf(FuoriOrario, 1, 0), IIf(ClienteSosp, 1, 0), Irregolare, ID_Presenza,
+                         Left(DesProdotto, 255), IIf(Irregolare = 1, "INGRESSO NON CONSENTITO", "INGRESSO"), IndTerminale, "" & Descrizione).ExecuteNonQuery()
 
             Salva_Presenza = 0
         Catch ex As Exception

@@ -306,9 +306,9 @@ Partial Public Class clsWebClass
                             Codice_PacchettoM = rsTmp("Codice_PacchettoM")
                             ID_Pacchetto = rsTmp("ID_Pacchetto")
                             If Not Nullo_Vuoto(Codice_Pacchetto) Then
-                                Scadenza_Fissa = DLookUpQ("Scadenza_Fissa", "Anagrafica_Pacchetti", "Codice_Pacchetto=" & Testo_SqlQ(Codice_Pacchetto))
+                                Scadenza_Fissa = ParamSQL(1, "SELECT Scadenza_Fissa FROM Anagrafica_Pacchetti WHERE Codice_Pacchetto=@p0", Codice_Pacchetto)
                             ElseIf Not Nullo_Vuoto(Codice_PacchettoM) Then
-                                Scadenza_Fissa = DLookUpQ("Scadenza_Fissa", "Anagrafica_Pacchetti_Multipli", "Codice_PacchettoM=" & Testo_SqlQ(Codice_PacchettoM))
+                                Scadenza_Fissa = ParamSQL(1, "SELECT Scadenza_Fissa FROM Anagrafica_Pacchetti_Multipli WHERE Codice_PacchettoM=@p0", Codice_PacchettoM)
                             Else
                                 Scadenza_Fissa = DBNull.Value
                             End If

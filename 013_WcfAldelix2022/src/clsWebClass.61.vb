@@ -208,8 +208,8 @@ Partial Public Class clsWebClass
             strSQL = "SELECT Clienti_Recuperi_Corsi.ID, Clienti_Recuperi_Corsi.Codice_Corso AS Attivita, Anagrafica_Corsi.Descrizione, Clienti_Recuperi_Corsi.Data_Inizio, Clienti_Recuperi_Corsi.Data_Fine, Orario_Istruttori_Corsi.GiornoSettimana, Orario_Istruttori_Corsi.DaOre, Orario_Istruttori_Corsi.AOre, Clienti_Recuperi_Corsi.Note_Recupero " &
                 " FROM Clienti_Recuperi_Corsi INNER JOIN Anagrafica_Corsi ON Clienti_Recuperi_Corsi.Codice_Corso=Anagrafica_Corsi.Codice_Corso" &
                 " INNER JOIN Orario_Istruttori_Corsi ON Anagrafica_Corsi.Codice_Corso=Orario_Istruttori_Corsi.Codice_Corso " &
-                " WHERE Clienti_Recuperi_Corsi.Codice_Cliente=" & CChrQ(Cliente) & " AND Clienti_Recuperi_Corsi.Data_Fine>=" & Data_SqlQ(WFDataEmi) & " ORDER BY Orario_Istruttori_Corsi.GiornoSettimana, Orario_Istruttori_Corsi.DaOre"
-            rec = GetReaderFromSQL(strSQL, Nothing, 30)
+                " WHERE Clienti_Recuperi_Corsi.Codice_Cliente=@p0 AND Clienti_Recuperi_Corsi.Data_Fine>=" & Data_SqlQ(WFDataEmi) & " ORDER BY Orario_Istruttori_Corsi.GiornoSettimana, Orario_Istruttori_Corsi.DaOre"
+            rec = ParamSQL(0, strSQL, Cliente)
             If rec.HasRows Then
                 While rec.Read
                     ' The session date is Data_Inizio moved forward by GiornoSettimana - 1 days,

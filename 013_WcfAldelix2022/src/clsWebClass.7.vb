@@ -64,7 +64,7 @@ Partial Public Class clsWebClass
                 Loop
             End If
             oReader.Close()
-            oReader = GetReaderFromSQL("SELECT TOP 1 Validita_Nucleo, UnaTantum, Prog_Soci FROM Tabella_ScadenzeFisse WHERE Tipo_Scadenza=" & Num_SqlQ(TipoS), Nothing, 30)
+            oReader = ParamSQL(0, "SELECT TOP 1 Validita_Nucleo, UnaTantum, Prog_Soci FROM Tabella_ScadenzeFisse WHERE Tipo_Scadenza=@p0", ZeroSeNullo(TipoS))
             Do While oReader.Read
                 Codice_Tessera = oReader.Item("Validita_Nucleo")
                 If Codice_Tessera = 0 Then Codice_Tessera = Nothing

@@ -56,8 +56,8 @@ Partial Public Class clsWebClass
             RDR.Close()
 
             MyStruct = Attivita
-            MM = DLookUpQ("Descrizione", "Anagrafica_Corsi", "Codice_Corso=" & CChrQ(Attivita))
-            DOrario = DLookUpQ("DaOre", "Orario_Istruttori_Corsi", "ID=" & Num_SqlQ(IDOrario))
+            MM = ParamSQL(1, "SELECT Descrizione FROM Anagrafica_Corsi WHERE Codice_Corso=@p0", Attivita)
+            DOrario = ParamSQL(1, "SELECT DaOre FROM Orario_Istruttori_Corsi WHERE ID=@p0", ZeroSeNullo(IDOrario))
             DInst = Format(Today, "dd/MM/yyyy")
             OraInst = Format(Now, "HH:mm")
             Txt = "<RECUPERO>" '3.0.0.7 del 18/04/2022 (1)
@@ -222,7 +222,9 @@ SkipRecupero:
                           " AND Data_Fine>=" & Data_SqlQ(Datarif) '3.0.0.7 del 18/04/2022 (1)
                     If Not Nullo_Vuoto(ID_Iscrizione) Then SQL = SQL & " AND ID_Iscrizione=" & Val(ID_Iscrizione) '3.0.0.7 del 18/04/2022 (1)
                     If Not Nullo_Vuoto(ID_Aggiunta) Then SQL = SQL & " AND ID_Aggiunta=" & Val(ID_Aggiunta) '3.0.0.7 del 18/04/2022 (1)
-                    IDRec = ZeroSeNullo(DLookUpQ("ID_Aggiunta2", "Clienti_Recuperi_Corsi", Mid(SQL, InStr(SQL, " WHERE ") + 7)))
+                    IDRec = ZeroSeNullo(ParamSQL(1, "SELECT ID_Aggiunta2 FROM Clienti_Recuperi_Corsi WHERE Codice_Cliente=@p0 AND Codice_Corso=@p1 AND ID_Corso=@p2" &
+                                                 " AND Data_Inizio<=@p3 AND Data_Fine>=@p3" & IIf(Nullo_Vuoto(ID_Iscrizione), "", " AND ID_Iscrizione=@p4") & IIf(Nullo_Vuoto(ID_Aggiunta), "", " AND ID_Aggiunta=@p5"),
+                                                 Cliente, Attivita, Val(IDOrario), CDate(Datarif).Date, Val(ID_Iscrizione), Val(ID_Aggiunta)))
                     RunCommandFromSQL(SQL)
                     MsgRis = "Recupero su " & MM & " del " & Format(CDate(Datarif), "dd/MM/yyyy") & " alle " & Format(CDate(DOrario), "HH:mm") '3.0.0.7 del 18/04/2022 (1)
                     SQL = "INSERT INTO Log_Operatore (Codice_Operatore, Dati_Operatore, Codice_Cliente, Dati_Cliente, Op, Descrizi, Data_Log, Ora_Log) " & _

@@ -1177,7 +1177,7 @@ Partial Public Class clsWebClass
                 End If
             End If
 
-            Report_Ordini_Cliente = Report_Ordini_Cliente & "<EMAILCLIENTE><![CDATA[" & StringaZeroSeNullo(DLookUpQ("EMail", "Anagrafica_Clienti", "Codice_Cliente=" & CChrQ(Cliente))) & "]]></EMAILCLIENTE>"
+            Report_Ordini_Cliente = Report_Ordini_Cliente & "<EMAILCLIENTE><![CDATA[" & StringaZeroSeNullo(ParamSQL(1, "SELECT EMail FROM Anagrafica_Clienti WHERE Codice_Cliente=@p0", Cliente)) & "]]></EMAILCLIENTE>"
             Report_Ordini_Cliente = Report_Ordini_Cliente & "<EMAILCENTRO><![CDATA[" & StringaZeroSeNullo(EmailCentro) & "]]></EMAILCENTRO>"
             Report_Ordini_Cliente = Report_Ordini_Cliente & "<FLAGEMAIL>" & BW_CStr(FlagEmail) & "</FLAGEMAIL>"
         Catch ex As Exception

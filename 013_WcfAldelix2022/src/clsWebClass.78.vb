@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 Partial Public Class clsWebClass
 
     ''' <summary>
@@ -16,14 +14,14 @@ Partial Public Class clsWebClass
             If op = 1 Then
                 SQLStr = "SELECT Contatore AS NumCont " _
                      & " FROM Contatori " _
-                     & " WHERE Cd_Tipo=" & Cd_Tipo
+                     & " WHERE Cd_Tipo=@p0"
             Else
                 SQLStr = "SELECT ContatoreN AS NumCont " _
                     & " FROM Contatori " _
-                    & " WHERE Cd_Tipo=" & Cd_Tipo
+                    & " WHERE Cd_Tipo=@p0"
             End If
 
-            Dim P0Reader As SqlDataReader = GetReaderFromSQL(SQLStr, Nothing, 30)
+            Dim P0Reader As SqlClient.SqlDataReader = ParamSQL(0, SQLStr, Val(Cd_Tipo))
             If P0Reader.HasRows = False Then
                 Num_Contatore = 0
             Else
@@ -36,6 +34,45 @@ Partial Public Class clsWebClass
         Catch ex As Exception
             WriteLog("Funzione: Num_Contatore Messaggio errore: " & ex.Message.ToString)
             Num_Contatore = 0
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Runs SQLScript on cnGlob with Valori bound to @p0, @p1, ...; a blank value goes as '' and a
+    ''' text has its single quotes made double quotes, as CChrQ writes them. op 0 gives the reader,
+    ''' 1 the first field of the first row (Nothing when blank, as DLookUpQ), 2 the rows affected.
+    ''' An error is logged and gives Nothing, as in GetReaderFromSQL.
+    ''' </summary>
+    Private Function ParamSQL(ByVal op As Short, ByVal SQLScript As String, ParamArray Valori() As Object) As Object
+        Try
+            If cnGlob.State <> ConnectionState.Open Then
+                cnGlob.ConnectionString = strConnection
+                cnGlob.Open()
+            End If
+            Using Cmd As New SqlClient.SqlCommand(SQLScript, cnGlob)
+                Cmd.CommandTimeout = 30
+                For i As Integer = 0 To Valori.Length - 1
+                    If Nullo_Vuoto(Valori(i)) Then
+                        Cmd.Parameters.AddWithValue("@p" & i, "")
+                    ElseIf TypeOf Valori(i) Is String Then
+                        Cmd.Parameters.AddWithValue("@p" & i, Replace(Valori(i), "'", ControlChars.Quote))
+                    Else
+                        Cmd.Parameters.AddWithValue("@p" & i, Valori(i))
+                    End If
+                Next
+                Select Case op
+                    Case 0 : Return Cmd.ExecuteReader()
+                    Case 1
+                        Dim Valore As Object = Cmd.ExecuteScalar()
+                        If Nullo_Vuoto(Valore) Then Return Nothing
+                        Return Valore
+                    Case Else : Return Cmd.ExecuteNonQuery()
+                End Select
+            End Using
+        Catch ex As Exception
+            MsgErrore = ex.Message.ToString
+            WriteLog("Funzione: ParamSQL Messaggio errore: " & MsgErrore)
+            Return Nothing
         End Try
     End Function
 
@@ -86,21 +123,21 @@ Partial Public Class clsWebClass
             DataValida = Format(Today, "dd/MM/yyyy")
 
             sSQL = "DELETE FROM wTmp_PromoWeb_SQL " &
-                   " WHERE Modalita=2 AND Codice_Cliente=" & CChrQ(Cliente)
-            RunCommandFromSQL(sSQL, Nothing, 30)
+                   " WHERE Modalita=2 AND Codice_Cliente=@p0"
+            ParamSQL(2, sSQL, Cliente)
 
-            IDConv = DLookUpQ("ID_Conv", "Anagrafica_Clienti", "Codice_Cliente=" & CChrQ(Cliente))
+            IDConv = ParamSQL(1, "SELECT ID_Conv FROM Anagrafica_Clienti WHERE Codice_Cliente=@p0", Cliente)
 
             If ZeroSeNullo(IDConv) > 0 Then
                 sSQL = "INSERT INTO wTmp_PromoWeb_SQL" &
                        " (Tipologia, Codice, ID_Scadenza, Inizio, Scadenza, Importo, Sconto, Importo_Sconto, Notes, Codice_Cliente, Modalita) " &
                        " SELECT Convenzioni_Righe.Tipologia, Convenzioni_Righe.Codice, Convenzioni_Righe.ID_Scadenza, Anagrafica_Convenzioni.Data_Inizio, Anagrafica_Convenzioni.Data_Fine, 0, " &
-                       " Convenzioni_Righe.Sconto, Convenzioni_Righe.Importo_Sconto, Anagrafica_Convenzioni.Descrizione, " & CChrQ(Cliente) & ", 2 " &
+                       " Convenzioni_Righe.Sconto, Convenzioni_Righe.Importo_Sconto, Anagrafica_Convenzioni.Descrizione, @p0, 2 " &
                        " FROM Anagrafica_Convenzioni INNER JOIN Convenzioni_Righe ON Anagrafica_Convenzioni.ID_Conv=Convenzioni_Righe.ID_Conv " &
-                       " WHERE Anagrafica_Convenzioni.ID_Conv=" & Num_SqlQ(IDConv) &
-                       " AND Anagrafica_Convenzioni.Data_Inizio<=" & Data_SqlQ(DataValida) &
-                       " AND Anagrafica_Convenzioni.Data_Fine>=" & Data_SqlQ(DataValida)
-                RunCommandFromSQL(sSQL, Nothing, 30)
+                       " WHERE Anagrafica_Convenzioni.ID_Conv=@p1" &
+                       " AND Anagrafica_Convenzioni.Data_Inizio<=@p2" &
+                       " AND Anagrafica_Convenzioni.Data_Fine>=@p2"
+                ParamSQL(2, sSQL, Cliente, ZeroSeNullo(IDConv), DataValida)
             End If
 
             Verifica_Convenzioni = 1
@@ -120,7 +157,7 @@ Partial Public Class clsWebClass
     ''' </summary>
     Private Function Regolarizza_Pren_Carrello(ByRef Cliente, ByRef Attivita, ByRef Abbonamento, ByRef Iscrizione, ByRef IDIscrizione, ByRef IDPacchetto, ByRef IDAggiunta) As Short
         Const NomeFunzione As String = "Regolarizza_Pren_Carrello"
-        Dim rs As SqlDataReader
+        Dim rs As SqlClient.SqlDataReader
         Dim sSQL As String
         Dim IDCarrello As Long = 0
         Dim IDPren As Long = 0
@@ -131,10 +168,10 @@ Partial Public Class clsWebClass
 
             sSQL = "SELECT TOP 1 ID, Singola, Singola_Corsi, Singola_Servizi " &
                    " FROM Gestione_Aggiunte " &
-                   " WHERE Codice_Cliente=" & CChrQ(Cliente) & " AND Codice_Struttura=" & CChrQ(Attivita) &
+                   " WHERE Codice_Cliente=@p0 AND Codice_Struttura=@p1" &
                    " AND Web_Pren<>0 AND Fatto=0 AND Costo_Aggiunta>0 AND (Singola+Singola_Corsi+Singola_Servizi>0)" &
                    " ORDER BY Data_Inizio"
-            rs = GetReaderFromSQL(sSQL, Nothing, 30)
+            rs = ParamSQL(0, sSQL, Cliente, Attivita)
             If rs.HasRows Then
                 Do While rs.Read
                     IDCarrello = rs("ID")
@@ -153,24 +190,24 @@ Partial Public Class clsWebClass
             If IDCarrello = 0 Then Exit Function
 
             sSQL = "UPDATE " & TabellaPren &
-                   " SET Codice_Abbonamento=" & CChrQ(Abbonamento) & ", Codice_Iscrizione=" & CChrQ(Iscrizione) &
-                   ", ID_Iscrizione=" & Num_SqlQ(ZeroSeNullo(IDIscrizione)) & ", ID_Pacchetto=" & Num_SqlQ(ZeroSeNullo(IDPacchetto)) &
-                   ", ID_Aggiunta=" & Num_SqlQ(ZeroSeNullo(IDAggiunta)) & ", Ingresso_Scalato=-1, Costo_Prenotazione=0 " &
-                   " WHERE ID=" & IDPren & " AND Codice_Cliente=" & CChrQ(Cliente)
-            RunCommandFromSQL(sSQL, Nothing, 30)
+                   " SET Codice_Abbonamento=@p0, Codice_Iscrizione=@p1" &
+                   ", ID_Iscrizione=@p2, ID_Pacchetto=@p3" &
+                   ", ID_Aggiunta=@p4, Ingresso_Scalato=-1, Costo_Prenotazione=0 " &
+                   " WHERE ID=@p5 AND Codice_Cliente=@p6"
+            ParamSQL(2, sSQL, Abbonamento, Iscrizione, ZeroSeNullo(IDIscrizione), ZeroSeNullo(IDPacchetto), ZeroSeNullo(IDAggiunta), IDPren, Cliente)
 
             If ZeroSeNullo(IDIscrizione) > 0 Then
                 sSQL = "UPDATE Iscrizioni_Strutture SET SeduteFatte=SeduteFatte+1 " &
-                       " WHERE ID=" & Num_SqlQ(IDIscrizione) & " AND Codice_Cliente=" & CChrQ(Cliente)
-                RunCommandFromSQL(sSQL, Nothing, 30)
+                       " WHERE ID=@p0 AND Codice_Cliente=@p1"
+                ParamSQL(2, sSQL, ZeroSeNullo(IDIscrizione), Cliente)
             ElseIf ZeroSeNullo(IDAggiunta) > 0 Then
                 sSQL = "UPDATE Gestione_Aggiunte SET SeduteFatte=SeduteFatte+1 " &
-                       " WHERE ID=" & Num_SqlQ(IDAggiunta) & " AND Codice_Cliente=" & CChrQ(Cliente)
-                RunCommandFromSQL(sSQL, Nothing, 30)
+                       " WHERE ID=@p0 AND Codice_Cliente=@p1"
+                ParamSQL(2, sSQL, ZeroSeNullo(IDAggiunta), Cliente)
             End If
 
-            sSQL = "DELETE FROM Gestione_Aggiunte WHERE ID=" & IDCarrello
-            RunCommandFromSQL(sSQL, Nothing, 30)
+            sSQL = "DELETE FROM Gestione_Aggiunte WHERE ID=@p0"
+            ParamSQL(2, sSQL, IDCarrello)
 
             Regolarizza_Pren_Carrello = 1
 
@@ -204,18 +241,18 @@ Partial Public Class clsWebClass
             If ZeroSeNullo(ScaloP) <> 0 Then
                 If ZeroSeNullo(IDIscrizione) > 0 Then
                     cSQL = "UPDATE Iscrizioni_Strutture SET SeduteFatte=SeduteFatte+1 " &
-                           " WHERE ID=" & Num_SqlQ(IDIscrizione) & " AND Codice_Cliente=" & CChrQ(Cliente) & " AND Scaduta=0"
-                    Scalato = IIf(RunCommandFromSQL(cSQL, Nothing, 30) > 0, -1, 0)
+                           " WHERE ID=@p0 AND Codice_Cliente=@p1 AND Scaduta=0"
+                    Scalato = IIf(ParamSQL(2, cSQL, ZeroSeNullo(IDIscrizione), Cliente) > 0, -1, 0)
                 ElseIf ZeroSeNullo(ID_Pacchetto) > 0 Then
                     cSQL = "UPDATE Gestione_Aggiunte SET SeduteFatte=SeduteFatte+1 " &
-                           " WHERE ID_Pacchetto=" & Num_SqlQ(ID_Pacchetto) & " AND Codice_Cliente=" & CChrQ(Cliente) & " AND Scaduta=0"
-                    Scalato = IIf(RunCommandFromSQL(cSQL, Nothing, 30) > 0, -1, 0)
+                           " WHERE ID_Pacchetto=@p0 AND Codice_Cliente=@p1 AND Scaduta=0"
+                    Scalato = IIf(ParamSQL(2, cSQL, ZeroSeNullo(ID_Pacchetto), Cliente) > 0, -1, 0)
                 End If
             End If
 
             cSQL = "INSERT INTO Gestione_OnDemand (Codice_Cliente, Titolo_Video, Codice_Abbonamento, Data_Reg, Ora_Reg, Scalato) " &
-                   " VALUES (" & CChrQ(Cliente) & ", " & CChrQ(Titolo_Video) & ", " & CChrQ(Abbonamento) & ", " & Data_SqlQ(DataReg) & ", " & Ora_SqlQ(OraReg) & ", " & Scalato & ")"
-            RunCommandFromSQL(cSQL, Nothing, 30)
+                   " VALUES (@p0, @p1, @p2, @p3, @p4, @p5)"
+            ParamSQL(2, cSQL, Cliente, Titolo_Video, Abbonamento, CDate(DataReg), DateSerial(1900, 1, 1).Add(CDate(OraReg).TimeOfDay), Scalato)
 
             Esito &= "<LINKVIDEO><![CDATA[" & StringaZeroSeNullo(Link_Folder) & StringaZeroSeNullo(Link_Video) & "]]></LINKVIDEO>"
             Esito &= "<SCALATO>" & Scalato & "</SCALATO>"
@@ -242,7 +279,7 @@ Partial Public Class clsWebClass
     ''' </summary>
     Private Function Verifica_Abbonamenti_Attivita(ByRef Cliente, ByRef DataPren, ByRef Attivita, ByRef DaOre, ByRef AOre) As Short
         Const NomeFunzione As String = "Verifica_Abbonamenti_Attivita"
-        Dim rs As SqlDataReader
+        Dim rs As SqlClient.SqlDataReader
         Dim Ricerche(5) As String
         Dim Esito As Short = -1
         Dim Cond As String
@@ -254,36 +291,36 @@ Partial Public Class clsWebClass
         PrenID_Iscrizione = 0 : PrenID_Aggiunta = 0 : PrenID_Pacchetto = 0 : Pren_Punti = 0 : Pren_Sedute = 0
 
         Try
-            Cond = " AND Scaduta=0 AND Data_Inizio<=" & Data_SqlQ(DataPren) & " AND Data_Fine>=" & Data_SqlQ(DataPren)
+            Cond = " AND Scaduta=0 AND Data_Inizio<=@p2 AND Data_Fine>=@p2"
 
             ' 1 subscription of the activity
             Ricerche(0) = "SELECT 1 AS Tipo, I.ID, I.Codice_Abbonamento AS Codice, I.Codice_Iscrizione, 0 AS ID_Pacchetto, I.Sedute, I.SeduteFatte, I.Data_Fine, G.Punti " &
                           " FROM Iscrizioni_Strutture I LEFT JOIN Gestione_Iscrizioni G ON I.Codice_Iscrizione=G.Codice_Iscrizione " &
-                          " WHERE I.Codice_Cliente=" & CChrQ(Cliente) & " AND I.Codice_Struttura=" & CChrQ(Attivita) & Replace(Replace(Replace(Cond, "Scaduta", "I.Scaduta"), "Data_Inizio", "I.Data_Inizio"), "Data_Fine", "I.Data_Fine")
+                          " WHERE I.Codice_Cliente=@p0 AND I.Codice_Struttura=@p1" & Replace(Replace(Replace(Cond, "Scaduta", "I.Scaduta"), "Data_Inizio", "I.Data_Inizio"), "Data_Fine", "I.Data_Fine")
             ' 2 package of the activity
             Ricerche(1) = "SELECT 2 AS Tipo, ID, CASE WHEN Codice_Pacchetto Is Null OR Codice_Pacchetto='' THEN Codice_PacchettoM ELSE Codice_Pacchetto END AS Codice, '' AS Codice_Iscrizione, ID_Pacchetto, Sedute, SeduteFatte, Data_Fine, Punti " &
                           " FROM Gestione_Aggiunte " &
-                          " WHERE Codice_Cliente=" & CChrQ(Cliente) & " AND Codice_Struttura=" & CChrQ(Attivita) & " AND (Singola+Singola_Corsi+Singola_Servizi=0)" & Cond
+                          " WHERE Codice_Cliente=@p0 AND Codice_Struttura=@p1 AND (Singola+Singola_Corsi+Singola_Servizi=0)" & Cond
             ' 3 subscription through its activities (wildcard or substitute structure)
             Ricerche(2) = "SELECT 1 AS Tipo, I.ID, I.Codice_Abbonamento AS Codice, I.Codice_Iscrizione, 0 AS ID_Pacchetto, " &
                           " CASE WHEN A.Codice_Struttura Is Null OR A.Codice_Struttura='' THEN 0 ELSE I.Sedute END AS Sedute, I.SeduteFatte, I.Data_Fine, G.Punti " &
                           " FROM Iscrizioni_Strutture I INNER JOIN Abbonamenti_Strutture_Attivita A ON I.Codice_Abbonamento=A.Codice_Abbonamento LEFT JOIN Gestione_Iscrizioni G ON I.Codice_Iscrizione=G.Codice_Iscrizione " &
-                          " WHERE I.Codice_Cliente=" & CChrQ(Cliente) & " AND A.Codice=" & CChrQ(Attivita) &
+                          " WHERE I.Codice_Cliente=@p0 AND A.Codice=@p1" &
                           " AND (A.Codice_Struttura Is Null OR A.Codice_Struttura='' OR I.Codice_Struttura_Sost=A.Codice_Struttura)" & Replace(Replace(Replace(Cond, "Scaduta", "I.Scaduta"), "Data_Inizio", "I.Data_Inizio"), "Data_Fine", "I.Data_Fine")
             ' 4 package through its activities
             Ricerche(3) = "SELECT 2 AS Tipo, P.ID, P.Codice_Pacchetto AS Codice, '' AS Codice_Iscrizione, P.ID_Pacchetto, P.Sedute, P.SeduteFatte, P.Data_Fine, P.Punti " &
                           " FROM Gestione_Aggiunte P INNER JOIN Abbonamenti_Strutture_Attivita A ON P.Codice_Pacchetto=A.Codice_Abbonamento " &
-                          " WHERE P.Codice_Cliente=" & CChrQ(Cliente) & " AND A.Codice=" & CChrQ(Attivita) & Replace(Replace(Replace(Cond, "Scaduta", "P.Scaduta"), "Data_Inizio", "P.Data_Inizio"), "Data_Fine", "P.Data_Fine")
+                          " WHERE P.Codice_Cliente=@p0 AND A.Codice=@p1" & Replace(Replace(Replace(Cond, "Scaduta", "P.Scaduta"), "Data_Inizio", "P.Data_Inizio"), "Data_Fine", "P.Data_Fine")
             ' 5 multi-package through its activities (wildcard or substitute structure)
             Ricerche(4) = "SELECT 3 AS Tipo, P.ID, P.Codice_PacchettoM AS Codice, '' AS Codice_Iscrizione, P.ID_Pacchetto, " &
                           " CASE WHEN A.Codice_Struttura Is Null OR A.Codice_Struttura='' THEN 0 ELSE P.Sedute END AS Sedute, P.SeduteFatte, P.Data_Fine, P.Punti " &
                           " FROM Gestione_Aggiunte P INNER JOIN Abbonamenti_Strutture_Attivita A ON P.Codice_PacchettoM=A.Codice_Abbonamento " &
-                          " WHERE P.Codice_Cliente=" & CChrQ(Cliente) & " AND A.Codice=" & CChrQ(Attivita) &
+                          " WHERE P.Codice_Cliente=@p0 AND A.Codice=@p1" &
                           " AND (A.Codice_Struttura Is Null OR A.Codice_Struttura='' OR P.Codice_Struttura_Sost=A.Codice_Struttura)" & Replace(Replace(Replace(Cond, "Scaduta", "P.Scaduta"), "Data_Inizio", "P.Data_Inizio"), "Data_Fine", "P.Data_Fine")
 
             For Each sSQL As String In Ricerche
                 If Nullo_Vuoto(sSQL) Then Exit For
-                rs = GetReaderFromSQL(sSQL, Nothing, 30)
+                rs = ParamSQL(0, sSQL, Cliente, Attivita, CDate(DataPren).Date)
                 Do While rs.Read
                     Codice = rs("Codice")
                     ' Time bands and week days of the plan
@@ -354,7 +391,7 @@ Partial Public Class clsWebClass
     Public Function Caricamento_Calendario(ByRef clienteId As String, ByRef corsoId As String, ByRef dataInizio As String, ByRef dataFine As String, ByRef codiceS As String, ByRef codiceP As String) As String
         Const NomeFunzione As String = "Caricamento_Calendario"
         Dim wXelement As String = "<CALENDARIO>"
-        Dim rdC As SqlDataReader
+        Dim rdC As SqlClient.SqlDataReader
         Dim j As String
         Dim TabellaAtt, TabellaOrari, TabellaSedi, TabellaPers, TabellaPren, CampoCodice, CampoID As String
         Dim Descrizione As Object = Nothing
@@ -376,7 +413,7 @@ Partial Public Class clsWebClass
             TuttoOK = 1
             MsgErrore = Nothing
 
-            If DExistsQ("*", "Anagrafica_Corsi", "Codice_Corso=" & CChrQ(corsoId)) = 1 Then
+            If ParamSQL(1, "SELECT 1 WHERE EXISTS(SELECT * FROM Anagrafica_Corsi WHERE Codice_Corso=@p0)", corsoId) = 1 Then
                 TabellaAtt = "Anagrafica_Corsi" : TabellaOrari = "Orario_Istruttori_Corsi" : TabellaSedi = "Corsi_Strutture" : TabellaPers = "Corsi_Personale"
                 TabellaPren = "Gestione_Prenotazioni_Corsi" : CampoCodice = "Codice_Corso" : CampoID = "ID_Corso"
             Else
@@ -384,8 +421,8 @@ Partial Public Class clsWebClass
                 TabellaPren = "Gestione_Prenotazioni_Servizi" : CampoCodice = "Codice_Servizio" : CampoID = "ID_Servizio"
             End If
 
-            j = "SELECT TOP 1 Descrizione, NoLista_Web FROM " & TabellaAtt & " WHERE " & CampoCodice & "=" & CChrQ(corsoId)
-            rdC = GetReaderFromSQL(j, Nothing, 30)
+            j = "SELECT TOP 1 Descrizione, NoLista_Web FROM " & TabellaAtt & " WHERE " & CampoCodice & "=@p0"
+            rdC = ParamSQL(0, j, corsoId)
             Do While rdC.Read
                 Descrizione = rdC("Descrizione")
                 NoLista = ZeroSeNullo(rdC("NoLista_Web"))
@@ -401,23 +438,23 @@ Partial Public Class clsWebClass
 
                 j = "SELECT DISTINCT O.ID, O.DaOre, O.AOre, O.Web FROM " & TabellaOrari & " O "
                 If Not Nullo_Vuoto(codiceS) Then
-                    j &= " INNER JOIN " & TabellaSedi & " S ON O.ID=S." & CampoID & " AND S.Cd_SubStruttura=" & CChrQ(codiceS)
+                    j &= " INNER JOIN " & TabellaSedi & " S ON O.ID=S." & CampoID & " AND S.Cd_SubStruttura=@p1"
                 End If
                 If Not Nullo_Vuoto(codiceP) Then
-                    j &= " INNER JOIN " & TabellaPers & " P ON O.ID=P." & CampoID & " AND P.Codice=" & CChrQ(codiceP)
+                    j &= " INNER JOIN " & TabellaPers & " P ON O.ID=P." & CampoID & " AND P.Codice=@p2"
                 End If
-                j &= " WHERE O." & CampoCodice & "=" & CChrQ(corsoId) &
-                     " AND O.DaData<=" & Data_SqlQ(Giorno) & " AND O.AData>=" & Data_SqlQ(Giorno) &
-                     " AND O.GiornoSettimana=" & Weekday(Giorno, FirstDayOfWeek.Monday) & " AND O.Web_Vis<>0 " &
+                j &= " WHERE O." & CampoCodice & "=@p0" &
+                     " AND O.DaData<=@p3 AND O.AData>=@p3" &
+                     " AND O.GiornoSettimana=@p4 AND O.Web_Vis<>0 " &
                      " ORDER BY O.DaOre"
-                rdC = GetReaderFromSQL(j, Nothing, 30)
+                rdC = ParamSQL(0, j, corsoId, codiceS, codiceP, Giorno, Weekday(Giorno, FirstDayOfWeek.Monday))
                 Do While rdC.Read
                     IDOrario = rdC("ID")
                     DaOre = Format(rdC("DaOre"), "HH:mm")
                     AOre = Format(rdC("AOre"), "HH:mm")
 
                     MaxClienti = Capienza_Attivita(corsoId, IDOrario, Format(Giorno, "dd/MM/yyyy"))
-                    Enrolled = DCountQ("*", TabellaPren, "Enroll<>0 And " & CampoCodice & "=" & CChrQ(corsoId) & " And " & CampoID & "=" & IDOrario & " And Data_Prenotazione=" & Data_SqlQ(Giorno), 0)
+                    Enrolled = ParamSQL(1, "SELECT Count(*) FROM " & TabellaPren & " WHERE Enroll<>0 And " & CampoCodice & "=@p0 And " & CampoID & "=@p1 And Data_Prenotazione=@p2", corsoId, IDOrario, Giorno)
 
                     Stato = 1
                     If MaxClienti > 0 Then
@@ -430,8 +467,8 @@ Partial Public Class clsWebClass
                         Posti = -1
                     End If
                     If Giorno < Adesso Or rdC("Web") = 0 Then Stato = 4
-                    If DExistsQ("*", TabellaPren, "Enroll<>0 And " & CampoCodice & "=" & CChrQ(corsoId) & " And " & CampoID & "=" & IDOrario & " And Data_Prenotazione=" & Data_SqlQ(Giorno) & " And Codice_Cliente=" & CChrQ(clienteId)) = 1 Then Stato = 2
-                    If DExistsQ("*", TabellaPren, "Enroll=0 And " & CampoCodice & "=" & CChrQ(corsoId) & " And " & CampoID & "=" & IDOrario & " And Data_Prenotazione=" & Data_SqlQ(Giorno) & " And Codice_Cliente=" & CChrQ(clienteId)) = 1 Then Stato = 3
+                    If ParamSQL(1, "SELECT 1 WHERE EXISTS(SELECT * FROM " & TabellaPren & " WHERE Enroll<>0 And " & CampoCodice & "=@p0 And " & CampoID & "=@p1 And Data_Prenotazione=@p2 And Codice_Cliente=@p3)", corsoId, IDOrario, Giorno, clienteId) = 1 Then Stato = 2
+                    If ParamSQL(1, "SELECT 1 WHERE EXISTS(SELECT * FROM " & TabellaPren & " WHERE Enroll=0 And " & CampoCodice & "=@p0 And " & CampoID & "=@p1 And Data_Prenotazione=@p2 And Codice_Cliente=@p3)", corsoId, IDOrario, Giorno, clienteId) = 1 Then Stato = 3
                     If TabellaPren = "Gestione_Prenotazioni_Corsi" Then
                         If Giorno_Festivo(1, Format(Giorno, "dd/MM/yyyy"), corsoId, DaOre, IDOrario, 0) <> 0 Then Stato = 6
                     Else
@@ -441,16 +478,16 @@ Partial Public Class clsWebClass
                     Abil = Verifica_Abbonamenti_Attivita(clienteId, Format(Giorno, "dd/MM/yyyy"), corsoId, DaOre, AOre)
 
                     CodSub = codiceS
-                    If Nullo_Vuoto(CodSub) Then CodSub = DLookUpQ("Cd_SubStruttura", TabellaSedi, CampoID & "=" & IDOrario)
+                    If Nullo_Vuoto(CodSub) Then CodSub = ParamSQL(1, "SELECT Cd_SubStruttura FROM " & TabellaSedi & " WHERE " & CampoID & "=@p0", IDOrario)
                     CodPers = codiceP
-                    If Nullo_Vuoto(CodPers) Then CodPers = DLookUpQ("Codice", TabellaPers, CampoID & "=" & IDOrario)
+                    If Nullo_Vuoto(CodPers) Then CodPers = ParamSQL(1, "SELECT Codice FROM " & TabellaPers & " WHERE " & CampoID & "=@p0", IDOrario)
                     NomePers = Nothing
                     If Not Nullo_Vuoto(CodPers) Then
                         Select Case Left(CodPers, 2)
-                            Case "IS" : NomePers = StringaZeroSeNullo(DLookUpQ("Nome", "Anagrafica_Istruttori", "Codice_Istruttore=" & CChrQ(CodPers)))
-                            Case "ME" : NomePers = StringaZeroSeNullo(DLookUpQ("Nome", "Anagrafica_Medici", "Codice_Medico=" & CChrQ(CodPers)))
-                            Case "FI" : NomePers = StringaZeroSeNullo(DLookUpQ("Nome", "Anagrafica_Fisioterapisti", "Codice_Fisioterapista=" & CChrQ(CodPers)))
-                            Case "ET" : NomePers = StringaZeroSeNullo(DLookUpQ("Nome", "Anagrafica_Estetisti", "Codice_Estetista=" & CChrQ(CodPers)))
+                            Case "IS" : NomePers = StringaZeroSeNullo(ParamSQL(1, "SELECT Nome FROM Anagrafica_Istruttori WHERE Codice_Istruttore=@p0", CodPers))
+                            Case "ME" : NomePers = StringaZeroSeNullo(ParamSQL(1, "SELECT Nome FROM Anagrafica_Medici WHERE Codice_Medico=@p0", CodPers))
+                            Case "FI" : NomePers = StringaZeroSeNullo(ParamSQL(1, "SELECT Nome FROM Anagrafica_Fisioterapisti WHERE Codice_Fisioterapista=@p0", CodPers))
+                            Case "ET" : NomePers = StringaZeroSeNullo(ParamSQL(1, "SELECT Nome FROM Anagrafica_Estetisti WHERE Codice_Estetista=@p0", CodPers))
                         End Select
                     End If
 
@@ -505,7 +542,7 @@ Partial Public Class clsWebClass
         Dim sSQL As String
         Dim CdIntestazione As Object, CodCentro As Object
         Dim IDPacchetto As Integer
-        Dim rs As SqlDataReader
+        Dim rs As SqlClient.SqlDataReader
         Dim MaxProg As Object
         Dim CdIscrizione As Long
 
@@ -540,39 +577,36 @@ Partial Public Class clsWebClass
 
             Select Case Tipo
                 Case "1"
-                    CodCentro = DLookUpQ("Codice_Centro", "Anagrafica_Abbonamenti", "Codice_Abbonamento=" & CChrQ(Codice))
+                    CodCentro = ParamSQL(1, "SELECT Codice_Centro FROM Anagrafica_Abbonamenti WHERE Codice_Abbonamento=@p0", Codice)
                     CdIscrizione = ZeroSeNullo(DMaxQ("Cd_Iscrizione", "Gestione_Iscrizioni", "(1=1)")) + 1
                     sSQL = "INSERT INTO Gestione_Iscrizioni (Cd_Iscrizione, Codice_Iscrizione, Codice_Cliente, Codice_Abbonamento, Descrizione, Costo_Iscrizione, Data_Inizio, Data_Fine, Data_Reg, Punti, " &
                            "Sconto, Note_Sconto, Web_Pren, Fatto, Scaduta, Last_Date, Cd_Intestazione, Codice_Centro) " &
-                           " SELECT " & CdIscrizione & ", " & CChrQ(Cliente & "/" & CdIscrizione) & ", " & CChrQ(Cliente) & ", " & CChrQ(Codice) & ", " & CChrQ(Desc) & ", " & Num_SqlQ(Prezzo) & ", " &
-                           Data_SqlQ(DataI) & ", " & Data_SqlQ(DataF) & ", " & Data_SqlQ(Oggi) & ", 0, 0, " & CChrQ(NoteS) & ", 1, 0, 0, GETDATE(), " & Num_SqlQ(ZeroSeNullo(CdIntestazione)) & ", " & CChrQ(CodCentro)
-                    RunCommandFromSQL(sSQL, Nothing, 30)
+                           " SELECT @p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, 0, 0, @p9, 1, 0, 0, GETDATE(), @p10, @p11"
+                    ParamSQL(2, sSQL, CdIscrizione, Cliente & "/" & CdIscrizione, Cliente, Codice, Desc, Prezzo, CDate(DataI), CDate(DataF), CDate(Oggi), NoteS, ZeroSeNullo(CdIntestazione), CodCentro)
                 Case "2"
-                    CodCentro = DLookUpQ("Codice_Centro", "Anagrafica_Articoli", "Codice_Articolo=" & CChrQ(Codice))
+                    CodCentro = ParamSQL(1, "SELECT Codice_Centro FROM Anagrafica_Articoli WHERE Codice_Articolo=@p0", Codice)
                     sSQL = "INSERT INTO Gestione_Bar (Codice_Cliente, Codice_Articolo, Prezzo_Unitario, Qta, Totale, Data_Acquisto, Sconto, Note_Sconto, Web_Pren, Fatto, Pagato, Last_Date, Cd_Intestazione, Codice_Centro) " &
-                           " VALUES (" & CChrQ(Cliente) & ", " & CChrQ(Codice) & ", " & Num_SqlQ(Prezzo) & ", 1, " & Num_SqlQ(Prezzo) & ", " & Data_SqlQ(DataI) & ", 0, " & CChrQ(NoteS) & ", 1, 0, 0, GETDATE(), " &
-                           Num_SqlQ(ZeroSeNullo(CdIntestazione)) & ", " & CChrQ(CodCentro) & ")"
-                    RunCommandFromSQL(sSQL, Nothing, 30)
+                           " VALUES (@p0, @p1, @p2, 1, @p2, @p3, 0, @p4, 1, 0, 0, GETDATE(), @p5, @p6)"
+                    ParamSQL(2, sSQL, Cliente, Codice, Prezzo, CDate(DataI), NoteS, ZeroSeNullo(CdIntestazione), CodCentro)
                 Case "3", "4"
                     Dim CampoPac As String = IIf(Tipo = "3", "Codice_Pacchetto", "Codice_PacchettoM")
-                    CodCentro = DLookUpQ("Codice_Centro", IIf(Tipo = "3", "Anagrafica_Pacchetti", "Anagrafica_Pacchetti_Multipli"), CampoPac & "=" & CChrQ(Codice))
+                    CodCentro = ParamSQL(1, "SELECT Codice_Centro FROM " & IIf(Tipo = "3", "Anagrafica_Pacchetti", "Anagrafica_Pacchetti_Multipli") & " WHERE " & CampoPac & "=@p0", Codice)
                     IDPacchetto = MaxID_Pacchetto()
-                    MaxProg = ZeroSeNullo(DMaxQ("Prog_Riga", "Gestione_Aggiunte", "Codice_Cliente=" & CChrQ(Cliente)))
+                    MaxProg = ZeroSeNullo(ParamSQL(1, "SELECT Max(Prog_Riga) FROM Gestione_Aggiunte WHERE Codice_Cliente=@p0", Cliente))
                     sSQL = "INSERT INTO Gestione_Aggiunte (Codice_Cliente, Tipologia, " & CampoPac & ", Codice_Struttura, ID_Pacchetto, Data_Inizio, Data_Fine, Data_Acquisto, Sedute, SeduteFatte, Costo_Aggiunta, " &
                            "Singola, Singola_Corsi, Singola_Servizi, Prog_Riga, Scaduta, Sconto, Note_Sconto, Web_Pren, Fatto, Pagato, Last_Date, Codice_Operatore, Cd_Intestazione, Codice_Centro) " &
-                           " VALUES (" & CChrQ(Cliente) & ", 1, " & CChrQ(Codice) & ", Null, " & IDPacchetto & ", " & Data_SqlQ(DataI) & ", " & Data_SqlQ(DataF) & ", " & Data_SqlQ(Oggi) & ", 0, 0, " & Num_SqlQ(Prezzo) & ", " &
-                           "0, 0, 0, " & (MaxProg + 1) & ", 0, 0, " & CChrQ(NoteS) & ", 1, 0, 0, GETDATE(), 'WEB', " & Num_SqlQ(ZeroSeNullo(CdIntestazione)) & ", " & CChrQ(CodCentro) & ")"
-                    RunCommandFromSQL(sSQL, Nothing, 30)
+                           " VALUES (@p0, 1, @p1, Null, @p2, @p3, @p4, @p5, 0, 0, @p6, " &
+                           "0, 0, 0, @p7, 0, 0, @p8, 1, 0, 0, GETDATE(), 'WEB', @p9, @p10)"
+                    ParamSQL(2, sSQL, Cliente, Codice, IDPacchetto, CDate(DataI), CDate(DataF), CDate(Oggi), Prezzo, MaxProg + 1, NoteS, ZeroSeNullo(CdIntestazione), CodCentro)
                 Case "8"
                     sSQL = "INSERT INTO AnagraficaC_Clienti (Codice_Cliente, Tipo_Certificato, ID_Scadenza, Data_Rinnovo, Data_Scadenza, Costo_Certificato, Pagato, Data_Reg, Codice_Operatore, Fatto, DaConsegnare, Sconto, Note_Sconto, Last_Date, Cd_Intestazione, Web_Pren) " &
-                           " SELECT " & CChrQ(Cliente) & ", Tipo_Scadenza, ID_Scadenza, " & Data_SqlQ(DataI) & ", " & Data_SqlQ(DataF) & ", " & Num_SqlQ(Prezzo) & ", 0, " & Data_SqlQ(Oggi) & ", 'WEB', 0, 0, 0, " & CChrQ(NoteS) & ", GETDATE(), " &
-                           Num_SqlQ(ZeroSeNullo(CdIntestazione)) & ", 1 " &
-                           " FROM ScadenzeFisse_Dettaglio WHERE ID_Scadenza=" & Num_SqlQ(Codice)
-                    RunCommandFromSQL(sSQL, Nothing, 30)
+                           " SELECT @p0, Tipo_Scadenza, ID_Scadenza, @p1, @p2, @p3, 0, @p4, 'WEB', 0, 0, 0, @p5, GETDATE(), @p6, 1 " &
+                           " FROM ScadenzeFisse_Dettaglio WHERE ID_Scadenza=@p7"
+                    ParamSQL(2, sSQL, Cliente, CDate(DataI), CDate(DataF), Prezzo, CDate(Oggi), NoteS, ZeroSeNullo(CdIntestazione), ZeroSeNullo(Codice))
                 Case "9"
                     Dim CdMoneyCard As Object = Nothing
-                    sSQL = "SELECT TOP 1 Cd_MoneyCard FROM Gestione_MoneyCard WHERE Codice_Cliente=" & CChrQ(Cliente) & " AND ID_TipoMC=" & Num_SqlQ(Codice)
-                    rs = GetReaderFromSQL(sSQL, Nothing, 30)
+                    sSQL = "SELECT TOP 1 Cd_MoneyCard FROM Gestione_MoneyCard WHERE Codice_Cliente=@p0 AND ID_TipoMC=@p1"
+                    rs = ParamSQL(0, sSQL, Cliente, ZeroSeNullo(Codice))
                     Do While rs.Read
                         CdMoneyCard = rs("Cd_MoneyCard")
                         Exit Do
@@ -583,8 +617,8 @@ Partial Public Class clsWebClass
                         MsgErrore = "Money card non trovata."
                     Else
                         sSQL = "INSERT INTO Gestione_MoneyCard_Ricarica (Cd_MoneyCard, Codice_Cliente, Importo, Data_Ricarica, Ricarica_Omaggio, Ricarica_BE, Sconto, Note_Sconto, Web_Pren, Fatto, Last_Date, Cd_Intestazione) " &
-                               " VALUES (" & CChrQ(CdMoneyCard) & ", " & CChrQ(Cliente) & ", " & Num_SqlQ(Prezzo) & ", " & Data_SqlQ(DataI) & ", 0, 0, 0, " & CChrQ(NoteS) & ", 1, 0, GETDATE(), " & Num_SqlQ(ZeroSeNullo(CdIntestazione)) & ")"
-                        RunCommandFromSQL(sSQL, Nothing, 30)
+                               " VALUES (@p0, @p1, @p2, @p3, 0, 0, 0, @p4, 1, 0, GETDATE(), @p5)"
+                        ParamSQL(2, sSQL, CdMoneyCard, Cliente, Prezzo, CDate(DataI), NoteS, ZeroSeNullo(CdIntestazione))
                     End If
                 Case Else
                     TuttoOK = 0

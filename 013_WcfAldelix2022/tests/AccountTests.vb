@@ -1,5 +1,4 @@
 ' Groups A-C of the web service through the web host: utilities and mails, accounts, home and communications.
-Imports Xunit
 
 Partial Public Class ServiceTests
     Implements IClassFixture(Of Site)

@@ -1,7 +1,6 @@
 ' The members the first commit calls and lacks, through the operations that reach them: the course calendar
 ' (Caricamento_Calendario with Verifica_Abbonamenti_Attivita), the web cart (Carrello_Vendite_Conferma) and
 ' on-demand viewings (OnDemand_VideoSel).
-Imports Xunit
 
 Partial Public Class ServiceTests
 

@@ -1,6 +1,5 @@
 ' Groups D-F of the web service through the web host: activity catalogue and calendars, bookings, the waiting list and
 ' cancellations, make-up lessons, suspensions and the other member services.
-Imports Xunit
 
 Partial Public Class ServiceTests
 

@@ -1,5 +1,4 @@
 ' Checkout of the web cart by money card: the items become sales paid from the card and the receipt is mailed to the client.
-Imports Xunit
 
 Partial Public Class ServiceTests
 

@@ -1,6 +1,5 @@
 ' Groups G-K of the web service through the web host, on a database of their own: web shop cart and money card,
 ' tickets, video on demand, the staff app and the manager dashboards.
-Imports Xunit
 
 Public Class ShopTests
     Implements IClassFixture(Of Site)

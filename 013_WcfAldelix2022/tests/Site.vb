@@ -1,10 +1,5 @@
 ' The service as its callers reach it: the web host (stubs/WebHost) over a copy of the site whose Web.config names a
 ' fresh database, on a port of its own; Call does an HTTP GET of one operation and returns the XML inside {"d": ...}.
-Imports System.Diagnostics
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Web.Script.Serialization
 
 Public Class Site
     Implements IDisposable

@@ -1,8 +1,6 @@
 ' Stands in for the FatturaElettronica_v1_2 object model of the Dylog e-invoice component: the FatturaPA 1.2 elements
 ' its callers fill. Each class writes its own elements in the order of the FatturaPA 1.2 schema; members left Nothing
 ' are left out, list members repeat in the order they were added, values are written as given.
-Imports System.Collections.Generic
-Imports System.Xml
 
 Namespace FatturaElettronica_v1_2
 

@@ -1,8 +1,5 @@
 ' Stands in for Dylog.FatturaPA, the component that writes an e-invoice (FatturaPA 1.2) as an XML file from the
 ' FatturaElettronica_v1_2 objects it is given.
-Imports System.IO
-Imports System.Text
-Imports System.Xml
 
 Namespace Dylog.FatturaPA
 

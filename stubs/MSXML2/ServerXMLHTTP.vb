@@ -2,12 +2,8 @@
 ' Compiled by link into the part that calls CreateObject("MSXML2.ServerXMLHTTP"): Mono's CreateObject finds a class by its
 ' ProgId among the assemblies beside the caller. Only the members the callers use: Open, setRequestHeader, Send,
 ' ReadyState, waitForResponse, ResponseText. Send does the HTTP request synchronously.
-Imports System.IO
-Imports System.Net
-Imports System.Runtime.InteropServices
-Imports System.Text
 
-<ComVisible(True), ProgId("MSXML2.ServerXMLHTTP")>
+<Global.System.Runtime.InteropServices.ComVisible(True), Global.System.Runtime.InteropServices.ProgId("MSXML2.ServerXMLHTTP")>
 Public Class ServerXMLHTTP
     Private _method As String
     Private _url As String
@@ -33,9 +29,9 @@ Public Class ServerXMLHTTP
     End Sub
 
     Public Sub Send(Optional ByVal varBody As Object = Nothing)
-        Dim req = CType(WebRequest.Create(_url), HttpWebRequest)
+        Dim req = CType(Global.System.Net.WebRequest.Create(_url), Global.System.Net.HttpWebRequest)
         req.Method = _method
-        If _user IsNot Nothing Then req.Credentials = New NetworkCredential(_user, _password)
+        If _user IsNot Nothing Then req.Credentials = New Global.System.Net.NetworkCredential(_user, _password)
         For Each h In _headers
             If String.Equals(h.Key, "Content-Type", StringComparison.OrdinalIgnoreCase) Then
                 req.ContentType = h.Value
@@ -45,20 +41,20 @@ Public Class ServerXMLHTTP
         Next
         Dim body As String = If(varBody Is Nothing, "", CStr(varBody))
         If body <> "" AndAlso Not String.Equals(_method, "GET", StringComparison.OrdinalIgnoreCase) Then
-            Dim bytes = Encoding.UTF8.GetBytes(body)
+            Dim bytes = Global.System.Text.Encoding.UTF8.GetBytes(body)
             req.ContentLength = bytes.Length
             Using s = req.GetRequestStream()
                 s.Write(bytes, 0, bytes.Length)
             End Using
         End If
-        Dim resp As HttpWebResponse
+        Dim resp As Global.System.Net.HttpWebResponse
         Try
-            resp = CType(req.GetResponse(), HttpWebResponse)
-        Catch ex As WebException When ex.Response IsNot Nothing
-            resp = CType(ex.Response, HttpWebResponse)
+            resp = CType(req.GetResponse(), Global.System.Net.HttpWebResponse)
+        Catch ex As Global.System.Net.WebException When ex.Response IsNot Nothing
+            resp = CType(ex.Response, Global.System.Net.HttpWebResponse)
         End Try
         Using resp
-            Using r As New StreamReader(resp.GetResponseStream(), Encoding.UTF8)
+            Using r As New Global.System.IO.StreamReader(resp.GetResponseStream(), Global.System.Text.Encoding.UTF8)
                 _responseText = r.ReadToEnd()
             End Using
         End Using

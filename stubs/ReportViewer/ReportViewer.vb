@@ -3,14 +3,6 @@
 ' sources, parameters, SubreportProcessing event and Render("PDF"). Render reads the .rdlc named by
 ' ReportEmbeddedResource from the program's resources and writes a plain PDF (through PdfSharpCore) with the report's
 ' name, its parameters, the rows of its data set and the rows handed back for each subreport.
-Imports System.Collections.ObjectModel
-Imports System.Data
-Imports System.IO
-Imports System.Linq
-Imports System.Reflection
-Imports System.Xml.Linq
-Imports PdfSharpCore.Drawing
-Imports PdfSharpCore.Pdf
 
 Public Class ReportViewer
     Inherits System.Windows.Forms.Control

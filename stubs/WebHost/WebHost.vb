@@ -9,11 +9,6 @@
 ' domain made by ApplicationHost.CreateApplicationHost over that folder; the host copies its own exe into <site>/bin,
 ' where that domain loads it. Run it with LANG=it_IT.UTF-8 and MONO_IOMAP=all as the services expect.
 ' stubs/WebHost/up.sh starts 013 on 8013 (and 012 on 8012 once its site has a bin/WcfBrineTec.dll).
-Imports System.IO
-Imports System.Net
-Imports System.Threading
-Imports System.Web
-Imports System.Web.Hosting
 
 Public Module Program
     Public Sub Main(args As String())
