@@ -11,5 +11,5 @@ echo "WORKGROUP:$(id -un):x" >"$NTLM_USER_FILE"
 . stubs/standins.sh
 standins_up
 proj=$(ls "$part"/src/*.*proj | head -1); exe="$part/src/bin/Debug/net48/$(basename "${proj%.*}").exe"
-if [ ! -f "$exe" ] || grep -q "<OutputType>Library" "$proj"; then echo "$part is served by stubs/WebHost; stand-ins up, Ctrl-C stops them"; trap standins_down EXIT; wait; fi
+if [ ! -f "$exe" ] || grep -q "<OutputType>Library" "$proj"; then echo "$part is served by stubs/WebHost; stand-ins up, Ctrl-C stops them"; trap standins_down EXIT; while sleep 3600; do :; done; fi
 exec xvfb-run -a mono "$exe" "$@"
