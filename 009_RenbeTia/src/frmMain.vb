@@ -30,6 +30,10 @@ Public Class frmMain
         Dim appoDatabase As String
         Dim appoTipoOp As String
 
+        ' Under Mono, Load comes again when ShowInTaskbar (ToolStripShouUI_Click) re-creates the handle.
+        ' The form is set up once, by the Load that opened cnGlob.
+        If cnGlob.State <> ConnectionState.Closed Then Exit Sub
+
         Try
 
             Me.Text = "*** ALDELIX Reminder ***"

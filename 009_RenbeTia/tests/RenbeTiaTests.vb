@@ -80,9 +80,10 @@ Public Class RenbeTiaTests
         Environment.SetEnvironmentVariable("PROBE_SECONDS", "60")
         Environment.SetEnvironmentVariable("PROBE_CLICK", "ToolStripShouUI@3,ToolStripChiudiApp@6")
         Try
+            Dim db As String = NuovoDb()
             Dim inizio As Date = Now
-            Assert.Equal(0, Harness.Run(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FormProbe.exe"), "127.0.0.1,14330 " & NuovoDb() & " 1 IS001"))
-            Assert.True((Now - inizio).TotalSeconds < 30)
+            Assert.Equal(0, Harness.Run(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FormProbe.exe"), "127.0.0.1,14330 " & db & " 1 IS001"))
+            Assert.InRange((Now - inizio).TotalSeconds, 6, 30)
             Dim viste As String() = File.ReadAllText(outFile).Split(New String() {"----" & vbLf}, StringSplitOptions.None)
             Assert.StartsWith("frmMain visible=False", viste(0))
             Assert.Contains(viste, Function(v) v.StartsWith("frmMain visible=True"))
