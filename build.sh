@@ -11,6 +11,7 @@ command -v xauth >/dev/null || need+=(xauth)
 [ -f /usr/lib/x86_64-linux-gnu/gssntlmssp/gssntlmssp.so ] || [ -n "$(ls /usr/lib/*/gssntlmssp/gssntlmssp.so 2>/dev/null)" ] || need+=(gss-ntlmssp)
 /usr/bin/python3 -c 'import aiosmtpd' 2>/dev/null || need+=(python3-aiosmtpd)
 command -v locale-gen >/dev/null || need+=(locales)
+command -v ip >/dev/null || need+=(iproute2)
 if [ ${#need[@]} -gt 0 ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null
 fi
