@@ -41,6 +41,9 @@ Public Class frmMain
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         Try
+            ' Under Mono, Load comes again when ShowInTaskbar (ToolStripShouUI_Click) re-creates the handle.
+            ' The gateway is set up once, by the Load that read ID_Centro.
+            If ID_Centro IsNot Nothing Then Exit Sub
 
             If Nullo_Vuoto(System.Configuration.ConfigurationManager.AppSettings("ID_Centro")) Then
                 MsgBox("Inserire l'identificativo del centro nel file di configurazione.", MsgBoxStyle.Critical, TITOLO)

@@ -1,25 +1,48 @@
 ''' <summary>
 ''' The gateway end to end: BrineTec.exe (with its own copy and config) between the reader stand-ins of stubs/Devices and
 ''' 012 under the web host. A badge read at a reader reaches 012, whose effects land in the database, and 012's queued
-''' relay and text commands come back to the reader.
+''' relay and text commands come back to the reader. Then the start's configuration check, the day's log and the tray menu.
 ''' </summary>
 Public Class GatewayTests
 
-    Private Shared Function Avvia(s As Sito, tipo As Integer, lettori As String) As Process
-        Dim dir = Path.Combine(Path.GetTempPath(), s.Db & "_gw" & tipo)
+    ''' <summary>A copy of the built program in dir, its config changed by the (old, new) text pairs; returns the copy's path.</summary>
+    Private Shared Function Copia(dir As String, ParamArray modifiche() As String) As String
         Directory.CreateDirectory(dir)
         Dim bin = Path.GetDirectoryName(Exe("006_BrineTec", "BrineTec"))
         For Each f In Directory.GetFiles(bin)
             File.Copy(f, Path.Combine(dir, Path.GetFileName(f)), True)
         Next
-        File.WriteAllText(Path.Combine(dir, "BrineTec.exe.config"),
-            File.ReadAllText(Path.Combine(bin, "BrineTec.exe.config")) _
-                .Replace("key=""Tipo_Dispositivo"" value=""1""", "key=""Tipo_Dispositivo"" value=""" & tipo & """") _
-                .Replace("key=""Lettori_Collegati"" value=""""", "key=""Lettori_Collegati"" value=""" & lettori & """") _
-                .Replace("http://127.0.0.1:8012/Service1.svc", s.Url))
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(dir, "BrineTec.exe") & """")
+        Dim config = File.ReadAllText(Path.Combine(bin, "BrineTec.exe.config"))
+        For i = 0 To modifiche.Length - 1 Step 2
+            config = config.Replace(modifiche(i), modifiche(i + 1))
+        Next
+        File.WriteAllText(Path.Combine(dir, "BrineTec.exe.config"), config)
+        Return Path.Combine(dir, "BrineTec.exe")
+    End Function
+
+    ''' <summary>
+    ''' FormProbe (004's test aid) set to run the copy at exePath in its own process for at most secondi, clicking clic and
+    ''' writing what the forms show to forms.txt beside it: the probe goes beside the copy, with the copy's config.
+    ''' </summary>
+    Private Shared Function Sonda(exePath As String, secondi As Integer, clic As String) As String
+        Dim dir = Path.GetDirectoryName(exePath)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FormProbe.exe"), Path.Combine(dir, "FormProbe.exe"), True)
+        File.Copy(exePath & ".config", Path.Combine(dir, "FormProbe.exe.config"), True)
+        Environment.SetEnvironmentVariable("PROBE_EXE", exePath)
+        Environment.SetEnvironmentVariable("PROBE_OUT", Path.Combine(dir, "forms.txt"))
+        Environment.SetEnvironmentVariable("PROBE_SECONDS", secondi.ToString())
+        Environment.SetEnvironmentVariable("PROBE_CLICK", clic)
+        Return Path.Combine(dir, "FormProbe.exe")
+    End Function
+
+    Private Shared Function Avvia(s As Sito, tipo As Integer, lettori As String) As Process
+        Dim exePath = Copia(Path.Combine(Path.GetTempPath(), s.Db & "_gw" & tipo),
+                            "key=""Tipo_Dispositivo"" value=""1""", "key=""Tipo_Dispositivo"" value=""" & tipo & """",
+                            "key=""Lettori_Collegati"" value=""""", "key=""Lettori_Collegati"" value=""" & lettori & """",
+                            "http://127.0.0.1:8012/Service1.svc", s.Url)
+        Dim psi As New ProcessStartInfo("mono", """" & exePath & """")
         psi.UseShellExecute = False
-        psi.WorkingDirectory = dir
+        psi.WorkingDirectory = Path.GetDirectoryName(exePath)
         Return Process.Start(psi)
     End Function
 
@@ -109,6 +132,47 @@ Public Class GatewayTests
             Finally
                 If Not gw.HasExited Then gw.Kill()
             End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Configurazione_chiave_mancante_ferma_l_avvio_valore_non_valido_nel_log_del_giorno()
+        Dim dir = Path.Combine(Path.GetTempPath(), "brinetec_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        ' ID_Centro missing: start-up stops at a box (nothing answers it here) before the version is shown.
+        Dim probe = Sonda(Copia(Path.Combine(dir, "a"), "key=""ID_Centro"" value=""001""", "key=""ID_Centro"" value="""""), 5, "")
+        Assert.Equal(0, Harness.Run(probe, "", 60000))
+        Dim viste = File.ReadAllText(Path.Combine(dir, "a", "forms.txt"))
+        Assert.Contains(" visible=True" & vbLf & ". visible=True back=Control text=OK" & vbLf, viste)
+        Assert.Contains("frmMain.LabelVersion visible=False back=Control text=LabelVersion" & vbLf, viste)
+        Assert.DoesNotContain("text=Ver. ", viste)
+        ' Tipo_Dispositivo not a number: the error goes to the day's log beside the program, which then ends by itself.
+        Dim exePath = Copia(Path.Combine(dir, "b"), "key=""Tipo_Dispositivo"" value=""1""", "key=""Tipo_Dispositivo"" value=""SP""")
+        Assert.Equal(0, Harness.Run(exePath, "", 60000))
+        Dim log = File.ReadAllText(Path.Combine(dir, "b", "BrineTec_" & DateTime.Today.ToString("ddMMyyyy") & ".log"))
+        Assert.Matches("^\uFEFF?\d\d/\d\d/\d{4} \d\d:\d\d:\d\d > ERROR:Conversion from string ""SP"" to type 'Integer' is not valid\.", log)
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub Menu_tray_Informazioni_mostra_la_finestra_Chiudi_termina()
+        Using s As New Sito()
+            Seme(s, "0000020001")
+            Dim probe = Sonda(Copia(Path.Combine(Path.GetTempPath(), s.Db & "_tray"), "http://127.0.0.1:8012/Service1.svc", s.Url),
+                              170, "ToolStripShouUI@20,ToolStripChiudiApp@85")
+            Dim inizio = DateTime.Now
+            Assert.Equal(0, Harness.Run(probe, "", 240000))
+            ' ended by "Chiudi BrineTec", not by the probe. Now and then under Mono a tick's service call hangs until its
+            ' 60 s timeout and holds the clicks back: they are set far enough apart that the window is still seen shown.
+            Assert.InRange((DateTime.Now - inizio).TotalSeconds, 85, 160)
+            Dim stati As New List(Of String)
+            For Each vista In File.ReadAllText(Path.Combine(Path.GetDirectoryName(probe), "forms.txt")).Split({"----" & vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                Dim stato = vista.Split(CChar(vbLf))(0)
+                If stati.Count = 0 OrElse stati.Last() <> stato Then stati.Add(stato)
+            Next
+            Assert.Equal({"frmMain visible=False", "frmMain visible=True"}, stati)
+            ' showing the window sets nothing up again: no second listener on the port (the day's log is named after the
+            ' entry assembly, here the probe)
+            Assert.DoesNotContain("Prefix already in use", File.ReadAllText(Path.Combine(Path.GetDirectoryName(probe), "FormProbe_" & DateTime.Today.ToString("ddMMyyyy") & ".log")))
         End Using
     End Sub
 

@@ -124,4 +124,27 @@ Public Class LanviRaTests
         Assert.Equal("ERRORE: 201", j("LogMsg"))
     End Sub
 
+    <Fact>
+    Public Sub TrayMenu_InformazioniShowsTheForm_ChiudiEndsTheProgram()
+        ' FormProbe (004's test aid) runs the program in its own process: it sits beside the copy, with the copy's config.
+        Dim exePath = Program()
+        Dim probe = Path.Combine(home, "FormProbe.exe")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FormProbe.exe"), probe, True)
+        File.Copy(exePath & ".config", probe & ".config", True)
+        Dim outFile = Path.Combine(home, "forms.txt")
+        Environment.SetEnvironmentVariable("PROBE_EXE", exePath)
+        Environment.SetEnvironmentVariable("PROBE_OUT", outFile)
+        Environment.SetEnvironmentVariable("PROBE_SECONDS", "60")
+        Environment.SetEnvironmentVariable("PROBE_CLICK", "ToolStripShouUI@3,ToolStripChiudiApp@6")
+        Dim start = DateTime.Now
+        Assert.Equal(0, Harness.Run(probe, ""))
+        Assert.InRange((DateTime.Now - start).TotalSeconds, 6, 40)     ' ended by "Chiudi LanviRa", not by the probe
+        Dim states As New List(Of String)
+        For Each shot In File.ReadAllText(outFile).Split({"----" & vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            Dim state = shot.Split(CChar(vbLf))(0)
+            If states.Count = 0 OrElse states.Last() <> state Then states.Add(state)
+        Next
+        Assert.Equal({"frmMain visible=False", "frmMain visible=True"}, states)
+    End Sub
+
 End Class
