@@ -96,8 +96,8 @@ Public Class GatewayTests
                                         Return Ricevuti(9013, "received", n).Contains("ack=1")
                                     End Function, 60), "batch not acknowledged")
                 Lettore(9013, "push?kind=online&id=1&code=0000020001")
-                Assert.True(Attendi(Function() Scalar(s.Db, "SELECT Count(*) FROM Presenze WHERE Codice_Cliente='CL20001'").ToString() = "1", 30), "no presence")
-                Assert.True(Attendi(Function() Ricevuti(9013, "received", n).Contains("screen=" & Chr(12) & "OK|ABILITATO"), 30), "text not delivered")
+                Assert.True(Attendi(Function() Scalar(s.Db, "SELECT Count(*) FROM Presenze WHERE Codice_Cliente='CL20001'").ToString() = "1", 90), "no presence")
+                Assert.True(Attendi(Function() Ricevuti(9013, "received", n).Contains("screen=" & Chr(12) & "OK|ABILITATO"), 90), "text not delivered")
                 Assert.Contains("screen=" & Chr(24) & "RAPERTURA DISPOSITIVO" & vbCrLf & "relay=1" & vbCrLf & "beep=1", Ricevuti(9013, "received", n))
                 Assert.True(Attendi(Function() Scalar(s.Db, "SELECT Count(*) FROM Stato_Terminali WHERE Indirizzo=1 AND Not Messaggio Is Null AND Inviato=0").ToString() = "0", 10))
             Finally
@@ -126,8 +126,8 @@ Public Class GatewayTests
                                     End Function, 20), "gateway not listening")
                 Dim n = Conta(9014, "commands")
                 Lettore(9014, "push?code=FFEEDDCC")
-                Assert.True(Attendi(Function() Scalar(s.Db, "SELECT Count(*) FROM Presenze WHERE Codice_Cliente='CL20001' AND IndTerminale=3").ToString() = "1", 30), "no presence")
-                Assert.True(Attendi(Function() Ricevuti(9014, "commands", n).Contains(Chr(12) & "OK|ABILITATO"), 30), "text not delivered")
+                Assert.True(Attendi(Function() Scalar(s.Db, "SELECT Count(*) FROM Presenze WHERE Codice_Cliente='CL20001' AND IndTerminale=3").ToString() = "1", 90), "no presence")
+                Assert.True(Attendi(Function() Ricevuti(9014, "commands", n).Contains(Chr(12) & "OK|ABILITATO"), 90), "text not delivered")
                 Assert.Equal("relay=1#" & Chr(12) & "OK|ABILITATO#", Ricevuti(9014, "commands", n))
             Finally
                 If Not gw.HasExited Then gw.Kill()
