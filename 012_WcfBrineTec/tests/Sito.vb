@@ -19,8 +19,7 @@ Public Class Sito
         Next
         File.Copy(Path.Combine(src, "Service1.svc"), Path.Combine(_dir, "Service1.svc"), True)
         File.WriteAllText(Path.Combine(_dir, "Web.config"),
-            Text.RegularExpressions.Regex.Replace(File.ReadAllText(Path.Combine(src, "Web.config")),
-                "connectionString=""[^""]*""", "connectionString=""" & ConnStr(Db) & ";MultipleActiveResultSets=True"""))
+            File.ReadAllText(Path.Combine(src, "Web.config")).Replace("Database=BRINETEC", "Database=" & Db))
 
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
