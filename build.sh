@@ -12,6 +12,7 @@ command -v xauth >/dev/null || need+=(xauth)
 /usr/bin/python3 -c 'import aiosmtpd' 2>/dev/null || need+=(python3-aiosmtpd)
 command -v locale-gen >/dev/null || need+=(locales)
 command -v ip >/dev/null || need+=(iproute2)
+command -v xdg-open >/dev/null || need+=(xdg-utils)
 if [ ${#need[@]} -gt 0 ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null
 fi

@@ -229,6 +229,35 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub ViewLog_OpensTheLogWithTheDesktopOpener()
+        Dim db = MailingDb()
+        NewStore({})
+        Dim log = Path.Combine(Path.GetDirectoryName(GetType(frmMain).Assembly.Location), "CyriZo.log")
+        ' The desktop's opener, as a script on PATH that notes the file it was handed.
+        Dim bin = Path.Combine(Path.GetTempPath(), "opener_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(bin)
+        File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" > """ & bin & "/opened""" & vbLf)
+        Process.Start("chmod", "+x """ & Path.Combine(bin, "xdg-open") & """").WaitForExit()
+        Dim oldPath = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", bin & ":" & oldPath)
+        Try
+            If File.Exists(log) Then File.Delete(log)
+            Using w As New Window(db)
+                w.Do(Sub() w.Form.sbViewLog.PerformButtonClick())
+            End Using
+            Dim opened = Path.Combine(bin, "opened")
+            For i = 1 To 50
+                If File.Exists(opened) AndAlso File.ReadAllText(opened) <> "" Then Exit For
+                Thread.Sleep(100)
+            Next
+            Assert.Equal(Path.GetFullPath(log), Path.GetFullPath(File.ReadAllText(opened).Trim()))
+            Assert.True(File.Exists(log))
+        Finally
+            Environment.SetEnvironmentVariable("PATH", oldPath)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ClearLog_DeletesTheLogFile()
         Dim db = MailingDb()
         NewStore({})
