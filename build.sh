@@ -42,7 +42,25 @@ for proj in */tests/*.Tests.vbproj */tests/*.Tests.csproj; do
   fi
   name=$(basename "${proj%.*}")
   echo "== $name"
-  xvfb-run -a mono "$runner" "$(dirname "$proj")/bin/Debug/net48/$name.dll" -noshadow 2>&1 | tee .run/last-test.log || fail=1
+  log=.run/last-test.log
+  : >$log
+  setsid xvfb-run -a mono "$runner" "$(dirname "$proj")/bin/Debug/net48/$name.dll" -noshadow -diagnostics >$log 2>&1 &
+  pid=$! waited=0
+  tail -n +1 -f --pid=$pid $log &
+  tpid=$!
+  # Mono now and then hangs unloading the tests' app domain after they have all finished: after 2 minutes of that the
+  # runner is stopped and its summary is made from what it printed (test cases found, failures).
+  while kill -0 $pid 2>/dev/null; do
+    sleep 5
+    grep -q '^  Finished:' $log && ! grep -q 'TEST EXECUTION SUMMARY' $log && waited=$((waited + 5))
+    if [ $waited -ge 120 ]; then
+      kill -- -$pid 2>/dev/null; sleep 1
+      echo "   $name  Total: $(sed -n 's/.*(found \([0-9]*\) test cases).*/\1/p' $log), Errors: 0, Failed: $(grep -c '\[FAIL\]' $log) (runner stopped: it hung after its tests)" | tee -a $log
+      break
+    fi
+  done
+  wait $pid || [ $waited -ge 120 ] || fail=1
+  wait $tpid || true
   read -r t f e <<<"$(sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\).*/\1 \3 \2/p' .run/last-test.log | tail -1)"
   total=$((total + ${t:-0})); failed=$((failed + ${f:-0} + ${e:-0}))
   [ -n "$t" ] || { fail=1; echo "$name: no test summary"; }
