@@ -161,8 +161,7 @@ Public Class GatewayTests
                               170, "ToolStripShouUI@20,ToolStripChiudiApp@85")
             Dim inizio = DateTime.Now
             Assert.Equal(0, Harness.Run(probe, "", 240000))
-            ' ended by "Chiudi BrineTec", not by the probe. Now and then under Mono a tick's service call hangs until its
-            ' 60 s timeout and holds the clicks back: they are set far enough apart that the window is still seen shown.
+            ' ended by "Chiudi BrineTec" (clicked at 85 s), not by the probe (at 170 s)
             Assert.InRange((DateTime.Now - inizio).TotalSeconds, 85, 160)
             Dim stati As New List(Of String)
             For Each vista In File.ReadAllText(Path.Combine(Path.GetDirectoryName(probe), "forms.txt")).Split({"----" & vbLf}, StringSplitOptions.RemoveEmptyEntries)

@@ -44,9 +44,18 @@ Public Class Host
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
         listener.Start()
         Console.WriteLine("serving " & HttpRuntime.AppDomainAppPath & " on http://127.0.0.1:" & port & "/")
+        ' A service's first request is served alone: Mono's WCF hosting loses the requests that come in while it sets up
+        ' that service's host, and their callers wait for their timeout.
+        Dim started As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Do
             Dim ctx = listener.GetContext()
-            ThreadPool.QueueUserWorkItem(Sub(o) Serve(ctx))
+            Dim uriPath = ctx.Request.Url.AbsolutePath
+            Dim svc = uriPath.IndexOf(".svc", StringComparison.OrdinalIgnoreCase)
+            If svc > 0 AndAlso started.Add(uriPath.Substring(0, svc)) Then
+                Serve(ctx)
+            Else
+                ThreadPool.QueueUserWorkItem(Sub(o) Serve(ctx))
+            End If
         Loop
     End Sub
 
