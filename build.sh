@@ -63,7 +63,7 @@ for proj in */tests/*.Tests.vbproj */tests/*.Tests.csproj; do
   wait $tpid || true
   # The next runner's display may take the same number: the old X server must be gone first.
   for _ in $(seq 50); do kill -0 -- -$pid 2>/dev/null || break; sleep 0.2; done
-  read -r t f e <<<"$(sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\).*/\1 \3 \2/p' .run/last-test.log | tail -1)"
+  read -r t f e <<<"$(sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\).*/\1 \3 \2/p' $log | tail -1)"
   total=$((total + ${t:-0})); failed=$((failed + ${f:-0} + ${e:-0}))
   [ -n "$t" ] || { fail=1; echo "$name: no test summary"; }
 done

@@ -745,25 +745,21 @@ Partial Public Class frmMain
         ' The log path is the application folder plus the assembly title plus ".log".
         pdLogFile = AddBackslash(pdPath) + pdTitle + ".log"
 
-        If My.Computer.FileSystem.FileExists(pdLogFile) Then
-            'open notepad
-            Try
+        Try
+            If My.Computer.FileSystem.FileExists(pdLogFile) Then
+                'open notepad
                 Process.Start(pdLogFile)
-            Catch ex As System.ComponentModel.Win32Exception
-                ' Mono on Linux does not hand a document to the desktop's opener; xdg-open does, given a path
-                ' with this system's separators.
-                Process.Start("xdg-open", """" & pdLogFile.Replace("\"c, IO.Path.DirectorySeparatorChar) & """")
-            End Try
-        Else
-            ' An empty file is created first because Process.Start fails on a path that does not
-            ' exist.
-            My.Computer.FileSystem.WriteAllText(pdLogFile, String.Empty, False)
-            Try
+            Else
+                ' An empty file is created first because Process.Start fails on a path that does not
+                ' exist.
+                My.Computer.FileSystem.WriteAllText(pdLogFile, String.Empty, False)
                 Process.Start(pdLogFile)
-            Catch ex As System.ComponentModel.Win32Exception
-                Process.Start("xdg-open", """" & pdLogFile.Replace("\"c, IO.Path.DirectorySeparatorChar) & """")
-            End Try
-        End If
+            End If
+        Catch ex As System.ComponentModel.Win32Exception
+            ' Mono on Linux does not hand a document to the desktop's opener; xdg-open does, given a path
+            ' with this system's separators.
+            Process.Start("xdg-open", """" & pdLogFile.Replace("\"c, IO.Path.DirectorySeparatorChar) & """")
+        End Try
     End Sub
 
     Private Sub smPulisciLog_Click(sender As Object, e As EventArgs) Handles smPulisciLog.Click
