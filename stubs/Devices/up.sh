@@ -6,7 +6,7 @@ start_bg display 9012 /usr/bin/python3 "$ROOT/stubs/Devices/display.py" "$RUN/de
 # at 10.212.0.2 in the network namespace brinetec_pw, joined to this machine (10.212.0.1) by a veth pair (control 9014).
 start_bg sp_reader 9013 /usr/bin/python3 "$ROOT/stubs/Devices/sp_reader.py" "$RUN/devices" 127.0.0.2 9013 127.0.0.1:8080
 if ! ip link show bt_pw0 >/dev/null 2>&1 || ! ip netns exec brinetec_pw true 2>/dev/null; then
-  ip link del bt_pw0 2>/dev/null; ip netns del brinetec_pw 2>/dev/null
+  ip link del bt_pw0 2>/dev/null || true; ip netns del brinetec_pw 2>/dev/null || true
   ip netns add brinetec_pw && ip link add bt_pw0 type veth peer name bt_pw1 && ip link set bt_pw1 netns brinetec_pw &&
   ip addr add 10.212.0.1/24 dev bt_pw0 && ip link set bt_pw0 up &&
   ip netns exec brinetec_pw ip addr add 10.212.0.2/24 dev bt_pw1 && ip netns exec brinetec_pw ip link set bt_pw1 up &&
