@@ -266,7 +266,7 @@ CREATE TABLE Gestione_Iscrizioni (
     Rinnovo_Aut int DEFAULT 0,
     NRinnovo_Aut int DEFAULT 0,
     Automatico int NULL DEFAULT 0,
-    Cambio int NULL DEFAULT 0,
+    Cambio int NULL,
     Cambio_Iscrizione nvarchar(255) NULL,
     Cd_Intestazione int NULL DEFAULT 0,
     Cessione int NULL DEFAULT 0,
@@ -2942,7 +2942,7 @@ CREATE TABLE wTmp_Analisi_Iscrizioni_Rinnovi_SQL (
 GO
 CREATE TABLE wTmp_Analisi_Iscrizioni_SQL (
     Abb_Prec nvarchar(255) NULL,
-    Cambio int NULL DEFAULT 0,
+    Cambio int NULL,
     Cd_Iscrizione int NULL DEFAULT 0,
     Codice_Abbonamento nvarchar(255) NULL,
     Codice_Cliente nvarchar(255) NULL,

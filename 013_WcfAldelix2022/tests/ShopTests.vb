@@ -67,6 +67,8 @@ Public Class ShopTests
         Assert.Equal("12,50", list.Element("ARTICOLI").Descendants("ARTICOLO").Single(Function(x) x.Element("CODICE").Value = "AR" & t).Element("IMPORTO").Value)
         Dim topUps = list.Element("RICARICHE").Descendants("GRUPPO").Single(Function(g) g.Element("DESGRUPPO").Value = "CARD " & t).Elements("RICARICA").Select(Function(x) x.Element("IMPORTO").Value).ToList()
         Assert.Equal({"100,00", "50,00"}, topUps.OrderByDescending(Function(x) x.Length).ThenByDescending(Function(x) x))
+        ' The top-up's code is stored as a float into a text column: SQL Server's text of it is the plain number.
+        Assert.Equal(CStr(mc), list.Element("RICARICHE").Descendants("RICARICA").First().Element("CODICE").Value)
 
         Assert.Equal("270,00", S.Xml("Carrello_Vendite_Riepilogo", "Tipo", "1", "Codice", "AB" & t, "Cliente", cli, "Importo", "300").Element("IMPORTO").Value)
         Dim dates = S.Xml("Carrello_Vendite_Riepilogo_Date", "Tipo", "1", "Codice", "AB" & t, "Cliente", cli)
@@ -401,6 +403,19 @@ Public Class ShopTests
         Dim crm = S.Xml("Visualizza_Azioni", "DataRif", "10/03/2027")
         Assert.Equal("1", crm.Element("TOTAZIONISI").Value)
         Assert.Equal("NERI", crm.Element("ADDETTO").Element("COGNOME").Value)
+    End Sub
+
+    <Fact>
+    Public Sub Membership_without_Cambio_that_follows_another_counts_as_a_renewal()
+        Dim t = Tag(), cli = "CL" & t, day = "2027-06-15", n = (Math.Abs(t.GetHashCode()) Mod 100000) + 1
+        Settings("Escludi_Carrello", "0")
+        Client(cli)
+        Seed("INSERT INTO Anagrafica_Abbonamenti (Codice_Abbonamento, Descrizione, Costo_Abbonamento, Attivo, Web, Pass) VALUES ('AB" & t & "', 'ANNUALE', 300, -1, 0, 0)",
+             "INSERT INTO Gestione_Iscrizioni (Codice_Cliente, Codice_Iscrizione, Codice_Abbonamento, Descrizione, Costo_Iscrizione, Data_Reg, Data_Inizio, Data_Fine, Fatto, Scaduta) VALUES ('" & cli & "', 'IA" & t & "', 'AB" & t & "', 'ANNUALE', 300, '2026-06-15', '2026-06-15', '2027-06-14', -1, 0)",
+             "INSERT INTO Gestione_Iscrizioni (Codice_Cliente, Codice_Iscrizione, Codice_Abbonamento, Descrizione, Costo_Iscrizione, Data_Reg, Data_Inizio, Data_Fine, Fatto, Scaduta) VALUES ('" & cli & "', 'IS" & t & "', 'AB" & t & "', 'ANNUALE', 300, '" & day & "', '" & day & "', '2028-06-14', -1, 0)",
+             "INSERT INTO PN_Movimenti (Cd_Transazione, Codice_Cliente, DareAvere, Tipologia, Codice_Abbonamento, Codice_Struttura, Importo, Provvigione, CodiceN, Data_Mov, Pagato) VALUES (" & n & ", '" & cli & "', 1, 4, 'AB" & t & "', 'IS" & t & "', 300, 0, " & n & ", '" & day & "', -1)")
+        Dim abb = S.Xml("Abbonamenti_Per_Periodo", "DataRif", "15/06/2027")
+        Assert.Equal({"1", "0", "1", "0"}, {abb.Element("TOTABB").Value, abb.Element("TOTNUOVI").Value, abb.Element("TOTRINNOVI").Value, abb.Element("TOTCAMBI").Value})
     End Sub
 
 End Class

@@ -17,6 +17,8 @@ sealed class Catalog
     public readonly HashSet<string> DateColumns = new(StringComparer.OrdinalIgnoreCase);
     public readonly HashSet<string> TextColumns = new(StringComparer.OrdinalIgnoreCase);
     public readonly Dictionary<string, int> Scales = new(StringComparer.OrdinalIgnoreCase);
+    // Each table's insertable columns in order, and whether each holds text.
+    public readonly Dictionary<string, List<(string Name, bool Text)>> Columns = new(StringComparer.OrdinalIgnoreCase);
     public readonly List<TSqlStatement> Ddl = new();
     public readonly Dictionary<string, List<CreateTriggerStatement>> InsertTriggers = new(StringComparer.OrdinalIgnoreCase);
 
@@ -50,10 +52,12 @@ sealed class Catalog
                     break;
                 }
             case CreateTableStatement t:
+                var cols = Columns[t.SchemaObjectName.BaseIdentifier.Value] = new();
                 foreach (var c in t.Definition.ColumnDefinitions)
                 {
                     if (c.DataType == null) continue;
                     var k = TypeCodec.FromDeclared(Translator.TypeText(c.DataType));
+                    cols.Add((c.ColumnIdentifier.Value, k?.Kind == ColKind.NVarChar));
                     if (k?.Kind == ColKind.DateTime) DateColumns.Add(c.ColumnIdentifier.Value);
                     if (k?.Kind == ColKind.NVarChar) TextColumns.Add(c.ColumnIdentifier.Value);
                     if (k?.Kind == ColKind.Decimal) Scales[c.ColumnIdentifier.Value] = k.Scale;

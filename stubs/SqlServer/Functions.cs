@@ -122,7 +122,7 @@ static class Functions
                         s = Styles.TryGetValue(st, out var f) ? d.ToString(f, TypeCodec.Inv)
                             : d.ToString("MMM", TypeCodec.Inv) + " " + d.Day.ToString().PadLeft(2) + " " + d.Year + " " + (d.Hour % 12 == 0 ? 12 : d.Hour % 12).ToString().PadLeft(2) + d.ToString(":mm", TypeCodec.Inv) + (d.Hour < 12 ? "AM" : "PM");
                     }
-                    else if (x is double dv) s = dv.ToString("G6", TypeCodec.Inv);
+                    else if (x is double dv) s = FloatText(dv);
                     else s = Str(x);
                     int len = nums.Count > 0 ? nums[0] : (type.Contains("max") ? int.MaxValue : 30);
                     if (bt is "char" or "nchar" && nums.Count > 0) s = s.PadRight(len);
@@ -132,6 +132,14 @@ static class Functions
             case "varbinary": case "binary": case "image": return x is byte[] ? x : Encoding.UTF8.GetBytes(Str(x));
         }
         return x;
+    }
+
+    // A float's text in SQL Server's style 0: at most 6 significant digits, the exponent as e+006.
+    static string FloatText(double d)
+    {
+        var s = d.ToString("G6", TypeCodec.Inv);
+        int e = s.IndexOf('E');
+        return e < 0 ? s : s[..e] + "e" + s[e + 1] + s[(e + 2)..].PadLeft(3, '0');
     }
 
     static DateTime Trunc(DateTime d, long ticks) => new(d.Ticks - d.Ticks % ticks);
@@ -198,6 +206,7 @@ static class Functions
         F(c, "tsql_add", a => Add(a[0], a[1]));
         F(c, "tsql_sub", a => Sub(a[0], a[1]));
         F(c, "tsql_dt", a => Dt(a[0]));
+        F(c, "tsql_text", a => a[0] is double d ? FloatText(d) : a[0]);
         F(c, "tsql_num", a => a[0] is string t && Num(t) is double v ? Back(v, 0L) : a[0]);
         F(c, "tsql_convert", a => Convert(((string)a[0]).ToLowerInvariant(), a[1], a.Length > 2 ? a[2] : null));
         F(c, "tsql_getdate", a => TypeCodec.Dt(DateTime.Now));

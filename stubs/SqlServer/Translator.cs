@@ -59,6 +59,37 @@ sealed class Translator
     };
     bool TextVsNumber(BooleanComparisonExpression b) => (IsTextCol(b.FirstExpression) && IsNumber(b.SecondExpression)) || (IsTextCol(b.SecondExpression) && IsNumber(b.FirstExpression));
 
+    // A float stored into a text column gets SQL Server's text of it (style 0: '7701', '1.5'), not SQLite's ('7701.0').
+    static bool IsFloat(ScalarExpression e) => e switch
+    {
+        ParenthesisExpression p => IsFloat(p.Expression),
+        UnaryExpression u => IsFloat(u.Expression),
+        ConvertCall c => TypeCodec.FromDeclared(TypeText(c.DataType))?.Kind is ColKind.Float or ColKind.Real,
+        CastCall c => TypeCodec.FromDeclared(TypeText(c.DataType))?.Kind is ColKind.Float or ColKind.Real,
+        _ => false,
+    };
+    readonly HashSet<TSqlFragment> toText = new();
+    bool IsTextColumn(string table, string col) => cat.Columns.TryGetValue(cat.Views.GetValueOrDefault(table, table), out var l) && l.Any(x => x.Text && x.Name.Equals(col, StringComparison.OrdinalIgnoreCase));
+    void StoreAsText(ScalarExpression e)
+    {
+        if (!IsFloat(e)) return;
+        toText.Add(e);
+        if (!starts.TryGetValue(e.FirstTokenIndex, out var l)) starts[e.FirstTokenIndex] = l = new();
+        if (!l.Contains(e)) l.Insert(0, e);
+    }
+    void StoreAsText(QueryExpression q, List<bool> text)
+    {
+        switch (q)
+        {
+            case QuerySpecification s:
+                for (int i = 0; i < s.SelectElements.Count && i < text.Count; i++)
+                    if (text[i] && s.SelectElements[i] is SelectScalarExpression e) StoreAsText(e.Expression);
+                break;
+            case BinaryQueryExpression b: StoreAsText(b.FirstQueryExpression, text); StoreAsText(b.SecondQueryExpression, text); break;
+            case QueryParenthesisExpression p: StoreAsText(p.QueryExpression, text); break;
+        }
+    }
+
     bool IsSpecial(TSqlFragment f) => f switch
     {
         FunctionCall or LeftFunctionCall or RightFunctionCall or ConvertCall or CastCall or TryConvertCall or TryCastCall or ParameterlessCall
@@ -76,6 +107,7 @@ sealed class Translator
     public string Emit(TSqlFragment f)
     {
         if (f == null) return "";
+        if (toText.Remove(f)) return "tsql_text(" + Emit(f) + ")";
         if (!active.Contains(f) && IsSpecial(f))
         {
             active.Add(f);
@@ -255,6 +287,14 @@ sealed class Translator
                     var spec = i.InsertSpecification;
                     var target = (NamedTableReference)spec.Target;
                     var cols = spec.Columns.Count > 0 ? " (" + string.Join(", ", spec.Columns.Select(c => Br(c.MultiPartIdentifier.Identifiers[^1].Value))) + ")" : "";
+                    var name = target.SchemaObject.BaseIdentifier.Value;
+                    var text = spec.Columns.Count > 0 ? spec.Columns.Select(c => IsTextColumn(name, c.MultiPartIdentifier.Identifiers[^1].Value)).ToList()
+                        : cat.Columns.GetValueOrDefault(cat.Views.GetValueOrDefault(name, name))?.Select(c => c.Text).ToList() ?? new();
+                    if (spec.InsertSource is ValuesInsertSource vs)
+                        foreach (var row in vs.RowValues)
+                            for (int c = 0; c < row.ColumnValues.Count && c < text.Count; c++)
+                                if (text[c]) StoreAsText(row.ColumnValues[c]);
+                    if (spec.InsertSource is SelectInsertSource ss) StoreAsText(ss.Select, text);
                     string source = spec.InsertSource is ValuesInsertSource v && v.IsDefaultValues ? "DEFAULT VALUES" : Emit(spec.InsertSource);
                     return "INSERT INTO " + MappedTable(target.SchemaObject) + cols + " " + source;
                 }
@@ -263,9 +303,14 @@ sealed class Translator
                     var spec = u.UpdateSpecification;
                     var target = (NamedTableReference)spec.Target;
                     string tname = target.Alias?.Value ?? target.SchemaObject.BaseIdentifier.Value;
+                    var items = new List<FromItem>();
+                    foreach (var r in spec.FromClause?.TableReferences ?? new List<TableReference>()) Flatten(r, items);
+                    var own = items.FirstOrDefault(x => Names(x.Ref, tname));
+                    var table = own != null ? ((NamedTableReference)own.Ref).SchemaObject : target.SchemaObject;
                     var sets = string.Join(", ", spec.SetClauses.Cast<AssignmentSetClause>().Select(a =>
                     {
                         var col = Br(a.Column.MultiPartIdentifier.Identifiers[^1].Value);
+                        if (IsTextColumn(table.BaseIdentifier.Value, a.Column.MultiPartIdentifier.Identifiers[^1].Value)) StoreAsText(a.NewValue);
                         var val = Emit(a.NewValue);
                         return col + " = " + a.AssignmentKind switch { AssignmentKind.AddEquals => "tsql_add(" + col + ", " + val + ")", AssignmentKind.SubtractEquals => "tsql_sub(" + col + ", " + val + ")", _ => val };
                     }));
@@ -274,14 +319,9 @@ sealed class Translator
                         bool mapped = cat.Views.ContainsKey(target.SchemaObject.BaseIdentifier.Value);
                         return "UPDATE " + MappedTable(target.SchemaObject) + (target.Alias != null || mapped ? " AS " + Br(tname) : "") + " SET " + sets + Where(spec.WhereClause);
                     }
-                    var items = new List<FromItem>();
-                    foreach (var r in spec.FromClause.TableReferences) Flatten(r, items);
                     var extra = new List<BooleanExpression>();
-                    var own = items.FirstOrDefault(x => Names(x.Ref, tname));
-                    var table = target.SchemaObject;
                     if (own != null)
                     {
-                        table = ((NamedTableReference)own.Ref).SchemaObject;
                         if (own.On != null) extra.Add(own.On);
                         int at = items.IndexOf(own);
                         items.RemoveAt(at);
