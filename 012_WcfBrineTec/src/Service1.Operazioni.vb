@@ -534,9 +534,10 @@ Partial Public Class Service1
 
             If GestioneUscita Then
                 Dim OraUscita As Object = ParamCommand("SELECT TOP 1 AOre FROM wTmp_OrarioUscita WHERE Codice_Cliente=@p0", "" & Codice).ExecuteScalar()
+                Dim Punti As Long = Verifica_Punti_Terminali(IndTerminale, Codice)
                 SQL = "INSERT INTO Controllo_Fascia_Oraria (Modalita, Codice_Cliente, Codice_Bis, Data_Presenza, Ora_Presenza, AOre, IndTerminale, ID_Presenza, ID_Entrata, Punti) " &
-                      " VALUES (2, @p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, 0)"
-                ParamCommand(SQL, "" & Codice, "" & Codice_Tessera_Glo, Data_Presenza, Ora_Presenza, OraUscita, IndTerminale, ID_Presenza, ID_Entrata).ExecuteNonQuery()
+                      " VALUES (2, @p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8)"
+                ParamCommand(SQL, "" & Codice, "" & Codice_Tessera_Glo, Data_Presenza, Ora_Presenza, OraUscita, IndTerminale, ID_Presenza, ID_Entrata, Punti).ExecuteNonQuery()
             End If
 
             SQL = "INSERT INTO Log_Entrate (Codice_Cliente, Cognome, Nome, Data_Presenza, Ora_Presenza, Semaforo1, Semaforo2, Semaforo3, ID_Presenza, DesIrregolari, DesIrregolari_Att, IndTerminale, Uscita, Struttura_Ingresso) " &

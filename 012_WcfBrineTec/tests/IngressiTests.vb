@@ -112,4 +112,24 @@ Public Class IngressiTests
         Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM Log_Terminali_Presenze WHERE Codice_Cliente='CL10005' AND Tipologia=2")))
     End Sub
 
+    <Fact>
+    Public Sub Uscita_dal_terminale_a_punti_scala_i_punti_della_permanenza()
+        ' entry 21 with a points band (2 points, valid 60 minutes), exit 22 managing points; the client holds 10 points
+        S.Seed("INSERT INTO Dettaglio_Terminali (Indirizzo, Descrizione, Codice_Struttura, Tipo_Terminale, Uscita, Segnale_Vai, Segnale_Stop, Gestione_Uscita) VALUES (21, 'INGRESSO A PUNTI', 'ST001', 1, 0, -1, -1, -1)",
+               "INSERT INTO Dettaglio_Terminali (Indirizzo, Descrizione, Codice_Struttura, Tipo_Terminale, Uscita, Segnale_Vai, Segnale_Stop, Gestione_Uscita, Gestione_Punti) VALUES (22, 'USCITA A PUNTI', 'ST001', 1, -1, -1, -1, -1, -1)",
+               "INSERT INTO Dettaglio_Terminali_Punti (ID_Terminale, Tipo, DDSettimana, Fascia_Ini, Fascia_Fin, Data_Validita, ID_Terminale_Entrata, Punti_Pren, Punti, Punti_NoScalare, Validita) " &
+               "SELECT ID, 1, " & Weekday(Today, FirstDayOfWeek.Monday) & ", '1899-12-30 00:00:00', '1899-12-30 23:59:59', DATEADD(day, -1, GETDATE()), 0, 0, 2, 0, 60 FROM Dettaglio_Terminali WHERE Indirizzo=21",
+               "INSERT INTO Gestione_Iscrizioni (Codice_Iscrizione, Codice_Abbonamento, Codice_Cliente, Data_Inizio, Punti, Punti_Uti, Scaduta) VALUES ('ISCL10006', 'AB001', 'CL10006', DATEADD(day, -30, GETDATE()), 10, 0, 0)")
+        Dati.Cliente(S, "CL10006", "AB001")
+        Leggi("CL10006", 21)
+        Assert.Equal(2, CInt(Scalar(S.Db, "SELECT Punti FROM Controllo_Fascia_Oraria WHERE Codice_Cliente='CL10006' AND Modalita=2")))
+        ' a stay of 75 minutes: the second band of 60 minutes is charged
+        S.Seed("UPDATE Controllo_Fascia_Oraria SET Ora_Presenza='1899-12-30 " & Now.AddMinutes(-75).ToString("HH:mm:ss") & "' WHERE Codice_Cliente='CL10006'")
+        Leggi("CL10006", 22)
+        Assert.Equal(2, CInt(Scalar(S.Db, "SELECT Punti_Uti FROM Gestione_Iscrizioni WHERE Codice_Iscrizione='ISCL10006'")))
+        Assert.Equal(2, CInt(Scalar(S.Db, "SELECT Punti FROM Log_Punti_Clienti WHERE Codice_Cliente='CL10006' AND Op=1004 AND Codice_Iscrizione='ISCL10006'")))
+        Assert.Equal(0, CInt(Scalar(S.Db, "SELECT Fuori_Orario FROM Gestione_Uscite WHERE Codice_Cliente='CL10006' AND IndTerminale=22")))
+        Assert.Equal("relay=1", Coda(22))
+    End Sub
+
 End Class
