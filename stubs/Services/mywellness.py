@@ -1,12 +1,14 @@
 """Stand-in for the fitness cloud platform's third-party REST API that 002_SoldeRel calls (11 POST operations under
 {BaseURL}/{FacilityURL}/...). It keeps, per facility URL, the sign-in credentials, the session tokens it issued, the
-facility users (profile, photo, notes, assigned staff, membership), the staff members and the visits it was sent.
+facility users (profile, photo, notes, assigned staff, membership), the staff members and the visits it was sent; and,
+across the facilities of its base URL, one platform user (userId, permanent token) per externalId, which every facility
+that creates that externalId gets as its facility user.
 Errors follow the platform's protocol: HTTP 200 with {"status":"error","errors":[{"errorCode","errorMessage"}]}.
 Tests read everything from <run>/services/mywellness.json."""
 import json, re, uuid
 
 PREFIX = '/mywellness'
-STATE = {'facilities': {}}
+STATE = {'facilities': {}, 'users': {}}
 
 ROLES = ('a4e71fa1-dbd3-415e-a95d-368b52750f49', 'af2cbea8-388e-4eac-a12a-1ae6fd43f8c0')
 VISIT_DATE = re.compile(r'^\d{4}-\d{2}-\d{2} \d{2}:\d{2}:\d{2} [+-]\d{2}:\d{2}$')
@@ -101,7 +103,8 @@ def handle(method, path, query, headers, body):
             if any(u['externalId'] == ext for u in fac['users'].values()):
                 return _reply({'status': 'ok', 'token': token, 'data': {
                     'result': 'ExternalIdAlreadyUsed', 'message': 'The external id ' + ext + ' is already used'}})
-            u = {'facilityUserId': _new_id(), 'userId': _new_id(), 'permanentToken': uuid.uuid4().hex + uuid.uuid4().hex,
+            p = STATE['users'].setdefault(ext, {'userId': _new_id(), 'permanentToken': uuid.uuid4().hex + uuid.uuid4().hex})
+            u = {'facilityUserId': _new_id(), 'userId': p['userId'], 'permanentToken': p['permanentToken'],
                  'externalId': ext, 'firstName': b.get('firstname'), 'lastName': b.get('lastname'),
                  'dateOfBirth': b.get('dateofbirth'), 'gender': b.get('gender'), 'assignedStaffs': [],
                  'membership': None}
