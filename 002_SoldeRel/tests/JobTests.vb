@@ -59,7 +59,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Chain_ConsultantPerFacility_ThenClientAssignedInEach()
+    Public Sub Chain_ConsultantPerFacility_ThenClientSyncedInEach()
         Dim fa = NewDb("fa"), fb = NewDb("fb")
         Dim db = NewClub(facilities:={fa, fb})
         AddStaff(db, "CO1")
@@ -79,6 +79,21 @@ Public Class JobTests
             Assert.Equal(If(f = fa, sa, sb) & "|" & Consultant, a("staffId") & "|" & a("roleId"))
         Next
         Assert.Equal(PlatformUser(fb, "CL003")("permanentToken"), Scalar(db, "SELECT ID_MyWellness FROM Anagrafica_Clienti WHERE Codice_Cliente='CL003'"))
+
+        ' the one permanent token reaches the client in each facility: check-ins at centres 1 and 2, an update, a delete
+        Seed(db, "INSERT INTO wTmp_MyWellness (Codice_Cliente, Ora_Presenza, Cd_Centro, Selezionato) VALUES ('CL003', '2024-06-01 18:30:00', 1, 0)",
+                 "INSERT INTO wTmp_MyWellness (Codice_Cliente, Ora_Presenza, Cd_Centro, Selezionato) VALUES ('CL003', '2024-06-01 19:00:00', 2, 0)",
+                 "UPDATE Anagrafica_Clienti SET Note_I='Allergica', Data_MyWellness='2024-05-05' WHERE Codice_Cliente='CL003'")
+        Assert.Equal(0, SoldeRel(db, "6"))
+        Assert.Equal(0, SoldeRel(db, "2 CL003"))
+        Assert.Equal(0, Scalar(db, "SELECT Count(*) FROM wTmp_MyWellness"))
+        Assert.IsType(Of DBNull)(Scalar(db, "SELECT Data_MyWellness FROM Anagrafica_Clienti WHERE Codice_Cliente='CL003'"))
+        For Each f In {fa, fb}
+            Assert.Contains(If(f = fa, " 18:30:00 ", " 19:00:00 "), CStr(Assert.Single(CType(Facility(f)("visits"), Object()))("visitDate")))
+            Assert.Equal("Allergica", PlatformUser(f, "CL003")("notes"))
+        Next
+        Assert.Equal(0, SoldeRel(db, "3 " & Scalar(db, "SELECT ID_MyWellness FROM Anagrafica_Clienti WHERE Codice_Cliente='CL003'")))
+        Assert.True(PlatformUser(fa, "CL003") Is Nothing And PlatformUser(fb, "CL003") Is Nothing)
     End Sub
 
     <Fact>
