@@ -1186,7 +1186,7 @@ Partial Public Class Form1
                                 My.Forms.frmRicevute.Show()
                                 ' The e-mail is prepared only if Ricevuta.pdf exists in the
                                 ' startup folder after the form has been shown.
-                                NomeFile = Application.StartupPath & "\Ricevuta.pdf"
+                                NomeFile = IO.Path.Combine(Application.StartupPath, "Ricevuta.pdf")
                                 If My.Computer.FileSystem.FileExists(NomeFile) Then
                                     DesTipoDoc = "ricevuta"
                                     OggettoMex = "Invio " & DesTipoDoc & " n. " & CodiceDoc & " del " & Format(DataReg, "dd/MM/yyyy")
@@ -1231,7 +1231,7 @@ Partial Public Class Form1
                                         End If
                                     Loop While Not procInvioRI.WaitForExit(10000)
                                     ' Only an exit code of 0 is recorded as sent (Tipo_Mailing 3).
-                                    ' Mid drops the startup folder and its backslash, leaving just
+                                    ' Mid drops the startup folder and its separator, leaving just
                                     ' "Ricevuta.pdf".
                                     If procInvioRI.ExitCode = 0 Then
                                         NomeFile = Mid(NomeFile, Len(Application.StartupPath) + 2, Len(NomeFile) - Len(Application.StartupPath))
@@ -1579,7 +1579,7 @@ Partial Public Class Form1
                                 Bollo_Des_Glo = DesBollo
                                 Bollo_Importo_Glo = ImportoBollo
                                 My.Forms.frmFatture.Show()
-                                NomeFile = Application.StartupPath & "\Fattura.pdf"
+                                NomeFile = IO.Path.Combine(Application.StartupPath, "Fattura.pdf")
                                 If My.Computer.FileSystem.FileExists(NomeFile) Then
                                     DesTipoDoc = "fattura"
                                     OggettoMex = "Invio " & DesTipoDoc & " n. " & CodiceContatoreDoc & " del " & Format(DataReg_FA, "dd/MM/yyyy")

@@ -38,7 +38,7 @@ Public Class DocumentTests
         Assert.Equal("RI|R1|1|" & Date.Today.Year, Rows(db, "SELECT TipoFattura, CodiceContatore, Contatore, Anno FROM Contatori_Fatture"))
         Assert.Equal("%PDF", Encoding.ASCII.GetString(File.ReadAllBytes(Pdf("Ricevuta.pdf")), 0, 4))
         Dim mail = Assert.Single(MailsTo(db & "@example.it"))
-        Assert.Contains("Ricevuta.pdf", mail)
+        Assert.Contains("filename=Ricevuta.pdf", mail)
         Assert.Equal("3", Rows(db, "SELECT Tipo_Mailing FROM Clienti_Mailing WHERE Codice_Cliente='CL1'"))
 
         ' a payment already on a receipt gets no second one
@@ -67,7 +67,7 @@ Public Class DocumentTests
         Assert.Equal("42_" & Date.Today.ToString("yy") & "|F1|42|CL1", Rows(db, "SELECT Codice, CodiceContatore, Numero, Codice_Cliente FROM Testate_FA"))
         Assert.Equal("245.9|54.1", Rows(db, "SELECT ROUND(Imponibile, 2), ROUND(Iva, 2) FROM Righe_FA"))
         Assert.Equal("%PDF", Encoding.ASCII.GetString(File.ReadAllBytes(Pdf("Fattura.pdf")), 0, 4))
-        Assert.Contains("Fattura.pdf", Assert.Single(MailsTo(db & "@example.it")))
+        Assert.Contains("filename=Fattura.pdf", Assert.Single(MailsTo(db & "@example.it")))
     End Sub
 
     <Fact>
