@@ -71,6 +71,7 @@ Partial Public Class Form1
         Dim OggettoMex As String
         Dim Email_Cliente As String
         Dim Conferma_Email As Boolean
+        Dim Conferma_Email_Run As Boolean
         Dim DesMailing As String
         Dim NomeFile As String
         Dim DesTipoDoc As String
@@ -119,6 +120,7 @@ Partial Public Class Form1
                     End If
                 End If
             End If
+            Conferma_Email_Run = Conferma_Email
 
             ' Loads the fixed-deadline descriptions and VAT codes into six slots. Codes 10–12 fill
             ' slots 1–3 and codes 21–23 fill slots 4–6. The VAT fill for movement types 10–12 and
@@ -184,6 +186,7 @@ Partial Public Class Form1
             ' One pass per paid payment, not per customer. A customer who paid twice today is
             ' handled twice, each time with a fresh work table.
             Do While drLettura.Read()
+                Conferma_Email = Conferma_Email_Run
                 If Not IsDBNull(drLettura("Codice_Cliente")) Then Cod_Scad_Glo = drLettura("Codice_Cliente")
                 If Not IsDBNull(drLettura("Codice")) Then Cd_Vendita = drLettura("Codice")
                 If Not IsDBNull(drLettura("Cd_Intestazione")) Then Cd_Intestazione = drLettura("Cd_Intestazione")
@@ -248,7 +251,7 @@ Partial Public Class Form1
                     If Not IsDBNull(drLettura2("Rag_Soc")) Then RagSocDoc = drLettura2("Rag_Soc") Else RagSocDoc = ""
                     If Not IsDBNull(drLettura2("Invio_Doc")) Then Invio_Documenti = drLettura2("Invio_Doc")
                     ' The address is checked only while sending is on. A missing or invalid
-                    ' address turns sending off.
+                    ' address turns sending off for this payment.
                     If Conferma_Email = True Then
                         If Not IsDBNull(drLettura2("EMail")) Then
                             Email_Cliente = drLettura2("EMail")
