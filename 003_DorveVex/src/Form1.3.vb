@@ -1469,9 +1469,7 @@ Partial Public Class Form1
                             Dim oRootObject_2G4 As Object
 
                             oRootObject_2G4 = New JavaScriptSerializer().Deserialize(Of Dictionary(Of String, Object))(Answer)
-                            ' Unlike the other replies, the key checked here is "Error" with a
-                            ' capital E. Key lookups in this dictionary are case-sensitive.
-                            If oRootObject_2G4.ContainsKey("Error") Then
+                            If oRootObject_2G4.ContainsKey("error") Then
 
                                 Result = False
 
@@ -1484,7 +1482,7 @@ Partial Public Class Form1
                             If Result = False Then
 
                                 Dim status As String = oRootObject_2G4("status")
-                                Dim error_message As String = oRootObject_2G4("Error")
+                                Dim error_message As String = oRootObject_2G4("error")
                                 Dim validation_error As String
 
                                 If status = "Validation Error" Then

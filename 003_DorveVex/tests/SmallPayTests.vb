@@ -73,10 +73,13 @@ Public Class SmallPayTests
     End Sub
 
     <Fact>
-    Public Sub RegenerateFirstPayment()
+    Public Sub RegenerateFirstPayment_RefusedOnceItIsPaid()
         Dim db = PlanCreated()
         Assert.Equal(0, DorveVex(db, "111 101 0 OP1"))
         Assert.Equal(1, RemotePlan(db, 101)("regenerated"))
+        ' the service answers 409 {"error": ...}: the run fails
+        SetPlan(db, "ATTIVO", Inst(db, 0), "PAGATO")
+        Assert.Equal(256 - 1, DorveVex(db, "111 101 0 OP1"))
     End Sub
 
 End Class
