@@ -59,6 +59,13 @@ Public Module Harness
         Return IO.Directory.GetFiles(dir, "*.eml").Select(Function(f) IO.File.ReadAllText(f)).Where(Function(t) t.Contains(containing)).ToList()
     End Function
 
+    ''' <summary>Starts a system tray (Debian's trayer) on the tests' display, as the users' desktops have one; the caller stops it.</summary>
+    Public Function Tray() As Process
+        Dim p = Process.Start(New ProcessStartInfo("trayer") With {.UseShellExecute = False})
+        Threading.Thread.Sleep(2000)
+        Return p
+    End Function
+
     ''' <summary>Runs a program under Mono as start.sh does and returns its exit code; a run past the limit is killed and fails.</summary>
     Public Function Run(exePath As String, args As String, Optional timeoutMs As Integer = 120000) As Integer
         Dim psi As New ProcessStartInfo("mono", """" & exePath & """ " & args)

@@ -103,13 +103,21 @@ Public Class PopupAccessiTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub MenuTray_ChiudiTerminaIlProgramma()
-        Dim db As String = NuovoDb(1)
-        Dim inizio As Date = Now
-        Dim r = Avvia("127.0.0.1,14330 " & db & " ------- 2", 60, "ToolStripMenuItem1@4")
-        Assert.Equal(0, r.Item1.Result)
-        Assert.True((Now - inizio).TotalSeconds < 30)
+    ''' <summary>With a system tray the icon is docked in it, and has to leave it as the program ends.</summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub MenuTray_ChiudiTerminaIlProgramma(vassoio As Boolean)
+        Dim trayer As Process = If(vassoio, Tray(), Nothing)
+        Try
+            Dim db As String = NuovoDb(1)
+            Dim inizio As Date = Now
+            Dim r = Avvia("127.0.0.1,14330 " & db & " ------- 2", 60, "ToolStripMenuItem1@4")
+            Assert.Equal(0, r.Item1.Result)
+            Assert.True((Now - inizio).TotalSeconds < 30)
+        Finally
+            If trayer IsNot Nothing Then trayer.Kill()
+        End Try
     End Sub
 
 End Class

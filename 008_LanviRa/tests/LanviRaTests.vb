@@ -11,7 +11,11 @@ Public Class LanviRaTests
     Private ReadOnly home As String = Path.Combine(Path.GetTempPath(), "lanvira_" & centre)
     Private ReadOnly work As String = Directory.CreateDirectory(Path.Combine(home, "work")).FullName
 
+    ' The system tray a test started, if any.
+    Private trayer As Process
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        If trayer IsNot Nothing Then trayer.Kill()
         Directory.Delete(home, True)
     End Sub
 
@@ -124,8 +128,12 @@ Public Class LanviRaTests
         Assert.Equal("ERRORE: 201", j("LogMsg"))
     End Sub
 
-    <Fact>
-    Public Sub TrayMenu_InformazioniShowsTheForm_ChiudiEndsTheProgram()
+    ''' <summary>With a system tray the icon is docked in it, and has to leave it as the program ends.</summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub TrayMenu_InformazioniShowsTheForm_ChiudiEndsTheProgram(withTray As Boolean)
+        If withTray Then trayer = Tray()
         ' FormProbe (004's test aid) runs the program in its own process: it sits beside the copy, with the copy's config.
         Dim exePath = Program()
         Dim probe = Path.Combine(home, "FormProbe.exe")
