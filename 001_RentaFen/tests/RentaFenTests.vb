@@ -44,4 +44,12 @@ Public Class RentaFenTests
         Assert.Equal("CL2", CStr(Scalar(db, "SELECT Codice FROM wTmp_ClientiEta_SQL")))
     End Sub
 
+    <Fact>
+    Public Sub WithoutArgumentsItSaysSoAndEndsOnceTheBoxIsAnswered()
+        ' Its own box "Impossibile avviare l'applicazione." is answered as a user would, with Return (xdotool).
+        Dim user = Process.Start(New ProcessStartInfo("sh", "-c ""xdotool search --sync --name 'ALDELIX EMail' >/dev/null && xdotool key Return""") With {.UseShellExecute = False})
+        Assert.Equal(1, Run(Exe("001_RentaFen", "RentaFen"), "", 30000))
+        Assert.True(user.WaitForExit(5000))
+    End Sub
+
 End Class

@@ -97,7 +97,7 @@ Public Class RenbeTiaTests
     Public Sub Modo2_SenzaImpostazioniPushEsceEScriveNelLog()
         Dim db As String = NuovoDb()
         Dim prima As Integer = If(File.Exists(Log), File.ReadAllLines(Log).Length, 0)
-        Harness.Run(Exe("009_RenbeTia", "RenbeTia"), "127.0.0.1,14330 " & db & " 2", 30000)
+        Assert.Equal(0, Harness.Run(Exe("009_RenbeTia", "RenbeTia"), "127.0.0.1,14330 " & db & " 2", 30000))
         Assert.Contains("Inserire le impostazioni per l'invio delle notifiche push", String.Join(vbLf, File.ReadAllLines(Log).Skip(prima)))
     End Sub
 
