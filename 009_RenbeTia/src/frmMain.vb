@@ -270,6 +270,12 @@ Public Class frmMain
                     lettore = GetReaderFromSQL(cnGlob, comando, Nothing, 30)
                     If lettore.HasRows Then
                         Do While lettore.Read()
+                            ' Each row starts from empty values, so a NULL column carries nothing of the row before.
+                            msg = Nothing
+                            appoAOre = Nothing
+                            appoCliente = Nothing
+                            appoCognomeCliente = Nothing
+                            appoNomeCliente = Nothing
                             If Not IsDBNull(lettore("Codice_Personale")) Then
                                 ' In mode 2 the field is overwritten per row and used only as the
                                 ' push target.

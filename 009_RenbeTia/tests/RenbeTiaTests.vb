@@ -63,12 +63,17 @@ Public Class RenbeTiaTests
         Appuntamento(db, "Medico", "ME001", minuto, 30, "Visita medica", "C1")
         Appuntamento(db, "Estetista", "ET001", minuto, 30, "Un minuto dopo", "C1", ritardo:=1)
         Appuntamento(db, "Fisioterapista", "FI001", minuto, 10, "Promemoria spento", "C1", attiva:=0)
+        ' Without an end time or a client: its push carries none of the row read before it (CO001's).
+        Appuntamento(db, "Istruttore", "IS001", minuto, 10, "Prova libera", "C1")
+        Exec(db, "UPDATE Agenda_Istruttore SET AOre = NULL, Codice_Cliente = NULL")
         ' A tray program: it runs until stopped, so the run is stopped after the first check.
         Assert.Throws(Of TimeoutException)(Sub() Harness.Run(Exe("009_RenbeTia", "RenbeTia"), "127.0.0.1,14330 " & db & " 2", 70000))
         Dim stato = New JavaScriptSerializer().Deserialize(Of Dictionary(Of String, Object))(File.ReadAllText(Path.Combine(RunDir("services"), "push.json")))
         Dim ricevuti = DirectCast(stato("pushes"), ArrayList).Cast(Of Dictionary(Of String, Object)).Where(Function(p) CStr(p("NomeCentro")) = centro).
                        Select(Function(p) p("UserCode") & "|" & p("Msg")).OrderBy(Function(s) s).ToList()
-        Assert.Equal({"CO001|" & Testo(minuto, 10, "Colloquio d'ingresso & rinnovo (1°)"), "ME001|" & Testo(minuto, 30, "Visita medica")}, ricevuti)
+        Assert.Equal({"CO001|" & Testo(minuto, 10, "Colloquio d'ingresso & rinnovo (1°)"),
+                      "IS001|Prova libera " & minuto.AddMinutes(10).ToString("dd-MM-yyyy") & " dalle " & minuto.AddMinutes(10).ToString("HH:mm"),
+                      "ME001|" & Testo(minuto, 30, "Visita medica")}, ricevuti)
         Assert.Contains("Invio push utente: ME001 - Visita%20medica%20", File.ReadAllText(Log))
     End Sub
 
