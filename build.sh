@@ -13,6 +13,8 @@ command -v xauth >/dev/null || need+=(xauth)
 command -v locale-gen >/dev/null || need+=(locales)
 command -v ip >/dev/null || need+=(iproute2)
 command -v xdg-open >/dev/null || need+=(xdg-utils)
+command -v trayer >/dev/null || need+=(trayer)
+command -v xdotool >/dev/null || need+=(xdotool)
 if [ ${#need[@]} -gt 0 ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null
 fi

@@ -8,11 +8,7 @@ Partial Class frmMain
         WindowsFormsSynchronizationContext.AutoInstall = False
     End Sub
 
-    ' Under Mono (6.8) NotifyIcon's constructor does not add the icon to the form's components (on Windows it does), so neither
-    ' closing the form nor End disposes it. Mono finalizes it at exit instead, after the message loop has ended, and the
-    ' finalizer asks that loop's thread to take the icon out of the system tray (XplatUIX11.SystrayRemove): with a tray the
-    ' program then stays up for Mono's 40 s wait for finalizers, or ends with an unhandled ObjectDisposedException. The icon is
-    ' disposed on the form's thread as the program ends, whichever thread ends it.
+    ' Under Mono the tray icon is disposed on the form's thread as the program ends (004's frmAvvio.Mono.vb says why).
     Public Sub New()
         InitializeComponent()
         AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() If InvokeRequired Then Invoke(New MethodInvoker(AddressOf BrineTecNotifyIcon.Dispose)) Else BrineTecNotifyIcon.Dispose()

@@ -1,8 +1,5 @@
-' Under Mono (6.8) NotifyIcon's constructor does not add the icon to the form's components (on Windows it does), so neither
-' closing the form nor End disposes it. Mono finalizes it at exit instead, after the message loop has ended, and the
-' finalizer asks that loop's thread to take the icon out of the system tray (XplatUIX11.SystrayRemove): with a tray the
-' program then stays up for Mono's 40 s wait for finalizers, or ends with an unhandled ObjectDisposedException. The icon is
-' disposed on the form's thread as the program ends, whichever thread ends it.
+' Under Mono (6.8): the tray icon is disposed on the form's thread as the program ends, and a Close() in Load ends the
+' program once Load returns, as on Windows (004_BWPopupAccessi/src/frmAvvio.Mono.vb says why).
 Partial Class frmMain
 
     Public Sub New()
@@ -10,10 +7,6 @@ Partial Class frmMain
         AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() If InvokeRequired Then Invoke(New MethodInvoker(AddressOf RenbeTiaNotifyIcon.Dispose)) Else RenbeTiaNotifyIcon.Dispose()
     End Sub
 
-    ' Under Mono (6.8) Application.Run raises Load while it makes the main form visible, and a Close() in Load disposes the
-    ' form right there: Run then goes on with the disposed form (a minimised one ends in an ObjectDisposedException) or, when a
-    ' message box follows the Close(), waits for the quit message that the box's own loop took (the process never ends). On
-    ' Windows the program ends once Load returns; here too, with the exit code the code set.
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
         If IsDisposed Then Environment.Exit(Environment.ExitCode)
