@@ -33,7 +33,7 @@ shift
 trap standins_down EXIT
 standins_up
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
-fail=0 total=0 failed=0
+fail=0 total=0 failed=0 disp=100
 for proj in */tests/*.Tests.vbproj */tests/*.Tests.csproj; do
   [ -f "$proj" ] || continue
   part=${proj%%/*}
@@ -46,7 +46,9 @@ for proj in */tests/*.Tests.vbproj */tests/*.Tests.csproj; do
   echo "== $name"
   log=.run/last-test.log
   : >$log
-  setsid xvfb-run -a mono "$runner" "$(dirname "$proj")/bin/Debug/net48/$name.dll" -noshadow -diagnostics >$log 2>&1 &
+  # Each runner's X server takes a display number of its own (the one before may still be going away).
+  disp=$((disp + 1))
+  setsid xvfb-run -a -n $disp mono "$runner" "$(dirname "$proj")/bin/Debug/net48/$name.dll" -noshadow -diagnostics >$log 2>&1 &
   pid=$! waited=0
   tail -n +1 -f --pid=$pid $log &
   tpid=$!
