@@ -657,7 +657,7 @@ Public Class Form1
                                 ' ID_MyWellness holds the client's permanent token, which is what
                                 ' this lookup takes.
                                 facilityUser = sw2.GetFacilityUserFromPermanentToken(BaseUrl1, APIKey, token, ID_MyWellness, ErroreDescrizione)
-                                If Not IsNothing(facilityUser) Then
+                                If Nullo_Vuoto(ErroreDescrizione) Then
                                     FacilityUserId = facilityUser.UserID
                                     If Not Nullo_Vuoto(FacilityUserId) Then
                                         Url = BaseUrlCoreUser + FacilityUserId + "/visit"

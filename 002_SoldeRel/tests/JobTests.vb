@@ -97,6 +97,29 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Chain_CheckInOfClientMissingFromFirstFacility_IsLoggedAndTheOthersGo()
+        Dim fs = NewDb("fs"), fn = NewDb("fn")
+        Dim db = NewClub(facilities:={fs, fn})
+        AddClient(db, "CL014", ", ID_MyWellness", ", '" & NewPlatformUser(fn, "CL014") & "'")   ' on the platform in N only
+        NewPlatformUser(fs, "CL015")
+        AddClient(db, "CL015", ", ID_MyWellness", ", '" & NewPlatformUser(fn, "CL015") & "'")
+        Seed(db, "INSERT INTO wTmp_MyWellness (Codice_Cliente, Ora_Presenza, Cd_Centro, Selezionato) VALUES ('CL014', '2024-06-01 17:00:00', 1, 0)",
+                 "INSERT INTO wTmp_MyWellness (Codice_Cliente, Ora_Presenza, Cd_Centro, Selezionato) VALUES ('CL015', '2024-06-01 18:30:00', 1, 0)",
+                 "INSERT INTO wTmp_MyWellness (Codice_Cliente, Ora_Presenza, Cd_Centro, Selezionato) VALUES ('CL015', '2024-06-01 19:00:00', 2, 0)")
+        Dim log = Path.Combine(Path.GetDirectoryName(Exe("002_SoldeRel", "SoldeRel")), "SoldeRel.log")
+        Dim seen = If(File.Exists(log), File.ReadAllText(log).Length, 0)
+
+        Assert.Equal(0, SoldeRel(db, "6"))
+
+        Assert.Equal("CL014", Assert.Single(Table(db, "SELECT Codice_Cliente FROM wTmp_MyWellness").Rows.Cast(Of DataRow))(0))
+        For Each f In {fs, fn}
+            Assert.Equal("CL015", Assert.Single(CType(Facility(f)("visits"), Object()))("externalId"))
+        Next
+        Dim lines = File.ReadAllText(log).Substring(seen).Split({vbCrLf}, StringSplitOptions.None).Where(Function(l) l.Contains(" del cliente CL01"))
+        Assert.Equal({"CL014 non riuscita. - UserNotFound", "CL015. - ", "CL015. - "}, lines.Select(Function(l) l.Substring(l.IndexOf(" del cliente ") + 13)).OrderBy(Function(l) l))
+    End Sub
+
+    <Fact>
     Public Sub DeleteClient_ByPermanentToken()
         Dim db = NewClub()
         Dim tok = NewPlatformUser(db, "CL004")
