@@ -239,7 +239,7 @@ Partial Public Class Form1
                 Do While drLettura2.Read()
                     If Not IsDBNull(drLettura2("Cognome")) Then AnaCognomeDoc = drLettura2("Cognome") Else AnaCognomeDoc = ""
                     If Not IsDBNull(drLettura2("Nome")) Then AnaNomeDoc = drLettura2("Nome") Else AnaNomeDoc = ""
-                    If Not IsDBNull(drLettura2("Indirizzo")) Then AnaIndirizzoDoc = drLettura2("Indirizzo")
+                    If Not IsDBNull(drLettura2("Indirizzo")) Then AnaIndirizzoDoc = drLettura2("Indirizzo") Else AnaIndirizzoDoc = ""
                     If Not IsDBNull(drLettura2("CAP")) Then AnaCapDoc = drLettura2("CAP") Else AnaCapDoc = ""
                     If Not IsDBNull(drLettura2("Provincia")) Then AnaProvDoc = drLettura2("Provincia") Else AnaProvDoc = ""
                     If Not IsDBNull(drLettura2("Citta")) Then AnaCittaDoc = drLettura2("Citta") Else AnaCittaDoc = ""

@@ -74,18 +74,38 @@ Public Class DocumentTests
     Public Sub Receipts_ACustomerWithoutEmail_DoesNotStopTheNextCustomersMail()
         Dim db = PaidToday()
         ' CL1 has no address; CL2, with the same sale (102) and payment, is documented after him
-        Seed(db, "UPDATE Anagrafica_Clienti SET EMail=NULL",
-                 "INSERT INTO Anagrafica_Clienti (Codice_Cliente, Cognome, Nome, EMail, Codice_Fisc, Invio_Doc) VALUES ('CL2', 'Verdi', 'Luca', '" & db & "-2@example.it', 'VRDLCU80A01H501U', 1)",
-                 "INSERT INTO Gestione_Vendite (Cd_Transazione, Codice_Cliente, Data_Transazione, DesVendita, Cd_Intestazione, Codice_Centro, Codice, Tipologia, Importo, Cd_Iva) SELECT 102, 'CL2', Data_Transazione, DesVendita, Cd_Intestazione, Codice_Centro, Codice, Tipologia, Importo, Cd_Iva FROM Gestione_Vendite",
-                 "INSERT INTO Gestione_Pagamenti (Cd_Transazione, Codice_Cliente, Tipo_Scadenza, Costo_Pagamento, Scadenza_Pagamento, Pagato, Data_Pagamento, Ora_Pagamento) SELECT 102, 'CL2', Tipo_Scadenza, Costo_Pagamento, Scadenza_Pagamento, Pagato, Data_Pagamento, Ora_Pagamento FROM Gestione_Pagamenti",
-                 "INSERT INTO PN_Movimenti (Data_Mov, Data_Pagamento, Codice_Cliente, Tipologia, Codice_Abbonamento, Qta, Importo, Prezzo_Unitario, Cd_Transazione, CodiceN, Pagato) " &
-                 "SELECT Data_Mov, Data_Pagamento, 'CL2', Tipologia, Codice_Abbonamento, Qta, Importo, Prezzo_Unitario, 102, CASE WHEN Tipologia=8 THEN (SELECT ID FROM Gestione_Pagamenti WHERE Cd_Transazione=102) ELSE CodiceN END, Pagato FROM PN_Movimenti")
+        Seed(db, "UPDATE Anagrafica_Clienti SET EMail=NULL")
+        SecondCustomer(db)
 
         Assert.Equal(0, DorveVex(db, "7 0 0 OP1"))
 
         Assert.Equal("CL1|1;CL2|2", Rows(db, "SELECT Codice_Cliente, Numero FROM Ricevute ORDER BY Numero"))
         Assert.Contains("filename=Ricevuta.pdf", Assert.Single(MailsTo(db & "-2@example.it")))
         Assert.Equal("CL2|Ricevuta.pdf", Rows(db, "SELECT Codice_Cliente, Nome_File_Allegato FROM Clienti_Mailing"))
+    End Sub
+
+    <Fact>
+    Public Sub Receipts_ACustomerWithoutStreetAddress_ShowsNoneOfThePreviousCustomers()
+        Dim db = PaidToday()
+        Seed(db, "UPDATE Anagrafica_Clienti SET Indirizzo='Via Garibaldi 5'")
+        SecondCustomer(db)
+
+        Assert.Equal(0, DorveVex(db, "7 0 0 OP1"))
+
+        Assert.Contains("Rossi Anna Via Garibaldi 5 ", AttachedPdfText(Assert.Single(MailsTo(db & "@example.it")), "Ricevuta.pdf"))
+        Dim second = AttachedPdfText(Assert.Single(MailsTo(db & "-2@example.it")), "Ricevuta.pdf")
+        Assert.Contains("Verdi Luca ", second)
+        Assert.DoesNotContain("Via", second)
+    End Sub
+
+    ''' <summary>Customer CL2 (mail to the database name with "-2"), no street address, with a copy of sale 101 as 102
+    ''' and of its payment: documented after CL1.</summary>
+    Private Shared Sub SecondCustomer(db As String)
+        Seed(db, "INSERT INTO Anagrafica_Clienti (Codice_Cliente, Cognome, Nome, EMail, Codice_Fisc, Invio_Doc) VALUES ('CL2', 'Verdi', 'Luca', '" & db & "-2@example.it', 'VRDLCU80A01H501U', 1)",
+                 "INSERT INTO Gestione_Vendite (Cd_Transazione, Codice_Cliente, Data_Transazione, DesVendita, Cd_Intestazione, Codice_Centro, Codice, Tipologia, Importo, Cd_Iva) SELECT 102, 'CL2', Data_Transazione, DesVendita, Cd_Intestazione, Codice_Centro, Codice, Tipologia, Importo, Cd_Iva FROM Gestione_Vendite",
+                 "INSERT INTO Gestione_Pagamenti (Cd_Transazione, Codice_Cliente, Tipo_Scadenza, Costo_Pagamento, Scadenza_Pagamento, Pagato, Data_Pagamento, Ora_Pagamento) SELECT 102, 'CL2', Tipo_Scadenza, Costo_Pagamento, Scadenza_Pagamento, Pagato, Data_Pagamento, Ora_Pagamento FROM Gestione_Pagamenti",
+                 "INSERT INTO PN_Movimenti (Data_Mov, Data_Pagamento, Codice_Cliente, Tipologia, Codice_Abbonamento, Qta, Importo, Prezzo_Unitario, Cd_Transazione, CodiceN, Pagato) " &
+                 "SELECT Data_Mov, Data_Pagamento, 'CL2', Tipologia, Codice_Abbonamento, Qta, Importo, Prezzo_Unitario, 102, CASE WHEN Tipologia=8 THEN (SELECT ID FROM Gestione_Pagamenti WHERE Cd_Transazione=102) ELSE CodiceN END, Pagato FROM PN_Movimenti")
     End Sub
 
     <Fact>

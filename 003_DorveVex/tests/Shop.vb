@@ -85,4 +85,19 @@ Public Module Shop
         Return Directory.GetFiles(dir, "*.eml").Select(Function(f) File.ReadAllText(f)).Where(Function(t) t.Contains(address)).ToArray()
     End Function
 
+    ''' <summary>The text of the PDF a mail carries under the file name given. The report stand-in's PDFs hold Flate
+    ''' streams whose Tj strings are glyph ids; the font's ToUnicode map gives each its character.</summary>
+    Public Function AttachedPdfText(mail As String, name As String) As String
+        Dim latin = Encoding.GetEncoding(28591)
+        Dim pdf = latin.GetString(Convert.FromBase64String(Regex.Match(mail, "filename=" & name & "\r?\n\r?\n([\w+/=\r\n]+)").Groups(1).Value))
+        Dim text = String.Concat(Regex.Matches(pdf, "stream\r?\n(.*?)endstream", RegexOptions.Singleline).Cast(Of Match).Select(Function(m)
+            Using r As New StreamReader(New DeflateStream(New MemoryStream(latin.GetBytes(m.Groups(1).Value), 2, m.Groups(1).Length - 2), CompressionMode.Decompress), latin)
+                Return r.ReadToEnd()
+            End Using
+        End Function))
+        Dim glyphs = Regex.Matches(text, "<([0-9A-F]{4})><\1><([0-9A-F]{4})>").Cast(Of Match).ToDictionary(Function(m) m.Groups(1).Value, Function(m) ChrW(Convert.ToInt32(m.Groups(2).Value, 16)))
+        Dim line = Function(t As Match) String.Concat(Regex.Matches(Regex.Replace(t.Groups(1).Value, "\s", ""), "....").Cast(Of Match).Select(Function(g) glyphs(g.Value)))
+        Return String.Join(vbLf, Regex.Matches(text, "<([0-9A-F\s]+)>\s*Tj").Cast(Of Match).Select(line))
+    End Function
+
 End Module
