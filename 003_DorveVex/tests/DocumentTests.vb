@@ -73,7 +73,7 @@ Public Class DocumentTests
     <Fact>
     Public Sub Receipts_ACustomerWithoutEmail_DoesNotStopTheNextCustomersMail()
         Dim db = PaidToday()
-        ' CL1 has no address; CL2, with the same sale (102) and payment, is documented after him
+        ' CL1 has no e-mail address; CL2, with the same sale (102) and payment, is documented after him
         Seed(db, "UPDATE Anagrafica_Clienti SET EMail=NULL")
         SecondCustomer(db)
 
