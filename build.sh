@@ -46,9 +46,10 @@ for proj in */tests/*.Tests.vbproj */tests/*.Tests.csproj; do
   echo "== $name"
   log=.run/last-test.log
   : >$log
-  # Each runner's X server takes a display number of its own (the one before may still be going away).
+  # Each runner's X server takes a display number of its own (the one before may still be going away), and does not reset
+  # when its last client leaves: a program that connects during a reset is refused.
   disp=$((disp + 1))
-  setsid xvfb-run -a -n $disp mono "$runner" "$(dirname "$proj")/bin/Debug/net48/$name.dll" -noshadow -diagnostics >$log 2>&1 &
+  setsid xvfb-run -a -n $disp -s "-screen 0 1280x1024x24 -noreset" mono "$runner" "$(dirname "$proj")/bin/Debug/net48/$name.dll" -noshadow -diagnostics >$log 2>&1 &
   pid=$! waited=0
   tail -n +1 -f --pid=$pid $log &
   tpid=$!
