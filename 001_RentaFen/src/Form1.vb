@@ -60,7 +60,9 @@ Public Class Form1
 
         If Connessione_stringa = "" Then
             MsgBox("Impossibile avviare l'applicazione.", MsgBoxStyle.OkOnly, "ALDELIX EMail")
+            Environment.ExitCode = 1
             Close()
+            Return
         End If
 
         Try
@@ -168,7 +170,7 @@ Public Class Form1
                 If Nullo_Vuoto(dbReader(4)) = False Then
                     SMTP_PWD = CStr(dbReader(4))
                 End If
-                If dbReader(5) <> 0 Then
+                If Nullo_Vuoto(dbReader(5)) = False AndAlso CInt(dbReader(5)) <> 0 Then
                     SMTP_Port = CInt(dbReader(5))
                     Else
                     SMTP_Port = 25
@@ -186,6 +188,7 @@ Public Class Form1
                 MessageBox.Show("Impostazioni mancanti")
                 Environment.ExitCode = 1
                 Close()
+                Return 1
             End If
 
             sSQL = "SELECT Count(*) " &
@@ -276,6 +279,8 @@ Public Class Form1
                 End If
                 If Nullo_Vuoto(dbReader.Item(3).ToString()) = False Then
                     Testo_Messaggio = CStr(dbReader(3))
+                Else
+                    Testo_Messaggio = ""
                 End If
                 If Nullo_Vuoto(dbReader.Item(4).ToString()) = False Then
                     Oggetto_Messaggio = CStr(dbReader(4))
@@ -298,7 +303,11 @@ Public Class Form1
                 Else
                     Certificato = ""
                 End If
-                Formato_Messaggio = CInt(dbReader(9))
+                If Nullo_Vuoto(dbReader(9)) = False Then
+                    Formato_Messaggio = CInt(dbReader(9))
+                Else
+                    Formato_Messaggio = 1
+                End If
                 If Nullo_Vuoto(dbReader.Item(10).ToString()) = False Then
                     Des_Appuntamento = CStr(dbReader(10))
                 Else
@@ -597,6 +606,7 @@ Public Class Form1
         Dim LinkCodice As String = Nothing
         Dim LinkNome As String = Nothing
         Dim PosFormat As Integer = Nothing
+        Dim client As SmtpClient = Nothing
 
         Try
 
@@ -690,7 +700,7 @@ Public Class Form1
 
                 Next
 
-                Messaggio_Senza_BaseURL = Replace(Messaggio_Senza_BaseURL, """", "''")
+                Messaggio_Senza_BaseURL = Replace(Messaggio_Senza_BaseURL, """", "'")
 
                 'Logo ALDELIX nel testo
                 Messaggio_Senza_BaseURL = Messaggio_Senza_BaseURL & _
@@ -724,7 +734,7 @@ Public Class Form1
 
             mex.Body = builder.ToMessageBody()
 
-            Dim client As SmtpClient = New SmtpClient()
+            client = New SmtpClient()
 
             Select Case Math.Abs(SMTP_SSL)
 
@@ -784,6 +794,8 @@ Public Class Form1
             WriteToFile(Now.ToString() + " - " + ex.Message + vbNewLine, LogFile)
             InviaMail = -1
         End Try
+
+        If client IsNot Nothing Then client.Dispose()
 
         System.Threading.Thread.Sleep(1000)
     End Function
