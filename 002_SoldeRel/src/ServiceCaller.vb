@@ -722,7 +722,7 @@ anotherTry:
                 Case "Subscribe", "Update"
                     ' Dates are sent as a four-digit year, two-digit month and two-digit day.
                     DictCreate2.Add("startOn", Format(membershipStartOn, "yyyy-MM-dd"))
-                    If IsDBNull(membershipExpireOn) Then
+                    If membershipExpireOn = Nothing Then
                         DictCreate2.Add("noExpiration", "true")
                     Else
                         DictCreate2.Add("expiresOn", Format(membershipExpireOn, "yyyy-MM-dd"))
@@ -1125,14 +1125,17 @@ anotherTry:
             End If
 
             ' Get the response object
-            Dim response As WebResponse = request.GetResponse
-            ' Get response stream 
-            Dim responseStream As Stream = response.GetResponseStream()
-            ' Use the stream reader to store it in the return string 
-            Dim sr As StreamReader = New StreamReader(responseStream)
-            OutputString = sr.ReadToEnd()
-            sr.Close()
-            responseStream.Close()
+            Using response As WebResponse = request.GetResponse
+                ' Get response stream 
+                Using responseStream As Stream = response.GetResponseStream()
+                    ' Use the stream reader to store it in the return string 
+                    Using sr As StreamReader = New StreamReader(responseStream)
+                        OutputString = sr.ReadToEnd()
+                        sr.Close()
+                    End Using
+                    responseStream.Close()
+                End Using
+            End Using
         Catch ex As Exception
             ' Every failure is logged here, including the ones that are then retried.
             WriteToFile($"{Now.ToString} - Errore funzione {System.Reflection.MethodBase.GetCurrentMethod().ToString}:  {ex.Message}" & vbNewLine, LogFile)
