@@ -125,7 +125,7 @@ Public Module modGeneral
             If ex.InnerException IsNot Nothing Then
                 Console.WriteLine("")
                 Console.WriteLine(ex.InnerException.Message)
-                Console.Write(ex.StackTrace)
+                Console.Write(ex.InnerException.StackTrace)
             End If
         Catch ex As Exception
             Console.WriteLine(ex.Message)
@@ -133,7 +133,7 @@ Public Module modGeneral
             If ex.InnerException IsNot Nothing Then
                 Console.WriteLine("")
                 Console.WriteLine(ex.InnerException.Message)
-                Console.Write(ex.StackTrace)
+                Console.Write(ex.InnerException.StackTrace)
             End If
         Finally
             ' Closing here releases the file even when Write fails.
