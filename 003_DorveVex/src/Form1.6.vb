@@ -26,7 +26,7 @@ Partial Public Class Form1
                 & " WHERE PN_Movimenti.Tipologia In (8, 14) AND PN_Movimenti.Cd_Transazione=" & Num_SqlQ(Cd_Transazione) _
                 & " ORDER BY Gestione_Pagamenti.Scadenza_Pagamento, PN_Movimenti.ID"
 
-            Dim DTReader As SqlDataReader = GetReaderFromSQL(strSQL, 30)
+            Using DTReader As SqlDataReader = GetReaderFromSQL(strSQL, 30)
 
             If (DTReader.HasRows) Then
                 While (DTReader.Read())
@@ -49,6 +49,7 @@ Partial Public Class Form1
             End If
 
             DTReader.Close()
+            End Using
 
             ' Pos stays 0 when ID_Movimento is not among the rows, so the result is an empty
             ' string.
