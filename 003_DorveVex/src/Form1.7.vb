@@ -29,6 +29,7 @@ Partial Public Class Form1
       strSQL = "SELECT Contatore AS NumCont FROM Contatori_Fatture WHERE TipoFattura =" & CChrQ(TipoFattura) &
           " AND Anno = " & AnnoRif & " AND CodiceContatore=" & CChrQ(CodiceContatore)
       dr = GetReaderFromSQL(strSQL, 30)
+      Try
       If Not dr.HasRows Then
         Num_Contatore_Fatture = 0
       Else
@@ -40,7 +41,9 @@ Partial Public Class Form1
         End While
       End If
 
-      dr.Close()
+      Finally
+        dr.Close()
+      End Try
       dr = Nothing
 
     Catch ex As Exception
@@ -304,6 +307,7 @@ Partial Public Class Form1
     Catch ex As Exception
       WriteToFile(Now.ToString & " - Errore funzione " & System.Reflection.MethodInfo.GetCurrentMethod.ToString & ": " & ex.Message & vbCrLf, LogFile)
     End Try
+    Return SemaforoRilasciato
   End Function
 
   'Form esegue l'override del metodo Dispose per pulire l'elenco dei componenti.
