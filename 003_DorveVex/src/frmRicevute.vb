@@ -95,8 +95,8 @@ Public Class frmRicevute
                     My.Computer.FileSystem.DeleteFile(Application.StartupPath & "\Ricevuta.pdf")
                 End If
 
-                ' A locked Ricevuta.pdf makes the delete or the write fail, and Close is then
-                ' skipped.
+                ' A locked Ricevuta.pdf makes the delete or the write fail, and the Catch below
+                ' then handles it.
                 Using streamToWrite As FileStream = New FileStream(Application.StartupPath & "\Ricevuta.pdf", FileMode.Create)
                     streamToWrite.Write(resultBytes, 0, resultBytes.Length)
                 End Using
@@ -107,8 +107,17 @@ Public Class frmRicevute
 
 
         Catch ex As Exception
-            ' Failures here are only written to LogFile, with no message to the user.
+            ' Failures here are written to LogFile; any older Ricevuta.pdf
+            ' is removed so it cannot be used in place of this receipt.
             WriteToFile(Now.ToString + " - Errore funzione " + System.Reflection.MethodBase.GetCurrentMethod().ToString() + ": " & ex.Message + vbCrLf, LogFile)
+            Try
+                If My.Computer.FileSystem.FileExists(Application.StartupPath & "\Ricevuta.pdf") Then
+                    My.Computer.FileSystem.DeleteFile(Application.StartupPath & "\Ricevuta.pdf")
+                End If
+            Catch exDel As Exception
+                WriteToFile(Now.ToString + " - Errore funzione " + System.Reflection.MethodBase.GetCurrentMethod().ToString() + ": " & exDel.Message + vbCrLf, LogFile)
+            End Try
+            Me.Close()
         End Try
 
     End Sub
