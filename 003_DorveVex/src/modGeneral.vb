@@ -104,7 +104,7 @@ Module modGeneral
         ByRef sSearch,
         ByRef sReplace) As String
         Try
-            Dim nPos As Short
+            Dim nPos As Integer
             If sString <> "" And sSearch <> "" Then
                 nPos = InStr(sString, sSearch)
                 Do While nPos > 0
@@ -169,7 +169,7 @@ Module modGeneral
                         If CInt(Mid(Appo, i + 3, 1)) < 5 Then
                             Conversione_Euro_Dett = CDbl(Left(Appo, i + 2))
                         Else
-                            Conversione_Euro_Dett = CDbl(Left(Appo, i + 2)) + 0.01
+                            Conversione_Euro_Dett = CDbl(Left(Appo, i + 2)) + 0.01 * Math.Sign(CDbl(Valore))
                         End If
                     Else
                         PrimaVirg = CInt(Mid(Appo, i + 1, 2))
@@ -203,7 +203,7 @@ Module modGeneral
 
         Dim DataCommand As New SqlClient.SqlCommand
         Dim DataAdapter As New SqlClient.SqlDataAdapter
-        Dim dbReader As SqlClient.SqlDataReader
+        Dim dbReader As SqlClient.SqlDataReader = Nothing
         Dim i As Integer, j As String, k As Integer
         Dim Comando As String
 
@@ -246,6 +246,8 @@ Module modGeneral
             dbReader = Nothing
         Catch e As System.Exception
             WriteToFile(Now.ToString & " - Errore funzione " & System.Reflection.MethodBase.GetCurrentMethod().ToString & ": " & e.Message & vbCrLf, LogFile)
+        Finally
+            If dbReader IsNot Nothing AndAlso Not dbReader.IsClosed Then dbReader.Close()
         End Try
     End Function
 
@@ -380,10 +382,10 @@ Module modGeneral
 
 #Region "Dati SQL"
     Public Function AcquisisciHostName(op) As String
+        Dim dbReader As SqlClient.SqlDataReader = Nothing
         Try
             Dim DataAdapter As New SqlClient.SqlDataAdapter
             Dim dbSelectCom As String
-            Dim dbReader As SqlClient.SqlDataReader
             Dim DataCommand As New SqlClient.SqlCommand
             Dim i As Integer, Tmp1 As String, String1 As String
             DataCommand.Connection = dbConnection
@@ -408,7 +410,8 @@ Module modGeneral
                 End If
             Next
             Return String1
-        Catch e As ApplicationException
+        Catch e As System.Exception
+            If dbReader IsNot Nothing AndAlso Not dbReader.IsClosed Then dbReader.Close()
             WriteToFile(Now.ToString & " - Errore funzione " & System.Reflection.MethodBase.GetCurrentMethod().ToString & ": " & e.Message & vbCrLf, LogFile)
             Return ""
         End Try
@@ -478,6 +481,7 @@ Module modGeneral
             Return intTmp
         Catch e As Exception
             WriteToFile(Now.ToString & " - Errore funzione " & System.Reflection.MethodBase.GetCurrentMethod().ToString & ": " & e.Message & vbCrLf, LogFile)
+            Throw
         End Try
     End Function
 
