@@ -23,6 +23,7 @@ Public Class frmAccessi1
     ''' Every repaint draws all four sides of formRegion alike.
     ''' </summary>
     Private Sub frmAccessi1_Paint(sender As Object, e As PaintEventArgs) Handles MyBase.Paint
+        formRegion = Me.ClientRectangle
         ControlPaint.DrawBorder(e.Graphics, formRegion, borderColor, borderWidth, ButtonBorderStyle.Solid, borderColor, borderWidth, ButtonBorderStyle.Solid, borderColor, borderWidth, ButtonBorderStyle.Solid, borderColor, borderWidth, ButtonBorderStyle.Solid)
 
     End Sub
