@@ -106,7 +106,7 @@ Public Class frmAvvio
     End Sub
 
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
-        Dim dcrCursore As SqlDataReader
+        Dim dcrCursore As SqlDataReader = Nothing
         Dim wWheE As String = Nothing
         Dim wPcName As Object
 
@@ -242,7 +242,11 @@ Public Class frmAvvio
                         wFrmTmp.Show() 'Show the form
                         ' The popup stays open for Tempo_Attesa seconds (value × 1000 ms), and the
                         ' timer stays stopped during that time.
-                        System.Threading.Thread.Sleep(Tempo_Attesa * 1000)
+                        Dim wFineAttesa As DateTime = DateTime.Now.AddMilliseconds(Tempo_Attesa * 1000)
+                        Do While DateTime.Now < wFineAttesa
+                            Application.DoEvents()
+                            System.Threading.Thread.Sleep(50)
+                        Loop
                         wFrmTmp.Close()
                     ElseIf TipoOp = 2 Then
                         ' The name is shown only when both surname and first name are present.
@@ -266,7 +270,11 @@ Public Class frmAvvio
                             ' Dir returns an empty string when the file does not exist. In that
                             ' case, or with no photo, the previously shown image stays.
                             If Not Nullo_Vuoto(Dir(wFoto)) Then
-                                frmAccessi1.ImgFoto.Image = Image.FromFile(wFoto)
+                                Dim wImgPrec As Image = frmAccessi1.ImgFoto.Image
+                                Using wImgFile As Image = Image.FromFile(wFoto)
+                                    frmAccessi1.ImgFoto.Image = New Bitmap(wImgFile)
+                                End Using
+                                If wImgPrec IsNot Nothing Then wImgPrec.Dispose()
                             End If
                         End If
                     End If
@@ -279,6 +287,7 @@ Public Class frmAvvio
         Catch ex As Exception
             WriteLog(ex.Message.ToString)
             Try
+                If dcrCursore IsNot Nothing Then dcrCursore.Close()
                 Me.SospendiTimer(False)
             Catch ex1 As Exception
                 WriteLog(ex1.Message.ToString)
