@@ -467,11 +467,12 @@ Module modGeneral
     Friend Function DLookup(ByVal col As String, ByVal tab As String,
                       ByVal where As String, ByVal ConnStr As String)
         Try
-            Dim conn As New SqlClient.SqlConnection(ConnStr)
+            Using conn As New SqlClient.SqlConnection(ConnStr)
             Dim cmd As New SqlClient.SqlCommand("select " & col &
                                         " from " & tab & " where " & where, conn)
             conn.Open()
             DLookup = cmd.ExecuteScalar()
+            End Using
         Catch ex As Exception
             Dim StErr As String
             StErr = "Error in Dlookup - " & ex.Message
