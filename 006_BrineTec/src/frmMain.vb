@@ -316,6 +316,7 @@ Public Class frmMain
         Catch ex As Exception
 
             GenerateErrorLog(ex, True)
+            End
 
         End Try
     End Sub
@@ -438,6 +439,7 @@ Public Class frmMain
                     "keepaliveperiod=" & CStr(KEEPALIVEPERIOD) & Environment.NewLine &
                     Environment.NewLine
 
+                    SyncLock ResponseList
                     If IsNothing(ResponseList) = False Then
                         If ResponseList.Count > 0 Then
                             For idx = 0 To (ResponseList.Count - 1)
@@ -447,6 +449,11 @@ Public Class frmMain
                                 End If
                             Next
                             If Trovato1 Then
+                                Try
+                                    ResponseList(idx).response.Close()
+                                Catch ex As Exception
+                                    GenerateErrorLog(ex, True)
+                                End Try
                                 ResponseList.RemoveAt(idx)
                             End If
 
@@ -457,15 +464,18 @@ Public Class frmMain
                     respStruct.Send = False
 
                     ResponseList.Add(respStruct)
+                    End SyncLock
 
                     Console.WriteLine("lettore: " & rdataID & " - codice: " & strCodiceMessaggio)
 
                     If Nullo_Vuoto(strCodiceMessaggio) = False Then
+                        SyncLock MessaggiDataSet
                         row_lettore = MessaggiDataSet.Tables("tblMessaggi").NewRow
                         row_lettore.Item("Indirizzo") = rdataID
                         row_lettore.Item("Messaggio") = strCodiceMessaggio
 
                         MessaggiDataSet.Tables("tblMessaggi").Rows.Add(row_lettore)
+                        End SyncLock
                     End If
 
                 End If
@@ -549,6 +559,7 @@ Public Class frmMain
 
                 Console.WriteLine("lettore: " & Id_lettore & " - codice: " & strCodiceMessaggio)
 
+                SyncLock MessaggiDataSet
                 dv2 = MessaggiDataSet.Tables("tblMessaggi")
                 If MessaggiDataSet.Tables("tblMessaggi").Rows.Count > 0 Then
                     rowLettore = dv2.Select
@@ -577,6 +588,7 @@ Public Class frmMain
                     MessaggiDataSet.Tables("tblMessaggi").Rows.Add(row_lettore)
 
                 End If
+                End SyncLock
             End If
 
             '---------------------------------------------------------------------------------------------------------------------------
@@ -634,11 +646,16 @@ Public Class frmMain
             End If
 
 
-            ' Call BeginGetContext in order to start the next asynchronous operation. 
-            listener.BeginGetContext(New AsyncCallback(AddressOf ListenerCallback), listener)
-
         Catch ex As Exception
             GenerateErrorLog(ex, True)
+        Finally
+            ' Call BeginGetContext in order to start the next asynchronous operation. 
+            Try
+                Dim listener As HttpListener = CType(result.AsyncState, HttpListener)
+                listener.BeginGetContext(New AsyncCallback(AddressOf ListenerCallback), listener)
+            Catch ex As Exception
+                GenerateErrorLog(ex, True)
+            End Try
         End Try
     End Sub
 
@@ -675,6 +692,7 @@ Public Class frmMain
 
                 End If
 
+                SyncLock ResponseList
                 If ResponseList.Count > 0 Then
 
                     For Each rs In ResponseList
@@ -686,6 +704,7 @@ Public Class frmMain
                         End If
                     Next
                 End If
+                End SyncLock
 
 
                 If Trovato1 Then
@@ -711,6 +730,7 @@ Public Class frmMain
                     End Try
                     Dim idx2 As Integer
 
+                    SyncLock ResponseList
                     If ResponseList.Count > 0 Then
 
                         For idx2 = 0 To (ResponseList.Count - 1)
@@ -727,6 +747,7 @@ Public Class frmMain
                     If Trovato Then
                         ResponseList.RemoveAt(idx2)
                     End If
+                    End SyncLock
                 Else
                     SendCommand_IP = IP
                     Console.WriteLine("Invio_Comando: " & Replace(Messaggio, vbNewLine, " "))
@@ -776,6 +797,7 @@ Public Class frmMain
                     Dim Stream As NetworkStream
 
                     Client = New TcpClient()
+                    Try
 
                     If Not (Client.ConnectAsync(IP, 10001).Wait(2000)) Then
 
@@ -810,6 +832,9 @@ Public Class frmMain
                     Console.WriteLine("Invio_Comando fine")
 
                     Invio_Comando = True
+                    Finally
+                        Client.Close()
+                    End Try
                 End If
             End If
 
@@ -917,7 +942,7 @@ Public Class frmMain
             If pos > 0 Then
                 Return (Mid(sIn, PosStart, CType(pos - PosStart, Double)))
             Else
-                Return ""
+                Return Mid(sIn, PosStart)
             End If
 
         Catch ex As Exception
@@ -1092,6 +1117,7 @@ Public Class frmMain
             dv = MessaggiDataSet.Tables("tblMessaggi")
 
             Dim row As DataRow
+            SyncLock MessaggiDataSet
             If MessaggiDataSet.Tables("tblMessaggi").Rows.Count > 0 Then
 
                 For Each row In dv.Select
@@ -1108,6 +1134,7 @@ Public Class frmMain
                 Next
 
             End If
+            End SyncLock
 
             If CodiceMessaggio <> 0 Then
 
@@ -1123,8 +1150,10 @@ Public Class frmMain
 
                 '-2 non processato processarlo alla prossima iterazione.
                 If retCode <> -2 Then
+                    SyncLock MessaggiDataSet
                     MessaggiDataSet.Tables("tblMessaggi").Rows.Find(CodiceMessaggio).Delete()
                     MessaggiDataSet.Tables("tblMessaggi").AcceptChanges()
+                    End SyncLock
                 End If
 
                 If Nullo_Vuoto(Ultimo_Errore) = False Then
