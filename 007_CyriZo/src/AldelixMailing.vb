@@ -7,6 +7,7 @@ Module AldelixMailing
     ''' </summary>
     ''' <returns>Elenco dei clienti caricato dalla query di selezione del mailing</returns>
     Public Function GetMailingCustomers() As List(Of String)
+        Dim localDataReader As SqlDataReader = Nothing
         Try
             Dim localLista As New List(Of String)
             Dim localNome As String = Nothing
@@ -15,7 +16,6 @@ Module AldelixMailing
             Dim localCodice_Cliente As String = Nothing
 
             Dim localDataAdapter As New SqlDataAdapter
-            Dim localDataReader As SqlDataReader
             Dim localSelectCommand As New SqlCommand
             Dim localSQL As String = Nothing
 
@@ -78,6 +78,7 @@ Module AldelixMailing
             ' On error the result is Nothing, not an empty list. SetMailingCustomers then fails on
             ' Count and returns False.
             GetMailingCustomers = Nothing
+            If localDataReader IsNot Nothing Then localDataReader.Close()
             Call GenerateErrorLog(ex, False, False)
         End Try
     End Function
@@ -226,13 +227,14 @@ Module AldelixMailing
             ' count(col) skips NULLs in that column, while "*" counts all rows.
             If col = String.Empty Then col = "*"
 
-            Dim conn As New SqlConnection(ConnStr)
+            Using conn As New SqlConnection(ConnStr)
             Dim cmd As New SqlCommand("select count(" & col & ") " & _
                                       "from " & tab & " where " & where, conn)
             conn.Open()
             DCount = cmd.ExecuteScalar()
             conn.Close()
             cmd.Dispose()
+            End Using
         Catch ex As Exception
             ' Errors are logged and reported as a count of 0.
             GenerateErrorLog(ex, True, False)
