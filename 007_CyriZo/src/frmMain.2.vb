@@ -167,8 +167,8 @@ Partial Public Class frmMain
                 Dim nomeCampagna As String = "CAMPTMP"
                 ' The segment becomes "CAMPTMP_SEGM<stamp>" and the campaign
                 ' "CAMPTMP_<stamp>_AUTOCOM". Now is read separately for each name.
-                Dim nomeSegmentazione As String = nomeCampagna & "_SEGM" & Format(Now, "yyMMddhhmmss")
-                nomeCampagna &= "_" & Format(Now, "yyMMddhhmmss") & "_AUTOCOM"
+                Dim nomeSegmentazione As String = nomeCampagna & "_SEGM" & Format(Now, "yyMMddHHmmss")
+                nomeCampagna &= "_" & Format(Now, "yyMMddHHmmss") & "_AUTOCOM"
 
                 ' With nobody eligible, no segment or campaign is created and the marks set in the
                 ' loop are cleared.
