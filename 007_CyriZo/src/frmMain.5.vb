@@ -239,8 +239,8 @@ Partial Public Class frmMain
                                     Else
                                         'ARCHIVE
                                         If pIsAudit Then
-                                            'Aggiorno l'utilizzo attuale del contatto, stato <1>
-                                            UpdateContactListTable(pEmailAddress, pCdAldelix, pFirstName, pLastName, GetContactStatusDescription(MailChimpStatus.Subscribed))
+                                            'Aggiorno il contatto archiviato
+                                            UpdateContactListTable(pCdAldelixExistMc, "#" & pCdAldelix & "#", pFirstName, pLastName, GetContactStatusDescription(MailChimpStatus.Archived))
                                         End If
                                     End If
                                 End If
