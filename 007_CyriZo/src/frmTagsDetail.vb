@@ -16,8 +16,8 @@ Public Class frmTagsDetail
 
             myRow = CType(frmMain.cmbAudienceList2.SelectedItem, DataRowView)
 
-            ' The grid is cleared first, so it stays empty on any error. Errors are only logged,
-            ' never shown.
+            ' The grid is cleared first, so it stays empty on any error. Errors are logged and
+            ' shown to the user.
             dgvContactTagsList.Rows.Clear()
 
             '------------------------------------------------------------------------
@@ -38,7 +38,7 @@ Public Class frmTagsDetail
 
 
         Catch ex As Exception
-            GenerateErrorLog(ex)
+            GenerateErrorLog(ex, True)
         End Try
 
     End Sub
@@ -66,8 +66,9 @@ Public Class frmTagsDetail
             ShowTagList()
 
         Catch ex As Exception
-            ' A failed removal stops the remaining removals and skips the reload.
-            GenerateErrorLog(ex, False, False)
+            ' A failed removal stops the remaining removals; the user is told and the list is reloaded.
+            GenerateErrorLog(ex, True, False)
+            ShowTagList()
         End Try
 
     End Sub
