@@ -79,6 +79,7 @@ Module modCommonFunction
             yStart = CSng((.Height / 2) - (SizeCaractere.Height / 2))
 
             gPb.DrawString(pTextToShow, .Font, Brushes.Black, xStart, yStart)
+            gPb.Dispose()
 
         End With
 
