@@ -43,6 +43,7 @@ Public Class Form1
         Next
 
         LogFile = "BWTesseramenti.log"
+        LogFile = Application.StartupPath + "\" + LogFile
         If Nullo_Vuoto(Server) Or Nullo_Vuoto(DataBase) Or Nullo_Vuoto(IDRifScadenza) Then
             WriteToFile(Now.ToString + " - Impossibile avviare ALDELIX Tesseramenti" + vbCrLf, LogFile)
             Environment.ExitCode = -1
@@ -53,7 +54,6 @@ Public Class Form1
         ' SSPI connects with the Windows account running the process. MARS allows several open
         ' readers on the one connection.
         ConnString = "Server=" + Server + ";DataBase=" + DataBase + ";Integrated Security=SSPI;MultipleActiveResultSets=True"
-        LogFile = Application.StartupPath + "\" + LogFile
 
         Try
             ' The form is shown and pending messages are processed so the label paints before the
@@ -294,13 +294,13 @@ Public Class Form1
                     Else
                         AA_Rinnovo = Year(DataScad)
                     End If
-                    ' nascita is joined with & and so uses the current culture's date text, not D.
-                    url = url + "?userid=" + username + "&password=" + password + "&comitato=" + codcom + "&stagione=" + AA_Rinnovo +
-                        "&operazione=" + TTT + "&cognome=" + cognome +
-                        "&nome=" + nome +
-                        "&nascita=" & nascita &
-                        "&provstatonascita=" + ProvStatoN +
-                        "&luogo=" + luogo +
+                    ' The birth date is sent as D, the dd/MM/yyyy text computed above.
+                    url = url + "?userid=" + Uri.EscapeDataString(username) + "&password=" + Uri.EscapeDataString(password) + "&comitato=" + Uri.EscapeDataString(codcom) + "&stagione=" + AA_Rinnovo +
+                        "&operazione=" + TTT + "&cognome=" + Uri.EscapeDataString(cognome) +
+                        "&nome=" + Uri.EscapeDataString(nome) +
+                        "&nascita=" & Uri.EscapeDataString(D) &
+                        "&provstatonascita=" + Uri.EscapeDataString(ProvStatoN) +
+                        "&luogo=" + Uri.EscapeDataString(luogo) +
                         "&sesso=" + sx +
                         "&tipotess=" + Qualifica_Tess +
                         "&credito=" & Credito
@@ -518,6 +518,7 @@ Public Class Form1
 
             Return data
         Catch ex As WebException
+            If ex.Response Is Nothing Then Throw
             ' Callers parse this body as the service's answer, for example the message when auth
             ' is False.
             Dim httpResponse = DirectCast(ex.Response, HttpWebResponse)
