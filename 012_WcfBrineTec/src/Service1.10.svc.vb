@@ -16,8 +16,8 @@ Partial Public Class Service1
     ''' instead of a number.
     ''' </summary>
     Private Function Conta_Presenze_Periodo(Cliente, IDIntervallo, Data1, Data2, Iscrizione, Aggiunta, Optional Codice_Struttura = Nothing, Optional ID_Pacchetto = 0)
+        Dim MyReader As SqlClient.SqlDataReader = Nothing
         Try
-            Dim MyReader As SqlClient.SqlDataReader
             Dim Contatore As Integer = 0
             Dim WhereCondition1 As Integer
             Dim WhereCondition2 As Integer
@@ -218,6 +218,8 @@ Partial Public Class Service1
 
         Catch ex As Exception
             sError_Glo += GetErrorLog(ex)
+        Finally
+            If MyReader IsNot Nothing AndAlso Not MyReader.IsClosed Then MyReader.Close()
         End Try
     End Function
 
