@@ -14,10 +14,11 @@ Partial Public Class Service1
     ''' </summary>
     Private Function Orario_Strutture_Ingresso(ByVal Codice, ByVal WDay, ByVal OraAnticipo, ByVal OraEntrata)
 
+        Dim rec_tmp As SqlClient.SqlDataReader = Nothing
+        Dim rec_tmp2 As SqlClient.SqlDataReader = Nothing
         Try
 
             SQLW = ""
-            Dim rec_tmp2 As SqlClient.SqlDataReader
             ' Evaluated once per call. When true, every row is refused further down, whatever its
             ' limits or bands.
             Dim WGM_Fes = Giorno_Festivo(0, Today, Nothing, Nothing)
@@ -28,13 +29,13 @@ Partial Public Class Service1
             SQL += "FROM wTmp_Presenze_Strutture INNER JOIN Anagrafica_Strutture ON wTmp_Presenze_Strutture.Codice_Struttura=Anagrafica_Strutture.Codice_Struttura "
             ' Refused rows get Conferma=0 and so drop out of this selection.
             SQL += "WHERE wTmp_Presenze_Strutture.Conferma<>0 AND wTmp_Presenze_Strutture.Esterna=0"
-            Dim rec_tmp = GetReaderFromSQL(SQL, 30)
+            rec_tmp = GetReaderFromSQL(SQL, 30)
             If rec_tmp.HasRows Then
                 While rec_tmp.Read()
                     Dim Da_Ore = Nothing
                     Dim A_Ore = Nothing
-                    Dim FrequenzaDD
-                    Dim ID_Intervallo
+                    Dim FrequenzaDD = Nothing
+                    Dim ID_Intervallo = Nothing
                     Dim Up_Scalato As Integer
                     Dim Codice_Struttura = rec_tmp("Codice_Struttura")
                     Dim ID_Iscrizione = rec_tmp("ID_Iscrizione")
@@ -330,6 +331,8 @@ Partial Public Class Service1
             ' The error is appended to sError_Glo and not rethrown. Rows handled before the
             ' failure keep their updates, and the rest stay as they were.
             sError_Glo += GetErrorLog(ex)
+            If rec_tmp2 IsNot Nothing AndAlso Not rec_tmp2.IsClosed Then rec_tmp2.Close()
+            If rec_tmp IsNot Nothing AndAlso Not rec_tmp.IsClosed Then rec_tmp.Close()
         End Try
 
     End Function
