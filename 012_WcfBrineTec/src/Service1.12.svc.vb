@@ -9,10 +9,10 @@ Partial Public Class Service1
     ''' used for billing. WDay and OraEntrata drive the band and schedule checks.
     ''' </summary>
     Private Function Orario_Corsi_Ingresso(ByVal Codice As Object, ByVal WDay As Object, ByVal OraAnticipo As Object, ByVal OraEntrata As Object)
+        Dim SQLr As SqlDataReader = Nothing
+        Dim SQLr1 As SqlDataReader = Nothing
+        Dim SQLr2 As SqlDataReader = Nothing
         Try
-            Dim SQLr As SqlDataReader
-            Dim SQLr1 As SqlDataReader
-            Dim SQLr2 As SqlDataReader
 
             Dim DaOre As Object
             Dim AOre As Object
@@ -56,8 +56,8 @@ Partial Public Class Service1
             SQLr = GetReaderFromSQL(SQL, 30)
             If SQLr.HasRows = True Then
                 While SQLr.Read()
-                    Dim DDFreq As Object
-                    Dim ID_Intervallo As Object
+                    Dim DDFreq As Object = Nothing
+                    Dim ID_Intervallo As Object = Nothing
 
                     Dim DataInizio As Object
                     Dim DataFine As Object
@@ -419,6 +419,7 @@ Partial Public Class Service1
 
                                         ' When the row carries an enrolment or addition ID, the
                                         ' enrolment checks are restricted to it.
+                                        Condizione_Tipo_Presenza = ""
                                         If ID_Iscrizione <> 0 Then
                                             Condizione_Tipo_Presenza = " AND ID_Iscrizione=" & Num_SqlQ(ID_Iscrizione)
                                         ElseIf ID_Prenotazione <> 0 Then
@@ -473,13 +474,13 @@ Partial Public Class Service1
                                         If Singola > 0 Then
 
                                             ' The stored DaOre is Pren_DaOre less Tolleranza, and
-                                            ' the check subtracts Tolleranza again. With
+                                            ' the check uses it as it is. With
                                             ' Pren_DaOre 10:00 and Tolleranza 15, 09:45 is stored
-                                            ' and entry is accepted from 09:30. AOre is not
+                                            ' and entry is accepted from 09:45. AOre is not
                                             ' extended.
                                             DaOre = DateAddBW("n", -Tolleranza, SQLr("Pren_DaOre"))
                                             AOre = SQLr("Pren_AOre")
-                                            If (DateAddBW("n", -Tolleranza, DaOre) <= OraEntrata And AOre >= OraEntrata) Then
+                                            If (DaOre <= OraEntrata And AOre >= OraEntrata) Then
                                                 Attesa_Ok = True
                                                 Trovato2 = True
                                             End If
@@ -682,6 +683,9 @@ Partial Public Class Service1
         Catch ex As Exception
             ' Failures are reported only through sError_Glo and are not rethrown. Updates already
             ' run before the error stay in place.
+            If SQLr2 IsNot Nothing AndAlso Not SQLr2.IsClosed Then SQLr2.Close()
+            If SQLr1 IsNot Nothing AndAlso Not SQLr1.IsClosed Then SQLr1.Close()
+            If SQLr IsNot Nothing AndAlso Not SQLr.IsClosed Then SQLr.Close()
             sError_Glo += GetErrorLog(ex)
         End Try
 
