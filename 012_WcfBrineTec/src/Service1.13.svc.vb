@@ -79,6 +79,8 @@ Partial Public Class Service1
                     ' False go on to the closure and timetable checks.
                     Okay = False
                     If rd("Origine") = "Abbonamento" Then
+                        Frequenza = 0
+                        ID_Pren_Intervallo = 0
                         SQL = "SELECT TOP 1 FrequenzaDD, ID_Intervallo " & _
                               " FROM Abbonamenti_Strutture " & _
                               " WHERE Codice_Abbonamento=" & CChrQ(rd("Codice_Abbonamento")) & " And Codice_Struttura=" & CChrQ(ID_Servizio)
@@ -378,7 +380,7 @@ Partial Public Class Service1
                                             AdessoD = DateAddBW("n", -Tolleranza, rd("Pren_DaOre"))
                                             AdessoA = rd("Pren_AOre")
 
-                                            If DateAddBW("n", -Tolleranza, AdessoD) <= OraEntrata And AdessoA >= OraEntrata Then
+                                            If AdessoD <= OraEntrata And AdessoA >= OraEntrata Then
                                                 Trovato_Slot = True
                                                 Esiste = True
                                             End If
@@ -576,6 +578,9 @@ Partial Public Class Service1
             ' Errors are appended to sError_Glo and not rethrown. Updates already run for earlier
             ' rows are not undone here.
             sError_Glo = sError_Glo & ModErrorLog.GetErrorLog(ex)
+            If rdF IsNot Nothing Then rdF.Close()
+            If rdS IsNot Nothing Then rdS.Close()
+            If rd IsNot Nothing Then rd.Close()
         End Try
 
     End Function
