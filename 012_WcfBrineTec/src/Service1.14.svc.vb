@@ -619,6 +619,7 @@ Partial Public Class Service1
                     StatoCliente = RSc!Stato
                     Foto = RSc!Foto
                     Codice_Consulente = RSc!Codice_Consulente
+                    Fido_Cliente = RSc!Fido_Cliente
                     DataRegistraz = RSc!Data_Registrazione
                     Controlli_Cliente = RSc!Controlli_Cliente
                     Note_Accessi = RSc!Note_Accessi
@@ -627,20 +628,12 @@ Partial Public Class Service1
             RSc.Close()
 
             ' A row in Q_ClientiFuturi sets Rinnovo to 1; the value is written to Stato_Terminali
-            ' just below.
+            ' once the subscriptions below have been read.
             If DExistsQ("*", "Q_ClientiFuturi", "Codice_Cliente=" + CChrQ(Codice)) > 0 Then
                 Rinnovo = 1
             Else
                 Rinnovo = 0
             End If
-
-            SQL = "UPDATE Stato_Terminali SET Cognome = " + CChrQ(Cognome_Cliente) +
-                  ", Nome = " + CChrQ(Nome_Cliente) +
-                  ", Abbonamento = " + CChrQ(DesAbbonamento) +
-                  ", Data_Scadenza = " & Data_SqlQ(Scadenza) &
-                  ", Rinnovo = " & Rinnovo &
-                  " WHERE Indirizzo = " & nTerm
-            RunCommandFromSQL(SQL, 30)
 
             SQL = "DELETE FROM wTmp_OrarioUscita"
             RunCommandFromSQL(SQL, 30)
@@ -677,6 +670,14 @@ Partial Public Class Service1
                 Loop
             End If
             RSc.Close()
+
+            SQL = "UPDATE Stato_Terminali SET Cognome = " + CChrQ(Cognome_Cliente) +
+                  ", Nome = " + CChrQ(Nome_Cliente) +
+                  ", Abbonamento = " + CChrQ(DesAbbonamento) +
+                  ", Data_Scadenza = " & Data_SqlQ(Scadenza) &
+                  ", Rinnovo = " & Rinnovo &
+                  " WHERE Indirizzo = " & nTerm
+            RunCommandFromSQL(SQL, 30)
 
             ' Esterna selects the full check: irregularities, credit, time slots, messages, photo.
             ' Without it, only NoVerifica_Irregolari = 1 checks anything, and then only overdue
@@ -836,10 +837,10 @@ Partial Public Class Service1
                                 End If
                             Loop
                         End If
+                        RSd.Close()
                         If Uscita_Ciclo Then
                             Exit Do
                         End If
-                        RSd.Close()
                     Loop
                 End If
                 RSc.Close()
