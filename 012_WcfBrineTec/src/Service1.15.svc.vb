@@ -22,7 +22,7 @@ Partial Public Class Service1
                                  ByRef FrequenzaDD As Object,
                                  ByRef IntervalloDD As Object,
                                  ByRef DDRiga As Object,
-                                 ByVal Tempo_Permanenza As Object,
+                                 ByRef Tempo_Permanenza As Object,
                                  ByRef MessaggioTerm As Object,
                                  ByVal Codice_Pacchetto As Object,
                                  ByVal Codice_PacchettoM As Object,
