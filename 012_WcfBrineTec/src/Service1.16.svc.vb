@@ -225,7 +225,7 @@ Partial Public Class Service1
             Check_Connection = My.Application.Info.DirectoryPath.ToString & " Stato connessione: " & dbConnection.State & " - stringa connessione: " & Stringa_Connessione.ConnectionString
 
         Catch ex As Exception
-
+            Check_Connection = GetErrorLog(ex)
         End Try
 
     End Function
