@@ -102,8 +102,10 @@ Partial Public Class Service1
 
                 If NomeCampo = "*" Then
                     StrSql = "SELECT Count(*) AS E1 "
-                Else
+                ElseIf op = 0 Then
                     StrSql = "SELECT Count([" & NomeCampo & "]) AS E1 "
+                Else
+                    StrSql = "SELECT Count(Distinct [" & NomeCampo & "]) AS E1 "
                 End If
 
                 StrSql = StrSql & pos1
