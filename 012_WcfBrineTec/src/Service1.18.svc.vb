@@ -19,8 +19,8 @@ Partial Public Class Service1
     Dim Path_FotoOK As Boolean
 
     Private Function Defaults_DopoAggiornamento()
+        Dim Reader As SqlDataReader = Nothing
         Try
-            Dim Reader As SqlDataReader
             ' CondGlo is rebuilt from empty on every load; each mode whose flag is 0 adds " And
             ' (Modalita<>n)", e.g. flags 2 and 3 at 0 give " And (Modalita<>2) And (Modalita<>3)".
             CondGlo = ""
@@ -201,6 +201,7 @@ Partial Public Class Service1
         Catch ex As Exception
             sError_Glo = sError_Glo & GetErrorLog(ex)
             Path_FotoOK = False
+            If Reader IsNot Nothing Then Reader.Close()
         End Try
     End Function
 
@@ -209,7 +210,7 @@ Partial Public Class Service1
         ' Takes the text from the second character up to two before the first dash: for "XABC -
         ' rest" the dash is at 6, so the length is 3 and the result is "ABC".
         i = InStr(1, Messaggio, "-") - 3
-        StringaMessaggio = Mid(Messaggio, 2, i)
+        If i >= 0 Then StringaMessaggio = Mid(Messaggio, 2, i)
         ' An underscore takes priority: "XAB_C" has it at 4, giving the two characters "AB".
         i = InStr(1, Messaggio, "_")
         If i > 0 Then
@@ -459,6 +460,7 @@ Partial Public Class Service1
         Catch ex As Exception
             sError_Glo = sError_Glo & GetErrorLog(ex)
         End Try
+        If Not Nullo_Vuoto(sError_Glo) Then sError = sError_Glo
     End Function
 
 End Class
