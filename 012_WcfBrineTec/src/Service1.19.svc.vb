@@ -113,6 +113,7 @@ Partial Public Class Service1
 
         Catch ex As Exception
             sError_Glo = sError_Glo & ModErrorLog.GetErrorLog(ex)
+            Return -1
         End Try
 
     End Function
@@ -137,21 +138,31 @@ Partial Public Class Service1
             If jsonDataBytes.Length > 0 Then
                 req.ContentLength = jsonDataBytes.Length
                 stream = req.GetRequestStream()
-                stream.Write(jsonDataBytes, 0, jsonDataBytes.Length)
-                stream.Close()
+                Try
+                    stream.Write(jsonDataBytes, 0, jsonDataBytes.Length)
+                Finally
+                    stream.Close()
+                End Try
             End If
 
             ' GetResponse throws a WebException on an error status, so that body goes to the Catch
             ' instead of being returned.
-            stream = req.GetResponse().GetResponseStream()
+            Using resp As WebResponse = req.GetResponse()
+                stream = resp.GetResponseStream()
 
-            Dim reader As New StreamReader(stream)
-            Dim strReaderResults As String = reader.ReadToEnd()
-            reader.Close()
-            stream.Close()
+                Dim reader As New StreamReader(stream)
+                Try
+                    Dim strReaderResults As String = reader.ReadToEnd()
 
-            Return strReaderResults
+                    Return strReaderResults
+                Finally
+                    reader.Close()
+                    stream.Close()
+                End Try
+            End Using
         Catch ex As Exception
+            Dim wex As WebException = TryCast(ex, WebException)
+            If wex IsNot Nothing AndAlso wex.Response IsNot Nothing Then wex.Response.Close()
             sError_Glo = sError_Glo & ModErrorLog.GetErrorLog(ex)
         End Try
 
