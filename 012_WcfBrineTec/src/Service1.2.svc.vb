@@ -122,6 +122,7 @@ Partial Public Class Service1
                         ' With nothing queued for the address, the message is due immediately.
                         DataOra = TimeBW()
                     End If
+                    tReader.Close()
                     SQL = "INSERT INTO Stato_Terminali (Indirizzo, Messaggio, Ora_Invio, ID_Prenotazione, Cd_SubStruttura) " &
                           " VALUES (" & Num_SqlQ(Indirizzo) & ", " & CChrQ(msg) & "," & Ora_SqlG(DataOra) & ", " & Num_SqlQ(ID_Prenotazione) & ", " & Num_SqlQ(Cd_SubStruttura) & ")"
                     RunCommandFromSQL(SQL, 30)
