@@ -132,6 +132,7 @@ Partial Public Class Service1
                 ' and gives "12345".
                 If Left(Codice_Alternativo, 1) = ";" And (Right(Codice_Alternativo, 1) = "?" Or Right(Codice_Alternativo, 1) = ">" Or Right(Codice_Alternativo, 1) = "<") Then
                     Parentesi = InStr(1, Codice_Alternativo, "?")
+                    If Parentesi = 0 Then Parentesi = Len(Codice_Alternativo)
                     Codice_Cliente = Mid(Codice_Alternativo, 2, Parentesi - 2)
                 Else
                     Codice_Cliente = Codice_Alternativo
@@ -378,9 +379,9 @@ Partial Public Class Service1
                 sp = 2
                 Dim Cont As Object = Num_Contatore(2, 22) + 1
                 Dim Esiste_Contatore As Boolean = False
-                ' An empty counter value leads to inserting the type 22 row starting at 1. Any
-                ' other value updates the existing row.
-                If Nullo_Vuoto(Cont) Then
+                ' A missing type 22 row is inserted starting at 1. Otherwise the existing row is
+                ' updated.
+                If DExistsQ("*", "Contatori", "Cd_Tipo=22") = 0 Then
                     Esiste_Contatore = True
                     Cont = 1
                 End If
