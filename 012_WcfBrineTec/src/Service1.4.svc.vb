@@ -89,6 +89,8 @@ Partial Public Class Service1
                     Loop
                 End If
 
+                Reader.Close()
+
                 Nome_Struttura = DLookupQ("Descrizione", "Anagrafica_Strutture", "Codice_Struttura=" & CChrQ(Codice_Struttura), Nothing)
                 ' Keeps the display line short. The fields are joined with "|" for the terminal.
                 Nome_Struttura = Left(Nome_Struttura, 20)
