@@ -9,6 +9,7 @@ Partial Public Class Service1
     ''' On an exception or an op other than 1 to 3 the Long result stays 0.
     ''' </summary>
     Private Function Cliente_Credito_Punti(ByVal op As Object, Cliente As Object, Attivita As Object, Punti As Object, Optional Codice_Servizio As Object = Nothing) As Long
+        Dim Reader As SqlDataReader = Nothing
         Try
             ' An empty client has no credit to check or reserve, so 0 is returned before any query
             ' runs.
@@ -16,8 +17,6 @@ Partial Public Class Service1
                 Cliente_Credito_Punti = 0
                 Exit Function
             End If
-
-            Dim Reader As SqlDataReader
 
             Dim Credito, Rimasto, Codice_Iscrizione, ID_Pacchetto, Punti_Uti As Object
             Select Case op
@@ -275,9 +274,9 @@ Partial Public Class Service1
                                         & ")"
                                     RunCommandFromSQL(SQL, 30)
 
-                                    ' Logs the full Punti requested, not the share taken from this
-                                    ' subscription, once per work-table row.
-                                    Ritorno = Log_Punti(1004, Cliente, Attivita, Punti, Codice_Iscrizione, 0, Codice_Servizio)
+                                    ' Logs the share taken from this subscription, once per
+                                    ' work-table row.
+                                    Ritorno = Log_Punti(1004, Cliente, Attivita, Punti_Uti, Codice_Iscrizione, 0, Codice_Servizio)
 
                                 Case 2
                                     'diminuisco i crediti punti da Gestione_Aggiunte
@@ -306,7 +305,7 @@ Partial Public Class Service1
 
                                     ' The subscription code is passed as Nothing and the package
                                     ' id is given instead.
-                                    Ritorno = Log_Punti(1004, Cliente, Attivita, Punti, Nothing, ID_Aggiunta, Codice_Servizio)
+                                    Ritorno = Log_Punti(1004, Cliente, Attivita, Punti_Uti, Nothing, ID_Aggiunta, Codice_Servizio)
                             End Select
                         End While
                     End If
@@ -323,6 +322,7 @@ Partial Public Class Service1
             ' The error is recorded and not rethrown, so the caller gets 0 unless a result had
             ' already been set.
             sError_Glo += GetErrorLog(ex)
+            If Reader IsNot Nothing AndAlso Not Reader.IsClosed Then Reader.Close()
         End Try
     End Function
 
