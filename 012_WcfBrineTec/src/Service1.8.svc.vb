@@ -16,10 +16,11 @@ Partial Public Class Service1
     ''' </summary>
     Private Function Verifica_Prenotazioni_NoIngressi_Gen(Data1, Data2, ClienteP, AttivitaP)
 
+        Dim Rs1 As SqlDataReader = Nothing
+        Dim Rs2 As SqlDataReader = Nothing
+
         Try
 
-            Dim Rs1 As SqlDataReader
-            Dim Rs2 As SqlDataReader
             Dim Cliente_Gen, Attivita_Gen, DataInizio_Gen, OraInizio, OraFine, ID_Gen, Tipo_Gen, InDaOra, InAOra, SottoStruttura_Gen
             Dim TabellaCnf
             Dim CampoCnf
@@ -187,12 +188,13 @@ Partial Public Class Service1
                     Rs2 = GetReaderFromSQL(SQL, 30)
                     If Rs2.HasRows Then
                         ' An entry already stored as Ingresso on any booking of this member in the
-                        ' same table counts as claimed. Each entry read overwrites NonEsiste and
-                        ' DaScalare.
+                        ' same table counts as claimed. The first unclaimed entry read sets
+                        ' NonEsiste and DaScalare and ends the loop.
                         While Rs2.Read
                             If DExistsQ("*", TabellaCnf, "Codice_Cliente=" & CChrQ(Cliente_Gen) & " And Ingresso=" & Rs2("ID_Presenza")) = 0 Then
                                 NonEsiste = True
                                 DaScalare = Rs2("ID_Presenza")
+                                Exit While
                             Else
                                 NonEsiste = False
                                 DaScalare = 0
@@ -201,8 +203,8 @@ Partial Public Class Service1
                     End If
                     Rs2.Close()
 
-                    ' Reached with NonEsiste False when no entry fell in the window or the entry
-                    ' read last was already claimed.
+                    ' Reached with NonEsiste False when no entry fell in the window or every
+                    ' entry read was already claimed.
                     If Not NonEsiste Then
                         SQL = "UPDATE " & TabellaCnf & " SET Usata=0, Ingresso=0 " &
                           " WHERE Codice_Cliente=" & CChrQ(Cliente_Gen) & " AND " & CampoCnf & "=" & ID_Gen
@@ -223,6 +225,8 @@ Partial Public Class Service1
             Rs2 = Nothing
 
         Catch ex As Exception
+            If Rs2 IsNot Nothing AndAlso Not Rs2.IsClosed Then Rs2.Close()
+            If Rs1 IsNot Nothing AndAlso Not Rs1.IsClosed Then Rs1.Close()
             sError_Glo += GetErrorLog(ex)
         End Try
     End Function
