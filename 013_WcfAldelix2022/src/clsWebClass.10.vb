@@ -26,7 +26,7 @@ Partial Public Class clsWebClass
         Dim rs As System.Data.SqlClient.SqlDataReader
         ' DataNascita holds today's date, not a birth date. It is the end point for the age when
         ' Fascia_Eta is 2.
-        Dim DataNascita As Date = Format(Today(), "dd/MM/yyyy")
+        Dim DataNascita As Date = Today()
         Dim Eta As Integer
         Dim Fascia_Eta As Short
         Dim Giorno As Short
@@ -838,6 +838,9 @@ Partial Public Class clsWebClass
 
             WriteLog("Funzione: " & NomeFunzione & " Numero errore: " & Err.Number & " Messaggio errore: " & MsgErrore)
 
+            If rs IsNot Nothing AndAlso Not rs.IsClosed Then
+                rs.Close()
+            End If
             rs = Nothing
 
         End Try
