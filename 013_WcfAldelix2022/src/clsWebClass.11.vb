@@ -31,8 +31,9 @@ Partial Public Class clsWebClass
 			' Only op 8 computes an age; any other op returns 0.
 			If op = 8 Then
 				' DateDiff counts month boundaries crossed and ignores the day of the month: born
-				' 20/03/1950, today 01/03/2020 gives 840 months, so 70 years.
+				' 20/03/1950, today 01/03/2020 gives 840 months, so one is taken off for 69 years.
 				mesi = DateDiff(DateInterval.Month, CDate(Datarif), dtDataOdierna)
+				If dtDataOdierna.Day < CDate(Datarif).Day Then mesi = mesi - 1
 				If mesi > 0 Then
 
 					Anni = Int(mesi / 12)
