@@ -791,12 +791,12 @@ Partial Public Class clsWebClass
                         ' activity and date is rejected. Enroll = 1 makes the booking count
                         ' toward capacity, limits and overlaps.
                         If Tipo_Abbonamento = 0 Then
-                            Stringa_Sql = "UPDATE " + Tipo_Tabella + " SET Costo_Prenotazione=" + CStr(Prezzo_Aggiunta) + ", Pagato=" & Pagato & ", Enroll=1, Ingresso_Scalato=" & Segna_Entrata & ", DaLista_Aut=1 " & _
+                            Stringa_Sql = "UPDATE " + Tipo_Tabella + " SET Costo_Prenotazione=" + Num_SqlQ(Prezzo_Aggiunta) + ", Pagato=" & Pagato & ", Enroll=1, Ingresso_Scalato=" & Segna_Entrata & ", DaLista_Aut=1 " & _
                                           " WHERE ID=" & CLng(ID)
 
                             RunCommandFromSQL(Stringa_Sql, Nothing, 30)
                         Else
-                            Stringa_Sql = "UPDATE " + Tipo_Tabella + " SET Costo_Prenotazione=" + CStr(Prezzo_Aggiunta) + ", Pagato=" & Pagato & ", Enroll=1, Ingresso_Scalato=" & Segna_Entrata & ", DaLista_Aut=1, " & _
+                            Stringa_Sql = "UPDATE " + Tipo_Tabella + " SET Costo_Prenotazione=" + Num_SqlQ(Prezzo_Aggiunta) + ", Pagato=" & Pagato & ", Enroll=1, Ingresso_Scalato=" & Segna_Entrata & ", DaLista_Aut=1, " & _
                                           " Codice_Abbonamento=" & CChrQ(Pren_Abbonamento) & ", Codice_Iscrizione=" & CChrQ(Pren_Iscrizione) & _
                                           ", ID_Iscrizione=" & Num_SqlQ(PrenID_Iscrizione) & ", ID_Pacchetto=" & Num_SqlQ(PrenID_Pacchetto) & _
                                           ", ID_Aggiunta=" & Num_SqlQ(PrenID_Aggiunta) & _
