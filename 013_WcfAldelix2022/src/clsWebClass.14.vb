@@ -54,7 +54,7 @@ Partial Public Class clsWebClass
             ID_Sessione = Genera_Random()
             CheckSessione = " ID_Sessione=" & ID_Sessione
 
-            DataOggi = CDate(Format(Today(), "dd/MM/yyyy"))
+            DataOggi = Today()
 
             ' Every day starts as disabled. If Intervalli_DD has no row for ID_Intervallo, all
             ' seven days are excluded below and the count is 0.
@@ -436,6 +436,7 @@ Partial Public Class clsWebClass
                         Cliente = rst("Codice_Iscrizione")
                         Dim TipoPren = rst("Tipo")
                         Dim CodicePren = rst("Codice")
+                        Anagr_Tolleranza = 0
                         Select Case TipoPren
                             Case 1
                                 Anagr_Tolleranza = DLookUpQ("Tolleranza", "Anagrafica_Strutture", "Codice_Struttura=" & CChrQ(CodicePren))
@@ -503,6 +504,14 @@ Partial Public Class clsWebClass
             MsgErrore = ex.Message.ToString
             Dim Appoggio As String = "Funzione: " & NomeFunzione & " Numero errore: " & Err.Number & " Messaggio errore: " & MsgErrore
             WriteLog(Appoggio)
+            If rst IsNot Nothing AndAlso Not rst.IsClosed Then rst.Close()
+            If rst1 IsNot Nothing AndAlso Not rst1.IsClosed Then rst1.Close()
+            If CheckSessione IsNot Nothing Then
+                Try
+                    RunCommandFromSQL("DELETE FROM wTmp_OrariConsentiti_SQL WHERE " & CheckSessione, Nothing, 30)
+                Catch
+                End Try
+            End If
             Return 0
         Finally
             rst = Nothing
