@@ -199,7 +199,7 @@ Partial Public Class clsWebClass
 
     ''' <summary>
     ''' Returns Nothing when no overlap is found. Otherwise it returns a message describing the
-    ''' first overlapping booking. Only activities with Pren_Mul=0 count, so those that allow
+    ''' first overlapping booking, or the error when the check cannot be completed. Only activities with Pren_Mul=0 count, so those that allow
     ''' multiple bookings never conflict.
     ''' </summary>
     Private Function Verifica_Prenotazioni_Contemporanee(ByRef Cliente As Object, ByRef DataPren As Object, ByRef DaOre As Object, ByRef AOre As Object) As String
@@ -306,9 +306,10 @@ Partial Public Class clsWebClass
             Dim fileError As String = "Funzione: " & NomeFunzione & " Numero errore: " & Err.Number & " Messaggio errore: " & MsgErrore
             WriteLog(fileError)
 
-            Verifica_Prenotazioni_Contemporanee = vbNullString
+            Verifica_Prenotazioni_Contemporanee = "Attenzione! Impossibile verificare le prenotazioni contemporanee: " & MsgErrore
 
         Finally
+            If rsLocal IsNot Nothing AndAlso Not rsLocal.IsClosed Then rsLocal.Close()
             rsLocal = Nothing
         End Try
 
@@ -335,8 +336,8 @@ Partial Public Class clsWebClass
                 cnGlob.Open()
             End If
 
-            ' Today's date is formatted and parsed back to keep only the date part.
-            DataBuffer = CDate(Format(Today, "dd/MM/yyyy"))
+            ' Today's date, which has no time part.
+            DataBuffer = Today
 
             ' Datarif is ByRef, so an empty value is replaced for the caller with today's date.
             If Nullo_Vuoto(Datarif) Then
