@@ -92,6 +92,7 @@ Partial Public Class clsWebClass
             ' Failures return Nothing and set TuttoOK to False.
             Cerca_Data_Fine = Nothing
         Finally
+            If MySqlRd IsNot Nothing AndAlso Not MySqlRd.IsClosed Then MySqlRd.Close()
             MySqlRd = Nothing
         End Try
     End Function
