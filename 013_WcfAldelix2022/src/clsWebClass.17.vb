@@ -36,7 +36,7 @@ Partial Public Class clsWebClass
 
             ' A single reference day is used for every validity check in this method, so
             ' promotions and web prices are judged against the same date.
-            DataValida = Format(Today, "dd/MM/yyyy")
+            DataValida = Today
 
             ' The customer's Stato field chooses which Stato column of Promozioni_Abbonamenti
             ' enables a promotion.
@@ -255,7 +255,7 @@ Partial Public Class clsWebClass
                                 sSQL = "SELECT COUNT(Codice_Articolo) AS TotV " & _
                                     " FROM Gestione_Bar " & _
                                     " WHERE Codice_Promo=" & CChrQ(rsPromo!Codice_Promo) & _
-                                    " AND Data_Reg BETWEEN " & Data_SqlQ(rsPromo!Data_Inizio) & _
+                                    " AND Data_Acquisto BETWEEN " & Data_SqlQ(rsPromo!Data_Inizio) & _
                                     " AND " & Data_SqlQ(rsPromo!Data_Fine) & _
                                     " AND Codice_Articolo=" & CChrQ(rsPromo!Codice_Abbonamento)
                                 rsTmp = GetReaderFromSQL(sSQL, Nothing, 30)
@@ -511,6 +511,8 @@ Partial Public Class clsWebClass
 
             Verifica_Promo = 0
         Finally
+            If rsTmp IsNot Nothing AndAlso Not rsTmp.IsClosed Then rsTmp.Close()
+            If rsPromo IsNot Nothing AndAlso Not rsPromo.IsClosed Then rsPromo.Close()
             rsTmp = Nothing
             rsPromo = Nothing
         End Try
