@@ -102,6 +102,13 @@ Partial Public Class clsWebClass
         Catch ex As WebException
             ' WebException is thrown by the WebRequest for any (HTTP) status code other than 200 OK: the response content holds the error details.
 
+            If ex.Response Is Nothing Then
+                TuttoOK = 0 : MsgErrore = ex.Message.ToString
+                SendRequest = -1
+                WriteLog("Funzione: " & NomeFunzione & " Numero errore: " & Err.Number & " Messaggio errore: " & MsgErrore)
+                Exit Function
+            End If
+
             Dim responseStream As Stream = CType(ex.Response, HttpWebResponse).GetResponseStream()
             Using sr As StreamReader = New StreamReader(responseStream)
                 SendRequest = sr.ReadToEnd()
@@ -294,7 +301,7 @@ Partial Public Class clsWebClass
             WriteLog("Funzione: " & NomeFunzione & " Numero errore: " & Err.Number & " Messaggio errore: " & MsgErrore)
 
         Finally
-            Invia_Push = TuttoOK
+            If Invia_Push Is Nothing OrElse TuttoOK = 0 Then Invia_Push = TuttoOK
 
         End Try
     End Function
