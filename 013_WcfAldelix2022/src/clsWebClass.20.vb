@@ -93,6 +93,7 @@ Partial Public Class clsWebClass
                             ImportoVal = 0
                             i = i + 1
                             ReDim Preserve MoneyCardArray(i)
+                            Exit While
                         Else
                             MoneyCardArray(i).Cd_MoneyCard = Cd_MoneyCard
                             MoneyCardArray(i).ID_TipoMC = ID_TipoMC
@@ -242,6 +243,7 @@ Partial Public Class clsWebClass
                     End If
                     '--------------------------------
                     Semaphore(106, 1)
+                    Try
                     Lenda = Num_Contatore(2, 32) + 1
                     ' A result of 1 means no counter row for type 32 existed yet, so the row is
                     ' inserted rather than updated.
@@ -254,7 +256,9 @@ Partial Public Class clsWebClass
                                  " SET ContatoreN = " & Num_SqlQ(Lenda) & " WHERE Cd_Tipo = 32"
                         RunCommandFromSQL(cmdSQL, Nothing, 30)
                     End If
+                    Finally
                     Semaphore(106, 0)
+                    End Try
 
                     'INSERISCO IL DOCUMENTO ASSOCIATO----------------------------------------------
                     cmdSQL = "INSERT INTO Gestione_Vendite (Cd_Transazione,Data_Transazione,Codice_Cliente,Codice,Tipologia,Importo,Sconto,Codice_Operatore,Ora_Transazione,ID_Conv,DesVendita,Cd_Intestazione,CodiceContatore_RI,CodiceContatore_FA,CodiceContatore_SC,Note_Sconto,ID_Pacchetto,Cd_Iva,Web_Pren) " & _
@@ -314,6 +318,7 @@ Partial Public Class clsWebClass
             Return 0
         Finally
             Gestione_Credito_MoneyCard = TuttoOK
+            If rsSQL IsNot Nothing AndAlso Not rsSQL.IsClosed Then rsSQL.Close()
             rsSQL = Nothing
         End Try
 
