@@ -156,7 +156,7 @@ Partial Public Class clsWebClass
                             ' The reference date is still ahead; a Giorni_Rinnovo of zero or less
                             ' trips the renewal.
                             If Scad_Vend_Rinnovo > 0 Then
-                                If dDiff > Scad_Vend_Rinnovo Then
+                                If -dDiff > Scad_Vend_Rinnovo Then
                                     Return "2"
                                 End If
                             Else
