@@ -128,7 +128,7 @@ Partial Public Class clsWebClass
 
                     Select Case Unita_Misura_Durata_Scadenza
                         Case 1
-                            DataScadenza = DateAdd("m", (Durata_Scadenza - 1), ContestoRag)
+                            DataScadenza = DateAdd("d", -1, DateAdd("m", Durata_Scadenza, ContestoRag))
                         Case 2
                             DataScadenza = DateAdd("d", (Durata_Scadenza - 1), ContestoRag)
                     End Select
@@ -303,11 +303,13 @@ Partial Public Class clsWebClass
             MsgErrore = ex.Message.ToString
             WriteLog("Funzione: " & nome_routine & " Numero errore: " & Err.Number & " Messaggio errore: " & MsgErrore)
         Finally
-            If recag = 0 Then
+            If recag = 0 Or TuttoOK = 0 Then
                 Verifica_ScadenzeFisse_Associate = Nothing
             Else
                 Verifica_ScadenzeFisse_Associate = msgRitorno
             End If
+            If rs IsNot Nothing AndAlso Not rs.IsClosed Then rs.Close()
+            If rs1 IsNot Nothing AndAlso Not rs1.IsClosed Then rs1.Close()
             rs = Nothing
             rs1 = Nothing
         End Try
