@@ -111,7 +111,7 @@ Partial Public Class clsWebClass
 
 								Data_Inizio_Sospensione = Format(rstT("Data_Inizio_Sospensione"), "dd/MM/yyyy")
 								Data_Fine_Sospensione = Format(rstT("Data_Fine_Sospensione"), "dd/MM/yyyy")
-								If Not Nullo_Vuoto(rstT("DesSospensione")) Then DesSosp = rstT("DesSospensione")
+								If Not Nullo_Vuoto(rstT("DesSospensione")) Then DesSosp = rstT("DesSospensione") Else DesSosp = vbNullString
 
 								If CDate(Data_Inizio_Sospensione) <= CDate(TmpData) Then
 									Cancellabile = 0
@@ -261,7 +261,7 @@ Partial Public Class clsWebClass
 
 								Data_Inizio_Sospensione = Format(rstT("Data_Inizio_Sospensione"), "dd/MM/yyyy")
 								Data_Fine_Sospensione = Format(rstT("Data_Fine_Sospensione"), "dd/MM/yyyy")
-								If Not Nullo_Vuoto(rstT("DesSospensione")) Then DesSosp = rstT("DesSospensione")
+								If Not Nullo_Vuoto(rstT("DesSospensione")) Then DesSosp = rstT("DesSospensione") Else DesSosp = vbNullString
 
 								If CDate(Data_Inizio_Sospensione) <= CDate(TmpData) Then
 									Cancellabile = 0
@@ -330,7 +330,10 @@ Partial Public Class clsWebClass
 					strXTmp = strXTmp & "<MAXGSOSP>" & BW_CStr(MaxGiorniSosp_U) & "</MAXGSOSP>"
 				Case "2" '2=conferma cancellazione
 					strSQL = "DELETE FROM Gestione_Sospensioni " &
-							 " WHERE ID=" & CLng(ID)
+							 " WHERE ID=" & CLng(ID) & " AND Data_Inizio_Sospensione>" & Data_SqlQ(TmpData) &
+							 " AND (Codice_Iscrizione IN (SELECT Codice_Iscrizione FROM Gestione_Iscrizioni WHERE Codice_Cliente=" & CChrQ(Cliente) & ")" &
+							 " OR ID_Aggiunta IN (SELECT ID FROM Gestione_Aggiunte WHERE Codice_Cliente=" & CChrQ(Cliente) & ")" &
+							 " OR (ID_Pacchetto>0 AND ID_Pacchetto IN (SELECT ID_Pacchetto FROM Gestione_Aggiunte WHERE Codice_Cliente=" & CChrQ(Cliente) & ")))"
 					RunCommandFromSQL(strSQL)
 
 					strSQL = "INSERT INTO Log_Operatore " &
@@ -386,7 +389,7 @@ Partial Public Class clsWebClass
 
 						strSQL = "SELECT TOP 1 Codice_Abbonamento, Data_Inizio, Data_Fine " &
 								 " FROM Gestione_Iscrizioni " &
-								 " WHERE Codice_Iscrizione=" & CChrQ(Iscrizione)
+								 " WHERE Codice_Cliente=" & CChrQ(Cliente) & " AND Codice_Iscrizione=" & CChrQ(Iscrizione)
 						rstT = GetReaderFromSQL(strSQL)
 						If rstT.HasRows Then
 							Do While rstT.Read
@@ -551,11 +554,11 @@ Partial Public Class clsWebClass
 						If ID_Pacchetto = 0 Then
 							strSQL = "SELECT ID_Pacchetto, Codice_Pacchetto, Codice_PacchettoM, Data_Inizio, Data_Fine " &
 									 " FROM Gestione_Aggiunte " &
-									 " WHERE ID=" & CLng(ID_Aggiunta)
+									 " WHERE Codice_Cliente=" & CChrQ(Cliente) & " AND ID=" & CLng(ID_Aggiunta)
 						Else
 							strSQL = "SELECT ID_Pacchetto, Codice_Pacchetto, Codice_PacchettoM, MIN(Data_Inizio) AS Data_Inizio, MAX(Data_Fine) AS Data_Fine " &
 									 " FROM Gestione_Aggiunte " &
-									 " WHERE ID_Pacchetto=" & CLng(ID_Pacchetto) &
+									 " WHERE Codice_Cliente=" & CChrQ(Cliente) & " AND ID_Pacchetto=" & CLng(ID_Pacchetto) &
 									 " GROUP BY ID_Pacchetto, Codice_Pacchetto, Codice_PacchettoM"
 						End If
 						rstT = GetReaderFromSQL(strSQL)
