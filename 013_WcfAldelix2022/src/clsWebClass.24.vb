@@ -23,7 +23,7 @@ Partial Public Class clsWebClass
 
         ' Adesso holds today's date with no time part, so videos with a later Data_Reg stay hidden
         ' until that day.
-        Adesso = Format(Today, "dd/MM/yyyy")
+        Adesso = Today
 
         cnGlob.ConnectionString = strConnection
         cnGlob.Open()
