@@ -30,7 +30,7 @@ Partial Public Class clsWebClass
         ID_Sessione = Genera_Random()
         Debug.Print(" ID_Sessione=" & ID_Sessione)
 
-        CurrData = Format(Today, "dd/MM/yyyy")
+        CurrData = Today
 
         cnGlob.ConnectionString = strConnection
         cnGlob.Open()
