@@ -16,7 +16,7 @@ Partial Public Class clsWebClass
         ID_Sessione = Genera_Random()
         LogInterfaceQ(" ID_Sessione=" & ID_Sessione)
 
-        DaData = Format(Today, "dd/MM/yyyy")
+        DaData = Today
 
         cnGlob.ConnectionString = strConnection
         ' This open runs before the Try, so if it throws, the caller gets the exception and no
@@ -207,7 +207,7 @@ Partial Public Class clsWebClass
         Dim DaData As Date
         Dim nomeFunzione As String = "Registra_Feedback"
 
-        DaData = Format(Today, "dd/MM/yyyy")
+        DaData = Today
 
         cnGlob.ConnectionString = strConnection
         ' This open runs before the Try, so a failure here throws to the caller with no FEEDWEB
