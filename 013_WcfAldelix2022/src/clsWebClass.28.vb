@@ -40,9 +40,6 @@ Partial Public Class clsWebClass
         'Data e ora di sistema Fine
         '*******************************
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
-
         Dim SQLRead As String
         Dim mrsGlob As SqlDataReader
 
@@ -134,6 +131,8 @@ Partial Public Class clsWebClass
 
                     k = Pos_Fine + 1
 
+                    CdIntestazione = Nothing
+                    Cd_Iva = Nothing
                     Select Case Left(Codice_Acquisto, 2)
                         Case "BI"
                             'associazione Ragione Sociale
@@ -200,7 +199,7 @@ Partial Public Class clsWebClass
                                 " INNER JOIN Anagrafica_Strutture" &
                                 " ON Anagrafica_Biglietti.Codice_Struttura=Anagrafica_Strutture.Codice_Struttura " &
                                 " WHERE ((Anagrafica_Biglietti.Validita=1)" &
-                                " OR (Anagrafica_Biglietti.Validita=2 AND Anagrafica_Biglietti.Valido_Da>=" & Data_SqlQ(Datarif) &
+                                " OR (Anagrafica_Biglietti.Validita=2 AND Anagrafica_Biglietti.Valido_Da<=" & Data_SqlQ(Datarif) &
                                 " AND (Anagrafica_Biglietti.Valido_A Is Null OR Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Datarif) & "))) " &
                                 " AND Gestione_Biglietti.Data_Inizio=" & Data_SqlQ(Datarif) &
                                 " AND Gestione_Biglietti.Scaduta=0"
@@ -230,7 +229,7 @@ Partial Public Class clsWebClass
                                 " INNER JOIN Anagrafica_Strutture" &
                                 " ON Anagrafica_Biglietti.Codice_Struttura=Anagrafica_Strutture.Codice_Struttura " &
                                 " WHERE ((Anagrafica_Biglietti.Validita=1)" &
-                                " OR (Anagrafica_Biglietti.Validita=2 AND Anagrafica_Biglietti.Valido_Da>=" & Data_SqlQ(Datarif) &
+                                " OR (Anagrafica_Biglietti.Validita=2 AND Anagrafica_Biglietti.Valido_Da<=" & Data_SqlQ(Datarif) &
                                 " AND (Anagrafica_Biglietti.Valido_A Is Null OR Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Datarif) & "))) " &
                                 " AND Bigliettazione_Carrello.Stato=1 AND Bigliettazione_Carrello_Dett.Data_Validita=" & Data_SqlQ(Datarif)
                                 'Filtro X Area
@@ -290,7 +289,7 @@ Partial Public Class clsWebClass
                                     " INNER JOIN Anagrafica_Strutture" &
                                     " ON Anagrafica_Biglietti.Codice_Struttura=Anagrafica_Strutture.Codice_Struttura " &
                                     " WHERE ((Anagrafica_Biglietti.Validita=1)" &
-                                    " OR (Anagrafica_Biglietti.Validita=2 AND Anagrafica_Biglietti.Valido_Da>=" & Data_SqlQ(Datarif) &
+                                    " OR (Anagrafica_Biglietti.Validita=2 AND Anagrafica_Biglietti.Valido_Da<=" & Data_SqlQ(Datarif) &
                                     " AND (Anagrafica_Biglietti.Valido_A Is Null OR Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Datarif) & "))) " &
                                     " AND Gestione_Biglietti.Data_Inizio=" & Data_SqlQ(Datarif) &
                                     " AND Gestione_Biglietti.Scaduta=0"
@@ -320,7 +319,7 @@ Partial Public Class clsWebClass
                                     " INNER JOIN Anagrafica_Strutture" &
                                     " ON Anagrafica_Biglietti.Codice_Struttura=Anagrafica_Strutture.Codice_Struttura " &
                                     " WHERE ((Anagrafica_Biglietti.Validita=1)" &
-                                    " OR (Anagrafica_Biglietti.Validita=2 AND Anagrafica_Biglietti.Valido_Da>=" & Data_SqlQ(Datarif) &
+                                    " OR (Anagrafica_Biglietti.Validita=2 AND Anagrafica_Biglietti.Valido_Da<=" & Data_SqlQ(Datarif) &
                                     " AND (Anagrafica_Biglietti.Valido_A Is Null OR Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Datarif) & "))) " &
                                     " AND Bigliettazione_Carrello.Stato=1 AND Bigliettazione_Carrello_Dett.Data_Validita=" & Data_SqlQ(Datarif)
                                 'Filtro X Area
@@ -483,6 +482,19 @@ Partial Public Class clsWebClass
             TuttoOK = 0
             MsgErrore = ex.Message.ToString
             Call WriteLog("Funzione: " & NomeFunzione & " Numero errore: " & Err.Number & " Messaggio errore: " & MsgErrore)
+            Try
+                If mrsGlob IsNot Nothing AndAlso Not mrsGlob.IsClosed Then mrsGlob.Close()
+                If rsQry IsNot Nothing AndAlso Not rsQry.IsClosed Then rsQry.Close()
+                If cnGlob.State = ConnectionState.Open Then
+                    SQL = "DELETE FROM Bigliettazione_Carrello " & _
+                    " WHERE Codice_Cliente=" & CChrQ(Cliente) & _
+                    " AND Stato=1" & _
+                    " AND Codice_Vendita=" & CChrQ(Codice_Vendita)
+                    Call RunCommandFromSQL(SQL, Nothing, 30)
+                End If
+            Catch ex2 As Exception
+                Call WriteLog("Funzione: " & NomeFunzione & " Messaggio errore: " & ex2.Message.ToString)
+            End Try
         Finally
             Registra_Transazione = "<TRANSAZIONE>" & "<ESITO>" & BW_CStr(TuttoOK) & "</ESITO>" & "<ERRMSG><![CDATA[" & MsgErrore & "]]></ERRMSG>" & "</TRANSAZIONE>"
             mrsGlob = Nothing
