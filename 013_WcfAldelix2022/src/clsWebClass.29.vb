@@ -145,7 +145,7 @@ Partial Public Class clsWebClass
                     Case Else
                         '*****************************************
 
-                        If modCommonFun.Nullo_Vuoto(Cd_Pagamento_PayP) Or Cd_Pagamento_PayP = 0 Then
+                        If modCommonFun.Nullo_Vuoto(Cd_Pagamento_PayP) OrElse Cd_Pagamento_PayP = 0 Then
                             TuttoOK = 0
                             MsgErrore = "Attenzione! Errore nelle impostazioni di pagamento con PayPal. Contattare la reception."
                         End If
