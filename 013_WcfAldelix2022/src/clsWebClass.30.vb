@@ -13,17 +13,14 @@ Partial Public Class clsWebClass
         Dim sSQL As String
         Dim WR_XML As String
         Dim myMaxID
-        Dim myData As Date = Format(Today, "dd/MM/yyyy")
+        Dim myData As Date = Today
         Dim Cd_Cliente, Cd_Citta, EMailCliente, MyNoteD, CodCli
         Dim RS As SqlClient.SqlDataReader
         Dim Err_Verifica
         Dim MyPrivacy, MyCons, MyDataSc, MyNewData, MySesso, MyFonte, Cd_Azione_W, Cd_Azz_Succ, Cd_Q_W, MyNewID, MyTipoOp
         Dim Nome_Funzione As String = "Nuovo_Utente"
 
-        cnGlob.ConnectionString = strConnection
-
-        cnGlob.Open()
-
+        WR_XML = "<NUOVOUT>"
         Try
 
             'Verifico se la connessione è attiva...
@@ -34,8 +31,6 @@ Partial Public Class clsWebClass
 
 
             '<newout><esito>0</esito><errmsg><![CDATA[errore 40]]></errmsg></newout>
-
-            WR_XML = "<NUOVOUT>"
 
             'Check codice.
             If Nullo_Vuoto(ID) Then
@@ -54,7 +49,7 @@ Partial Public Class clsWebClass
                     Do While RS.Read()
                         'E' un eccezione, se entrambe le condizioni sono soddisfatte!
                         CodCli = RS("Codice_Cliente")
-                        If RS("Cliente_User") = IDUtente Then
+                        If Not IsDBNull(RS("Cliente_User")) AndAlso RS("Cliente_User") = IDUtente Then
                             Err_Verifica = 1
                             MsgErrore = "Attenzione! Nome utente già in uso, indicare un utente diverso."
                             TuttoOK = 0
@@ -110,6 +105,7 @@ Partial Public Class clsWebClass
                         If TuttoOK = 1 Then
 
                             'Recupero il codcice città italiano, se non c'è tengo per forza nel testo delle note...
+                            MyNoteD = NoteD
                             If Not Nullo_Vuoto(Citta) Then
                                 sSQL = "SELECT TOP 1 Codice_Citta " _
                                         & " FROM Anagrafica_Citta " _
