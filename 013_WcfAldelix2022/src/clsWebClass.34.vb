@@ -52,7 +52,7 @@ Partial Public Class clsWebClass
         ID_Sessione = Genera_Random()
         WhereStr = " ID_Sessione=" & ID_Sessione
 
-        wDataTransazione = CDate(Format(Today, "dd/MM/yyyy"))
+        wDataTransazione = Today
 
         cnGlob.ConnectionString = strConnection
         cnGlob.Open()
@@ -493,8 +493,8 @@ Partial Public Class clsWebClass
             ' The excess (CostoTmp-Costo) is stored per transaction. Example: TotaleEff 100 and
             ' 120 paid give an excess of 20, which the next update adds to Incassato.
             sqlStr1 = "INSERT INTO wTmp_Vendite2_SQL" _
-                      & " (Codice, Cd_Transazione, Importo) " _
-                      & " SELECT MIN(wTmp_VenditeIncas.ID), wTmp_VenditeIncas.Cd_Transazione, (wTmp_Booking.CostoTmp-wTmp_Booking.Costo) " _
+                      & " (Codice, Cd_Transazione, Importo, ID_Sessione) " _
+                      & " SELECT MIN(wTmp_VenditeIncas.ID), wTmp_VenditeIncas.Cd_Transazione, (wTmp_Booking.CostoTmp-wTmp_Booking.Costo), " & ID_Sessione _
                       & " FROM wTmp_VenditeIncas, wTmp_Booking " _
                       & " WHERE wTmp_VenditeIncas.Cd_Transazione=wTmp_Booking.CodiceN AND (wTmp_Booking.Costo<wTmp_Booking.CostoTmp) " _
                       & " AND wTmp_VenditeIncas.ID_Sessione=" & ID_Sessione _
@@ -517,7 +517,7 @@ Partial Public Class clsWebClass
                       & " (Cd_Transazione, ID_Sessione) " _
                       & " SELECT DISTINCT Cd_Transazione, ID_Sessione " _
                       & " FROM wTmp_VenditeIncas " _
-                      & " WHERE (Venduto-Incassato)>=1"
+                      & " WHERE (Venduto-Incassato)>=1 AND " & WhereStr
             Call RunCommandFromSQL(sqlStr1, , 30)
 
             If Not Nullo_Vuoto(Datarif1) Then
