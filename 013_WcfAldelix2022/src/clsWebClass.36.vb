@@ -173,6 +173,16 @@ Partial Public Class clsWebClass
 
             Visualizza_Azioni_Addetto = strCRM
 
+            Try
+                If dtrCRM IsNot Nothing AndAlso Not dtrCRM.IsClosed Then dtrCRM.Close()
+                If dtrCRM1 IsNot Nothing AndAlso Not dtrCRM1.IsClosed Then dtrCRM1.Close()
+                If cnGlob.State = ConnectionState.Open Then
+                    strSQL = "DELETE FROM wTmp_AzioniGiornaliere_SQL WHERE " & Wh
+                    RunCommandFromSQL(strSQL, Nothing, 30)
+                End If
+            Catch
+            End Try
+
             dtrCRM = Nothing
             dtrCRM1 = Nothing
 
