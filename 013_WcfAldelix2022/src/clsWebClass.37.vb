@@ -123,10 +123,10 @@ Partial Public Class clsWebClass
                         & " AND " & TipoAgenda & ".Sostituto=0 " _
                         & " ORDER BY DaOre, Descrizione"
                 Else
-                    ' Course slots in the staff member's areas that have no agenda row come back
-                    ' with an empty Addetto. The name is filled by the lookup in the reading loop.
+                    ' Course slots in the staff member's areas that have no agenda row on the date
+                    ' come back with an empty Addetto. The name is filled by the lookup in the reading loop.
                     SQL = "SELECT DISTINCT 1 AS Tipo, Orario_Istruttori_Corsi.Codice_Corso AS Codice, Orario_Istruttori_Corsi.ID, Anagrafica_Corsi.Descrizione AS Descrizione, Anagrafica_Corsi.APrenotazione, Anagrafica_Corsi.Tolleranza, Orario_Istruttori_Corsi.DaOre AS DaOre, Orario_Istruttori_Corsi.AOre, '' AS Addetto " _
-                    & " FROM Orario_Istruttori_Corsi INNER JOIN Anagrafica_Corsi ON Orario_Istruttori_Corsi.Codice_Corso=Anagrafica_Corsi.Codice_Corso LEFT JOIN " & TipoAgenda & " ON Orario_Istruttori_Corsi.ID=" & TipoAgenda & ".IDProv " _
+                    & " FROM Orario_Istruttori_Corsi INNER JOIN Anagrafica_Corsi ON Orario_Istruttori_Corsi.Codice_Corso=Anagrafica_Corsi.Codice_Corso LEFT JOIN " & TipoAgenda & " ON Orario_Istruttori_Corsi.ID=" & TipoAgenda & ".IDProv AND " & TipoAgenda & ".Data_Appuntamento=" & Data_SqlQ(Datarif) & " " _
                     & " WHERE Anagrafica_Corsi.APrenotazione In (-1,0,1) AND Anagrafica_Corsi.Codice_Area In (SELECT Codice_Area FROM Personale_Aree WHERE Codice_Personale=" & CChrQ(Addetto) & ") AND Orario_Istruttori_Corsi.GiornoSettimana=" & Giorno _
                     & " AND Orario_Istruttori_Corsi.DaData<=" & Data_SqlQ(Datarif) & " AND Orario_Istruttori_Corsi.AData>=" & Data_SqlQ(Datarif) _
                     & " AND " & TipoAgenda & ".IDProv Is Null "
@@ -341,6 +341,7 @@ Partial Public Class clsWebClass
 
                         Dim Tolleranza As Object = rec__tmp("Tolleranza")
                         If Tolleranza = 0 Then Tolleranza = ch_tmp
+                        Struttura = Nothing
                         Select Case Tipo
                             Case 1
                                 ' The course room comes from Corsi_Strutture on the timetable ID.
