@@ -282,7 +282,7 @@ Partial Public Class clsWebClass
 
                             End If
 
-                            If Not Nullo_Vuoto(CodPacchettoM) And IDIsc = 0 Then
+                            If Not Nullo_Vuoto(xAb) And IDIsc = 0 And IDPac = 0 Then
 
                                 Esiste = GetReaderFromSQL("SELECT TOP 1 Iscrizioni_Strutture.Codice_Iscrizione " & _
                                                " FROM Iscrizioni_Strutture INNER JOIN Abbonamenti_Strutture_Attivita ON Iscrizioni_Strutture.Codice_Abbonamento=Abbonamenti_Strutture_Attivita.Codice_Abbonamento " & _
@@ -934,7 +934,7 @@ Partial Public Class clsWebClass
                                 RunCommandFromSQL("INSERT INTO Attivita_Presenze_Manuali (Tipologia, Codice, IDRif, Data_Attivita, DaOre, AOre, NumPresenze, Codice_Operatore) " & _
                                     " VALUES (" & Tipo_Attivita & ", " & CChrQ(Attivita) & ", " & IDPren & ", " & Data_SqlQ(Datarif) & ", " & Ora_SqlQ(DaOre) & ", " & Ora_SqlQ(DatIniEs) & ", " & Recupero & ", 'WEB')", Nothing, 30)
 
-                                ContP = DMaxQ("ID", "Attivita_Presenze_Manuali", "(1=1)")
+                                ContP = DMaxQ("ID", "Attivita_Presenze_Manuali", "Tipologia=" & Tipo_Attivita & " And Codice=" & CChrQ(Attivita) & " And IDRif=" & IDPren & " And Data_Attivita=" & Data_SqlQ(Datarif) & " And DaOre=" & Ora_SqlQ(DaOre) & " And NumPresenze=" & Recupero & " And Codice_Operatore='WEB'")
 
                                 Ritorno = Semaphore(103, 1)
                                 i = 2
