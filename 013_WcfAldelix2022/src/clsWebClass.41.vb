@@ -18,10 +18,8 @@ Partial Public Class clsWebClass
         Dim strSQL As String
         Dim Tipo_Cliente As Object
         Dim OutAdmin As Object
-        Dim strEsito As String
+        Dim strEsito As String = "<ACCESS>"
         ID_Sessione = Genera_Random()
-        cnGlob.ConnectionString = strConnection
-        Call cnGlob.Open()
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
