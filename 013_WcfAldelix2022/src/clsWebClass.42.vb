@@ -6,10 +6,7 @@ Partial Public Class clsWebClass
     Public Function OnDemand_Login(ByRef UserID As String, ByRef Pwd As String, ByRef Token_Sessione As String) As String
 
         Dim strFunctionName As String = "OnDemand_Login"
-        OnDemand_Login = vbNullString
-
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
+        OnDemand_Login = "<ONDEMAND>"
 
         Dim rdTrovato As SqlDataReader
         Dim rd As SqlDataReader
