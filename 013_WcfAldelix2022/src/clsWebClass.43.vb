@@ -64,6 +64,7 @@ Partial Public Class clsWebClass
                     DataReg = Format(aRis("Data_Reg"), "dd/MM/yyyy")
                     OraReg = Format(aRis("Ora_Reg"), "HH:mm")
 
+                    DesAbb = Nothing
                     Codice_Abb = Left(aRis("Codice_Abbonamento"), 2)
                     Select Case Codice_Abb
                         Case "AB"
@@ -248,8 +249,8 @@ Partial Public Class clsWebClass
 
                     Esito = Esito & "<LIVE>"
 
-                    Esito = Esito + "<TOKENV>" + aRis("Link_Video") + "</TOKENV>"
-                    Esito = Esito & "<TITOLO><![CDATA[" & StringaZeroSeNullo(aRis("Titolo_Video")) & "]]></TITOLO>"
+                    Esito = Esito + "<TOKENV>" + aRis("Link_Folder") + "</TOKENV>"
+                    Esito = Esito & "<TITOLO><![CDATA[" & StringaZeroSeNullo(aRis("Descrizione")) & "]]></TITOLO>"
 
                     Esito = Esito & "</LIVE>"
 
