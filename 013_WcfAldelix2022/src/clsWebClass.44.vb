@@ -159,7 +159,7 @@ Partial Public Class clsWebClass
                 cnGlob.ConnectionString = strConnection
                 cnGlob.Open()
             End If
-            dataPrimoAcc = CDate(Format(Today, "dd/MM/yyyy"))
+            dataPrimoAcc = Today
 
             TableName = Nothing
             FieldName = Nothing
@@ -202,13 +202,18 @@ Partial Public Class clsWebClass
                     Case "OP"
                         TableName = "Anagrafica_Operatori"
                         FieldName = "Codice_Operatore"
+                    Case Else
+                        TuttoOK = 0
+                        MsgErrore = "Codice non valido!"
                 End Select
 
 
-                strSQL = "UPDATE " & TableName & _
-                            " SET PrimoAcc_Web=" & Data_SqlQ(dataPrimoAcc) & _
-                            " WHERE " & FieldName & "=" & CChrQ(Codice)
-                RunCommandFromSQL(strSQL, Nothing, 30)
+                If TuttoOK = 1 Then
+                    strSQL = "UPDATE " & TableName & _
+                                " SET PrimoAcc_Web=" & Data_SqlQ(dataPrimoAcc) & _
+                                " WHERE " & FieldName & "=" & CChrQ(Codice)
+                    RunCommandFromSQL(strSQL, Nothing, 30)
+                End If
 
 
             End If
