@@ -621,8 +621,8 @@ Partial Public Class clsWebClass
 
                 'svuoto le tabelle temporanee
                 strSQL = "DELETE FROM wTmp_PF_Resoconto_Punti_SQL WHERE " & strWhere
-                ' Only this session's temp rows are removed. An error before this point leaves
-                ' them in place.
+                ' Only this session's temp rows are removed. After an error before this point
+                ' the Catch removes them.
                 RunCommandFromSQL(strSQL, Nothing, 30)
                 strSQL = "DELETE FROM wTmp_Analisi_Iscrizioni_SQL WHERE " & strWhere
                 RunCommandFromSQL(strSQL, Nothing, 30)
@@ -646,6 +646,12 @@ Fine:
             TuttoOK = 0
             MessErrore = ex.Message.ToString()
             WriteLog("Funzione: " & NomeFunzione & " Numero errore: " & Err.Number & " Messaggio errore: " & MessErrore)
+            For Each strTab As String In {"wTmp_PF_Resoconto_Punti_SQL", "wTmp_Analisi_Iscrizioni_SQL", "wTmp_Analisi_Iscrizioni_Rinnovi_SQL", "wTmp_Analisi_Iscrizioni_Cambi_SQL", "wTmp_Vendite_PF_SQL", "wTmp_MovimentiPN_PF_SQL", "wTmp_Presenze_PF_SQL"}
+                Try
+                    RunCommandFromSQL("DELETE FROM " & strTab & " WHERE " & strWhere, Nothing, 30)
+                Catch
+                End Try
+            Next
         Finally
             ' This runs on every path that entered the Try, so ESITO and ERRMSG always close the
             ' envelope. A Nothing message gives an empty CDATA.
