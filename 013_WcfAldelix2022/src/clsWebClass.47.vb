@@ -5,7 +5,7 @@ Partial Public Class clsWebClass
 
 #Region "Funzioni Riuso Password"
     Public Function Recupero_Credenziali(ByRef EMail As String, ByRef CodFisc As String) As String
-        Dim RecCred As String
+        Dim RecCred As String = "<RECCRED>"
 
         Dim myFunzione As String = "Recupero_Credenziali"
         Dim mySQL As String
@@ -18,9 +18,7 @@ Partial Public Class clsWebClass
         Dim myPwd As String
         Dim newPWD As String
         Dim rd As SqlDataReader
-
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
+        Dim myTrovato As Boolean = False
 
         Try
             If cnGlob.State <> ConnectionState.Open Then
@@ -63,17 +61,10 @@ Partial Public Class clsWebClass
                     myEMail = StringaZeroSeNullo(rd("EMail"))
                     myUserID = StringaZeroSeNullo(rd("UserID"))
                     myPwd = StringaZeroSeNullo(rd("Pwd"))
-                    If myEMail <> EMail Then
-                        TuttoOK = 0
-                        MsgErrore = "Attenzione! Combinazione indirizzo email/codice fiscale errata. Verificare il corretto inserimento dei dati e tentare nuovamente. In caso di problemi, contattare la reception."
-
-                        RecCred = RecCred & "<ISAUTH>0</ISAUTH>"
-                        RecCred = RecCred & "<CODICE></CODICE>"
-                        RecCred = RecCred & "<COGNOME></COGNOME>"
-                        RecCred = RecCred & "<NOME></NOME>"
-                        RecCred = RecCred & "<USERID></USERID>"
-                        RecCred = RecCred & "<PWD></PWD>"
+                    If Not String.Equals(Trim(myEMail), Trim(EMail), StringComparison.OrdinalIgnoreCase) Then
+                        Continue Do
                     End If
+                    myTrovato = True
 
                     If TuttoOK <> 1 Then
                         Exit Do
@@ -138,6 +129,17 @@ Partial Public Class clsWebClass
                     RecCred = RecCred & "<PWD><![CDATA[" & StringaZeroSeNullo(newPWD) & "]]></PWD>"
                     Exit Do
                 Loop
+                If Not myTrovato Then
+                    TuttoOK = 0
+                    MsgErrore = "Attenzione! Combinazione indirizzo email/codice fiscale errata. Verificare il corretto inserimento dei dati e tentare nuovamente. In caso di problemi, contattare la reception."
+
+                    RecCred = RecCred & "<ISAUTH>0</ISAUTH>"
+                    RecCred = RecCred & "<CODICE></CODICE>"
+                    RecCred = RecCred & "<COGNOME></COGNOME>"
+                    RecCred = RecCred & "<NOME></NOME>"
+                    RecCred = RecCred & "<USERID></USERID>"
+                    RecCred = RecCred & "<PWD></PWD>"
+                End If
             Else
                 TuttoOK = 0
                 MsgErrore = "Attenzione! Il codice fiscale inserito non risulta registrato."
