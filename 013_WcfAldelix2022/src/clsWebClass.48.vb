@@ -75,7 +75,7 @@ Partial Public Class clsWebClass
             ' These movements link to the card only through the top-up row (CodiceN = top-up ID),
             ' so the card filter goes through Gestione_MoneyCard_Ricarica.
             RunCommandFromSQL(sSQL, Nothing, 30)
-            sSQL = "UPDATE wTmp_MovimentiPN_SQL  SET Codice2N=CodiceN " & " WHERE ID_Sessione=" & ID_Sessione & " AND Tipologia=9"
+            sSQL = "UPDATE wTmp_MovimentiPN_SQL  SET Codice2N=CodiceN " & " WHERE ID_Sessione=" & ID_Sessione & " AND ID=3"
             RunCommandFromSQL(sSQL, Nothing, 30)
 
             'PagamentoStruttura
@@ -143,7 +143,7 @@ Partial Public Class clsWebClass
 
             'ultimi 10 movimenti
             tmpStr = tmpStr & "<MOVIMENTI>"
-            sSQL = "SELECT TOP 10 Codice_Struttura, Codice2N, Tipologia, ID_Scadenza, Causale, Data_Mov, Ora_Mov, Importo " & " FROM wTmp_MovimentiPN " & " WHERE ID_Sessione=" & ID_Sessione & " AND ID=4 " & " ORDER BY Data_Mov DESC, Ora_Mov DESC"
+            sSQL = "SELECT TOP 10 Codice_Struttura, Codice2N, Tipologia, Tipo_Scadenza, ID_Scadenza, Causale, Data_Mov, Ora_Mov, Importo " & " FROM wTmp_MovimentiPN " & " WHERE ID_Sessione=" & ID_Sessione & " AND ID=4 " & " ORDER BY Data_Mov DESC, Ora_Mov DESC"
             rs = GetReaderFromSQL(sSQL, Nothing, 30)
             If rs.HasRows = True Then
                 While rs.Read()
@@ -152,6 +152,8 @@ Partial Public Class clsWebClass
                     Orario = Format(rs("Ora_Mov"), "HH:mm")
                     Importo = Format(rs("Importo"), "#,##0.00")
                     Cass = rs("Codice_Struttura")
+                    Tip_Scad = rs("Tipo_Scadenza")
+                    If Nullo_Vuoto(Tip_Scad) Then Tip_Scad = 0
                     If Nullo_Vuoto(Cass) Then
                         Causale = rs("Causale")
                     Else
@@ -218,6 +220,8 @@ Partial Public Class clsWebClass
                             Case "RM"
                                 ' RM rows get a fixed label with no table lookup.
                                 Causale = "PAGAMENTO RICARICA"
+                            Case Else
+                                Causale = rs("Causale")
                         End Select
                     End If
                     tmpStr = tmpStr & "<DATA><![CDATA[" & StringaZeroSeNullo(Data) & "]]></DATA>"
@@ -243,6 +247,11 @@ Partial Public Class clsWebClass
             ' Err.Number is included in the log alongside the exception message.
             Dim msgTmp As String = "Funzione: " & NomeFunzione & " Numero errore: " & Err.Number & " Messaggio errore: " & MsgErrore
             WriteLog(msgTmp)
+            Try
+                If rs IsNot Nothing AndAlso Not rs.IsClosed Then rs.Close()
+                RunCommandFromSQL("DELETE FROM wTmp_MovimentiPN_SQL WHERE " & Where, Nothing, 30)
+            Catch
+            End Try
         Finally
             tmpStr = tmpStr & "<ESITO>" & BW_CStr(TuttoOK) & "</ESITO>"
             tmpStr = tmpStr & "<ERRMSG><![CDATA[" & MsgErrore & "]]></ERRMSG>"
