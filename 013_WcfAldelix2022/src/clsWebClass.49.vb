@@ -779,12 +779,12 @@ Partial Public Class clsWebClass
                             MsgErrore = "Attenzione! Non ci sono posti disponibili per la prenotazione. Impossibile proseguire!"
                             TuttoOK = 0
                         End If
-                        ' With a web quota, the free places become the quota minus enrolled web
-                        ' bookings. This replaces the value from the capacity above rather than
-                        ' capping it. Example: quota 10 with 4 web bookings gives 6.
+                        ' With a web quota, the free places are also limited to the quota minus
+                        ' enrolled web bookings. This caps the value from the capacity above.
+                        ' Example: quota 10 with 4 web bookings gives at most 6.
                         If Spazi_Attivita > 0 Then
                             Posti_Web = DCountQ("*", Tabella_Attivita, "Web_Pren<>0 And Enroll<>0 And " & CampoAttivita & "=" & CChrQ(Attivita) & " And " & CampoID & "=" & Num_SqlQ(IDOrario) & " And Data_Prenotazione=" & Data_SqlQ(DataPren), 0)
-                            Posti_Disp = Spazi_Attivita - Posti_Web
+                            Posti_Disp = Math.Min(Posti_Disp, CInt(Spazi_Attivita - Posti_Web))
                             If Posti_Disp < 0 Then
                                 Posti_Disp = 0
                             End If
@@ -1411,7 +1411,7 @@ Partial Public Class clsWebClass
                                 If CDate(Ora_Disdetta) < Now Then
                                     Disdetta = 2
                                 End If
-                            ElseIf CDate(Format(CDate(Ora_Disdetta), "HH:mm")) > CDate(Format(CDate(Attivita_OraF), "HH:mm")) Then
+                            ElseIf Not Nullo_Vuoto(Attivita_OraF) AndAlso CDate(Format(CDate(Ora_Disdetta), "HH:mm")) > CDate(Format(CDate(Attivita_OraF), "HH:mm")) Then
                                 Ora_Disdetta = Format(CDate(Ora_Disdetta), "dd/MM/yyyy") & " " & Format(CDate(Attivita_OraF), "HH:mm")
                                 If CDate(Ora_Disdetta) < Now Then
                                     Disdetta = 2
