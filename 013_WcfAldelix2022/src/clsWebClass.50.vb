@@ -95,7 +95,6 @@ Partial Public Class clsWebClass
             ' Leaving the Try with GoTo still runs Finally, which appends the outcome tags, sets
             ' the return value and closes the connection.
             If Nullo_Vuoto(Attivita) Then
-                Ritorno = Ritorno & "</ORARI>"
                 Caricamento_Giorni = Ritorno
                 GoTo EscidalBK
             End If
@@ -724,8 +723,8 @@ Partial Public Class clsWebClass
                     ' whole day from 00:00:01 to 23:59:59.
                     Durata = 60
                 End If
-                If Nullo_Vuoto(DaOra) Then DaOra = CDate("1900-1-1" & " 00:00:01")
-                If Nullo_Vuoto(AOra) Then AOra = CDate("1900-1-1" & " 23:59:59")
+                If Nullo_Vuoto(DaOra) Then DaOra = CDate("00:00:01")
+                If Nullo_Vuoto(AOra) Then AOra = CDate("23:59:59")
 
 
                 For GiornoIni = 0 To 6
