@@ -33,10 +33,12 @@ Partial Public Class clsWebClass
 
         ID_Sessione = Genera_Random()
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
+        strMyAns = "<LISTA>"
 
         Try
+            cnGlob.ConnectionString = strConnection
+            cnGlob.Open()
+
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
                 cnGlob.Open()
@@ -50,8 +52,6 @@ Partial Public Class clsWebClass
             ' The result defaults to success. Only the Catch sets it to 0 and fills MsgErrore.
             TuttoOK = 1
             MsgErrore = vbNullString
-
-            strMyAns = "<LISTA>"
 
             Select Case op
                 Case "2"
