@@ -473,6 +473,7 @@ Partial Public Class clsWebClass
                     ' enrolments and 1 offers a single uncapped place.
                     Select Case Attivita_Pren
                         Case -1
+                            Data_Calendario = Nothing
                             If Limite <> 0 Then
                                 If Not Nullo_Vuoto(Wk_Day_Inizio) And Not Nullo_Vuoto(Day_Add) And Not Nullo_Vuoto(Start_Fascia_Web) Then
                                     If wDayRif2 < CDbl(Wk_Day_Inizio) Then
@@ -854,6 +855,7 @@ Partial Public Class clsWebClass
                         End If
                         RDR3.Close()
 
+                        CodiceNL = "(" & PostiPren & " - " & Prenotati & ")"
                         sSQL = "SELECT TOP 1 " & Tabella_Anagrafica_Personale & ".Nome " & " FROM " & Tabella_Anagrafica_Personale & " WHERE " & Tabella_Anagrafica_Personale & "." & Campo_Codice_Personale_Next & "='" & CodServ & "'"
                         RDR3 = GetReaderFromSQL(sSQL, , 30)
                         If RDR3.HasRows Then
