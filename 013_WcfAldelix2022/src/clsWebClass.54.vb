@@ -21,13 +21,13 @@ Partial Public Class clsWebClass
         ' Data2 parameters only read correctly under a day-first culture.
         Dim Adesso As String = CStr(Format(Today, "dd/MM/yyyy"))
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
-
-        Dim wXelement As String
+        Dim wXelement As String = "<CALENDARIO>"
         Dim rdC, rdC1, rdC2 As SqlClient.SqlDataReader
 
         Try
+
+            cnGlob.ConnectionString = strConnection
+            cnGlob.Open()
 
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -40,7 +40,6 @@ Partial Public Class clsWebClass
             ' With no course code, an empty calendar is returned without any query. Finally still
             ' runs after this Return and closes the connection.
             If Nullo_Vuoto(Attivita) Then
-                wXelement += "</CALENDARIO>"
                 Return wXelement
             End If
 
@@ -186,6 +185,7 @@ Partial Public Class clsWebClass
                     If GiornoOggi < CDbl(WDay_Inizio_Web) Then
                         SommaData = CStr(DateAdd(DateInterval.Day, CDbl(WDay_Inizio_Web) - GiornoOggi + DayAdd_Web, CDate(Adesso)))
                     ElseIf GiornoOggi = CDbl(WDay_Inizio_Web) Then
+                        Ora_Str = Format(Now, "HH:mm")
                         If CDate(Ora_Str) >= CDate(StartFascia_Web) Then
                             SommaData = CStr(DateAdd(DateInterval.Day, 7 + DayAdd_Web, CDate(Adesso)))
                         Else
