@@ -79,7 +79,6 @@ Partial Public Class clsWebClass
 
             ' A missing month or year yields a calendar with no days. Finally still runs.
             If Nullo_Vuoto(Anno) Or Nullo_Vuoto(Mese) Then
-                Risposta = Risposta & "</CALENDARIO>"
                 Return Risposta
             End If
 
@@ -150,7 +149,7 @@ Partial Public Class clsWebClass
                         & "Anagrafica_Biglietti.MaxClienti, " _
                         & "Anagrafica_Biglietti.Fascia_Ingresso " _
                         & " FROM Anagrafica_Biglietti INNER JOIN Anagrafica_Strutture On Anagrafica_Biglietti.Codice_Struttura=Anagrafica_Strutture.Codice_Struttura " _
-                        & " WHERE Anagrafica_Biglietti.EasyT<>0 And ((Anagrafica_Biglietti.Validita=1) Or (Anagrafica_Biglietti.Validita=2 And Anagrafica_Biglietti.Valido_Da>=" & Data_SqlQ(WW_DomaniData_Daily) & " And (Anagrafica_Biglietti.Valido_A Is Null Or Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(WW_DomaniData_Daily) & ")))"
+                        & " WHERE Anagrafica_Biglietti.EasyT<>0 And ((Anagrafica_Biglietti.Validita=1) Or (Anagrafica_Biglietti.Validita=2 And Anagrafica_Biglietti.Valido_Da<=" & Data_SqlQ(WW_DomaniData_Daily) & " And (Anagrafica_Biglietti.Valido_A Is Null Or Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(WW_DomaniData_Daily) & ")))"
 
                 dtrLeggoBiglietti = GetReaderFromSQL(strSQL, Nothing, 30)
 
