@@ -109,7 +109,7 @@ Partial Public Class clsWebClass
                       " FROM Anagrafica_Strutture LEFT JOIN Anagrafica_Aree ON Anagrafica_Strutture.Codice_Area=Anagrafica_Aree.Codice_Area " & _
                       " WHERE Anagrafica_Strutture.Attivo<>0 AND Anagrafica_Strutture.Codice_Struttura In " & _
                       " (SELECT DISTINCT Codice_Struttura FROM Anagrafica_Biglietti WHERE EasyT<>0 AND ((Validita=1) OR (Validita=2" & _
-                      " AND Valido_Da>=" & Data_SqlQ(Data_Rif) & " AND (Valido_A Is Null OR Valido_A>=" & Data_SqlQ(Data_Rif) & ")))) " & _
+                      " AND Valido_Da<=" & Data_SqlQ(Data_Rif) & " AND (Valido_A Is Null OR Valido_A>=" & Data_SqlQ(Data_Rif) & ")))) " & _
                       " GROUP BY Anagrafica_Strutture.Codice_Area, Anagrafica_Aree.Descrizi"
             Rs = GetReaderFromSQL(strSQL, Nothing, 30)
             If Rs.HasRows Then
@@ -125,12 +125,12 @@ Partial Public Class clsWebClass
                     strSQL = "SELECT Anagrafica_Biglietti.Codice_Biglietto, Anagrafica_Biglietti.Descrizione, Anagrafica_Biglietti.Descrizione_E, Anagrafica_Strutture.Max_Biglietti, Anagrafica_Biglietti.Tipo_Gestione," & _
                              " Anagrafica_Biglietti.Importo, Anagrafica_Biglietti.Emissione_Da, Anagrafica_Biglietti.Emissione_A, Anagrafica_Biglietti.MaxClienti, Anagrafica_Biglietti.Fascia_Ingresso " & _
                              " FROM Anagrafica_Biglietti INNER JOIN Anagrafica_Strutture On Anagrafica_Biglietti.Codice_Struttura=Anagrafica_Strutture.Codice_Struttura " & _
-                             " WHERE Anagrafica_Biglietti.EasyT<>0 And ((Anagrafica_Biglietti.Validita=1) Or (Anagrafica_Biglietti.Validita=2 And Anagrafica_Biglietti.Valido_Da>=" & Data_SqlQ(Data_Rif) & " And (Anagrafica_Biglietti.Valido_A Is Null Or Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Data_Rif) & ")))"
+                             " WHERE Anagrafica_Biglietti.EasyT<>0 And ((Anagrafica_Biglietti.Validita=1) Or (Anagrafica_Biglietti.Validita=2 And Anagrafica_Biglietti.Valido_Da<=" & Data_SqlQ(Data_Rif) & " And (Anagrafica_Biglietti.Valido_A Is Null Or Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Data_Rif) & ")))"
                     ' Every per-area query repeats this "000" test with the same filter, so areas,
                     ' tickets, counts and extras line up. The test depends on the literal produced
                     ' by ISNULL in the area query.
                     If Codice_Area = "000" Then
-                        strSQL = strSQL & " And (Anagrafica_Strutture.Codice_Area Is Null Or Anagrafica_Strutture.Codice_Area<>'')"
+                        strSQL = strSQL & " And (Anagrafica_Strutture.Codice_Area Is Null Or Anagrafica_Strutture.Codice_Area='')"
                     Else
                         strSQL = strSQL & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                     End If
@@ -267,7 +267,7 @@ Partial Public Class clsWebClass
                                              " AND Gestione_Biglietti.Scaduta=0 " & _
                                              " AND (Anagrafica_Biglietti.Fascia_Ingresso=0 OR Anagrafica_Biglietti.Fascia_Ingresso=" & Num_SqlQ(Fascia) & ") "
                                     If Codice_Area = "000" Then
-                                        strSQL = strSQL & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area<>'')"
+                                        strSQL = strSQL & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area='')"
                                     Else
                                         strSQL = strSQL & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                                     End If
@@ -290,7 +290,7 @@ Partial Public Class clsWebClass
                                              " AND Bigliettazione_Carrello.Stato=1 AND Bigliettazione_Carrello_Dett.Data_Validita=" & Data_SqlQ(Data_Rif) & _
                                              " AND (Anagrafica_Biglietti.Fascia_Ingresso=0 OR Anagrafica_Biglietti.Fascia_Ingresso=" & Num_SqlQ(Fascia) & ") "
                                     If Codice_Area = "000" Then
-                                        strSQL = strSQL & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area<>'')"
+                                        strSQL = strSQL & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area='')"
                                     Else
                                         strSQL = strSQL & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                                     End If
@@ -307,7 +307,7 @@ Partial Public Class clsWebClass
                                              " WHERE wTmp_Bigliettazione_Carrello_SQL.Tipo=1 AND wTmp_Bigliettazione_Carrello_SQL.Data_Validita=" & Data_SqlQ(Data_Rif) & _
                                              " AND (wTmp_Bigliettazione_Carrello_SQL.Fascia_Ingresso=0 OR wTmp_Bigliettazione_Carrello_SQL.Fascia_Ingresso=" & Num_SqlQ(Fascia) & ") "
                                     If Codice_Area = "000" Then
-                                        strSQL = strSQL & " AND (wTmp_Bigliettazione_Carrello_SQL.Codice_Area Is Null OR wTmp_Bigliettazione_Carrello_SQL.Codice_Area<>'')"
+                                        strSQL = strSQL & " AND (wTmp_Bigliettazione_Carrello_SQL.Codice_Area Is Null OR wTmp_Bigliettazione_Carrello_SQL.Codice_Area='')"
                                     Else
                                         strSQL = strSQL & " AND wTmp_Bigliettazione_Carrello_SQL.Codice_Area=" & CChrQ(Codice_Area)
                                     End If
@@ -348,7 +348,7 @@ Partial Public Class clsWebClass
                                              " AND Gestione_Biglietti.Scaduta=0 " & _
                                              " AND (Anagrafica_Biglietti.Fascia_Ingresso=0) "
                                     If Codice_Area = "000" Then
-                                        strSQL = strSQL & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area<>'')"
+                                        strSQL = strSQL & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area='')"
                                     Else
                                         strSQL = strSQL & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                                     End If
@@ -369,7 +369,7 @@ Partial Public Class clsWebClass
                                              " AND Bigliettazione_Carrello.Stato=1 AND Bigliettazione_Carrello_Dett.Data_Validita=" & Data_SqlQ(Data_Rif) & _
                                              " AND (Anagrafica_Biglietti.Fascia_Ingresso=0) "
                                     If Codice_Area = "000" Then
-                                        strSQL = strSQL & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area<>'')"
+                                        strSQL = strSQL & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area='')"
                                     Else
                                         strSQL = strSQL & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                                     End If
@@ -386,7 +386,7 @@ Partial Public Class clsWebClass
                                              " WHERE wTmp_Bigliettazione_Carrello_SQL.Tipo=1 AND wTmp_Bigliettazione_Carrello_SQL.Data_Validita=" & Data_SqlQ(Data_Rif) & _
                                              " AND (wTmp_Bigliettazione_Carrello_SQL.Fascia_Ingresso=0) "
                                     If Codice_Area = "000" Then
-                                        strSQL = strSQL & " AND (wTmp_Bigliettazione_Carrello_SQL.Codice_Area Is Null OR wTmp_Bigliettazione_Carrello_SQL.Codice_Area<>'')"
+                                        strSQL = strSQL & " AND (wTmp_Bigliettazione_Carrello_SQL.Codice_Area Is Null OR wTmp_Bigliettazione_Carrello_SQL.Codice_Area='')"
                                     Else
                                         strSQL = strSQL & " AND wTmp_Bigliettazione_Carrello_SQL.Codice_Area=" & CChrQ(Codice_Area)
                                     End If
@@ -413,7 +413,7 @@ Partial Public Class clsWebClass
                                                   " AND Gestione_Biglietti.Scaduta=0 " & _
                                                   " AND (Anagrafica_Biglietti.Fascia_Ingresso>0) "
                                         If Codice_Area = "000" Then
-                                            strSQL = strSQL & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area<>'')"
+                                            strSQL = strSQL & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area='')"
                                         Else
                                             strSQL = strSQL & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                                         End If
@@ -436,7 +436,7 @@ Partial Public Class clsWebClass
                                                  " WHERE Bigliettazione_Carrello.Stato=1 AND Bigliettazione_Carrello_Dett.Data_Validita=" & Data_SqlQ(Data_Rif) & _
                                                  " AND (Anagrafica_Biglietti.Fascia_Ingresso>0) "
                                         If Codice_Area = "000" Then
-                                            strSQL = strSQL & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area<>'')"
+                                            strSQL = strSQL & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area='')"
                                         Else
                                             strSQL = strSQL & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                                         End If
@@ -457,7 +457,7 @@ Partial Public Class clsWebClass
                                                  " WHERE wTmp_Bigliettazione_Carrello_SQL.Tipo=1 AND wTmp_Bigliettazione_Carrello_SQL.Data_Validita=" & Data_SqlQ(Data_Rif) & _
                                                  " AND (wTmp_Bigliettazione_Carrello_SQL.Fascia_Ingresso>0) "
                                         If Codice_Area = "000" Then
-                                            strSQL = strSQL & " AND (wTmp_Bigliettazione_Carrello_SQL.Codice_Area Is Null OR wTmp_Bigliettazione_Carrello_SQL.Codice_Area<>'')"
+                                            strSQL = strSQL & " AND (wTmp_Bigliettazione_Carrello_SQL.Codice_Area Is Null OR wTmp_Bigliettazione_Carrello_SQL.Codice_Area='')"
                                         Else
                                             strSQL = strSQL & " AND wTmp_Bigliettazione_Carrello_SQL.Codice_Area=" & CChrQ(Codice_Area)
                                         End If
@@ -525,7 +525,7 @@ Partial Public Class clsWebClass
                                  " FROM Anagrafica_Articoli " & _
                                  " WHERE EasyT<>0 AND Attivo<>0 AND Biglietti<>0 AND Noleggio<>0 AND Tipo_Gestione In (1,2)"
                         If Codice_Area = "000" Then
-                            strSQL = strSQL & " AND (Codice_Area Is Null OR Codice_Area<>'')"
+                            strSQL = strSQL & " AND (Codice_Area Is Null OR Codice_Area='')"
                         Else
                             strSQL = strSQL & " AND Codice_Area=" & CChrQ(Codice_Area)
                         End If
@@ -536,7 +536,7 @@ Partial Public Class clsWebClass
                                  " WHERE Anagrafica_Articoli.EasyT<>0 AND Anagrafica_Articoli.Attivo<>0 AND Anagrafica_Articoli.Biglietti<>0" & _
                                  " AND Anagrafica_Articoli.Noleggio<>0 AND (Anagrafica_Articoli.Tipo_Gestione=1 AND Magazzini_Articoli.Cd_Magazzino=" & Num_SqlQ(wGiorno_Festivo) & ") "
                         If Codice_Area = "000" Then
-                            strSQL = strSQL & " AND (Anagrafica_Articoli.Codice_Area Is Null OR Anagrafica_Articoli.Codice_Area<>'')"
+                            strSQL = strSQL & " AND (Anagrafica_Articoli.Codice_Area Is Null OR Anagrafica_Articoli.Codice_Area='')"
                         Else
                             strSQL = strSQL & " AND Anagrafica_Articoli.Codice_Area=" & CChrQ(Codice_Area)
                         End If
@@ -545,7 +545,7 @@ Partial Public Class clsWebClass
                                   " FROM Anagrafica_Articoli " & _
                                   " WHERE Anagrafica_Articoli.EasyT<>0 AND Anagrafica_Articoli.Attivo<>0 AND Anagrafica_Articoli.Biglietti<>0 AND Anagrafica_Articoli.Noleggio<>0 AND Anagrafica_Articoli.Tipo_Gestione=2 "
                         If Codice_Area = "000" Then
-                            strSQL = strSQL & " AND (Anagrafica_Articoli.Codice_Area Is Null OR Anagrafica_Articoli.Codice_Area<>'')"
+                            strSQL = strSQL & " AND (Anagrafica_Articoli.Codice_Area Is Null OR Anagrafica_Articoli.Codice_Area='')"
                         Else
                             strSQL = strSQL & " AND Anagrafica_Articoli.Codice_Area=" & CChrQ(Codice_Area)
                         End If
