@@ -17,13 +17,11 @@ Partial Public Class clsWebClass
         ' Single quotes are doubled so the code can sit inside the quoted SQL literals below, e.g.
         ' O'K becomes O''K.
         Dim sAttivitaSQL As String = Replace(Attivita, "'", "''")
-
-        ' This open happens outside the Try, so an exception here reaches the caller with no XML
-        ' envelope.
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
+        sDatiPren = "<VOCI>"
 
         Try
+            ' This open happens inside the Try, so an exception here still ends in the XML
+            ' envelope.
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
                 cnGlob.Open()
