@@ -137,6 +137,8 @@ Partial Public Class clsWebClass
                              " Null AS Cellulare_ME, Null AS EMail_ME " &
                              " FROM Anagrafica_Operatori " &
                              " WHERE Anagrafica_Operatori.Codice_Operatore=" & CChrQ(Cliente)
+                Case Else
+                    StrSql = "SELECT 1 WHERE 1=0"
             End Select
 
             RS = GetReaderFromSQL(StrSql, Nothing, 30)
