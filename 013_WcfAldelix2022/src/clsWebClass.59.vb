@@ -209,12 +209,14 @@ Partial Public Class clsWebClass
                                 " WHERE Cd_Q=" & Num_SqlQ(Cd_Q)
                         RunCommandFromSQL(strSQL, Nothing, 30)
 
-                        ID_Questionario = DMaxQ("ID_Questionario", "Gestione_Questionari_Q", "(1=1)")
-                        strSQL = "INSERT INTO Gestione_Questionari_Righe_Q (ID_Questionario, Cd_Domanda, Cd_Risposta, Risposta) " &
-                                " SELECT " & Num_SqlQ(ID_Questionario) & ", Cd_Domanda, Cd_Risposta, 0 " &
-                                " FROM Anagrafica_Questionari_Righe_Q " &
-                                " WHERE Cd_Q=" & Num_SqlQ(Cd_Q) & " ORDER BY Ord"
-                        RunCommandFromSQL(strSQL, Nothing, 30)
+                        ID_Questionario = DMaxQ("ID_Questionario", "Gestione_Questionari_Q", "Codice_Cliente=" & CChrQ(Cliente) & " And Cd_Q=" & Num_SqlQ(Cd_Q))
+                        If ID_Questionario <> 0 Then
+                            strSQL = "INSERT INTO Gestione_Questionari_Righe_Q (ID_Questionario, Cd_Domanda, Cd_Risposta, Risposta) " &
+                                    " SELECT " & Num_SqlQ(ID_Questionario) & ", Cd_Domanda, Cd_Risposta, 0 " &
+                                    " FROM Anagrafica_Questionari_Righe_Q " &
+                                    " WHERE Cd_Q=" & Num_SqlQ(Cd_Q) & " ORDER BY Ord"
+                            RunCommandFromSQL(strSQL, Nothing, 30)
+                        End If
                     End If
 
                     'adesso cerco la prima domanda senza risposta (Risposta = 0)
