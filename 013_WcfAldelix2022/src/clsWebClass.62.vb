@@ -323,7 +323,7 @@ Partial Public Class clsWebClass
                                         ' A date counts only inside the client's own registration
                                         ' and expiry dates for this slot. A null or empty bound
                                         ' leaves that side open.
-                                        If (Nullo_Vuoto(DataReg) = True Or DataReg <= DataIni) And (Nullo_Vuoto(DataScadenza) = True Or DataScadenza >= DataIni) Then
+                                        If (Nullo_Vuoto(DataReg) = True OrElse DataReg <= DataIni) And (Nullo_Vuoto(DataScadenza) = True OrElse DataScadenza >= DataIni) Then
                                             NumFestivo = 0
                                             ' Holidays are skipped, and so are dates covered by a
                                             ' suspension. A suspension with no end date covers
@@ -382,7 +382,7 @@ Partial Public Class clsWebClass
                             ' ones by date and start time are kept. For example, with a cap of 10
                             ' and 14 generated lessons, the first 10 are flagged APrenotazione=1
                             ' and the other 4 are deleted.
-                            If NumeroVolteRec > 0 And Sedute > NumeroVolteRec Then
+                            If Not IsDBNull(MaxRec) AndAlso MaxRec > 0 AndAlso Sedute > MaxRec Then
                                 I = 1
                                 MySQL = "SELECT IDK, APrenotazione " _
                                         & " FROM wTmp_OrariConsentitiWeb_SQL " _
@@ -393,7 +393,7 @@ Partial Public Class clsWebClass
                                     ' VB's And does not short-circuit, so Read is called once more
                                     ' after the cap is reached. The loop then ends without
                                     ' updating that row.
-                                    Do While rs1.Read() And I <= NumeroVolteRec
+                                    Do While rs1.Read() And I <= MaxRec
                                         MySQL = "UPDATE wTmp_OrariConsentitiWeb_SQL " _
                                                 & " SET APrenotazione=1 " _
                                                 & " WHERE IDK=" & rs1("IDK")
