@@ -922,7 +922,7 @@ Partial Public Class clsWebClass
             End If
             RsM.Close()
 
-            StrSQL = "DELETE FROM wTmp_Abbonati_Oggi_SQL WHERE " & ID_SessioneW
+            StrSQL = "DELETE FROM wTmp_Vendite_SQL WHERE " & ID_SessioneW
             RunCommandFromSQL(StrSQL, Nothing, 30)
 
         Catch ex As Exception
