@@ -40,8 +40,7 @@ Partial Public Class clsWebClass
         xData1 = Format(Today, "dd/MM/yyyy")
         ora = Format(Now, "HH:mm")
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
+        xRis = "<CARRELLO>"
 
         Try
 
@@ -58,8 +57,6 @@ Partial Public Class clsWebClass
             ' 10:00, the item is still cancellable at 10:30 (DateDiff gives 30, which is not
             ' greater than 30) but not at 10:31.
             varCanc_Web = DLookUpQ("Canc_Web", "Impostazioni_Funzionamento", "(1=1)")
-
-            xRis = "<CARRELLO>"
 
             ' Memberships use Data_Reg as the purchase date, while the other types use
             ' Data_Acquisto or Data_Ricarica. Each loop reads its own column name.
