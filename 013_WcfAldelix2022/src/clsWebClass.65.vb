@@ -426,7 +426,7 @@ Partial Public Class clsWebClass
                     'Cliente Finale
                     sSQL = "UPDATE wTmp_Vendite_SQL " _
                         & " SET wTmp_Vendite_SQL.Cd_Intestazione = " & Num_SqlQ(Cd_Intestazione) _
-                        & " WHERE " & Dom & " AND wTmp_Vendite_SQL.Cd_Intestazione=0"
+                        & " WHERE " & Dom & " AND (wTmp_Vendite_SQL.Cd_Intestazione Is Null OR wTmp_Vendite_SQL.Cd_Intestazione=0)"
                     RunCommandFromSQL(sSQL, Nothing, 30)
 
                     If op = "1" Then
@@ -800,10 +800,13 @@ Partial Public Class clsWebClass
                                 If dbReader.HasRows Then
                                     While dbReader.Read
                                         sSQL = "DELETE FROM Gestione_Vendite " _
-                                            & " WHERE Codice_Cliente=" & CChrQ(dbReader("Codice_Cliente")) & " AND Cd_Transazione=" & Num_SqlQ(dbReader("Cd_Transazione"))
+                                            & " WHERE Codice_Cliente=" & CChrQ(Cliente) & " AND Cd_Transazione=" & Num_SqlQ(dbReader("Cd_Transazione"))
+                                        RunCommandFromSQL(sSQL, Nothing, 30)
+                                        sSQL = "DELETE FROM Gestione_Pagamenti " _
+                                            & " WHERE Codice_Cliente=" & CChrQ(Cliente) & " AND Tipologia=0 AND Pagato=0 AND Cd_Transazione=" & Num_SqlQ(dbReader("Cd_Transazione"))
                                         RunCommandFromSQL(sSQL, Nothing, 30)
                                         sSQL = "DELETE FROM Log_Operatore " _
-                                            & " WHERE Codice_Cliente=" & CChrQ(dbReader("Codice_Cliente")) & " AND Op=20 AND Descrizi=" & CChrQ(dbReader("Cd_Transazione")) & " AND Data_Log=" & Data_SqlQ(Data_Oggi)
+                                            & " WHERE Codice_Cliente=" & CChrQ(Cliente) & " AND Op=20 AND Descrizi=" & CChrQ(dbReader("Cd_Transazione")) & " AND Data_Log=" & Data_SqlQ(Data_Oggi)
                                         RunCommandFromSQL(sSQL, Nothing, 30)
                                     End While
                                 End If
@@ -872,6 +875,7 @@ Partial Public Class clsWebClass
                                                     'nuovo residuo = cancellato residuo
                                                     Num_MC = Num_MC + 1
                                                     ReDim Preserve arMC(Num_MC)
+                                                    Exit While
                                                 Else
                                                     'nuovo residuo = residuo parziale
                                                     arMC(Num_MC).Cd_MoneyCard = Cd_MoneyCard
@@ -1300,13 +1304,20 @@ Partial Public Class clsWebClass
                                                         RunCommandFromSQL(sSQL, Nothing, 30)
 
 
-                                                        sSQL = "INSERT INTO PN_Movimenti (Tipologia, Codice_Cliente, Codice_Struttura, CodiceN, Codice2N, Data_Mov, Ora_Mov, Qta, Prezzo_Unitario, Importo, DareAvere, Automatico, Data_Pagamento, Ora_Pagamento, Codice_Operatore, Importo_MC, Pagato, Tipo_Scadenza, ID_Conv, Cd_Intestazione, Cd_Iva, Cd_Transazione, Codice_Centro) " _
+                                                        For var_i = 0 To Num_MC
+                                                            If arMC(var_i).IDRif = dbReader1("IDk") Then
+                                                                Cd_MoneyCard = arMC(var_i).Cd_MoneyCard
+                                                                Codice = (arMC(var_i).ImportoUti * 100) / (100 - dbReader1("Sconto"))
+
+                                                                sSQL = "INSERT INTO PN_Movimenti (Tipologia, Codice_Cliente, Codice_Struttura, CodiceN, Codice2N, Data_Mov, Ora_Mov, Qta, Prezzo_Unitario, Importo, DareAvere, Automatico, Data_Pagamento, Ora_Pagamento, Codice_Operatore, Importo_MC, Pagato, Tipo_Scadenza, ID_Conv, Cd_Intestazione, Cd_Iva, Cd_Transazione, Codice_Centro) " _
                                                   & " VALUES (13, " & CChrQ(Cliente) & ", " & CChrQ(Cd_Pagamento_PayPal) & ", " & Num_SqlQ(Cd_MoneyCard) & ", " & Num_SqlQ(dbReader1("Codice")) & ", " & Data_SqlQ(Data_Oggi) & ", " & Ora_SqlQ(Ora_Oggi) _
-                                                  & ", 1, " & Num_SqlQ(ImportoT_R) & ", " & Num_SqlQ(ImportoT_R) & ",1 ,-1 ," & Data_SqlQ(Data_Oggi) & ", " & Ora_SqlQ(Ora_Oggi) _
-                                                  & ", 'WEB', " & Num_SqlQ(dbReader1("Importo")) & ", -1, 0, 0, " & Num_SqlQ(Cd_Intestazione) & ", " & CChrQ(Cd_Iva) & ", " & Num_SqlQ(Contatore_Fatture) & ", " & CChrQ(dbReader1("Codice_Area")) _
+                                                  & ", 1, " & Num_SqlQ(arMC(var_i).ImportoUti) & ", " & Num_SqlQ(arMC(var_i).ImportoUti) & ",1 ,-1 ," & Data_SqlQ(Data_Oggi) & ", " & Ora_SqlQ(Ora_Oggi) _
+                                                  & ", 'WEB', " & Num_SqlQ(Codice) & ", -1, 0, 0, " & Num_SqlQ(Cd_Intestazione) & ", " & CChrQ(Cd_Iva) & ", " & Num_SqlQ(Contatore_Fatture) & ", " & CChrQ(dbReader1("Codice_Area")) _
                                                   & ")"
 
-                                                        RunCommandFromSQL(sSQL, Nothing, 30)
+                                                                RunCommandFromSQL(sSQL, Nothing, 30)
+                                                            End If
+                                                        Next
 
                                                         sSQL = "DELETE FROM Giornale " _
                                                             & " WHERE Codice_Cliente=" & CChrQ(Cliente) & " AND Modalita In (10,11,12,21,22,23) AND Codice2_N=" & Num_SqlQ(dbReader1("Codice"))
@@ -1358,7 +1369,16 @@ Partial Public Class clsWebClass
                                 BODYHTML = BODYHTML & "<br>"
                                 BODYHTML = BODYHTML & IndirizzoFattura
 
-                                RagSoc = DLookUpQ("Descrizione", "Anagrafica_Intestazioni_FA", "Cd_Intestazione=" & Num_SqlQ(Cd_Intestazione))
+                                RagSoc = ""
+                                sSQL = "SELECT DISTINCT Anagrafica_Intestazioni_FA.Descrizione " _
+                                    & " FROM wTmp_Vendite_SQL INNER JOIN Anagrafica_Intestazioni_FA ON wTmp_Vendite_SQL.Cd_Intestazione=Anagrafica_Intestazioni_FA.Cd_Intestazione " _
+                                    & " WHERE wTmp_Vendite_SQL.Modalita<>9 AND " & Dom
+                                dbReaderAux = GetReaderFromSQL(sSQL, Nothing, 30)
+                                While dbReaderAux.Read
+                                    If RagSoc <> "" Then RagSoc = RagSoc & vbLf & vbLf
+                                    RagSoc = RagSoc & dbReaderAux("Descrizione")
+                                End While
+                                dbReaderAux.Close()
                                 RagSoc = Replace(RagSoc, vbLf, "<br>")
 
                                 BODYHTML = BODYHTML & "<h3>Emesso da</h3>"
