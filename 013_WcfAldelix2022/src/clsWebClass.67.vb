@@ -29,11 +29,13 @@ Partial Public Class clsWebClass
         Dim sSingolaC As Object
         Dim sSingolaS As Object
 
-        'Parte la connessione
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
-
         Try
+            'Parte la connessione
+            If cnGlob.State <> ConnectionState.Open Then
+                cnGlob.ConnectionString = strConnection
+                cnGlob.Open()
+            End If
+
             'Controlla se lo stato della connessione e' aperto
             If cnGlob.State = ConnectionState.Open Then
             Else
@@ -218,7 +220,8 @@ Partial Public Class clsWebClass
                     sSQL = "SELECT Gestione_Aggiunte.Punti, Anagrafica_Pacchetti.Descrizione " & " " & _
                             "FROM Gestione_Aggiunte INNER JOIN Anagrafica_Pacchetti ON Gestione_Aggiunte.Codice_Pacchetto=Anagrafica_Pacchetti.Codice_Pacchetto " & _
                             " WHERE Gestione_Aggiunte.ID_Pacchetto>0" & _
-                            " AND Gestione_Aggiunte.ID_Pacchetto=" & CLng(ID)
+                            " AND Gestione_Aggiunte.ID_Pacchetto=" & CLng(ID) & _
+                            " AND Gestione_Aggiunte.Codice_Cliente=" & CChrQ(Cliente)
 
                     '-----------------------------------
                     rsTemp = GetReaderFromSQL(sSQL, , 30)
