@@ -222,6 +222,7 @@ Partial Public Class clsWebClass
                                     DescScad = rsS("Scadenza")
                                     IdTW = rsS("ID_Scadenza")
                                     Sk.Append("<DESC><![CDATA[" & StringaZeroSeNullo(DescScad) & "]]></DESC>")
+                                    rsS.Close()
                                     sSQL = "SELECT TOP 1 ID FROM Giornale " &
                                         " WHERE Codice_Cliente='" & Replace(Cliente, "'", "''") & "' AND Modalita=" & AccorpLiber
                                     rsS = GetReaderFromSQL(sSQL, Nothing, 30)
@@ -1108,9 +1109,6 @@ Partial Public Class clsWebClass
                             End If
                             rsS.Close()
                         End If
-
-                        Sk.Append("<DATAINIZIOSOSP></DATAINIZIOSOSP>")
-                        Sk.Append("<DATAFINESOSP></DATAFINESOSP>")
 
                         Sk.Append("</INTEGRAZIONE>")
                         Exit While
