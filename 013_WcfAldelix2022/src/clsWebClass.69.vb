@@ -563,6 +563,9 @@ SaltaScalo:
                             FlagEmail = 0
                         End If
                     Else
+                        Call Semaphore(101, 0)
+
+                        Sospeso = 1
                         FlagEmail = 0
                     End If
 
@@ -1410,7 +1413,7 @@ SaltaScalo2:
                                               Data_SqlQ(DataPren) & "," & Data_SqlQ(DataPren) & ",1," & Num_SqlQ(Scalato) & "," & PagatoW & "," &
                                               Data_SqlQ(DataAcq) & "," & IDCliPren & "," & Ora_SqlQ(DataStart) & "," &
                                               Ora_SqlQ(DataEnd) & "," & ProgRiga & ",0,'WEB'," & PagatoScalo & "," &
-                                              CChrQ(Sconto) & "," & CChrQ(vNotes) & "," & CChrQ(aCodiceCentro) & ",1)"
+                                              Num_SqlQ(Sconto) & "," & CChrQ(vNotes) & "," & CChrQ(aCodiceCentro) & ",1)"
                             Call RunCommandFromSQL(cSQL, Nothing, 30)
                             IDAggiunta = DMaxQ("ID", "Gestione_Aggiunte", "Codice_Cliente=" & CChrQ(Cliente))
                             If PrezzoCredito > 0 Then
