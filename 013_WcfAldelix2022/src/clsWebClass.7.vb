@@ -3,8 +3,6 @@ Partial Public Class clsWebClass
     Public Function Rinnovo_ScadenzeFisse(ByRef Cliente As String, ByRef TipoS As String, ByRef TipoID As String, ByRef Datarif As String) As String
         Dim NomeFunzione As String = "Rinnovo_ScadenzeFisse"
         Dim strSQL As String
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
         Dim oReader As SqlClient.SqlDataReader
         Dim oReader1 As SqlClient.SqlDataReader
         Dim Tp_Certif, CodIva, ScadFissa, LimiteScadFissa
