@@ -10,8 +10,8 @@ Partial Public Class clsWebClass
         Dim Gruppo As Object, ScontoP As Double = 0, ImportoScP As Object = 0
         Dim VenditeG As Object, fAppo As Object, VenditeEsclusive As Object, CodCentro As Object
         Dim TuttoOKS As Object, Gestisci As Object
-        Dim Abbonamenti_Iscrizioni_Vendita_Esclusiva As Object, ImportoVendita As Object
-        Dim DataOggi As Date = Format(Today, "dd/MM/yyyy")
+        Dim ImportoVendita As Object
+        Dim DataOggi As Date = Today
         Dim Db_DataEntry As Object, PuntiRec1 As Object, PuntiRec2 As Object, PuntiRecGiorni As Object, GiorniRiac As Object, GiorniRinnovo As Object
 
 
