@@ -50,9 +50,6 @@ Partial Public Class clsWebClass
 
         Const RoutineName As String = "Ins_Canc_Appuntamento"
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
-
         'gestione degli errori
         'ATTENZIONE: le parti che NON prevedono ritorno di valori vanno qua
         'le parti che prevedono ritorno di valori vanno circondate da Inizio e Fine
@@ -150,7 +147,7 @@ Partial Public Class clsWebClass
                         TuttoOK = 0
                     End If
                     rec.Close()
-                    If (manuale = 0) Or (provenienza <> 0) Or (IDCorsoLezione <> 0) Then
+                    If TuttoOK <> 0 AndAlso ((manuale = 0) Or (provenienza <> 0) Or (IDCorsoLezione <> 0)) Then
                         MsgErrore = "L'appuntamento è stato inserito dal calendario Corsi/Servizi. Impossibile eliminare!"
                         TuttoOK = 0
                     End If
