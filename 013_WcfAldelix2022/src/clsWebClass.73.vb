@@ -16,10 +16,6 @@ Partial Public Class clsWebClass
         Dim strXML As String
         Dim sMethodName As String = "Lettura_WebMobile"
 
-        cnGlob.ConnectionString = strConnection
-        ' An Open failure here is outside the Try, so it is neither logged nor answered with the
-        ' XML reply.
-        cnGlob.Open()    ' apre la connessione
         Try
 
             If cnGlob.State <> ConnectionState.Open Then   ' è stata chiusa la connessione: si ricollega
@@ -27,7 +23,7 @@ Partial Public Class clsWebClass
                 cnGlob.Open()
             End If
 
-            DataOggi = Format(Today, "dd/MM/yyyy")
+            DataOggi = Today
             '
             TuttoOK = 1
             MsgErrore = Nothing
