@@ -356,7 +356,7 @@ Partial Public Class clsWebClass
                                         End Select
                                     End If
                                 End If
-                                If FlagCanc = 1 Then
+                                If FlagCanc = 1 And Not Nullo_Vuoto(DisdettoDa) Then
                                     '*** aggiungo per fascia oraria
                                     If WebFascia <> 0 Then
                                         If Not Nullo_Vuoto(WebOraInizioCan) Then
@@ -377,7 +377,7 @@ Partial Public Class clsWebClass
                                                     FlagCanc = 0
                                                 End If
                                             Else
-                                                If CDate(Format(CDate(DisdettoDa), "HH:mm")) > CDate(Format(CDate(WebOraFineCan), "HH:mm")) Then
+                                                If Not Nullo_Vuoto(WebOraFineCan) AndAlso CDate(Format(CDate(DisdettoDa), "HH:mm")) > CDate(Format(CDate(WebOraFineCan), "HH:mm")) Then
                                                     DisdettoDa = Format(CDate(DisdettoDa), "dd/MM/yyyy") & " " & Format(CDate(WebOraFineCan), "HH:mm")
                                                     If CDate(DisdettoDa) < Now Then
                                                         FlagCanc = 0
@@ -557,7 +557,7 @@ Partial Public Class clsWebClass
                                 End If
                             End If
                             '*** aggiungo per fascia oraria
-                            If FlagCanc = 1 Then
+                            If FlagCanc = 1 And Not Nullo_Vuoto(DisdettoDa) Then
                                 If WebFascia <> 0 Then
                                     If Not Nullo_Vuoto(WebOraInizioCan) Then
                                         If CDate(Format(CDate(DisdettoDa), "HH:mm")) < CDate(Format(CDate(WebOraInizioCan), "HH:mm")) Then
@@ -571,7 +571,7 @@ Partial Public Class clsWebClass
                                                 FlagCanc = 0
                                             End If
                                         Else
-                                            If CDate(Format(CDate(DisdettoDa), "HH:mm")) > CDate(Format(CDate(WebOraFineCan), "HH:mm")) Then
+                                            If Not Nullo_Vuoto(WebOraFineCan) AndAlso CDate(Format(CDate(DisdettoDa), "HH:mm")) > CDate(Format(CDate(WebOraFineCan), "HH:mm")) Then
                                                 DisdettoDa = Format(CDate(DisdettoDa), "dd/MM/yyyy") & " " & Format(CDate(WebOraFineCan), "HH:mm")
                                                 If CDate(DisdettoDa) < Now Then
                                                     FlagCanc = 0
