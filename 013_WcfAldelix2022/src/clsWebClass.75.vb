@@ -158,7 +158,7 @@ Partial Public Class clsWebClass
                 cnGlob.Open()
             End If
 
-            DataReg = CDate(Format(Today, "dd/MM/yyyy"))
+            DataReg = Today
 
             MsgErrore = vbNullString
             TuttoOK = 1
