@@ -80,6 +80,7 @@ Partial Public Class clsWebClass
         Dim IDPrenSL As Integer
         Dim IDPrenLista As Integer
         Dim ClienteLista As String
+        Dim NomeClienteLista As String
         Dim IDWebCom As Object
         Dim TestoMsg As String
         Dim TestoSms As String
@@ -104,8 +105,7 @@ Partial Public Class clsWebClass
         Dim FlagNoPush As String
         Dim Report_Ordini_Cliente As String
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
+        Report_Ordini_Cliente = "<CANCELLAZIONE>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -285,12 +285,13 @@ Partial Public Class clsWebClass
                         Loop
                     End If
                     myReaderCorsi.Close()
+                End If
 
                     If Errore <> 0 AndAlso LimiteDisdetta > 0 Then
                         DataOraPren = CDate(Format(CDate(DataPren), "dd/MM/yyyy") & " " & Format(CDate(OraDaPrenota), "HH:mm"))
                         MinutiMancanti = DateDiff("n", Now(), CDate(DataOraPren)) - 1
                         If UM = 1 Then
-                            MinutiMancanti = CInt(MinutiMancanti / 60)
+                            MinutiMancanti = Int(MinutiMancanti / 60)
                         Else
                             MinutiMancanti = MinutiMancanti
                         End If
@@ -338,9 +339,7 @@ Partial Public Class clsWebClass
                         End If
                         myReaderCorsi.Close()
                     End If
-                End If
 
-                Report_Ordini_Cliente = "<CANCELLAZIONE>"
 
                 If Errore <> 0 Then
                     If CodTransazione > 0 Then
@@ -515,7 +514,7 @@ Partial Public Class clsWebClass
                                     Do While myReaderCorsi.Read()
                                         IDPrenLista = myReaderCorsi!ID
                                         ClienteLista = myReaderCorsi!Codice_Cliente
-                                        NomeCliente = myReaderCorsi!Cognome + " " + myReaderCorsi!Nome
+                                        NomeClienteLista = myReaderCorsi!Cognome + " " + myReaderCorsi!Nome
                                         MailTestoCliente = vbNullString
                                         If Not Nullo_Vuoto(myReaderCorsi!EMail) Then
                                             MailTestoCliente = myReaderCorsi!EMail
@@ -562,7 +561,7 @@ Partial Public Class clsWebClass
                                                     Ritorno = Invia_Push(ClienteLista, TestoMsg)
                                                 End If
                                                 If InvioPushPersonale <> 0 Then
-                                                    MsgPush = "Attenzione! Inserimento prenotazione " & DescrizionePren & " del " & Format(CDate(DataPren), "dd/MM/yyyy") & " alle " & Format(CDate(OraDaPrenota), "HH:mm") & " (" & NomeCliente & ")"
+                                                    MsgPush = "Attenzione! Inserimento prenotazione " & DescrizionePren & " del " & Format(CDate(DataPren), "dd/MM/yyyy") & " alle " & Format(CDate(OraDaPrenota), "HH:mm") & " (" & NomeClienteLista & ")"
                                                     Ritorno = Invia_Push_Personale(Codice, DataPren, IDOrario, 0, MsgPush)
                                                 End If
                                             End If
@@ -718,7 +717,7 @@ Partial Public Class clsWebClass
                     DataOraPren = CDate(Format(CDate(DataPren), "dd/MM/yyyy") & " " & Format(CDate(OraDaPrenota), "HH:mm"))
                     MinutiMancanti = DateDiff("n", Now(), DataOraPren) - 1
                     If UM = 1 Then
-                        MinutiMancanti = CInt(MinutiMancanti / 60)
+                        MinutiMancanti = Int(MinutiMancanti / 60)
                     Else
                         MinutiMancanti = MinutiMancanti
                     End If
@@ -767,7 +766,6 @@ Partial Public Class clsWebClass
                     myReaderCorsi.Close()
                 End If
 
-                Report_Ordini_Cliente = "<CANCELLAZIONE>"
 
                 If Errore <> 0 Then
                     If CodTransazione > 0 Then
