@@ -439,6 +439,7 @@ Partial Public Class clsWebClass
         Dim objDataAdapter As New SqlClient.SqlDataAdapter
 
         Const NomeFunzione = "GetRecordCountFromSQL"
+        Dim objDataReader As SqlClient.SqlDataReader = Nothing
 
         Try
 
@@ -457,7 +458,6 @@ Partial Public Class clsWebClass
                 .CommandText = SQLScript
             End With
 
-            Dim objDataReader As SqlClient.SqlDataReader = Nothing
             Dim RetVal As Long = 0
 
             objDataAdapter.SelectCommand = objCommand
@@ -481,6 +481,7 @@ Partial Public Class clsWebClass
             objDataAdapter.Dispose()
             objCommand = Nothing
             objDataAdapter = Nothing
+            If Not IsNothing(objDataReader) AndAlso Not objDataReader.IsClosed Then objDataReader.Close()
         End Try
 
     End Function
@@ -497,6 +498,7 @@ Partial Public Class clsWebClass
             .WindowStyle = WinStyle
         End With
         p.Start()
+        p.Dispose()
 
     End Sub
 
