@@ -80,7 +80,6 @@ Partial Public Class clsWebClass
                     If rstPunti.HasRows = True Then
                         Do While rstPunti.Read = True
                             Punti_Accumulati = Punti_Accumulati + rstPunti.Item("Credito")
-                            Exit Do
                         Loop
                     End If
                     rstPunti.Close()
