@@ -191,6 +191,7 @@ Partial Public Class clsWebClass
                                         Else
                                             ' CLZZZZ9 has no successor, so the function returns
                                             ' before the counter is saved.
+                                            Ritorno = Semaphore(op, 0)
                                             Return Nothing
                                         End If
 
@@ -269,6 +270,7 @@ Partial Public Class clsWebClass
                                                 Else
                                                     ' IS9999999 has no successor, so the function
                                                     ' returns before the counter is saved.
+                                                    Ritorno = Semaphore(op, 0)
                                                     Return Nothing
                                                 End If
 
@@ -340,6 +342,7 @@ Partial Public Class clsWebClass
                                             Else
                                                 ' CT999999 has no successor, so the function returns
                                                 ' before the counter is saved.
+                                                Ritorno = Semaphore(op, 0)
                                                 Return Nothing
                                             End If
 
