@@ -197,6 +197,23 @@ Partial Public Class clsWebClass
                         If Tipo = "3" And CLng(IDAgenda) > 0 Then
                             sSQL = sSQL & " AND Agenda_Medico.ID=" & CLng(IDAgenda)
                         End If
+                        sSQL = sSQL _
+                               & " UNION SELECT '1' AS Tipo, Agenda_Consulente.ID, Agenda_Consulente.Codice2, Agenda_Consulente.Descrizione, " _
+                               & "Agenda_Consulente.DaOre, Agenda_Consulente.AOre, 0 AS IDProv, " _
+                               & "Agenda_Consulente.ID_PivotPrenotazione, Agenda_Consulente.Tipologia, " _
+                               & "Anagrafica_Consulenti.Cognome+' '+Anagrafica_Consulenti.Nome AS Addetto  FROM Agenda_Consulente " _
+                               & "INNER JOIN Anagrafica_Consulenti ON Agenda_Consulente.Codice_Consulente=" _
+                               & "Anagrafica_Consulenti.Codice_Consulente  WHERE Agenda_Consulente.Sostituto=0 AND " _
+                               & "Agenda_Consulente.Data_Appuntamento=" & Data_SqlQ(DataAttivita) & " AND (Agenda_Consulente.Codice_Consulente=" & CChrQ(Addetto) _
+                               & " OR Agenda_Consulente.Codice2 In " _
+                               & " (SELECT Q_Attivita_Aree.Attivita " _
+                               & " FROM Q_Attivita_Aree" _
+                               & " INNER JOIN Personale_Aree ON Q_Attivita_Aree.Codice_Area=Personale_Aree.Codice_Area " _
+                               & " WHERE Personale_Aree.Codice_Personale=" & CChrQ(Addetto) & "))"
+
+                        If Tipo = "1" And CLng(IDAgenda) > 0 Then
+                            sSQL = sSQL & " AND Agenda_Consulente.ID=" & CLng(IDAgenda)
+                        End If
 
                         ' Structure bookings are matched on Data_Prenotazione, not
                         ' Data_Appuntamento. They have no staff column, so Addetto is an empty
@@ -315,10 +332,10 @@ Partial Public Class clsWebClass
                                 ' takes the id in the fifth argument for a course and in the sixth
                                 ' for a service.
                                 If IDProv > 0 Then
-                                    ' IsFestivo is declared outside the loop and is assigned only
-                                    ' for Tipologia 2 and 3. For any other value, the check below
-                                    ' sees what an earlier row left. On the first row that is
-                                    ' Nothing, which compares equal to 0.
+                                    ' IsFestivo is declared outside the loop, so it is reset to 0
+                                    ' for every row and set by the holiday check only for
+                                    ' Tipologia 2 and 3.
+                                    IsFestivo = 0
                                     Select Case FasciaAttivita
                                         Case 2
                                             Festivo = Giorno_Festivo(1, DataFormattata, IDCli, OraI, IDProv, 0)
