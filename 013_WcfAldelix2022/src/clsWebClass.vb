@@ -116,6 +116,8 @@ Partial Public Class clsWebClass
             Gestione_ServicePay = -1
             Call WriteLog("Funzione: " & FunctionName & " Numero errore: " & Err.Number & " Messaggio errore: " & MsgErrore)
             Exit Function
+        Finally
+            If P IsNot Nothing Then P.Dispose()
         End Try
     End Function
 
