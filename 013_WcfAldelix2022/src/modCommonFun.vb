@@ -142,7 +142,7 @@ Module modCommonFun
             End If
 
             ' Each single quote becomes a double-quote character, e.g. it's gives 'it"s'.
-            SqlFieldQuoteQ = ("'" & StringReplace(vBuffer, "'"c, ControlChars.Quote) & "'")
+            SqlFieldQuoteQ = ("'" & StringReplace((vBuffer), "'"c, ControlChars.Quote) & "'")
 
         Catch ex As Exception
             MsgErrore = ex.Message.ToString
@@ -179,7 +179,7 @@ Module modCommonFun
     ''' Blocks the calling thread until the program ends and returns its exit code.
     ''' </summary>
     Friend Function ProcExecute(ByVal pPathFileName As String, ByVal pOperation As String, ByVal pParam As String, Optional ByVal WinStyle As ProcessWindowStyle = ProcessWindowStyle.Normal) As Integer
-        Dim p As New Process
+        Using p As New Process
         With p.StartInfo
             .FileName = pPathFileName
             .UseShellExecute = False
@@ -191,6 +191,7 @@ Module modCommonFun
         p.Start()
         p.WaitForExit()
         ProcExecute = p.ExitCode
+        End Using
 
     End Function
 
@@ -322,13 +323,14 @@ Module modCommonFun
             Exit Function
         End If
 
-        Ritorno = Asc(a)
+        Dim codice As Short = Asc(a)
+        Ritorno = codice
 
-        If (Ritorno >= Asc("0")) And (Ritorno <= Asc("9")) Then
+        If (codice >= Asc("0")) And (codice <= Asc("9")) Then
             Return (False)
-        ElseIf (Ritorno >= Asc("A")) And (Ritorno <= Asc("Z")) Then
+        ElseIf (codice >= Asc("A")) And (codice <= Asc("Z")) Then
             Return (False)
-        ElseIf (Ritorno >= Asc("a")) And (Ritorno <= Asc("z")) Then
+        ElseIf (codice >= Asc("a")) And (codice <= Asc("z")) Then
             Return (False)
         End If
 
@@ -363,8 +365,8 @@ Module modCommonFun
                 ' one entries.
                 If Not nLimit = -1 And nElem >= nLimit Then Exit Do
 
-                ' Only the first search uses bCompare; later searches are always binary.
-                sTmp = ReadUntil(sIn, sDelim, CompareMethod.Binary)
+                ' Every search uses bCompare.
+                sTmp = ReadUntil(sIn, sDelim, bCompare)
 
             Loop Until sTmp = ""
             ReDim Preserve sAr(nElem)
