@@ -2360,6 +2360,7 @@ Module modMain
         fY = myPb.Height / 2 - s.Height / 2
 
         g.DrawString(pTextToShow, myPb.Font, Brushes.Black, fX, fY)
+        g.Dispose()
         ' Pumps pending messages so the bar repaints during the blocking calls. Other UI events
         ' can also run at this point.
         Application.DoEvents()
