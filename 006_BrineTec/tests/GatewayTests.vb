@@ -107,6 +107,49 @@ Public Class GatewayTests
     End Sub
 
     <Fact>
+    Public Sub Lettore_SP_porta_occupata_ferma_l_avvio_letture_incomplete_non_fermano_il_gateway()
+        Using s As New Sito()
+            Seme(s, "0000020001")
+            ' the listener's port already taken: the gateway ends instead of running without hearing the readers
+            Dim occupata As New TcpListener(IPAddress.Any, 8080)
+            occupata.Start()
+            Dim gw = Avvia(s, 1, "1")
+            Try
+                Assert.True(gw.WaitForExit(60000), "gateway running without its listener")
+            Finally
+                If Not gw.HasExited Then gw.Kill()
+                occupata.Stop()
+            End Try
+            gw = Avvia(s, 1, "1")
+            Try
+                Dim n = Conta(9013, "received")
+                Assert.True(Attendi(Function()
+                                        Lettore(9013, "push?kind=batch&id=1")
+                                        Thread.Sleep(500)
+                                        Return Ricevuti(9013, "received", n).Contains("ack=1")
+                                    End Function, 60), "batch not acknowledged")
+                ' an online request without the badge field: the gateway still answers the next request
+                Lettore(9013, "push?kind=online&query=" & Uri.EscapeDataString("trsn=0,0,0&id=1&"))
+                Thread.Sleep(1000)
+                n = Conta(9013, "received")
+                Lettore(9013, "push?kind=batch&id=1")
+                Assert.True(Attendi(Function() Ricevuti(9013, "received", n).Contains("ack=1"), 10), "gateway no longer listening")
+                ' an online request with no badge is held; the reader's next one releases it with an empty reply
+                Lettore(9013, "push?kind=online&id=1")
+                Thread.Sleep(1000)
+                n = Conta(9013, "received")
+                ' the reader's id as the last parameter, with no "&" after it
+                Lettore(9013, "push?kind=online&query=" & Uri.EscapeDataString("trsn=0,0,0,0,0000020001&id=1"))
+                Assert.True(Attendi(Function() ("#" & Ricevuti(9013, "received", n)).Contains("##"), 10), "held reply not released")
+                Assert.True(Attendi(Function() Scalar(s.Db, "SELECT Count(*) FROM Presenze WHERE Codice_Cliente='CL20001'").ToString() = "1", 90), "no presence")
+                Assert.True(Attendi(Function() Ricevuti(9013, "received", n).Contains("screen=" & Chr(12) & "OK|ABILITATO"), 90), "text not delivered")
+            Finally
+                If Not gw.HasExited Then gw.Kill()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Lettore_PW1000_badge_ingresso_relay_e_testo()
         Using s As New Sito()
             ' "FFEEDDCC" read by the reader is byte-reversed to CCDDEEFF, i.e. 3437096703

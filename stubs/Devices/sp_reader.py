@@ -7,7 +7,8 @@ address (default 127.0.0.2, the reader's Indirizzo_IP in Dettaglio_Terminali):
   (the reply is held by the gateway until it has a command for this reader), "keepalive" and "batch";
 - keeps every request it sent and every reply body it got in <data folder>/sp_reader.json.
 A control port on 127.0.0.1 (default 9013) lets a test act as the person at the reader:
-GET /push?kind=online&code=<badge>&id=<address> (also kind=keepalive|batch); the push runs in the background.
+GET /push?kind=online&code=<badge>&id=<address> (also kind=keepalive|batch; query=<text> sends that query string as the
+online request's own); the push runs in the background.
 Usage: sp_reader.py <data folder> [reader ip] [control port] [gateway host:port]"""
 import base64, http.client, json, os, sys, threading
 from http.server import BaseHTTPRequestHandler, ThreadingHTTPServer
@@ -45,9 +46,9 @@ def push(kind, path):
         save()
 
 
-def start_push(kind, code='', ident='1'):
+def start_push(kind, code='', ident='1', query=None):
     if kind == 'online':
-        path = '/online.cgi?trsn=0,0,0,0,%s&id=%s&' % (code, ident)
+        path = '/online.cgi?' + (query if query is not None else 'trsn=0,0,0,0,%s&id=%s&' % (code, ident))
     elif kind == 'batch':
         path = '/batch.cgi?id=%s&' % ident
     else:
@@ -85,7 +86,7 @@ class Control(BaseHTTPRequestHandler):
         url = urlsplit(self.path)
         q = dict(parse_qsl(url.query))
         if url.path == '/push':
-            start_push(q.get('kind', 'online'), q.get('code', ''), q.get('id', '1'))
+            start_push(q.get('kind', 'online'), q.get('code', ''), q.get('id', '1'), q.get('query'))
             out = b'queued'
         else:
             out = json.dumps(STATE).encode()
