@@ -453,9 +453,9 @@ Partial Public Class Service1
                         Retry = 2
                         ID_Presenza = Num_Contatore(2, 22) + 1
                         Dim GestitoZero As Boolean = False
-                        ' When Nullo_Vuoto treats the new value as empty, numbering starts at 1
-                        ' and the counter row for type 22 is created instead of updated.
-                        If Nullo_Vuoto(ID_Presenza) Then
+                        ' When the counter row for type 22 is missing, numbering starts at 1
+                        ' and the row is created instead of updated.
+                        If DExistsQ("*", "Contatori", "Cd_Tipo=22") = 0 Then
                             GestitoZero = True
                             ID_Presenza = 1
                         End If
