@@ -67,6 +67,7 @@ Partial Public Class Service1
                 Right(Codice_Tessera, 1) = "<")) Then
                 Dim Punto_Int As Integer
                 Punto_Int = InStr(1, Codice_Tessera, "?")
+                If Punto_Int = 0 Then Punto_Int = Len(Codice_Tessera)
                 wCodice_Cliente = Mid(Codice_Tessera, 2, Punto_Int - 2)
             Else
                 wCodice_Cliente = Codice_Tessera
