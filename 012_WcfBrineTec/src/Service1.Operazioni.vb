@@ -503,7 +503,7 @@ Partial Public Class Service1
             Ritorno = Semaphore(103, True)
             ID_Presenza = Num_Contatore(2, 22) + 1
             SQL = "UPDATE Contatori SET ContatoreN = @p0 WHERE Cd_Tipo = 22"
-            ParamCommand(SQL, ID_Presenza).ExecuteNonQuery()
+            If ParamCommand(SQL, ID_Presenza).ExecuteNonQuery() = 0 Then ParamCommand("INSERT INTO Contatori (Cd_Tipo, ContatoreN) VALUES (22, @p0)", ID_Presenza).ExecuteNonQuery()
             Ritorno = Semaphore(103, False)
 
             If GestioneUscita Then
