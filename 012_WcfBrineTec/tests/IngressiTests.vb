@@ -103,6 +103,32 @@ Public Class IngressiTests
     End Sub
 
     <Fact>
+    Public Sub Senza_riga_contatore_ogni_presenza_ha_il_suo_ID()
+        ' no counter row of type 22 yet: a client, a fixed-term certificate and a day ticket, each admitted twice
+        Dim s = New Sito()
+        Try
+            Dati.Base(s)
+            Dati.Cliente(s, "CL20001", "AB001")
+            s.Seed("INSERT INTO Tabella_ScadenzeFisse (Tipo_Scadenza, Scadenza, Ingresso, Gestisci, Importo, Pagamento, Cd_Iva, Durata_Std) VALUES (1, 'CERTIFICATO MEDICO', -1, 0, 0, 0, '22', 12)",
+                   "INSERT INTO Anagrafica_Clienti (Codice_Cliente, Cognome, Nome, Stato, Fido_Cliente, Controlli_Cliente) VALUES ('CL20002', 'NERI', 'ANNA', 1, 0, 0)",
+                   "INSERT INTO AnagraficaC_Clienti (Codice_Cliente, Data_Rinnovo, Data_Scadenza, Pagato, Tipo_Certificato) VALUES ('CL20002', DATEADD(day, -10, GETDATE()), DATEADD(day, 10, GETDATE()), -1, 1)",
+                   "INSERT INTO Anagrafica_Biglietti (Codice_Biglietto, Descrizione, Codice_Struttura, Accessi_Multipli, Utilizzo_AltriGiorni, Tipo_Gestione, Tempo_Permanenza) VALUES ('BG03', 'DUE INGRESSI', 'ST001', 1, 2, 0, 0)",
+                   "INSERT INTO Gestione_Biglietti (Codice_Biglietto, Codice_Tessera, Data_Acquisto, Data_Inizio, Sedute, SeduteFatte, Scaduta) VALUES ('BG03', 'TK000702', GETDATE(), DATEADD(day, -1, GETDATE()), 2, 0, 0)")
+            For Each codice In {"CL20001", "CL20002", "TK000702"}
+                s.Seed("DELETE FROM Contatori")
+                For i = 1 To 2
+                    Dim err As String = Nothing
+                    s.Client().Elabora_Messaggi("001", 1, codice, 1, 1, err)
+                    Assert.True(String.IsNullOrEmpty(err), err)
+                Next
+                Assert.Equal(2, CInt(Scalar(s.Db, "SELECT Count(Distinct ID_Presenza) FROM Presenze WHERE Codice_Tessera='" & codice & "'")))
+            Next
+        Finally
+            s.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Uscita_dopo_ingresso()
         Dati.Cliente(S, "CL10005", "AB001")
         Leggi("CL10005", 1)
