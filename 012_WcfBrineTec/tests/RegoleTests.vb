@@ -30,6 +30,23 @@ Public Class RegoleTests
     End Sub
 
     <Fact>
+    Public Sub Il_limite_di_ingressi_di_una_struttura_non_vale_per_la_successiva()
+        ' once a day on ST001 (AB003), no limit on ST002 (AB004): the second entry of the day is for ST002 only
+        S.Seed("INSERT INTO Anagrafica_Strutture (Codice_Struttura, Descrizione, Abilita_Ingresso, Esterna, NoVerifica_Ingresso, Con_Accompagnatore, Tolleranza, APrenotazione) VALUES ('ST002', 'PISCINA', -1, 0, 0, 0, 0, 0)",
+               "INSERT INTO Anagrafica_Abbonamenti (Codice_Abbonamento, Descrizione, FrequenzaDD, ID_Intervallo, Tempo_Permanenza, Giornaliero, Gympass) VALUES ('AB003', 'SALA UNA VOLTA AL GIORNO', 0, 0, 0, 0, 0)",
+               "INSERT INTO Anagrafica_Abbonamenti (Codice_Abbonamento, Descrizione, FrequenzaDD, ID_Intervallo, Tempo_Permanenza, Giornaliero, Gympass) VALUES ('AB004', 'PISCINA LIBERA', 0, 0, 0, 0, 0)",
+               "INSERT INTO Abbonamenti_Strutture (Codice_Abbonamento, Codice_Struttura, FrequenzaDD, ID_Intervallo, Tempo_Permanenza) VALUES ('AB003', 'ST001', 1, 1, 0)")
+        Dati.Cliente(S, "CL30007", "AB003")
+        S.Seed("INSERT INTO Iscrizioni_Strutture (Codice_Abbonamento, Codice_Cliente, Codice_Iscrizione, Codice_Struttura, Tipologia, Sedute, SeduteFatte, Data_Inizio, Data_Scadenza, Data_Fine, Scaduta, Chiusa, Prog_Riga, Giornaliero) " &
+               "VALUES ('AB004', 'CL30007', 'ISCL30007P', 'ST002', 1, 0, 0, DATEADD(day, -30, GETDATE()), DATEADD(day, 30, GETDATE()), DATEADD(day, 30, GETDATE()), 0, 0, 2, 0)")
+        Leggi("CL30007", 1)
+        Leggi("CL30007", 1)
+        Assert.Equal(2, Presenze("CL30007"))
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM Presenze_Strutture WHERE Codice_Cliente='CL30007' AND Codice_Struttura='ST001'")))
+        Assert.Equal(2, CInt(Scalar(S.Db, "SELECT Count(*) FROM Presenze_Strutture WHERE Codice_Cliente='CL30007' AND Codice_Struttura='ST002'")))
+    End Sub
+
+    <Fact>
     Public Sub Festivo_a_centro_chiuso_non_entra()
         Dati.Cliente(S, "CL30006", "AB001")
         S.Seed("INSERT INTO Tabella_Festivi (ID_Festivita, Club_Open) VALUES ('" & Today.ToString("yyyy-MM-dd") & "', 0)")
