@@ -55,6 +55,14 @@ Public Class IngressiTests
     End Sub
 
     <Fact>
+    Public Sub Codice_Bis_chiuso_da_maggiore_entra()
+        ' a reader that frames the card as ";...>" instead of ";...?"
+        Dati.Cliente(S, "CL10007", "AB001", "0004407777")
+        Leggi(";0004407777>", 1)
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM Presenze WHERE Codice_Cliente='CL10007'")))
+    End Sub
+
+    <Fact>
     Public Sub Frequenza_una_volta_al_giorno_rifiuta_il_secondo_ingresso()
         Dati.Cliente(S, "CL10003", "AB002")
         Leggi("CL10003", 1)
