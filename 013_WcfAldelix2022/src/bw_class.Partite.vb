@@ -155,7 +155,7 @@ Partial Public Class clsWebClass
         Dim StringaXML As String
         Dim rdr As SqlDataReader
 
-        DataAgg = Format(Today(), "dd/MM/yyyy")
+        DataAgg = Today()
 
         cnGlob.ConnectionString = strConnection
         cnGlob.Open()
