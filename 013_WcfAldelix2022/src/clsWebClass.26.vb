@@ -43,7 +43,7 @@ Partial Public Class clsWebClass
 
         ID_Sessione = Genera_Random()
         OutMsg = " ID_Sessione=" & ID_Sessione
-        Data_Scadenza = Format(Today, "dd/MM/yyyy")
+        Data_Scadenza = Today
 
         cnGlob.ConnectionString = strConnection
         cnGlob.Open()
@@ -243,7 +243,7 @@ Partial Public Class clsWebClass
 
         ID_Sessione = Genera_Random()
         OutMsg = " ID_Sessione=" & ID_Sessione
-        Data_Scadenza = Format(Today, "dd/MM/yyyy")
+        Data_Scadenza = Today
 
         cnGlob.ConnectionString = strConnection
         cnGlob.Open()
