@@ -52,7 +52,7 @@ Partial Public Class clsWebClass
         ' explicitly instead.
         WStr = " ID_Sessione=" & ID_Sessione
 
-        Dim Datarif_Date As Date = Strings.Format(Today, "dd/MM/yyyy")
+        Dim Datarif_Date As Date = Today
 
         ' The connection is opened before the Try, so a failure to open reaches the caller without
         ' the XML envelope.
