@@ -30,7 +30,7 @@ Partial Public Class clsWebClass
 
         ID_Sessione = Genera_Random()
         StrWhere = " ID_Sessione=" & ID_Sessione
-        DataTmp = Format(Today, "dd/MM/yyyy")
+        DataTmp = Today
         cnGlob.ConnectionString = strConnection
         cnGlob.Open()
 
@@ -367,7 +367,7 @@ Partial Public Class clsWebClass
 
         ID_Sessione = Genera_Random()
         StrWhere = " ID_Sessione=" & ID_Sessione
-        DataTmp = Format(Today, "dd/MM/yyyy")
+        DataTmp = Today
         cnGlob.ConnectionString = strConnection
         cnGlob.Open()
 
