@@ -24,7 +24,7 @@ Partial Public Class clsWebClass
         ID_Sessione = Genera_Random()
         Dim mynomesessione As String = " ID_Sessione=" & ID_Sessione
         Dim OggiStr As Date
-        OggiStr = Format(Today, "dd/MM/yyyy")
+        OggiStr = Today
         ' This open is outside Try, so a connection failure reaches the caller instead of the XML
         ' reply.
         cnGlob.ConnectionString = strConnection
