@@ -22,7 +22,7 @@ Partial Public Class clsWebClass
         Dim xRead As SqlDataReader
 
         ' Today at midnight, with the time part dropped.
-        Dim CurDate As Date = Format(Today, "dd/MM/yyyy")
+        Dim CurDate As Date = Today
 
         Dim xRis As Object
 
