@@ -120,7 +120,7 @@ Partial Public Class clsWebClass
                 cnGlob.Open()
             End If
 
-            DataValida = Format(Today, "dd/MM/yyyy")
+            DataValida = Today
 
             sSQL = "DELETE FROM wTmp_PromoWeb_SQL " &
                    " WHERE Modalita=2 AND Codice_Cliente=@p0"
