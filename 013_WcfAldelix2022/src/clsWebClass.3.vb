@@ -41,9 +41,8 @@ Partial Public Class clsWebClass
         Dim Sospeso_Oggi As Object
         Dim NumeroCorsi As Object
 
-        ' The Date is rebuilt from a dd/MM/yyyy string, so reading it back depends on the thread
-        ' culture taking the day first.
-        Data_Fine_Corente = Format(Today, "dd/MM/yyyy")
+        ' Today's date, which has no time part.
+        Data_Fine_Corente = Today
 
         Try
             ' cnGlob is shared and is opened only when it is not already open.
