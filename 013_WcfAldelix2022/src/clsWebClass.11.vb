@@ -16,9 +16,8 @@ Partial Public Class clsWebClass
 	Private Function Calcolo_Eta(ByRef op As Object, ByRef Datarif As Object) As Integer
 		Dim FTN As String = "Calcolo_Eta"
 		Try
-			' Formatting and re-parsing drops the time of day, but it relies on the current
-			' culture reading dd/MM/yyyy.
-			Dim dtDataOdierna As Date = CDate(Format(Today, "dd/MM/yyyy"))
+			' Today's date, which has no time part.
+			Dim dtDataOdierna As Date = Today
 			Dim mesi As Integer
 			Dim Anni As Integer
 
