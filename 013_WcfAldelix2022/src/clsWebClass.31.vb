@@ -244,7 +244,7 @@ Partial Public Class clsWebClass
             strSQL = "INSERT INTO wTmp_Storico_Archivi1_SQL (Cd_Transazione, ID_Sessione) " &
                      " SELECT DISTINCT Cd_Transazione, " & ID_Sessione &
                      " FROM wTmp_VenditeIncas " &
-                     " WHERE (Venduto-Incassato)>=1"
+                     " WHERE (Venduto-Incassato)>=1 AND " & WStr
 
             RunCommandFromSQL(strSQL, Nothing, 30)
 
