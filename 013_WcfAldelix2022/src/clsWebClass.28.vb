@@ -205,7 +205,7 @@ Partial Public Class clsWebClass
                                 " AND Gestione_Biglietti.Scaduta=0"
                                 'Filtro X Area
                                 If Codice_Area = "000" Then
-                                    SQLRead = SQLRead & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area<>'')"
+                                    SQLRead = SQLRead & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area='')"
                                 Else
                                     SQLRead = SQLRead & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                                 End If
@@ -234,7 +234,7 @@ Partial Public Class clsWebClass
                                 " AND Bigliettazione_Carrello.Stato=1 AND Bigliettazione_Carrello_Dett.Data_Validita=" & Data_SqlQ(Datarif)
                                 'Filtro X Area
                                 If Codice_Area = "000" Then
-                                    SQLRead = SQLRead & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area<>'')"
+                                    SQLRead = SQLRead & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area='')"
                                 Else
                                     SQLRead = SQLRead & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                                 End If
@@ -256,7 +256,7 @@ Partial Public Class clsWebClass
                                 " AND wTmp_Bigliettazione_Carrello_SQL.Data_Validita=" & Data_SqlQ(Datarif)
                                 'Filtro X Area
                                 If Codice_Area = "000" Then
-                                    SQLRead = SQLRead & " AND (wTmp_Bigliettazione_Carrello_SQL.Codice_Area Is Null OR wTmp_Bigliettazione_Carrello_SQL.Codice_Area<>'')"
+                                    SQLRead = SQLRead & " AND (wTmp_Bigliettazione_Carrello_SQL.Codice_Area Is Null OR wTmp_Bigliettazione_Carrello_SQL.Codice_Area='')"
                                 Else
                                     SQLRead = SQLRead & " AND wTmp_Bigliettazione_Carrello_SQL.Codice_Area=" & CChrQ(Codice_Area)
                                 End If
@@ -295,7 +295,7 @@ Partial Public Class clsWebClass
                                     " AND Gestione_Biglietti.Scaduta=0"
                                 'Filtro X Area
                                 If Codice_Area = "000" Then
-                                    SQLRead = SQLRead & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area<>'')"
+                                    SQLRead = SQLRead & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area='')"
                                 Else
                                     SQLRead = SQLRead & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                                 End If
@@ -324,7 +324,7 @@ Partial Public Class clsWebClass
                                     " AND Bigliettazione_Carrello.Stato=1 AND Bigliettazione_Carrello_Dett.Data_Validita=" & Data_SqlQ(Datarif)
                                 'Filtro X Area
                                 If Codice_Area = "000" Then
-                                    SQLRead = SQLRead & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area<>'')"
+                                    SQLRead = SQLRead & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area='')"
                                 Else
                                     SQLRead = SQLRead & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                                 End If
@@ -346,7 +346,7 @@ Partial Public Class clsWebClass
                                     " AND wTmp_Bigliettazione_Carrello_SQL.Data_Validita=" & Data_SqlQ(Datarif)
                                 'Filtro X Area
                                 If Codice_Area = "000" Then
-                                    SQLRead = SQLRead & " AND (wTmp_Bigliettazione_Carrello_SQL.Codice_Area Is Null OR wTmp_Bigliettazione_Carrello_SQL.Codice_Area<>'')"
+                                    SQLRead = SQLRead & " AND (wTmp_Bigliettazione_Carrello_SQL.Codice_Area Is Null OR wTmp_Bigliettazione_Carrello_SQL.Codice_Area='')"
                                 Else
                                     SQLRead = SQLRead & " AND wTmp_Bigliettazione_Carrello_SQL.Codice_Area=" & CChrQ(Codice_Area)
                                 End If
@@ -377,7 +377,7 @@ Partial Public Class clsWebClass
                                         " AND Gestione_Biglietti.Scaduta=0"
                                     'Filtro X Area
                                     If Codice_Area = "000" Then
-                                        SQLRead = SQLRead & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area<>'')"
+                                        SQLRead = SQLRead & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area='')"
                                     Else
                                         SQLRead = SQLRead & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                                     End If
@@ -408,7 +408,7 @@ Partial Public Class clsWebClass
                                         " AND Bigliettazione_Carrello_Dett.Data_Validita=" & Data_SqlQ(Datarif)
                                     'Filtro X Area
                                     If Codice_Area = "000" Then
-                                        SQLRead = SQLRead & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area<>'')"
+                                        SQLRead = SQLRead & " AND (Anagrafica_Strutture.Codice_Area Is Null OR Anagrafica_Strutture.Codice_Area='')"
                                     Else
                                         SQLRead = SQLRead & " AND Anagrafica_Strutture.Codice_Area=" & CChrQ(Codice_Area)
                                     End If
@@ -434,7 +434,7 @@ Partial Public Class clsWebClass
                                         " AND wTmp_Bigliettazione_Carrello_SQL.Data_Validita=" & Data_SqlQ(Datarif)
                                     'Filtro X Area
                                     If Codice_Area = "000" Then
-                                        SQLRead = SQLRead & " AND (wTmp_Bigliettazione_Carrello_SQL.Codice_Area Is Null OR wTmp_Bigliettazione_Carrello_SQL.Codice_Area<>'')"
+                                        SQLRead = SQLRead & " AND (wTmp_Bigliettazione_Carrello_SQL.Codice_Area Is Null OR wTmp_Bigliettazione_Carrello_SQL.Codice_Area='')"
                                     Else
                                         SQLRead = SQLRead & " AND wTmp_Bigliettazione_Carrello_SQL.Codice_Area=" & CChrQ(Codice_Area)
                                     End If
