@@ -78,7 +78,7 @@ Partial Public Class clsWebClass
             End If
             Select Case cUM
                 Case 1 '.......MESI
-                    DScad = DateAdd("m", CDbl(Data_Rinnovo - 1), MDaA)
+                    DScad = DateAdd("d", -1, DateAdd("m", CDbl(Data_Rinnovo), MDaA))
                 Case 2
                     DScad = DateAdd("d", CDbl(Data_Rinnovo - 1), MDaA)
             End Select
