@@ -325,7 +325,7 @@ Partial Public Class ServiceTests
         Assert.Contains("TESSERA " & t, r.Element("MSG").Value)
         Dim row = Table(S.Db, "SELECT Data_Rinnovo, Data_Scadenza, Costo_Certificato, Web_Pren, Fatto FROM AnagraficaC_Clienti WHERE Codice_Cliente='" & cli & "'").Rows(0)
         Assert.Equal(Today.AddDays(1), CDate(row("Data_Rinnovo")))
-        Assert.Equal(Today.AddDays(1).AddMonths(11), CDate(row("Data_Scadenza")))
+        Assert.Equal(Today.AddDays(1).AddMonths(12).AddDays(-1), CDate(row("Data_Scadenza")))
         Assert.Equal(25.0, Num(row("Costo_Certificato")))
         Assert.Equal(1, CInt(row("Web_Pren")))
         Assert.Equal(1, CInt(Scalar(S.Db, "SELECT COUNT(*) FROM Gestione_ProgSoci WHERE Tipo_Scadenza=" & tipo & " AND Codice_Cliente='" & cli & "'")))
