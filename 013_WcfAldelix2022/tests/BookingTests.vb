@@ -165,6 +165,22 @@ Partial Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub Waiting_list_client_paying_each_lesson_is_promoted_at_the_course_price()
+        Dim t = Tag(), cs = "CS" & t
+        Dim id = Corso(t, 1, ", Costo_Corso, Pren_ADebito_Web", ", 12.5, -1")
+        Piano("CA" & t, cs, 10)
+        AddClient("CB" & t, "ub" & t, "p")
+        Assert.Equal("1", Pren("ConfermaPrenotazione", "CA" & t, cs, id).Element("ESITO").Value)
+        Assert.Equal("1", Pren("ConfermaPrenotazione", "CB" & t, cs, id).Element("ESITO").Value)
+        Assert.Equal(0, CInt(Prenotazione("CB" & t)("Enroll")))
+        Dim canc = S.Xml("CancellaPrenotazione", "Clienteid", "CA" & t, "op", "2", "Prenid", CStr(Prenotazione("CA" & t)("ID")), "Orarioid", id)
+        Assert.Equal("CB" & t, canc.Element("CODLISTA").Value)
+        Dim row = Table(S.Db, "SELECT Enroll, Costo_Prenotazione FROM Gestione_Prenotazioni_Corsi WHERE Codice_Cliente='CB" & t & "'").Rows(0)
+        Assert.NotEqual(0, CInt(row("Enroll")))
+        Assert.Equal(12.5, Num(row("Costo_Prenotazione")))
+    End Sub
+
+    <Fact>
     Public Sub Cancelling_gives_back_the_last_entry_and_reopens_the_plan_but_not_inside_the_cancel_window()
         Dim t = Tag(), cs = "CS" & t, cli = "CL" & t
         Dim id = Corso(t, 5)
