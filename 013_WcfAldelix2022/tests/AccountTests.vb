@@ -134,6 +134,22 @@ Partial Public Class ServiceTests
         Assert.Equal("1", S.Xml("IdentificazioneCliente", "userName", "n" & t, "password", "q" & t).Element("ISAUTH").Value)
     End Sub
 
+    <Fact>
+    Public Sub Registration_keeps_the_notes_without_a_city_and_gives_a_known_tax_code_its_web_account()
+        Dim t = Tag()
+        Dim reg = Function(cf As String, user As String, notes As String) S.Xml("Nuovo_Utente", "ID", "", "Cognome", "Bianchi", "Nome", "Luca", "Indirizzo", "Via Po 3",
+                      "EMail", user & "@cliente.test", "Cellulare", "3331112222", "CodFisc", cf, "Citta", "", "Provincia", "", "Cap", "", "NoteD", notes,
+                      "Sesso", "M", "Data_Nascita", "03/04/1985", "Luogo_Nascita", "", "IDUtente", user, "PwdUtente", "w" & t, "Tipo_Prov", "1")
+        Assert.Equal("1", reg("BNCLCU" & t, "b" & t, "Allergico al lattice").Element("ESITO").Value)
+        Assert.Equal("Allergico al lattice", CStr(Scalar(S.Db, "SELECT Notes FROM Registrazioni_Web WHERE TipoOp=1 AND Cliente_User='b" & t & "'")))
+        ' A client of the centre without a web account registers with his tax code: the account goes to him.
+        Exec(S.Db, "INSERT INTO Anagrafica_Clienti (Codice_Cliente, Cognome, Nome, Codice_Fisc) VALUES ('CK" & t & "', 'VERDI', 'ANNA', 'VRDNNA" & t & "')")
+        Assert.Contains("già presente", reg("VRDNNA" & t, "v" & t, "").Element("ERRMSG").Value)
+        Dim login = S.Xml("IdentificazioneCliente", "userName", "v" & t, "password", "w" & t)
+        Assert.Equal("1", login.Element("ISAUTH").Value)
+        Assert.Equal("CK" & t, login.Element("USERID").Value)
+    End Sub
+
     Private Function Utente(op As String, code As String, ParamArray more As String()) As XElement
         Dim args As New List(Of String) From {"op", op, "Codice_Cliente", code}
         Dim values As New Dictionary(Of String, String)
