@@ -95,6 +95,24 @@ Public Class ShopTests
     End Sub
 
     <Fact>
+    Public Sub Membership_for_renewals_only_is_refused_while_the_running_one_is_far_from_its_end()
+        Dim t = Tag()
+        Settings("", "")
+        Seed("UPDATE Impostazioni_Funzionamento SET Giorni_Rinnovo=30",
+             "INSERT INTO Anagrafica_Abbonamenti (Codice_Abbonamento, Descrizione, Costo_Abbonamento, Attivo, Web, Vendita_Esclusiva, Pass, Limite_Web) VALUES ('AR" & t & "', 'SOLO RINNOVI', 250, -1, -1, 2, 0, 0)")
+        For Each c In {New With {.Code = "CV" & t, .Fine = Date.Today.AddDays(10)}, New With {.Code = "CF" & t, .Fine = Date.Today.AddDays(90)}}
+            Client(c.Code)
+            Seed("INSERT INTO Gestione_Iscrizioni (Codice_Cliente, Codice_Iscrizione, Codice_Abbonamento, Descrizione, Data_Inizio, Data_Fine, Scaduta) VALUES ('" & c.Code & "', 'I" & c.Code &
+                 "', 'AR" & t & "', 'SOLO RINNOVI', '2025-01-01', " & SqlDate(c.Fine) & ", 0)")
+        Next
+        Dim sell = Function(cli As String) S.Xml("Carrello_Vendite_Riepilogo", "Tipo", "1", "Codice", "AR" & t, "Cliente", cli, "Importo", "250")
+        Assert.Equal("1", sell("CV" & t).Element("ESITO").Value)
+        Dim early = sell("CF" & t)
+        Assert.Equal("0", early.Element("ESITO").Value)
+        Assert.Contains("RINNOVO", early.Element("ERRMSG").Value)
+    End Sub
+
+    <Fact>
     Public Sub Membership_goes_into_the_cart_with_its_dates_and_is_removed_from_it()
         Dim t = Tag(), cli = "CL" & t
         Settings("Canc_Web", "30")
@@ -249,6 +267,22 @@ Public Class ShopTests
         Assert.Equal("1", Area(S.Xml("Elenco_Biglietti_Disp", "Cliente", cli, "Datarif", day.ToString("dd/MM/yyyy")), t).Element("BIGLIETTO").Element("DISP").Value)
         Assert.Equal(3, CInt(Scalar(S.Db, "SELECT Stato FROM Bigliettazione_Carrello WHERE Codice_Vendita='OLD" & t & "'")))
         Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Stato FROM Bigliettazione_Carrello WHERE Codice_Vendita='NEW" & t & "'")))
+    End Sub
+
+    <Fact>
+    Public Sub Daily_capacity_counts_tickets_valid_since_an_earlier_day_and_the_generic_area_only_its_own()
+        Dim t = Tag(), cli = "CL" & t, day = Date.Today.AddDays(9).ToString("dd/MM/yyyy")
+        Settings("Biglietti_Giorni", "30")
+        Client(cli)
+        TicketArea(t, 1)
+        Seed("UPDATE Anagrafica_Biglietti SET Validita=2, Valido_Da='2020-01-01' WHERE Codice_Biglietto='BI" & t & "'",
+             "INSERT INTO Anagrafica_Strutture (Codice_Struttura, Descrizione, Max_Biglietti, Attivo) VALUES ('SG" & t & "', 'SOLARIUM', 1, -1)",
+             "INSERT INTO Anagrafica_Biglietti (Codice_Biglietto, Descrizione, Descrizione_E, Codice_Struttura, EasyT, Validita, Tipo_Gestione, Importo, MaxClienti, Fascia_Ingresso, Cd_Iva, Emissione_Da, Emissione_A, TipoDurata, Durata) " &
+             "VALUES ('BG" & t & "', 'LAMPADA', 'LAMPADA', 'SG" & t & "', -1, 1, 0, 10, 1, 0, '22', '1900-01-01 00:00:00', '1900-01-01 23:59:00', 1, 1)")
+        Dim buy = Function(code As String, line As String) S.Xml("Registra_Transazione", "Cliente", cli, "Codice_Vendita", code & t, "Datarif", day, "Stato", "1", "Importo", "10", "Acquisti", line)
+        Assert.Equal("1", buy("V1", "[A" & t & "][0][BI" & t & "][10][]").Element("ESITO").Value)
+        Assert.Contains("disponibilità giornaliera", buy("V2", "[A" & t & "][0][BI" & t & "][10][]").Element("ERRMSG").Value)
+        Assert.Equal("1", buy("V3", "[000][0][BG" & t & "][10][]").Element("ESITO").Value)
     End Sub
 
     ' ---------------------------------------------------------------- I. video on demand
