@@ -140,7 +140,7 @@ Partial Public Class clsWebClass
                         & " AND Orario_Istruttori_Corsi.DaData<=" & Data_SqlQ(Datarif) & " AND Orario_Istruttori_Corsi.AData>=" & Data_SqlQ(Datarif) _
                         & " AND " & TipoAgenda & ".Tipologia=2 AND " & TipoAgenda & ".Sostituto=0 AND " & TipoAgenda & ".Data_Appuntamento=" & Data_SqlQ(Datarif) _
                         & " UNION SELECT DISTINCT 2 AS Tipo, Orario_Servizi.Codice_Servizio AS Codice, Orario_Servizi.ID, Anagrafica_Servizi.Descrizione AS Descrizione, -1 AS APrenotazione, Anagrafica_Servizi.Tolleranza, Orario_Servizi.DaOre AS DaOre, Orario_Servizi.AOre, '' AS Addetto " _
-                        & " FROM Orario_Servizi INNER JOIN Anagrafica_Servizi ON Orario_Servizi.Codice_Servizio=Anagrafica_Servizi.Codice_Servizio LEFT JOIN " & TipoAgenda & " ON Orario_Servizi.ID=" & TipoAgenda & ".IDProv " _
+                        & " FROM Orario_Servizi INNER JOIN Anagrafica_Servizi ON Orario_Servizi.Codice_Servizio=Anagrafica_Servizi.Codice_Servizio LEFT JOIN " & TipoAgenda & " ON Orario_Servizi.ID=" & TipoAgenda & ".IDProv AND " & TipoAgenda & ".Data_Appuntamento=" & Data_SqlQ(Datarif) & " " _
                         & " WHERE Anagrafica_Servizi.Codice_Area In (SELECT Codice_Area FROM Personale_Aree WHERE Codice_Personale=" & CChrQ(Addetto) & ") AND Orario_Servizi.GiornoSettimana=" & Giorno _
                         & " AND Orario_Servizi.DaData<=" & Data_SqlQ(Datarif) & " AND Orario_Servizi.AData>=" & Data_SqlQ(Datarif) _
                         & " AND " & TipoAgenda & ".IDProv Is Null "
