@@ -262,7 +262,7 @@ Partial Public Class clsWebClass
                                              " FROM Gestione_Biglietti INNER JOIN Anagrafica_Biglietti ON Gestione_Biglietti.Codice_Biglietto=Anagrafica_Biglietti.Codice_Biglietto" & _
                                              " INNER JOIN Anagrafica_Strutture ON Anagrafica_Biglietti.Codice_Struttura=Anagrafica_Strutture.Codice_Struttura " & _
                                              " WHERE ((Anagrafica_Biglietti.Validita=1) OR (Anagrafica_Biglietti.Validita=2" & _
-                                             " AND Anagrafica_Biglietti.Valido_Da>=" & Data_SqlQ(Data_Rif) & " AND (Anagrafica_Biglietti.Valido_A Is Null OR Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Data_Rif) & "))) " & _
+                                             " AND Anagrafica_Biglietti.Valido_Da<=" & Data_SqlQ(Data_Rif) & " AND (Anagrafica_Biglietti.Valido_A Is Null OR Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Data_Rif) & "))) " & _
                                              " AND Gestione_Biglietti.Data_Inizio=" & Data_SqlQ(Data_Rif) & _
                                              " AND Gestione_Biglietti.Scaduta=0 " & _
                                              " AND (Anagrafica_Biglietti.Fascia_Ingresso=0 OR Anagrafica_Biglietti.Fascia_Ingresso=" & Num_SqlQ(Fascia) & ") "
@@ -286,7 +286,7 @@ Partial Public Class clsWebClass
                                              " INNER JOIN Anagrafica_Biglietti ON Bigliettazione_Carrello_Dett.Codice_Acquisto=Anagrafica_Biglietti.Codice_Biglietto" & _
                                              " INNER JOIN Anagrafica_Strutture ON Anagrafica_Biglietti.Codice_Struttura=Anagrafica_Strutture.Codice_Struttura " & _
                                              " WHERE ((Anagrafica_Biglietti.Validita=1) OR (Anagrafica_Biglietti.Validita=2" & _
-                                             " AND Anagrafica_Biglietti.Valido_Da>=" & Data_SqlQ(Data_Rif) & " AND (Anagrafica_Biglietti.Valido_A Is Null OR Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Data_Rif) & "))) " & _
+                                             " AND Anagrafica_Biglietti.Valido_Da<=" & Data_SqlQ(Data_Rif) & " AND (Anagrafica_Biglietti.Valido_A Is Null OR Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Data_Rif) & "))) " & _
                                              " AND Bigliettazione_Carrello.Stato=1 AND Bigliettazione_Carrello_Dett.Data_Validita=" & Data_SqlQ(Data_Rif) & _
                                              " AND (Anagrafica_Biglietti.Fascia_Ingresso=0 OR Anagrafica_Biglietti.Fascia_Ingresso=" & Num_SqlQ(Fascia) & ") "
                                     If Codice_Area = "000" Then
@@ -343,7 +343,7 @@ Partial Public Class clsWebClass
                                              " FROM Gestione_Biglietti INNER JOIN Anagrafica_Biglietti ON Gestione_Biglietti.Codice_Biglietto=Anagrafica_Biglietti.Codice_Biglietto" & _
                                              " INNER JOIN Anagrafica_Strutture ON Anagrafica_Biglietti.Codice_Struttura=Anagrafica_Strutture.Codice_Struttura " & _
                                              " WHERE ((Anagrafica_Biglietti.Validita=1) OR (Anagrafica_Biglietti.Validita=2" & _
-                                             " AND Anagrafica_Biglietti.Valido_Da>=" & Data_SqlQ(Data_Rif) & " AND (Anagrafica_Biglietti.Valido_A Is Null OR Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Data_Rif) & "))) " & _
+                                             " AND Anagrafica_Biglietti.Valido_Da<=" & Data_SqlQ(Data_Rif) & " AND (Anagrafica_Biglietti.Valido_A Is Null OR Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Data_Rif) & "))) " & _
                                              " AND Gestione_Biglietti.Data_Inizio=" & Data_SqlQ(Data_Rif) & _
                                              " AND Gestione_Biglietti.Scaduta=0 " & _
                                              " AND (Anagrafica_Biglietti.Fascia_Ingresso=0) "
@@ -365,7 +365,7 @@ Partial Public Class clsWebClass
                                              " INNER JOIN Anagrafica_Biglietti ON Bigliettazione_Carrello_Dett.Codice_Acquisto=Anagrafica_Biglietti.Codice_Biglietto" & _
                                              " INNER JOIN Anagrafica_Strutture ON Anagrafica_Biglietti.Codice_Struttura=Anagrafica_Strutture.Codice_Struttura " & _
                                              " WHERE ((Anagrafica_Biglietti.Validita=1) OR (Anagrafica_Biglietti.Validita=2" & _
-                                             " AND Anagrafica_Biglietti.Valido_Da>=" & Data_SqlQ(Data_Rif) & " AND (Anagrafica_Biglietti.Valido_A Is Null OR Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Data_Rif) & "))) " & _
+                                             " AND Anagrafica_Biglietti.Valido_Da<=" & Data_SqlQ(Data_Rif) & " AND (Anagrafica_Biglietti.Valido_A Is Null OR Anagrafica_Biglietti.Valido_A>=" & Data_SqlQ(Data_Rif) & "))) " & _
                                              " AND Bigliettazione_Carrello.Stato=1 AND Bigliettazione_Carrello_Dett.Data_Validita=" & Data_SqlQ(Data_Rif) & _
                                              " AND (Anagrafica_Biglietti.Fascia_Ingresso=0) "
                                     If Codice_Area = "000" Then
