@@ -230,6 +230,10 @@ Partial Public Class clsWebClass
             TuttoOK = 0
             MsgErrore = ex.Message.ToString
             WriteLog("Funzione: " & NomeFunzione & " Numero errore: " & Err.Number & " Messaggio errore: " & MsgErrore)
+            Try
+                RunCommandFromSQL("DELETE FROM wTmp_AzioniGiornaliere_SQL WHERE " & StrSessione, Nothing, 30)
+            Catch
+            End Try
 
         Finally
 
