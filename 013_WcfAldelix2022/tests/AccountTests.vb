@@ -108,6 +108,20 @@ Partial Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub Credentials_recovery_takes_the_email_as_typed_and_finds_staff_sharing_the_tax_code()
+        Dim t = Tag()
+        AddClient("CL" & t, "u" & t, "p" & t)
+        Exec(S.Db, "INSERT INTO Anagrafica_Istruttori (Codice_Istruttore, Cognome, Nome, Email, Web_User, Web_Pwd, Codice_Fisc) VALUES ('IS" & t & "', 'ROSSI', 'MARIO', 'is" & t & "@palestra.test', 'i" & t & "', 'x" & t & "', 'CFCL" & t & "')")
+        Dim typed = S.Xml("Recupero_Credenziali", "EMail", " CL" & t & "@Cliente.Test", "CodFisc", "CFCL" & t)
+        Assert.Equal("1", typed.Element("ISAUTH").Value)
+        Assert.Equal("CL" & t, typed.Element("CODICE").Value)
+        Dim staff = S.Xml("Recupero_Credenziali", "EMail", "is" & t & "@palestra.test", "CodFisc", "CFCL" & t)
+        Assert.Equal("1", staff.Element("ISAUTH").Value)
+        Assert.Equal("IS" & t, staff.Element("CODICE").Value)
+        Assert.Equal(staff.Element("PWD").Value, CStr(Scalar(S.Db, "SELECT Web_Pwd FROM Anagrafica_Istruttori WHERE Codice_Istruttore='IS" & t & "'")))
+    End Sub
+
+    <Fact>
     Public Sub Web_registration_awaits_activation_then_confirmation_makes_the_client()
         Dim t = Tag()
         Exec(S.Db, "DELETE FROM Contatori WHERE Cd_Tipo=1")
