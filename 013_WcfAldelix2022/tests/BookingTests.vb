@@ -112,6 +112,33 @@ Partial Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub Day_list_opens_a_room_with_no_start_hour_and_answers_an_empty_activity()
+        Dim t = Tag()
+        Impostazioni()
+        AddClient("CL" & t, "u" & t, "p" & t)
+        Exec(S.Db, "INSERT INTO Anagrafica_Strutture (Codice_Struttura, Descrizione, Attivo, APrenotazione, Web_List, Durata_Std, OraFine_Pren, Giorni_Pren_Web) " &
+                   "VALUES ('ST" & t & "', 'SALA PESI', -1, -1, -1, 60, '1900-01-01 21:00:00', 14)")
+        Dim giorni = S.Xml("Caricamento_Giorni", "Cliente", "CL" & t, "Attivita", "ST" & t, "Data1", GiornoTxt, "Data2", Giorno.AddDays(6).ToString("dd/MM/yyyy"), "codiceS", "", "codiceP", "")
+        Assert.Equal("1", giorni.Elements("ORARIO").Single(Function(o) o.Element("DATA").Value = GiornoTxt).Element("FLAG").Value)
+        Dim vuota = S.Xml("Caricamento_Giorni", "Cliente", "CL" & t, "Attivita", "", "Data1", GiornoTxt, "Data2", GiornoTxt, "codiceS", "", "codiceP", "")
+        Assert.Equal("1", vuota.Element("ESITO").Value)
+    End Sub
+
+    <Fact>
+    Public Sub Web_quota_offers_no_place_in_a_slot_filled_at_the_desk()
+        Dim t = Tag(), cs = "CS" & t, cli = "CL" & t
+        Dim id = Corso(t, 2, ", Perc_Pren_Web", ", 50")
+        Piano(cli, cs, 10)
+        For Each other In {"CA" & t, "CB" & t}
+            Exec(S.Db, "INSERT INTO Gestione_Prenotazioni_Corsi (Codice_Cliente, Codice_Corso, ID_Corso, Data_Prenotazione, Enroll, Web_Pren) VALUES ('" & other & "', '" & cs & "', " & id & ", '" & Giorno.ToString("yyyy-MM-dd") & "', -1, 0)")
+        Next
+        Dim riep = Pren("RiepilogoPrenotazione", cli, cs, id)
+        Assert.Equal("1", riep.Element("ESITO").Value)
+        Assert.Equal("0", riep.Element("DISP").Value)
+        Assert.Equal("1", riep.Element("ATTESA").Value)
+    End Sub
+
+    <Fact>
     Public Sub Booking_a_slot_takes_an_entry_of_the_plan_and_is_listed_with_its_cancel_deadline()
         Dim t = Tag(), cs = "CS" & t, cli = "CL" & t
         Dim id = Corso(t, 5)
