@@ -229,6 +229,25 @@ Public Class ShopTests
     End Sub
 
     <Fact>
+    Public Sub Running_dated_ticket_is_offered_in_the_generic_area_which_holds_only_structures_without_an_area()
+        Dim t = Tag(), cli = "CL" & t, day = Date.Today.AddDays(3)
+        Settings("Biglietti_Giorni", "30")
+        Client(cli)
+        TicketArea(t, 2)
+        Seed("INSERT INTO Anagrafica_Strutture (Codice_Struttura, Descrizione, Max_Biglietti, Attivo) VALUES ('SG" & t & "', 'PARCO', 3, -1)",
+             "INSERT INTO Anagrafica_Biglietti (Codice_Biglietto, Descrizione, Descrizione_E, Codice_Struttura, EasyT, Validita, Valido_Da, Valido_A, Tipo_Gestione, Importo, MaxClienti, Fascia_Ingresso, Cd_Iva, Emissione_Da, Emissione_A, TipoDurata, Durata) " &
+             "VALUES ('BG" & t & "', 'ESTATE', 'INGRESSO ESTATE', 'SG" & t & "', -1, 2, " & SqlDate(Date.Today.AddDays(-10)) & ", " & SqlDate(Date.Today.AddDays(60)) & ", 0, 8, 1, 0, '22', '1900-01-01 00:00:00', '1900-01-01 23:59:00', 1, 1)")
+        For Each sold In {"BG" & t, "BI" & t}
+            Seed("INSERT INTO Gestione_Biglietti (Codice_Biglietto, Codice_Cliente, Data_Inizio, Scaduta) VALUES ('" & sold & "', '" & cli & "', " & SqlDate(day) & ", 0)")
+        Next
+        Dim generic = S.Xml("Elenco_Biglietti_Disp", "Cliente", cli, "Datarif", day.ToString("dd/MM/yyyy")).Elements("AREA").Single(Function(a) a.Element("CODAREA").Value = "000")
+        Dim ticket = generic.Elements("BIGLIETTO").Single(Function(b) b.Element("CODICE").Value = "BG" & t)
+        Assert.Equal("2", ticket.Element("DISP").Value)
+        Assert.DoesNotContain(generic.Elements("BIGLIETTO"), Function(b) b.Element("CODICE").Value = "BI" & t)
+        Assert.Equal("1", S.Xml("Calendario_Biglietti", "Mese", "", "Anno", "").Element("ESITO").Value)
+    End Sub
+
+    <Fact>
     Public Sub PayPal_payment_must_match_the_cart_and_an_unpaid_cart_can_be_cancelled()
         Dim t = Tag(), cli = "CL" & t, day = Date.Today.AddDays(5)
         Settings("Cd_Pagamento_PayPal, Biglietti_Giorni", "5, 30")
