@@ -22,9 +22,13 @@ Partial Public Class clsWebClass
         Dim Letto As String
 
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        Select Case op
+            Case "1"
+                Risposta = "<COMUNICAZIONI>"
+            Case "2"
+                Risposta = "<AVVISI>"
+        End Select
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -37,7 +41,6 @@ Partial Public Class clsWebClass
 
             Select Case op
                 Case "1"
-                    Risposta = "<COMUNICAZIONI>"
 
 
                     strSQL = "SELECT Clienti_WebCom.ID, Tabella_Motivi.Descrizione, Clienti_WebCom.Testo_WebCom, Clienti_WebCom.Data_Reg, Clienti_WebCom.Letto, Clienti_WebCom.SitoWeb, Clienti_WebCom.VideoLink " &
@@ -72,7 +75,6 @@ Partial Public Class clsWebClass
                     myricerca.Close()
 
                 Case "2"
-                    Risposta = "<AVVISI>"
                     strSQL = "SELECT Clienti_WebCom.ID, 'AVVISO' AS Descrizione, Clienti_WebCom.Testo_WebCom, Clienti_WebCom.Data_Reg, Clienti_WebCom.Letto " &
                     " FROM Clienti_WebCom " &
                     " WHERE Clienti_WebCom.Tipologia=2 AND Clienti_WebCom.Codice_Cliente='" & Replace(Cliente, "'", "''") & "' " &
@@ -152,8 +154,7 @@ Partial Public Class clsWebClass
         Dim Val_Der As Object
         Dim ID_Questionario As Object
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
+        Risposta = "<QUESTIONARI>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -164,7 +165,6 @@ Partial Public Class clsWebClass
             MsgErrore = Nothing
             TuttoOK = 1
 
-            Risposta = "<QUESTIONARI>"
             Select Case op
                 Case "0" 'Lista
 
