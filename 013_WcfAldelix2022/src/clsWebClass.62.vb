@@ -60,11 +60,8 @@ Partial Public Class clsWebClass
         ' from other calls.
         ID_Sessione = Genera_Random()
         VSessione = " ID_Sessione=" & ID_Sessione
-        cnGlob.ConnectionString = strConnection
-        ' This Open runs before Try, so an exception here reaches the caller directly instead of
-        ' producing an ESITO=0 reply.
-        cnGlob.Open()
 
+        Attivita = "<ATTIVITA>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -75,7 +72,6 @@ Partial Public Class clsWebClass
             Select Case op
                 Case "1"
                     'Recuperi attivita
-                    Attivita = "<ATTIVITA>"
                     ' Tipo 1 rows come from enrolments, Tipo 2 from single-package add-ons and
                     ' Tipo 3 from multi-package add-ons. Only courses that appear in Recuperi are
                     ' listed, and UNION drops identical rows. An add-on with both package codes
@@ -145,7 +141,6 @@ Partial Public Class clsWebClass
                     End If
                     rs.Close()
 
-                    Attivita = "<ATTIVITA>"
                     ' The enrolment ID takes precedence: the add-on ID is used only when
                     ' ID_Iscrizione is not greater than 0.
                     If ID_Iscrizione > 0 Then
@@ -611,7 +606,6 @@ Partial Public Class clsWebClass
 
                 Case "3"
                     'Prenotazione attivita
-                    Attivita = "<ATTIVITA>"
                     If ID_Iscrizione > 0 Then
                         MySQL = "SELECT 1 AS Tipo, ID AS ID_Iscrizione, 0 AS ID_Aggiunta, Iscrizioni_Strutture.Codice_Abbonamento AS Codice, Iscrizioni_Strutture.Codice_Struttura, " _
                                 & "Iscrizioni_Strutture.Data_Inizio, Iscrizioni_Strutture.Data_Fine, Iscrizioni_Strutture.Sedute, " _
