@@ -149,8 +149,6 @@ Partial Public Class clsWebClass
 
         Dom = " ID_Sessione=" & ID_Sessione
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
         Dim dbReaderAux As SqlDataReader
 
