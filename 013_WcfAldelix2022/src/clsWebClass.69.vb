@@ -102,8 +102,6 @@ Partial Public Class clsWebClass
 
         'Verifica del tipo di prodotto in prenotazione
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
