@@ -18,8 +18,6 @@ Partial Public Class clsWebClass
         Dim xSQL As String
         Dim Tipologia As Object
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
