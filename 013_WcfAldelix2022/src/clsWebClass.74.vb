@@ -58,11 +58,9 @@ Partial Public Class clsWebClass
         Da = Format(Today, "dd/MM/yyyy")
 
 
-        ' The shared connection is closed again in the Finally block.
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
 
+        Xml = "<CLIENTE>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -73,7 +71,6 @@ Partial Public Class clsWebClass
             TuttoOK = 1
             '***************************************************
 
-            Xml = "<CLIENTE>"
             ' The client code is escaped because, unlike the names, it is not inside CDATA.
             Xml = Xml & "<CODCLIENTE>" & System.Security.SecurityElement.Escape(Cliente) & "</CODCLIENTE>"
             Xml = Xml & "<PRENOTAZIONI>"
