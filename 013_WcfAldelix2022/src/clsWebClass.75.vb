@@ -24,11 +24,10 @@ Partial Public Class clsWebClass
 
         Const ThisFunc As String = "Param_Attivita"
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
         Dim myReader As SqlClient.SqlDataReader
 
+        strMsgRis = "<ATTIVITA>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -38,7 +37,6 @@ Partial Public Class clsWebClass
             MsgErrore = vbNullString
             TuttoOK = 1
 
-            strMsgRis = "<ATTIVITA>"
             strMsgRis = strMsgRis & "<CODATTIVITA>" & Attivita & "</CODATTIVITA>"
 
             Select Case Left(Attivita, 2)
@@ -147,11 +145,10 @@ Partial Public Class clsWebClass
 
         Const ThisFunc As String = "Generazione_QRCode"
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
         Dim myReader As SqlClient.SqlDataReader
 
+        strMsgRis = "<QRCODE>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -163,7 +160,6 @@ Partial Public Class clsWebClass
             MsgErrore = vbNullString
             TuttoOK = 1
 
-            strMsgRis = "<QRCODE>"
 
             Select Case op
 
