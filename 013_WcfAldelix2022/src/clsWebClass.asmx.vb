@@ -49,11 +49,16 @@ Partial Public Class clsWebClass
         ' Used only to label the log line written in the Catch block.
         Dim Nome_Function As String = "Elenco_Attivita_Addetto"
 
-        cnGlob.ConnectionString = StrConnection
-        cnGlob.Open()
 
-        ' The opening tags are written inside this Try and the closing tags in Finally, so every
-        ' exit path returns a closed root with ESITO and ERRMSG.
+        ' The opening tags are written before this Try and the closing tags in Finally, so every
+        ' exit path returns a closed root with ESITO and ERRMSG. From there on the result only
+        ' grows, so nothing else may close the root.
+        Select Case op
+            Case "1"
+                Elenco_Attivita_Addetto = "<AGENDA>"
+            Case "2"
+                Elenco_Attivita_Addetto = "<TRAINER>"
+        End Select
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = StrConnection
@@ -102,10 +107,6 @@ Partial Public Class clsWebClass
                             NomeTab2 = "Agenda_Struttura"
                             tb = "Anagrafica_Strutture"
                     End Select
-
-                    ' From here on the result only grows. Finally appends ESITO, ERRMSG and the
-                    ' closing tag, so nothing else may close the root.
-                    Elenco_Attivita_Addetto = "<AGENDA>"
 
                     ' A staff member with no rows in Personale_Aree sees only their own agenda
                     ' table. Otherwise the query below unions every agenda type and adds the rows
@@ -442,7 +443,6 @@ Partial Public Class clsWebClass
                 ' ending on it, and deadlines. Plans are matched on Codice_Istruttore, deadlines
                 ' on Codice_Personale.
                 Case "2"
-                    Elenco_Attivita_Addetto = "<TRAINER>"
                     Elenco_Attivita_Addetto = Elenco_Attivita_Addetto & "<INIZIOPIANI>"
 
                     ' Only plans whose Data_Inizio equals the date are listed. Both dates are
