@@ -45,9 +45,8 @@ Partial Public Class clsWebClass
         OutMsg = " ID_Sessione=" & ID_Sessione
         Data_Scadenza = Today
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        objRitorno = "<GESTACC>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -58,7 +57,6 @@ Partial Public Class clsWebClass
             TuttoOK = 1
             MsgErrore = vbNullString
 
-            objRitorno = "<GESTACC>"
 
             Select Case op
 
@@ -172,8 +170,6 @@ Partial Public Class clsWebClass
         Data_Scadenza = Format(Today, "dd/MM/yyyy")
         Ora_Scadenza = Format(Now, "HH:mm")
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
         Try
 
@@ -245,9 +241,8 @@ Partial Public Class clsWebClass
         OutMsg = " ID_Sessione=" & ID_Sessione
         Data_Scadenza = Today
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        objRitorno = "<ELENCO>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -258,7 +253,6 @@ Partial Public Class clsWebClass
             TuttoOK = 1
             MsgErrore = vbNullString
 
-            objRitorno = "<ELENCO>"
 
             Select Case op
                 Case "1" ' Elenco
