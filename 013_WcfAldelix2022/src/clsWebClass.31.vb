@@ -54,10 +54,7 @@ Partial Public Class clsWebClass
 
         Dim Datarif_Date As Date = Today
 
-        ' The connection is opened before the Try, so a failure to open reaches the caller without
-        ' the XML envelope.
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
+        strRitorno = "<ABBVENDUTI>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -94,7 +91,6 @@ Partial Public Class clsWebClass
             Pass = 0
             Cessioni = 0
 
-            strRitorno = "<ABBVENDUTI>"
 
             ' One row per membership registered on Datarif. Codice_Iscrizione is stored in
             ' Codice_Struttura, and the flag updates below join Codice_Struttura to
