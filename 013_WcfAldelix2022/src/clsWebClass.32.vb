@@ -31,9 +31,8 @@ Partial Public Class clsWebClass
         ID_Sessione = Genera_Random()
         StrWhere = " ID_Sessione=" & ID_Sessione
         DataTmp = Today
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        Str = "<INTVENDUTE>"
         Try
             If (cnGlob.State <> ConnectionState.Open) Then
                 cnGlob.ConnectionString = strConnection
@@ -58,7 +57,6 @@ Partial Public Class clsWebClass
             ImportoPagato = 0
             TotPass = 0
 
-            Str = "<INTVENDUTE>"
 
             strSQL = "INSERT INTO wTmp_FatturatoIncassato_SQL (ID, Codice_Struttura, Tipologia, Data_Mov, Fatturato, Codice_Cliente, Codice_Abbonamento, ID_Pacchetto, Data_Inizio, Data_Fine, Sedute, ID_Sessione) " _
                 & " SELECT DISTINCT Gestione_Aggiunte.ID, Gestione_Aggiunte.Codice_Struttura, Gestione_Aggiunte.Tipologia, Gestione_Aggiunte.Data_Acquisto, Gestione_Aggiunte.Costo_Aggiunta, Gestione_Aggiunte.Codice_Cliente," _
@@ -368,9 +366,8 @@ Partial Public Class clsWebClass
         ID_Sessione = Genera_Random()
         StrWhere = " ID_Sessione=" & ID_Sessione
         DataTmp = Today
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        Str = "<ACCESSI>"
         Try
             If (cnGlob.State <> ConnectionState.Open) Then
                 cnGlob.ConnectionString = strConnection
@@ -382,7 +379,6 @@ Partial Public Class clsWebClass
 
             NumPresenzeI = 0
             NumPresenze = 0
-            Str = "<ACCESSI>"
 
             strSQL = "INSERT INTO wTmp_Presenze_SQL (ID_Presenza, Data_Presenza, Ora_Presenza, Codice_Cliente, Cognome, Nome, Struttura, Iscrizione, ID, ID_Sessione) " _
                         & " SELECT DISTINCT Presenze.ID_Presenza, Presenze.Data_Presenza, Presenze.Ora_Presenza, Presenze.Codice_Cliente, Anagrafica_Clienti.Cognome, Anagrafica_Clienti.Nome, 'INGRESSO', '', 0, " & ID_Sessione _
