@@ -16,9 +16,8 @@ Partial Public Class clsWebClass
         Dim StrSessione = " ID_Sessione=" & ID_Sessione
         Dim DataBase As Date = Format(Date.Today, "dd/MM/yyyy")
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        RitornoEsito = "<CRM>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -28,7 +27,6 @@ Partial Public Class clsWebClass
             TuttoOK = 1
             MsgErrore = Nothing
 
-            RitornoEsito = "<CRM>"
 
             MySql = "INSERT INTO wTmp_AzioniGiornaliere_SQL (Modalita, Codice_Cliente, Codice, IndTipologia, Eseguita, Data_Azione, Data_Effettuata, Cognome, Nome, ID_Sessione) " &
                     " SELECT 1, Gestione_Azioni_Clienti.Codice_Cliente, Gestione_Azioni_Clienti.Codice, Gestione_Azioni_Clienti.Tipo_Azione, Gestione_Azioni_Clienti.Eseguita, " &
