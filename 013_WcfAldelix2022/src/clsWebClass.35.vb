@@ -25,10 +25,7 @@ Partial Public Class clsWebClass
         Dim mynomesessione As String = " ID_Sessione=" & ID_Sessione
         Dim OggiStr As Date
         OggiStr = Today
-        ' This open is outside Try, so a connection failure reaches the caller instead of the XML
-        ' reply.
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
+        RitornoStringa = "<ELENCO>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -38,7 +35,6 @@ Partial Public Class clsWebClass
             TuttoOK = 1
             MsgErrore = Nothing
 
-            RitornoStringa = "<ELENCO>"
             Dim cmd As New SqlCommand()
             strSQL = "SELECT Anagrafica_Clienti.Codice_Cliente, Anagrafica_Clienti.Cognome, Anagrafica_Clienti.Nome, Anagrafica_Clienti.Data_Nascita, " &
                "Anagrafica_Clienti.Codice_Fisc " &
