@@ -110,10 +110,7 @@ Partial Public Class clsWebClass
             IDOrarioSql = "0"
         End If
 
-        ' Open runs before the Try, so a failure here reaches the caller as an exception and no
-        ' CLIENTI reply is built.
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
+        strXMLRitorno = "<CLIENTI>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -167,7 +164,6 @@ Partial Public Class clsWebClass
             End If
 
             ' The opening tag is written first; Finally appends ESITO, ERRMSG and the closing tag.
-            strXMLRitorno = "<CLIENTI>"
 
             ' Any TipoAttivita other than "1" to "5" yields a CLIENTI element with no customers
             ' and ESITO 1.
