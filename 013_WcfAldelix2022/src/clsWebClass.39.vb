@@ -54,11 +54,8 @@ Partial Public Class clsWebClass
 
         Dim sArgv As String
 
-        ' This Open sits outside the Try, so a failure here reaches the caller as an exception
-        ' instead of as ERRMSG in the XML.
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        tCli = "<CLIENTI>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -77,7 +74,6 @@ Partial Public Class clsWebClass
             MsgErrore = Nothing
             TuttoOK = 1
 
-            tCli = "<CLIENTI>"
 
             Select Case op
                 Case "1"
