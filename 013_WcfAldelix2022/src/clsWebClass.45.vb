@@ -33,9 +33,8 @@ Partial Public Class clsWebClass
         Dim II As Int16
         Dim Piani_Utenti, Piani_Attivi As Object
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        Xml_Piani_Lavoro = Xml_Piani_Lavoro & "<PIANILAVORO>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -58,8 +57,6 @@ Partial Public Class clsWebClass
                 End While
             End If
             rdsPL.Close()
-
-            Xml_Piani_Lavoro = Xml_Piani_Lavoro & "<PIANILAVORO>"
 
             strSQL = " SELECT WO_Piani_Lavoro.Cd_Piano, WO_Piani_Lavoro.Descrizione, WO_Piani_Lavoro.Data_Inizio, " &
                       "WO_Piani_Lavoro.Data_Fine, WO_Piani_Lavoro.Scheda_Semplice, WO_Piani_Lavoro.VideoLink, WO_Piani_Lavoro.Doc_Allegato, WO_Piani_Lavoro.Note " &
