@@ -19,17 +19,13 @@ Partial Public Class clsWebClass
 
         infoRichiesta &= " ID_Sessione=" & ID_Sessione
 
-        ' This runs before the Try. If opening the connection fails, the exception reaches the
-        ' caller and no CALENDARIO string is returned. cnGlob must already be an instance and
-        ' strConnection must already be set.
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
         Dim RsElenco As SqlDataReader
         Dim RsStruttura As SqlDataReader
 
         Dim BufferOut As String
 
+        BufferOut = "<CALENDARIO>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -44,7 +40,6 @@ Partial Public Class clsWebClass
             TuttoOK = 1
             MsgErrore = Nothing
 
-            BufferOut = "<CALENDARIO>"
 
             'definisco gg iniz e gg fine dei 7 responsi
             Dim Day_Start As Short
