@@ -30,9 +30,8 @@ Partial Public Class clsWebClass
         ' courses and services whose Data_Fine is today.
         Oggi = Format(Today, "dd/MM/yyyy")
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        Risp = "<CORSI>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -47,7 +46,6 @@ Partial Public Class clsWebClass
             ' be written under.
             IDGruppoNew = "0"
             DescGruppoNew = " ELENCO COMPLETO"
-            Risp = "<CORSI>"
             Select Case op
                 Case "1"
                     ' The SELECTs joined by UNION must keep the same column count and order,
