@@ -27,9 +27,8 @@ Partial Public Class clsWebClass
         ' ending today are still included.
         WFDataEmi = Format(Today, "dd/MM/yyyy")
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        strXMLEsito = "<ELENCO>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -45,7 +44,6 @@ Partial Public Class clsWebClass
 
             WID_Gruppo = "0"
             WGruppo = " ELENCO COMPLETO"
-            strXMLEsito = "<ELENCO>"
 
             Select Case op
                 Case 1 '--- Per Settore/Attivita/Servizio
@@ -188,9 +186,8 @@ Partial Public Class clsWebClass
         NomeFunzione = "Elenco_Attivita_Rec"
         WFDataEmi = Format(Today, "dd/MM/yyyy")
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        strXMLEsito = "<RECUPERI>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -200,7 +197,6 @@ Partial Public Class clsWebClass
             MsgErrore = Nothing
             TuttoOK = 1
 
-            strXMLEsito = "<RECUPERI>"
 
             ' The join on Orario_Istruttori_Corsi returns one row per timetable slot of the
             ' course. A make-up record can therefore appear several times, once per weekday and
