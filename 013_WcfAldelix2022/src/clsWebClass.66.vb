@@ -39,9 +39,8 @@ Partial Public Class clsWebClass
         Dim strDataOggi As String = Format(Today, "dd/MM/yyyy")
         Dim strOraAdesso As String = Format(Now, "HH:mm")
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        XMLVendite = "<VENDITE>"
         Try
             If (cnGlob.State <> ConnectionState.Open) Then
                 cnGlob.ConnectionString = strConnection
@@ -51,7 +50,6 @@ Partial Public Class clsWebClass
             MsgErrore = vbNullString
             TuttoOK = 1
 
-            XMLVendite = "<VENDITE>"
 
             'RICERCA ULTIME VENDITE (APERTE E CHIUSE)
             sSQL = "SELECT TOP 10 Cd_Transazione, Data_Pagamento, ID_PayPal1, ID_PayPal2, SUM(Costo_Pagamento) AS TotPag " &
@@ -138,8 +136,6 @@ Partial Public Class clsWebClass
         Dim strDataOggi As String = Format(Today, "dd/MM/yyyy")
         Dim strOraAdesso As String = Format(Now, "HH:mm")
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
         Try
             If (cnGlob.State <> ConnectionState.Open) Then
