@@ -20,8 +20,7 @@ Partial Public Class clsWebClass
         Dim CodI As Object, CodS As Object, CodSost As Object, DInizioA As Object, DFineA As Object
         Dim MaxR As Object, LimR As Object
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
+        Txt = "<RECUPERO>" '3.0.0.7 del 18/04/2022 (1)
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -60,7 +59,6 @@ Partial Public Class clsWebClass
             DOrario = ParamSQL(1, "SELECT DaOre FROM Orario_Istruttori_Corsi WHERE ID=@p0", ZeroSeNullo(IDOrario))
             DInst = Format(Today, "dd/MM/yyyy")
             OraInst = Format(Now, "HH:mm")
-            Txt = "<RECUPERO>" '3.0.0.7 del 18/04/2022 (1)
             Select Case op
                 Case "1"
                     If CDbl(ID_Iscrizione) > 0 Then
