@@ -231,8 +231,6 @@ Partial Public Class clsWebClass
         Dim DataReg As String = Format(Today, "dd/MM/yyyy")
         Dim OraReg As String = Format(Now, "HH:mm")
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
         Try
             MsgErrore = Nothing
@@ -406,8 +404,6 @@ Partial Public Class clsWebClass
         Dim CodSub, CodPers As Object
         Dim NomePers As String
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
         Try
             TuttoOK = 1
@@ -565,8 +561,6 @@ Partial Public Class clsWebClass
         If Not IsDate(DataI) Then DataI = Oggi
         If Not IsDate(DataF) Then DataF = DataI
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
         Try
             TuttoOK = 1
