@@ -157,9 +157,8 @@ Partial Public Class clsWebClass
 
         DataAgg = Today()
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        StringaXML = "<LIVELLINAT>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -170,7 +169,6 @@ Partial Public Class clsWebClass
 
             MsgErrore = Nothing
 
-            StringaXML = "<LIVELLINAT>"
 
             Select Case op
                 Case "1"    '-- LEGGO LIVELLI NATATORI
