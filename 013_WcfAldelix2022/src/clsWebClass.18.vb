@@ -248,8 +248,7 @@ L_Exit:
 
 		Dim DataX As String = Format(Today, "dd/MM/yyyy")
 
-		cnGlob.ConnectionString = strConnection
-		cnGlob.Open()
+		Risultato = "<CONFEMAIL>"
 		Try
 			TuttoOK = 1
 			MsgErrore = Nothing
@@ -260,7 +259,6 @@ L_Exit:
 				cnGlob.Open()
 			End If
 
-			Risultato = "<CONFEMAIL>"
 			query = "SELECT TOP 1 ID_Web " & _
 					" FROM Registrazioni_Web " & _
 					" WHERE TipoOp=1" & _
