@@ -230,6 +230,41 @@ Partial Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub Cancel_deadline_holds_with_a_cancel_window_without_end_and_for_a_booking_not_yet_paid()
+        Dim t = Tag(), cs = "CS" & t, cli = "CL" & t
+        Dim id = Corso(t, 5, ", Fascia_Web, OraInizio_Can_Web", ", -1, '1900-01-01 07:00:00'")
+        Piano(cli, cs, 10)
+        Assert.Equal("1", Pren("ConfermaPrenotazione", cli, cs, id).Element("ESITO").Value)
+        ' The cancel window opens at 07:00 and has no end: the 2-hour deadline stands.
+        Dim lista = S.Xml("PrenotazioniCliente", "clienteId", cli)
+        Assert.Equal("1", lista.Element("ESITO").Value)
+        Assert.Equal("16:00 del " & GiornoTxt, lista.Descendants("ATTIVITA").Single().Element("ORADISD").Value)
+        ' Its single entry still unpaid in the cart does not lift the deadline.
+        Dim idPren = CStr(Prenotazione(cli)("ID"))
+        Exec(S.Db, "INSERT INTO Gestione_Aggiunte (Codice_Cliente, Codice_Struttura, Tipologia, Singola_Corsi, Sedute, Costo_Aggiunta, Fatto, Web_Pren) VALUES ('" & cli & "', '" & cs & "', 2, " & idPren & ", 1, 10, 0, 1)")
+        Exec(S.Db, "UPDATE Anagrafica_Corsi SET Limite_Disdetta_Web=" & (8 * 24) & " WHERE Codice_Corso='" & cs & "'")
+        Dim tardi = S.Xml("CancellaPrenotazione", "Clienteid", cli, "op", "2", "Prenid", idPren, "Orarioid", id)
+        Assert.Equal("0", tardi.Element("ESITO").Value)
+        Assert.Contains("non è più", tardi.Element("ERRMSG").Value)
+        Assert.NotNull(Prenotazione(cli))
+    End Sub
+
+    <Fact>
+    Public Sub Booking_refused_for_a_full_slot_releases_the_booking_lock()
+        Dim t = Tag(), cs = "CS" & t
+        Dim id = Corso(t, 1, ", NoLista_Web", ", -1")
+        Piano("CA" & t, cs, 10)
+        Piano("CB" & t, cs, 10)
+        Dim locks = Function() CInt(Scalar(S.Db, "SELECT COUNT(*) FROM Semafori WHERE Cd_Semaforo=101"))
+        Assert.Equal("1", Pren("ConfermaPrenotazione", "CA" & t, cs, id).Element("ESITO").Value)
+        Dim before = locks()
+        Dim pieno = Pren("ConfermaPrenotazione", "CB" & t, cs, id)
+        Assert.Equal("0", pieno.Element("ESITO").Value)
+        Assert.Contains("posti disponibili", pieno.Element("ERRMSG").Value)
+        Assert.Equal(before, locks())
+    End Sub
+
+    <Fact>
     Public Sub Free_time_booking_reserves_the_room_and_the_instructor_and_takes_an_entry()
         Dim t = Tag(), cs = "CS" & t, cli = "CL" & t
         Corso(t, 5)
