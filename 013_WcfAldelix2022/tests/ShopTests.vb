@@ -185,6 +185,44 @@ Public Class ShopTests
         Assert.Equal("ZAINO", paid.Element("CAUSALE").Value)
     End Sub
 
+    <Fact>
+    Public Sub Service_Pay_checkout_that_Service_Pay_does_not_take_leaves_no_sale_and_no_open_payment()
+        Dim t = Tag(), cli = "CL" & t
+        ' Service Pay does not answer (nothing listens at its address).
+        Settings("APIKey_ServicePay, SecretKey_ServicePay, Merchant_ServicePay, URL_ServicePay, EasyP_Abb, EasyP_Art, EasyP_Pac, EasyP_MC",
+                 "'KEY-1', '0123456789abcdef', 'MERCH', 'http://127.0.0.1:9/servicepay/', -1, -1, -1, -1")
+        Client(cli)
+        Seed("DELETE FROM Tabella_Pagamento",
+             "INSERT INTO Tabella_Pagamento (Cd_Pagamento, Pagamento, Attivo, Tipo_Integrazione) VALUES (7, 'SERVICE PAY', -1, 2)",
+             "INSERT INTO Anagrafica_Articoli (Codice_Articolo, Descrizione, Prezzo_Unitario, Attivo, Web, Limite_Web) VALUES ('AR" & t & "', 'TELO " & t & "', 20, -1, -1, 0)",
+             "INSERT INTO Gestione_Bar (Codice_Cliente, Codice_Articolo, Prezzo_Unitario, Qta, Totale, Data_Acquisto, Sconto, Web_Pren, Fatto, Pagato, Cd_Intestazione) VALUES ('" & cli & "', 'AR" & t & "', 20, 1, 20, " & SqlDate(Date.Today) & ", 0, 1, 0, 0, 1)")
+        Dim r = S.Xml("Carrello_Vendite_Regolarizza", "op", "1", "Cliente", cli)
+        Assert.Equal("0", r.Element("PAGAMENTO").Element("ESITO").Value)
+        Assert.Equal(0, CInt(Scalar(S.Db, "SELECT COUNT(*) FROM Gestione_Vendite WHERE Codice_Cliente='" & cli & "'")))
+        Assert.Equal(0, CInt(Scalar(S.Db, "SELECT COUNT(*) FROM Gestione_Pagamenti WHERE Codice_Cliente='" & cli & "'")))
+    End Sub
+
+    <Fact>
+    Public Sub Money_card_checkout_bills_an_article_without_issuer_to_the_default_one_and_the_receipt_names_each_issuer()
+        Dim t = Tag(), cli = "CL" & t, card = (Math.Abs(t.GetHashCode()) Mod 100000) + 1
+        Settings("", "")
+        Client(cli)
+        Seed("INSERT INTO Anagrafica_Intestazioni_FA (Cd_Intestazione, Descrizione, [Default]) VALUES (2, 'SOCIETA DUE', 0)",
+             "INSERT INTO Tabella_MoneyCard (ID_TipoMC, Descrizi, Cd_Iva, Attivo, Web_List, Vendita, T1, T2, T3, T4, T5) VALUES (" & card & ", 'CARD', 1, -1, 0, 0, 0, 0, 0, 0, 0)",
+             "INSERT INTO Gestione_MoneyCard (Cd_MoneyCard, Codice_Cliente, ID_TipoMC, Importo, Importo_Usato, Importo_Omaggio, Data_Inizio) VALUES (" & card & ", '" & cli & "', " & card & ", 100, 0, 0, '2026-01-01')",
+             "INSERT INTO Anagrafica_Articoli (Codice_Articolo, Descrizione, Prezzo_Unitario, Attivo, Web, Limite_Web, Cd_IVA) VALUES ('A1" & t & "', 'BORRACCIA', 12.5, -1, -1, 0, 1)",
+             "INSERT INTO Anagrafica_Articoli (Codice_Articolo, Descrizione, Prezzo_Unitario, Attivo, Web, Limite_Web, Cd_IVA) VALUES ('A2" & t & "', 'TELO', 20, -1, -1, 0, 1)",
+             "INSERT INTO Gestione_Bar (Codice_Cliente, Codice_Articolo, Prezzo_Unitario, Qta, Totale, Data_Acquisto, Sconto, Web_Pren, Fatto, Pagato, Cd_Intestazione, Codice_Centro) VALUES ('" & cli & "', 'A1" & t & "', 12.5, 1, 12.5, " & SqlDate(Date.Today) & ", 0, 1, 0, 0, NULL, 'C1')",
+             "INSERT INTO Gestione_Bar (Codice_Cliente, Codice_Articolo, Prezzo_Unitario, Qta, Totale, Data_Acquisto, Sconto, Web_Pren, Fatto, Pagato, Cd_Intestazione, Codice_Centro) VALUES ('" & cli & "', 'A2" & t & "', 20, 1, 20, " & SqlDate(Date.Today) & ", 0, 1, 0, 0, 2, 'C1')")
+        Dim r = S.Xml("Carrello_Vendite_Regolarizza", "op", "2", "Cliente", cli)
+        Assert.Equal("1", r.Element("PAGAMENTO").Element("ESITO").Value)
+        Assert.Equal(32.5, Num(Scalar(S.Db, "SELECT Importo_Usato FROM Gestione_MoneyCard WHERE Cd_MoneyCard=" & card)))
+        Assert.Equal({"1", "2"}, Table(S.Db, "SELECT Cd_Intestazione FROM Gestione_Vendite WHERE Codice_Cliente='" & cli & "' ORDER BY Cd_Intestazione").Rows.Cast(Of DataRow)().Select(Function(x) CStr(x(0))))
+        Dim receipt = Site.MailsTo(cli.ToLower() & "@cliente.test").Single().Replace("=" & vbCrLf, "").Replace("=" & vbLf, "")
+        Assert.Contains("SOCIETA UNO", receipt)
+        Assert.Contains("SOCIETA DUE", receipt)
+    End Sub
+
     ' ---------------------------------------------------------------- H. tickets
 
     ''' <summary>Area A&lt;t&gt; with one structure selling ticket BI&lt;t&gt; (10.00, one day) with room for the given number a day.</summary>
@@ -418,6 +456,18 @@ Public Class ShopTests
         Assert.Equal({"2", "1", "1"}, {crm.Element("TOTAZIONI").Value, crm.Element("TOTAZIONISI").Value, crm.Element("TOTAZIONINO").Value})
         Assert.Equal(2, crm.Element("AZIONE").Elements("CLIENTE").Count())
         Assert.Equal("1", crm.Element("PREVENTIVI").Element("TOTPREV").Value)
+    End Sub
+
+    <Fact>
+    Public Sub Consultant_with_areas_finds_his_own_appointments_in_his_agenda()
+        Dim t = Tag(), co = "CO" & t
+        Seed("INSERT INTO Anagrafica_Consulenti (Codice_Consulente, Cognome, Nome) VALUES ('" & co & "', 'NERI', 'ADA')",
+             "INSERT INTO Personale_Aree (Codice_Area, Codice_Personale) VALUES ('AR" & t & "', '" & co & "')",
+             "INSERT INTO Agenda_Consulente (Codice_Consulente, Data_Appuntamento, DaOre, AOre, Descrizione, Sostituto, Manuale, ID_PivotPrenotazione) VALUES ('" & co & "', '2027-02-05', '1900-01-01 11:00:00', '1900-01-01 12:00:00', 'Colloquio " & t & "', 0, -1, 0)")
+        Dim own = S.Xml("Elenco_Attivita_Addetto", "op", "1", "addettoId", co, "DataAttivita", "05/02/2027", "IDAgenda", "0").Elements("ATTIVITA").Single()
+        Assert.Equal("Colloquio " & t, own.Element("DESC").Value)
+        Assert.Equal("1", own.Element("TIPOAGENDA").Value)
+        Assert.Equal("NERI ADA", own.Element("ADDETTO").Value)
     End Sub
 
     ' ---------------------------------------------------------------- K. manager dashboards
