@@ -36,6 +36,20 @@ Partial Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub With_the_database_down_operations_answer_their_document_with_ESITO_0()
+        Using down As New Site("127.0.0.1,9")
+            Dim calls = {({"Carrello_Vendite_Visualizza", "Clienteid", "CL1"}), ({"CancellaPrenotazione", "Clienteid", "CL1", "op", "2", "Prenid", "1", "Orarioid", "1"}),
+                         ({"Lettura_WebMobile", "op", "1", "Id", "1"}), ({"Gestione_Questionari", "op", "0", "Cliente", "CL1", "Cd_Q", "", "ID_Domanda", "", "Val_Risposta", "", "Notes", ""}),
+                         ({"PrenotazioniCliente", "clienteId", "CL1"}), ({"Elenco_Attivita_Addetto", "op", "1", "addettoId", "IS1", "DataAttivita", "05/02/2027", "IDAgenda", "0"})}
+            For Each c In calls
+                Dim r = down.Xml(c(0), c.Skip(1).ToArray())
+                Assert.Equal("0", r.Element("ESITO").Value)
+                Assert.NotEmpty(r.Element("ERRMSG").Value)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Booking_confirmation_mails_client_and_centre_and_logs_them()
         Dim t = Tag(), cli = "CL" & t
         Dim r = S.Xml("InvioMailConferma", "emailCentro", "centro" & t & "@palestra.test", "emailCliente", "cli" & t & "@cliente.test",

@@ -10,13 +10,18 @@ Public Class Site
     Private ReadOnly _host As Process
 
     Public Sub New()
+        Me.New("127.0.0.1,14330")
+    End Sub
+
+    ''' <summary>The site with its database on the given server (one where nothing answers stands for a database down).</summary>
+    Friend Sub New(server As String)
         Dim src = Path.Combine(Root(), "013_WcfAldelix2022", "src")
         Directory.CreateDirectory(Path.Combine(_folder, "bin"))
         For Each f In {"Service.svc", "Default.aspx"}
             File.Copy(Path.Combine(src, f), Path.Combine(_folder, f))
         Next
         File.WriteAllText(Path.Combine(_folder, "Web.config"),
-                          File.ReadAllText(Path.Combine(src, "Web.config")).Replace("Initial Catalog=ALDELIX", "Initial Catalog=" & Db))
+                          File.ReadAllText(Path.Combine(src, "Web.config")).Replace("Initial Catalog=ALDELIX", "Initial Catalog=" & Db).Replace("Server=127.0.0.1,14330", "Server=" & server))
         For Each f In Directory.GetFiles(Path.Combine(src, "bin"))
             File.Copy(f, Path.Combine(_folder, "bin", Path.GetFileName(f)))
         Next
