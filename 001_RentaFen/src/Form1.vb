@@ -856,7 +856,7 @@ Public Class Form1
             If (IOExc.InnerException IsNot Nothing) Then
                 Console.WriteLine("")
                 Console.WriteLine(IOExc.InnerException.Message)
-                Console.Write(IOExc.StackTrace)
+                Console.Write(IOExc.InnerException.StackTrace)
             End If
         Catch exc As Exception
             Console.WriteLine(exc.Message)
@@ -864,7 +864,7 @@ Public Class Form1
             If (exc.InnerException IsNot Nothing) Then
                 Console.WriteLine("")
                 Console.WriteLine(exc.InnerException.Message)
-                Console.Write(exc.StackTrace)
+                Console.Write(exc.InnerException.StackTrace)
             End If
         Finally
             If (objWriter IsNot Nothing) Then
