@@ -40,7 +40,7 @@ Module modGeneral
             If ex.InnerException IsNot Nothing Then
                 Console.WriteLine("")
                 Console.WriteLine(ex.InnerException.Message)
-                Console.Write(ex.StackTrace)
+                Console.Write(ex.InnerException.StackTrace)
             End If
         Catch ex As System.Exception
             Console.WriteLine(ex.Message)
@@ -48,7 +48,7 @@ Module modGeneral
             If ex.InnerException IsNot Nothing Then
                 Console.WriteLine("")
                 Console.WriteLine(ex.InnerException.Message)
-                Console.Write(ex.StackTrace)
+                Console.Write(ex.InnerException.StackTrace)
             End If
         Finally
             If w IsNot Nothing Then
