@@ -2039,7 +2039,7 @@ Public Class Form1
             If Not (examineIOException.InnerException Is Nothing) Then
                 Console.WriteLine("")
                 Console.WriteLine(examineIOException.InnerException.Message)
-                Console.Write(examineIOException.StackTrace)
+                Console.Write(examineIOException.InnerException.StackTrace)
             End If
             Exit Sub
         Catch ex As Exception
@@ -2049,7 +2049,7 @@ Public Class Form1
             If Not (ex.InnerException Is Nothing) Then
                 Console.WriteLine("")
                 Console.WriteLine(ex.InnerException.Message)
-                Console.Write(ex.StackTrace)
+                Console.Write(ex.InnerException.StackTrace)
             End If
 
             Exit Sub
