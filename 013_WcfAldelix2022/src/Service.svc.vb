@@ -1833,6 +1833,7 @@ Public Class Service
         Dim getenableSsl As String = ConfigurationManager.AppSettings.Item("smtpEnableSsl").ToString
         'check della porte.
         Dim intPort As Integer = Convert.ToInt16(getPort)
+        Dim client As SmtpClient = Nothing
 
         Try
 
@@ -1845,7 +1846,7 @@ Public Class Service
             message.From.Add(New MailboxAddress(mailFrom, mailFrom))
             message.To.Add(New MailboxAddress(mailTo, mailTo))
 
-            Dim client As SmtpClient = New SmtpClient()
+            client = New SmtpClient()
             client.SslProtocols = System.Security.Authentication.SslProtocols.Default
             client.Timeout = 15000
 
@@ -1879,6 +1880,7 @@ Public Class Service
             VariabiliGlobali.Globals.ChkInvioMail = 0
             VariabiliGlobali.Globals.InvioMailErr = ex.Message
         End Try
+        If client IsNot Nothing Then client.Dispose()
     End Sub
 
     Private Shared Sub SendMail_html(ByVal mailFrom As String, ByVal mailTo As String, ByVal mailSubject As String, ByVal msgBody As String, ByVal Cod_Cliente As String)
@@ -1891,6 +1893,7 @@ Public Class Service
         Dim getenableSsl As String = ConfigurationManager.AppSettings.Item("smtpEnableSsl").ToString
         'check della porte.
         Dim intPort As Integer = Convert.ToInt16(getPort)
+        Dim client As SmtpClient = Nothing
 
         Try
 
@@ -1903,7 +1906,7 @@ Public Class Service
             message.From.Add(New MailboxAddress(mailFrom, mailFrom))
             message.To.Add(New MailboxAddress(mailTo, mailTo))
 
-            Dim client As SmtpClient = New SmtpClient()
+            client = New SmtpClient()
             client.SslProtocols = System.Security.Authentication.SslProtocols.Default
             client.Timeout = 15000
 
@@ -1937,6 +1940,7 @@ Public Class Service
             VariabiliGlobali.Globals.ChkInvioMail = 0
             VariabiliGlobali.Globals.InvioMailErr = ex.Message
         End Try
+        If client IsNot Nothing Then client.Dispose()
     End Sub
 
     Private Shared Sub Invia_EMail(ByVal Cliente As String, ByVal OggettoM As String, ByVal TestoM As String)
