@@ -509,14 +509,15 @@ Public Class Form1
                 stream.Close()
             End If
 
-            Dim response As WebResponse = request.GetResponse()
-            Dim responseStream As System.IO.Stream = response.GetResponseStream
-            Dim sr As System.IO.StreamReader = New System.IO.StreamReader(responseStream)
-            Dim data As String = sr.ReadToEnd
-            sr.Close()
-            responseStream.Close()
+            Using response As WebResponse = request.GetResponse()
+                Dim responseStream As System.IO.Stream = response.GetResponseStream
+                Dim sr As System.IO.StreamReader = New System.IO.StreamReader(responseStream)
+                Dim data As String = sr.ReadToEnd
+                sr.Close()
+                responseStream.Close()
 
-            Return data
+                Return data
+            End Using
         Catch ex As WebException
             If ex.Response Is Nothing Then Throw
             ' Callers parse this body as the service's answer, for example the message when auth
