@@ -137,11 +137,12 @@ Partial Public Class Form1
         writer.Close()
       End If
 
-      Dim responseStream As Stream = request.GetResponse.GetResponseStream
-      Dim reader As New StreamReader(responseStream)
-      response = reader.ReadToEnd
-      reader.Close()
-      responseStream.Close()
+      Using responseStream As Stream = request.GetResponse.GetResponseStream
+        Dim reader As New StreamReader(responseStream)
+        response = reader.ReadToEnd
+        reader.Close()
+        responseStream.Close()
+      End Using
 
       Return response
     Catch wex As WebException
