@@ -381,13 +381,12 @@ Public Class frmMain
             http.Proxy = Nothing
             http.Method = "GET"
 
-            Dim response As System.Net.WebResponse
-            response = http.GetResponse()
+            Using response As System.Net.WebResponse = http.GetResponse()
 
-            Console.WriteLine(DirectCast(response, System.Net.HttpWebResponse).StatusDescription)
+                Console.WriteLine(DirectCast(response, System.Net.HttpWebResponse).StatusDescription)
 
-            result = New StreamReader(response.GetResponseStream()).ReadToEnd()
-            response.Close()
+                result = New StreamReader(response.GetResponseStream()).ReadToEnd()
+            End Using
 
             ' The reply is expected as "status|text", possibly in quotes. For example,
             ' "OK:NO|reason" gives appoEsito "OK:NO" and appoMsg "reason". A reply without "|"
