@@ -88,17 +88,19 @@ Partial Public Class clsWebClass
                 dataStream.Close()
             End If
 
-            dataStream = req.GetResponse().GetResponseStream()
+            Using response As WebResponse = req.GetResponse()
+                dataStream = response.GetResponseStream()
 
-            ' Leggo la risposta
-            reader = New StreamReader(dataStream)
-            ' Converto la risposta in una stringa 
-            Dim responseFromServer As String = reader.ReadToEnd()
+                ' Leggo la risposta
+                reader = New StreamReader(dataStream)
+                ' Converto la risposta in una stringa 
+                Dim responseFromServer As String = reader.ReadToEnd()
 
-            reader.Close()
-            dataStream.Close()
+                reader.Close()
+                dataStream.Close()
 
-            SendRequest = responseFromServer
+                SendRequest = responseFromServer
+            End Using
         Catch ex As WebException
             ' WebException is thrown by the WebRequest for any (HTTP) status code other than 200 OK: the response content holds the error details.
 
