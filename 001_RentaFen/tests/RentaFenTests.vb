@@ -45,6 +45,27 @@ Public Class RentaFenTests
     End Sub
 
     <Fact>
+    Public Sub RowsWithoutTextOrFormatAndHtmlAttributes()
+        Dim db = NewDb("rentafen_rows")
+        Exec(db, "INSERT INTO Impostazioni_Funzionamento (EMail_Nome_Mittente, EMail_Indirizzo_Mittente, SMTP_Server, SMTP_User, SMTP_Pwd, SMTP_Port, SMTP_SSL) " &
+                 "VALUES ('Palestra', 'info@palestra.it', '127.0.0.1', '', '', 2525, 0)")
+        Exec(db, "INSERT INTO wTmp_Mailing_SQL (Codice_Cliente, Nome, Email, Oggetto_Messaggio, Testo_Messaggio, Conferma, Formato_Messaggio, Cliente_Pwd) " &
+                 "VALUES ('CL1', 'MARIO', 'mario@x.it', 'Accesso " & db & "', 'Ciao %nome%, password %password%', 1, 1, 'Segreta71')")
+        Exec(db, "INSERT INTO wTmp_Mailing_SQL (Codice_Cliente, Nome, Email, Oggetto_Messaggio, Testo_Messaggio, Conferma, Formato_Messaggio) " &
+                 "VALUES ('CL2', 'ANNA', 'anna@x.it', 'Senza testo " & db & "', NULL, 1, 1)")
+        Exec(db, "INSERT INTO wTmp_Mailing_SQL (Codice_Cliente, Nome, Email, Oggetto_Messaggio, Testo_Messaggio, Conferma, Formato_Messaggio) " &
+                 "VALUES ('CL3', 'LUCA', 'luca@x.it', 'Senza formato " & db & "', 'Orari di luglio', 1, NULL)")
+        Exec(db, "INSERT INTO wTmp_Mailing_SQL (Codice_Cliente, Nome, Email, Oggetto_Messaggio, Testo_Messaggio, Conferma, Formato_Messaggio) " &
+                 "VALUES ('CL4', 'EVA', 'eva@x.it', 'Html " & db & "', '<p style=""color:red"">Promo</p>', 1, 2)")
+        Assert.Equal(0, Run(Exe("001_RentaFen", "RentaFen"), """" & ConnStr(db) & """", 60000))
+
+        Assert.DoesNotContain("Segreta71", Assert.Single(Mails("Senza testo " & db)))
+        Assert.Contains("Orari di luglio", Assert.Single(Mails("Senza formato " & db)))
+        Assert.Contains("<p style='color:red'>Promo</p>", Assert.Single(Mails("Html " & db)))
+        Assert.Equal(4, Scalar(db, "SELECT Count(*) FROM wTmp_ClientiEta_SQL"))
+    End Sub
+
+    <Fact>
     Public Sub WithoutArgumentsItSaysSoAndEndsOnceTheBoxIsAnswered()
         ' Its own box "Impossibile avviare l'applicazione." is answered as a user would, with Return (xdotool).
         Dim user = Process.Start(New ProcessStartInfo("sh", "-c ""xdotool search --sync --name 'ALDELIX EMail' >/dev/null && xdotool key Return""") With {.UseShellExecute = False})
