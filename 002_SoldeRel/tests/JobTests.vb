@@ -28,6 +28,18 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub CreateClient_EnrolmentWithoutEnd_SubscribesWithNoExpiry()
+        Dim db = NewClub()
+        AddClient(db, "CL005")
+        Seed(db, "INSERT INTO Gestione_Iscrizioni (Codice_Iscrizione, Codice_Cliente, Codice_Abbonamento, Scaduta, Data_Inizio, Data_Fine) VALUES ('I5', 'CL005', 'AB1', 0, '2024-01-10', NULL)")
+
+        Assert.Equal(0, SoldeRel(db, "1 CL005"))
+
+        Dim m = PlatformUser(db, "CL005")("membership")
+        Assert.Equal("Subscribe|2024-01-10|", String.Join("|", m("operation"), m("startOn"), m("expiresOn")))
+    End Sub
+
+    <Fact>
     Public Sub UpdateClient_SendsPhotoAndEndsMembership()
         Dim db = NewClub()
         AddClient(db, "CL002", ", Foto, ID_MyWellness, Data_MyWellness", ", '" & Photo() & "', '" & NewPlatformUser(db, "CL002", member:=True) & "', '2024-05-05'")
