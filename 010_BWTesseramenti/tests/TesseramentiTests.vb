@@ -71,6 +71,34 @@ Public Class TesseramentiTests
     End Sub
 
     <Fact>
+    Public Sub Ente1_NomiConSpaziApostrofiEAmpersandArrivanoInteri()
+        Dim utente As String = "u" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Account("uisp", "userid=" & utente & "&password=segreta&comitato=COM9")
+        Dim db As String = Socio(1, Servizi & "uisp/tesseramento", utente).Item1
+        Exec(db, "INSERT INTO Anagrafica_Clienti (Codice_Cliente, Cognome, Nome, Data_Nascita, Luogo_Nascita, Provincia_2, Sesso) " &
+                 "VALUES ('C2', 'D''Amico & Figli', 'Maria Rosa', '1991-03-08T00:00:00', 'Reggio Calabria', 'RC', 2)")
+        Exec(db, "INSERT INTO AnagraficaC_Clienti (Codice_Cliente, Data_Rinnovo, Agonista, ID_Disciplina, ID_Qualifica, ID_Assicurazione, ID_Scadenza) " &
+                 "VALUES ('C2', '2025-03-15T00:00:00', 1, '12', 'AT', 'B', 40)")
+        Dim id As Integer = CInt(Scalar(db, "SELECT ID FROM AnagraficaC_Clienti WHERE Codice_Cliente='C2'"))
+        Assert.Equal(0, Avvia(Tuple.Create(db, id)))
+        Dim r = Assert.Single(Registrazioni("uisp", "userid", utente))
+        Assert.Equal("D'Amico & Figli|Maria Rosa|08/03/1991|Reggio Calabria|F", String.Join("|", r("cognome"), r("nome"), r("nascita"), r("luogo"), r("sesso")))
+        Assert.Equal(r("tessera"), Scalar(db, "SELECT Numero_Tessera FROM AnagraficaC_Clienti WHERE ID=" & id))
+    End Sub
+
+    <Fact>
+    Public Sub Ente1_ServizioIrraggiungibileFallisceConLErroreDiRete()
+        Dim log As String = Path.Combine(Path.GetDirectoryName(Exe("010_BWTesseramenti", "BWTesseramenti")), "BWTesseramenti.log")
+        Dim prima As Integer = If(File.Exists(log), File.ReadAllText(log).Length, 0)
+        Dim s = Socio(1, "http://127.0.0.1:1/uisp/tesseramento", "nessuno")
+        Assert.NotEqual(0, Avvia(s))
+        Assert.Equal(DBNull.Value, Scalar(s.Item1, "SELECT Numero_Tessera FROM AnagraficaC_Clienti WHERE ID=" & s.Item2))
+        Dim righe As String = File.ReadAllText(log).Substring(prima)
+        Assert.Contains("Errore funzione", righe)
+        Assert.DoesNotContain("Object reference", righe)
+    End Sub
+
+    <Fact>
     Public Sub Rifiuto_CredenzialiErrateNessunaTessera()
         Dim utente As String = "u" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Account("uisp", "userid=" & utente & "&password=altra&comitato=COM9")
