@@ -102,8 +102,8 @@ Public Class frmFatture
                 If My.Computer.FileSystem.FileExists(Application.StartupPath & "\Fattura.pdf") Then
                     My.Computer.FileSystem.DeleteFile(Application.StartupPath & "\Fattura.pdf")
                 End If
-                ' If Fattura.pdf is open elsewhere, the delete or the write fails, Close is
-                ' skipped and only the message box appears.
+                ' If Fattura.pdf is open elsewhere, the delete or the write fails, and the Catch
+                ' below then handles it.
                 Using streamToWrite As FileStream = New FileStream(Application.StartupPath & "\Fattura.pdf", FileMode.Create)
                     streamToWrite.Write(resultBytes, 0, resultBytes.Length)
                 End Using
@@ -115,6 +115,15 @@ Public Class frmFatture
 
         Catch ex As Exception
             MsgBox(ex.Message.ToString)
+            ' Any older Fattura.pdf is removed so it cannot be mailed in place of this invoice.
+            Try
+                If My.Computer.FileSystem.FileExists(Application.StartupPath & "\Fattura.pdf") Then
+                    My.Computer.FileSystem.DeleteFile(Application.StartupPath & "\Fattura.pdf")
+                End If
+            Catch exDel As Exception
+                WriteToFile(Now.ToString + " - Errore funzione " + System.Reflection.MethodBase.GetCurrentMethod().ToString() + ": " & exDel.Message + vbCrLf, LogFile)
+            End Try
+            Me.Close()
         End Try
 
     End Sub
