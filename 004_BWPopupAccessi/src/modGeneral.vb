@@ -61,11 +61,10 @@ Module modGeneral
     End Function
     ''' <summary>
     ''' sString is ByRef, so the caller's variable also receives the replaced text. An empty string
-    ''' or empty search returns the input unchanged. iPos is a Short, so a match past position 32767
-    ''' overflows, is logged, and the result is Nothing.
+    ''' or empty search returns the input unchanged.
     ''' </summary>
     Friend Function StringReplace(ByRef sString As Object, ByRef sSearch As Object, ByRef sReplace As Object) As String
-        Dim iPos As Short
+        Dim iPos As Integer
         Dim StErr As String = "StringReplace"
         Try
 
