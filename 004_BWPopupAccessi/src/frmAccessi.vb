@@ -19,7 +19,9 @@ Public Class frmAccessi
         End If
         If Not Nullo_Vuoto(Foto) Then
             If Not Nullo_Vuoto(Dir(Foto)) Then
-                ImgFoto.Image = Image.FromFile(Foto)
+                Using wImgFile As Image = Image.FromFile(Foto)
+                    ImgFoto.Image = New Bitmap(wImgFile)
+                End Using
             End If
         End If
     End Sub
