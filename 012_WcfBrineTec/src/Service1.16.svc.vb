@@ -327,7 +327,7 @@ Partial Public Class Service1
 
         Try
 
-            Dim nl As Short
+            Dim nl As Integer
             If sString <> "" And sSearch <> "" Then
                 nl = InStr(sString, sSearch)
                 Do While nl > 0
