@@ -153,7 +153,7 @@ Module modCommonFun
     Friend Function StringReplace(ByRef sString As Object, ByRef sSearch As Object, ByRef sReplace As Object) As String
         Const MyMethod As String = "StringReplace"
         Try
-            Dim i As Short
+            Dim i As Integer
 
             ' Empty text or search returns the input unchanged. Being ByRef, a variable passed in
             ' also receives the result.
