@@ -44,7 +44,7 @@ Partial Public Class clsWebClass
                     If Valore1 < 5 Then
                         Conversione_Euro_Dett = CType(Left(Valore_Con, Virgola + 2), Double)
                     Else
-                        Conversione_Euro_Dett = CType((Left(Valore_Con, Virgola + 2)), Double) + 0.01
+                        Conversione_Euro_Dett = CType((Left(Valore_Con, Virgola + 2)), Double) + 0.01 * Math.Sign(CDbl(Valore))
                     End If
                 Else
                     Valore1 = CType(Mid(Valore_Con, Virgola + 1, 2), Int16)
