@@ -2395,7 +2395,7 @@ Public Class Form1
                     If Decimale < 5 Then
                         Conversione_Euro_Dett = CDbl(Strings.Left(ImportoS, IndiceP + 2))
                     Else
-                        Conversione_Euro_Dett = CDbl(Strings.Left(ImportoS, IndiceP + 2)) + 1 / 100
+                        Conversione_Euro_Dett = CDbl(Strings.Left(ImportoS, IndiceP + 2)) + 1 / 100 * Math.Sign(CDbl(Valore))
                     End If
                 Else
                     Decimale = CInt(Mid(ImportoS, IndiceP + 1, 2))
