@@ -71,6 +71,20 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub Invoice_NumberAlreadyTaken_LeavesThatInvoiceAlone()
+        Dim db = PaidToday(fatture:=True)
+        ' the counter is behind: invoice 42 of this year already exists, for another customer
+        Seed(db, "INSERT INTO Contatori_Fatture (TipoFattura, CodiceContatore, Contatore, Anno) VALUES ('FA', 'F1', 41, " & Date.Today.Year & ")",
+                 "INSERT INTO Testate_FA (Codice, CodiceContatore, Numero, Codice_Cliente) VALUES ('42_" & Date.Today.ToString("yy") & "', 'F1', 42, 'CL9')")
+
+        DorveVex(db, "7 0 0 OP1")
+
+        Assert.Equal("CL9", Rows(db, "SELECT Codice_Cliente FROM Testate_FA"))
+        Assert.Equal(0, CInt(Scalar(db, "SELECT Count(*) FROM Righe_FA")))
+        Assert.Empty(MailsTo(db & "@example.it"))
+    End Sub
+
+    <Fact>
     Public Sub Receipts_ACustomerWithoutEmail_DoesNotStopTheNextCustomersMail()
         Dim db = PaidToday()
         ' CL1 has no e-mail address; CL2, with the same sale (102) and payment, is documented after him
