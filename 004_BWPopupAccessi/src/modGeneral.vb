@@ -50,7 +50,7 @@ Module modGeneral
             If VarType(vBuffer) <> VariantType.String Then
                 SqlFieldQuoteQ = "'" & Format(vBuffer) & "'"
             Else
-                SqlFieldQuoteQ = "'" & StringReplace(vBuffer, "'", """") & "'"
+                SqlFieldQuoteQ = "'" & StringReplace((vBuffer), "'", """") & "'"
             End If
         Catch ex As Exception
             MsgErrore = ex.Message.ToString
