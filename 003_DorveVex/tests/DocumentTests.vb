@@ -57,6 +57,15 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub Receipt_StampTextWithApostrophe_PrintedAsWritten()
+        Dim db = PaidToday("E10")
+        Seed(db, "UPDATE PN_Movimenti SET Cd_IVA='E10' WHERE Tipologia=8",
+                 "UPDATE Anagrafica_Intestazioni_FA SET Bollo_Des='Bollo assolto sull''originale'")
+        Assert.Equal(0, DorveVex(db, "7 0 0 OP1"))
+        Assert.Contains("Bollo assolto sull'originale", AttachedPdfText(Assert.Single(MailsTo(db & "@example.it")), "Ricevuta.pdf"))
+    End Sub
+
+    <Fact>
     Public Sub Invoice_NumberedAfterTheLastOne_WithVatSplit()
         Dim db = PaidToday(fatture:=True)
         Seed(db, "INSERT INTO Contatori_Fatture (TipoFattura, CodiceContatore, Contatore, Anno) VALUES ('FA', 'F1', 41, " & Date.Today.Year & ")")
