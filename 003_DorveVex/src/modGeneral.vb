@@ -94,7 +94,7 @@ Module modGeneral
         If VarType(vBuffer) <> VariantType.String Then
             SqlFieldQuoteQ = "'" & Format(vBuffer, "") & "'"
         Else
-            SqlFieldQuoteQ = "'" & StringReplace((vBuffer), "'"c, """"c) & "'"
+            SqlFieldQuoteQ = "'" & StringReplace((vBuffer), "'", """") & "'"
         End If
     End Function
 

@@ -63,6 +63,7 @@ Public Class DocumentTests
                  "UPDATE Anagrafica_Intestazioni_FA SET Bollo_Des='Bollo assolto sull''originale'")
         Assert.Equal(0, DorveVex(db, "7 0 0 OP1"))
         Assert.Contains("Bollo assolto sull'originale", AttachedPdfText(Assert.Single(MailsTo(db & "@example.it")), "Ricevuta.pdf"))
+        Assert.Equal("Bollo assolto sull""originale", Rows(db, "SELECT Bollo_Des FROM Ricevute"))
     End Sub
 
     <Fact>

@@ -314,7 +314,7 @@ Partial Public Class Service1
             If VarType(vBuffer) <> vbString Then
                 SqlFieldQuoteQ = "'" & Format(vBuffer) & "'"
             Else
-                SqlFieldQuoteQ = "'" & StringReplace(vBuffer, "'"c, """"c) & "'"
+                SqlFieldQuoteQ = "'" & StringReplace(vBuffer, "'", """") & "'"
             End If
 
         Catch ex As Exception
