@@ -17,11 +17,10 @@ Partial Public Class clsWebClass
 		TmpData = Format(Today, "dd/MM/yyyy")
 		TmpOra = Format(Now, "HH:mm")
 
-		cnGlob.ConnectionString = strConnection
-		cnGlob.Open()
 
 		Dim rstT As SqlDataReader
 		Dim rstT1 As SqlDataReader
+		strXTmp = "<ABBONAMENTO>"
 		Try
 			If cnGlob.State <> ConnectionState.Open Then
 				cnGlob.ConnectionString = strConnection
@@ -46,7 +45,6 @@ Partial Public Class clsWebClass
 			End If
 			rstT.Close()
 
-			strXTmp = "<ABBONAMENTO>"
 			Select Case op
 				'CANCELLAZIONE SOSPENSIONE
 				Case "1" '1=cancellazione
