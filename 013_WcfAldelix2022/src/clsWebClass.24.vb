@@ -25,9 +25,8 @@ Partial Public Class clsWebClass
         ' until that day.
         Adesso = Today
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        Gestione_Video = "<ELENCO>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -37,7 +36,6 @@ Partial Public Class clsWebClass
             ' again.
             TuttoOK = 1
             MsgErrore = vbNullString
-            Gestione_Video = "<ELENCO>"
             ' Any op other than "1" or "2" returns an empty list with ESITO 1.
             Select Case op
                 Case "1" 'ELENCO
