@@ -32,9 +32,8 @@ Partial Public Class clsWebClass
 
         CurrData = Today
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        MieRighe = "<GESTACC>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -45,7 +44,6 @@ Partial Public Class clsWebClass
             TuttoOK = 1
             MsgErrore = Nothing
 
-            MieRighe = "<GESTACC>"
 
             Select Case op
 
