@@ -18,14 +18,11 @@ Partial Public Class clsWebClass
 
         DaData = Today
 
-        cnGlob.ConnectionString = strConnection
-        ' This open runs before the Try, so if it throws, the caller gets the exception and no
-        ' XML.
-        cnGlob.Open()
 
         Dim rsApp As SqlDataReader
         Dim rsApp1 As SqlDataReader
 
+        impo = "<ELENCO>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -36,7 +33,6 @@ Partial Public Class clsWebClass
             TuttoOK = 1
             MsgErrore = Nothing
 
-            impo = "<ELENCO>"
 
             Select Case op
                 Case "1"
@@ -209,10 +205,6 @@ Partial Public Class clsWebClass
 
         DaData = Today
 
-        cnGlob.ConnectionString = strConnection
-        ' This open runs before the Try, so a failure here throws to the caller with no FEEDWEB
-        ' reply.
-        cnGlob.Open()
 
         Try
             If cnGlob.State <> ConnectionState.Open Then
