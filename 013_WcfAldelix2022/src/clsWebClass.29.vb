@@ -44,9 +44,9 @@ Partial Public Class clsWebClass
         DataReg = Format(Today, "dd/MM/yyyy")
         OraReg = Format(Now, "HH:mm")
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        Stringa_XML = "<PAGAMENTO>"
+        Stringa_XML = Stringa_XML & "<BODYHTML>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -77,8 +77,6 @@ Partial Public Class clsWebClass
             'CONFERMA AVVENUTO ACQUISTO
             OggettoMail = "Conferma avvenuto acquisto"
 
-            Stringa_XML = "<PAGAMENTO>"
-            Stringa_XML = Stringa_XML & "<BODYHTML>"
 
             Cd_CliFor = Cliente
             strSQL = "SELECT TOP 1 Codice_Cliente " & _
