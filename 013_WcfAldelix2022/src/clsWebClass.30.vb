@@ -342,9 +342,6 @@ Partial Public Class clsWebClass
         Dim myData = Format(Today, "dd/MM/yyyy")
         Dim MyNotes
 
-        cnGlob.ConnectionString = strConnection
-
-        cnGlob.Open()
 
         Try
 
