@@ -54,9 +54,8 @@ Partial Public Class clsWebClass
 
         wDataTransazione = Today
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        strTable = "<DATIECON>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -73,7 +72,6 @@ Partial Public Class clsWebClass
 
             wIntestazione = Nothing
 
-            strTable = "<DATIECON>"
 
             ' All four copies hold the same value, so every BETWEEN below covers one single day.
             ' Datarif1/2 bound Data_Mov, and Datarif3/4 bound Data_Pagamento.
@@ -906,8 +904,6 @@ Partial Public Class clsWebClass
             Rs = Nothing
             Rs2 = Nothing
 
-            ' The shared connection is closed whatever the outcome, since it was opened before the
-            ' Try.
             If cnGlob.State = ConnectionState.Open Then cnGlob.Close()
         End Try
 
