@@ -27,9 +27,8 @@ Partial Public Class clsWebClass
 
         dtmdata = Format(Today, "dd/MM/yyyy")
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        strCRM = "<CRM>"
         Try
 
             'Open connection.
@@ -41,7 +40,6 @@ Partial Public Class clsWebClass
             TuttoOK = 1
             MsgErrore = Nothing
 
-            strCRM = "<CRM>"
 
             strSQL = "INSERT INTO wTmp_AzioniGiornaliere_SQL (Modalita, Codice_Cliente, Codice, IndTipologia, Eseguita, Data_Azione, Data_Effettuata, Cognome, Nome, ID_Sessione) " &
                 " SELECT 1, Gestione_Azioni_Clienti.Codice_Cliente, Gestione_Azioni_Clienti.Codice, Gestione_Azioni_Clienti.Tipo_Azione, Gestione_Azioni_Clienti.Eseguita, Gestione_Azioni_Clienti.Data_Azione, Gestione_Azioni_Clienti.Data_Eseguita, Anagrafica_Clienti.Cognome, Anagrafica_Clienti.Nome, " &
