@@ -18,13 +18,11 @@ Partial Public Class clsWebClass
         Dim Param As String
         Dim Struttura As Object
         Dim Presenze As Object
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
         Dim rec__tmp As SqlDataReader
         Dim rec1__tmp As SqlDataReader
+        Param = "<ELENCO>"
         Try
             Dim ch_tmp As Object
-            ' The connection was opened just above. This reopens it only if it is not open.
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
                 cnGlob.Open()
@@ -80,7 +78,6 @@ Partial Public Class clsWebClass
             End If
             rec__tmp.Close()
 
-            Param = "<ELENCO>"
             ' The query is skipped for an unknown prefix, so the table names left unset above are
             ' never concatenated.
             If TuttoOK Then
