@@ -35,9 +35,8 @@ Partial Public Class clsWebClass
 
         Res_Data = Format(Today, "dd/MM/yyyy")
         Res_Ora = Format(Now, "HH:mm")
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        rst_Report = "<REGISTRA>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -61,7 +60,6 @@ Partial Public Class clsWebClass
             Ing_Scal = 0
             x = True
 
-            rst_Report = "<REGISTRA>"
 
             Select Case TipoAttivita
                 Case "1"  ''' CORSO
