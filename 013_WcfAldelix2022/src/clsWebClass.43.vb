@@ -20,9 +20,8 @@ Partial Public Class clsWebClass
 
         FunctionName = "OnDemand_VideoSel"
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        Esito = "<ONDEMAND>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -36,7 +35,6 @@ Partial Public Class clsWebClass
             gRif = Format(Today, "dd/MM/yyyy")
             gRif = Format(Now, "HH:mm")
 
-            Esito = "<ONDEMAND>"
 
             Prif = 0
             Srif = 0
@@ -148,15 +146,18 @@ Partial Public Class clsWebClass
 
         FunctionName = "OnDemand_Logout"
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        Esito = "<ONDEMAND>"
         Try
+
+            If cnGlob.State <> ConnectionState.Open Then
+                cnGlob.ConnectionString = strConnection
+                cnGlob.Open()
+            End If
 
             MsgErrore = Nothing
             TuttoOK = 1
 
-            Esito = "<ONDEMAND>"
 
         Catch ex As Exception
             TuttoOK = 0
@@ -187,9 +188,8 @@ Partial Public Class clsWebClass
 
         FunctionName = "OnDemand_Palinsesto_Live"
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        Esito = "<PALINSESTO>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -204,7 +204,6 @@ Partial Public Class clsWebClass
             rOra = Format(Now, "HH:mm")
             LGiorno = Weekday(Today, FirstDayOfWeek.Monday)
 
-            Esito = "<PALINSESTO>"
 
             myQUESTION = "SELECT Orario_Istruttori_Corsi.ID, Orario_Istruttori_Corsi.Codice_Corso, Anagrafica_Corsi.Descrizione, Anagrafica_Corsi.Link_Folder, Anagrafica_Corsi.Msg2_Web, Orario_Istruttori_Corsi.DaOre, Orario_Istruttori_Corsi.AOre " &
                     " FROM Orario_Istruttori_Corsi" &
@@ -283,8 +282,6 @@ Partial Public Class clsWebClass
 
         FunctionName = "Invia_EMail"
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
         Try
 
