@@ -18,9 +18,8 @@ Partial Public Class clsWebClass
         Dim rec As SqlClient.SqlDataReader
         Dim StrFunzione As String = "Cambio_Pwd"
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        xmlRow = "<CLIENTE>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
 
@@ -33,7 +32,6 @@ Partial Public Class clsWebClass
             TuttoOK = 1
 
 
-            xmlRow = "<CLIENTE>"
 
             If Nullo_Vuoto(Pwd_New) <> 0 Then
                 TuttoOK = 0
@@ -150,9 +148,8 @@ Partial Public Class clsWebClass
         Dim StrFunzione As String = "Registra_Primo_Accesso"
         Dim dataPrimoAcc As Date
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        xmlRow = "<PRIMOACC>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
 
@@ -169,7 +166,6 @@ Partial Public Class clsWebClass
             TuttoOK = 1
 
 
-            xmlRow = "<PRIMOACC>"
 
             If Nullo_Vuoto(Codice) <> 0 Then
                 TuttoOK = 0
