@@ -40,11 +40,8 @@ Partial Public Class clsWebClass
         ' DaData is today without a time part.
         Dim DaData As Date = CDate(Format(CDate(Today), "dd/MM/yyyy"))
 
-        ' The connection is opened outside the Try, so a failure here propagates to the caller
-        ' instead of returning ESITO 0.
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        xnRitorno = "<FEDELTA>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -57,7 +54,6 @@ Partial Public Class clsWebClass
             PuntiTot = 0
 
             'RESOCONTO PUNTI
-            xnRitorno = "<FEDELTA>"
 
             'VERIFICO SE IL CLIENTE E' ENABILITATO AI PUNTI FEDELTA
             If DLookUpQ("Punti_Fedelta", "Anagrafica_Clienti", "Codice_Cliente=" & CChrQ(Cliente)) = 0 Then
