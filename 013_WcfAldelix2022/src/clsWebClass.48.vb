@@ -46,9 +46,8 @@ Partial Public Class clsWebClass
         Where = " ID_Sessione=" & ID_Sessione
 
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        tmpStr = "<DETTAGLIO>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -90,7 +89,6 @@ Partial Public Class clsWebClass
             RunCommandFromSQL(sSQL, Nothing, 30)
 
             'compongo stringa d'uscita
-            tmpStr = "<DETTAGLIO>"
 
             'ultima ricarica
             tmpStr = tmpStr & "<ULTIMARC>"
