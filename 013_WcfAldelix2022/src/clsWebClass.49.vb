@@ -95,9 +95,8 @@ Partial Public Class clsWebClass
         ID_Sessione = Genera_Random()
         DataLogDB = " ID_Sessione=" & ID_Sessione
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        Riepilogo_Prenotazione = "<LEZIONE>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -155,7 +154,6 @@ Partial Public Class clsWebClass
             Recordset_Clienti = DLookUpQ("Stato", "Anagrafica_Clienti", "Codice_Cliente=" & CChrQ(Cliente))
 
             'LEZIONE
-            Riepilogo_Prenotazione = "<LEZIONE>"
             Riepilogo_Prenotazione = Riepilogo_Prenotazione & "<CODLEZIONE>" & IDOrario & "</CODLEZIONE>"
 
             'CONTROLLO PAGAMENTI ED ESISTENZA PRENOTAZIONI 
