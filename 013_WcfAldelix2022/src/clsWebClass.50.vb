@@ -55,14 +55,10 @@ Partial Public Class clsWebClass
         EXS = " ID_Sessione=" & ID_Sessione
 
 
-        ' Open runs before the Try, so a connection failure reaches the caller as an exception
-        ' rather than as an ESITO 0 reply. The check inside the Try reopens cnGlob only if it is
-        ' not open.
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
         Dim rdTemp As SqlClient.SqlDataReader
         Dim rdGiorni As SqlClient.SqlDataReader
+        Ritorno = "<ORARI>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -91,7 +87,6 @@ Partial Public Class clsWebClass
             ' The customer's Stato matters only for free activities, where 1 or 2 lets them book.
             TempChiusura = DLookUpQ("Stato", "Anagrafica_Clienti", "Codice_Cliente=" & CChrQ(Cliente))
 
-            Ritorno = "<ORARI>"
             ' Leaving the Try with GoTo still runs Finally, which appends the outcome tags, sets
             ' the return value and closes the connection.
             If Nullo_Vuoto(Attivita) Then
