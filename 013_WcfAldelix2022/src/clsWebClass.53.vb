@@ -89,9 +89,8 @@ Partial Public Class clsWebClass
         Dim OraLocale As String
         Dim Xml As String
         Dim NomeFunzione As String = "Caricamento_Calendario"
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        Xml = "<ORARI>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -115,7 +114,6 @@ Partial Public Class clsWebClass
             WStato = DLookUpQ("Stato", "Anagrafica_Clienti", "Codice_Cliente=" & CChrQ(Cliente))
             Dim GratuitoLibero As Short
             GratuitoLibero = DLookUpQ("Gratuito_Libero", "Impostazioni_Funzionamento", "(1=1)")
-            Xml = "<ORARI>"
 
 
             ' The courses half (Tipo 2) and the services half (Tipo 3) must keep identical column
