@@ -12,12 +12,11 @@ Partial Public Class clsWebClass
         ID_Sessione = Genera_Random()
         Dim SessioneID As String = " ID_Sessione=" & ID_Sessione
 
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
         Dim dtrLeggo As SqlDataReader
         Dim dtrLeggoBiglietti As SqlDataReader
 
+        Risposta = "<CALENDARIO>"
         Try
             If cnGlob.State <> ConnectionState.Open Then
                 cnGlob.ConnectionString = strConnection
@@ -75,7 +74,6 @@ Partial Public Class clsWebClass
 
             'Variabile di risposta
 
-            Risposta = "<CALENDARIO>"
 
             ' A missing month or year yields a calendar with no days. Finally still runs.
             If Nullo_Vuoto(Anno) Or Nullo_Vuoto(Mese) Then
