@@ -53,11 +53,8 @@ Partial Public Class clsWebClass
 
         NomeT = " ID_Sessione=" & ID_Sessione
 
-        ' This open is outside Try, so a connection failure reaches the caller as an exception and
-        ' no XML is returned.
-        cnGlob.ConnectionString = strConnection
-        cnGlob.Open()
 
+        wOutput = "<ELENCO>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -76,7 +73,6 @@ Partial Public Class clsWebClass
             TuttoOK = 1
             MsgErrore = Nothing
 
-            wOutput = "<ELENCO>"
 
             ' Exit Function inside Try still runs Finally. An empty Datarif therefore returns
             ' <ELENCO> with no AREA, ESITO 1 and an empty ERRMSG.
