@@ -40,7 +40,9 @@ Partial Public Class ServiceTests
         Using down As New Site("127.0.0.1,9")
             Dim calls = {({"Carrello_Vendite_Visualizza", "Clienteid", "CL1"}), ({"CancellaPrenotazione", "Clienteid", "CL1", "op", "2", "Prenid", "1", "Orarioid", "1"}),
                          ({"Lettura_WebMobile", "op", "1", "Id", "1"}), ({"Gestione_Questionari", "op", "0", "Cliente", "CL1", "Cd_Q", "", "ID_Domanda", "", "Val_Risposta", "", "Notes", ""}),
-                         ({"PrenotazioniCliente", "clienteId", "CL1"}), ({"Elenco_Attivita_Addetto", "op", "1", "addettoId", "IS1", "DataAttivita", "05/02/2027", "IDAgenda", "0"})}
+                         ({"PrenotazioniCliente", "clienteId", "CL1"}), ({"Elenco_Attivita_Addetto", "op", "1", "addettoId", "IS1", "DataAttivita", "05/02/2027", "IDAgenda", "0"}),
+                         ({"Gestione_Video", "op", "1", "Cliente", "CL1", "ID_Video", ""}), ({"Gestione_Partner", "op", "1", "Cliente", "CL1", "ID_Partner", "", "ID_Offerta", ""}),
+                         ({"Calendario_Biglietti", "Mese", "2", "Anno", "2027"})}
             For Each c In calls
                 Dim r = down.Xml(c(0), c.Skip(1).ToArray())
                 Assert.Equal("0", r.Element("ESITO").Value)
