@@ -32,12 +32,13 @@ Partial Public Class clsWebClass
 
         Dim XMLRet As String
 
-        If cnGlob.State <> ConnectionState.Open Then
-            cnGlob.ConnectionString = strConnection
-            cnGlob.Open()
-        End If
-
+        XMLRet = "<CLIENTE>"
         Try
+
+            If cnGlob.State <> ConnectionState.Open Then
+                cnGlob.ConnectionString = strConnection
+                cnGlob.Open()
+            End If
 
             TuttoOK = 1
             MyCount = 0
@@ -62,8 +63,6 @@ Partial Public Class clsWebClass
             End If
 
             RS.Close()
-
-            XMLRet = "<CLIENTE>"
 
             LenCliente = Left(Cliente, 2)
 
