@@ -47,13 +47,7 @@ Partial Public Class clsWebClass
         ID_Sessione = Genera_Random()
         Dim ID_SessioneW As Object = " ID_Sessione=" & ID_Sessione
 
-        ' This open sits outside the Try, so a failure here raises to the caller instead of
-        ' producing an XML reply with ESITO 0.
-        If cnGlob.State <> ConnectionState.Open Then
-            cnGlob.ConnectionString = strConnection
-            cnGlob.Open()
-        End If
-
+        strTmp = "<LISTINO>"
         Try
 
             If cnGlob.State <> ConnectionState.Open Then
@@ -74,8 +68,6 @@ Partial Public Class clsWebClass
             ' When SWeb is nonzero, every catalogue query below also requires a non-empty
             ' Codice_Centro, so items without one are not offered online.
             SWeb = DLookUpQ("DB_Unico", "Impostazioni_Funzionamento", "(1=1)")
-
-            strTmp = "<LISTINO>"
 
             ' The three catalogues share one column list so they can be merged with UNION ALL; the
             ' literal Tipo tells them apart later and is stored as Tipologia in the staging table.
@@ -933,8 +925,8 @@ Partial Public Class clsWebClass
             Dim log As String = GetErrorLog(ex)
             WriteLog(log)
         Finally
-            ' These closing elements are appended in Finally, so every reply that gets past the
-            ' first open ends with ESITO, ERRMSG and </LISTINO>.
+            ' These closing elements are appended in Finally, so every reply ends with ESITO,
+            ' ERRMSG and </LISTINO>.
             strTmp = strTmp & "<ESITO>" & BW_CStr(TuttoOK) & "</ESITO>"
             strTmp = strTmp & "<ERRMSG><![CDATA[" & MsgErrore & "]]></ERRMSG>"
             strTmp = strTmp & "</LISTINO>"
