@@ -17,13 +17,8 @@ Partial Public Class clsWebClass
         Dim rsN As SqlDataReader
         Dim rsS As SqlDataReader
 
-        ' The connection is opened before Try, so a failure to open reaches the caller as an
-        ' exception rather than as XML with ESITO 0.
-        If cnGlob.State <> Data.ConnectionState.Open Then
-            cnGlob.ConnectionString = strConnection
-            cnGlob.Open()
-        End If
-
+        ' The root element is opened before any query and closed only in the Finally block.
+        Sk.Append("<CLIENTE>")
         Try
             If cnGlob.State <> 1 Then
                 cnGlob.ConnectionString = strConnection
@@ -57,9 +52,6 @@ Partial Public Class clsWebClass
             ' previous call's outcome from being reported.
             MsgErrore = Nothing
             TuttoOK = 1
-
-            ' The root element is opened before any query and closed only in the Finally block.
-            Sk.Append("<CLIENTE>")
 
             ' 1) Leggo l'anagrafica
             sSQL = "SELECT TOP 1 Anagrafica_Clienti.Codice_Cliente, Anagrafica_Clienti.Cognome, Anagrafica_Clienti.Nome," &
