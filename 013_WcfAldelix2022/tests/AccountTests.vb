@@ -42,7 +42,9 @@ Partial Public Class ServiceTests
                          ({"Lettura_WebMobile", "op", "1", "Id", "1"}), ({"Gestione_Questionari", "op", "0", "Cliente", "CL1", "Cd_Q", "", "ID_Domanda", "", "Val_Risposta", "", "Notes", ""}),
                          ({"PrenotazioniCliente", "clienteId", "CL1"}), ({"Elenco_Attivita_Addetto", "op", "1", "addettoId", "IS1", "DataAttivita", "05/02/2027", "IDAgenda", "0"}),
                          ({"Gestione_Video", "op", "1", "Cliente", "CL1", "ID_Video", ""}), ({"Gestione_Partner", "op", "1", "Cliente", "CL1", "ID_Partner", "", "ID_Offerta", ""}),
-                         ({"Calendario_Biglietti", "Mese", "2", "Anno", "2027"})}
+                         ({"Calendario_Biglietti", "Mese", "2", "Anno", "2027"}), ({"CaricaNominativo", "clienteId", "CL1"}), ({"Carrello_Vendite", "Cliente", "CL1", "IDCentro", ""}),
+                         ({"SchedaCliente", "clienteId", "CL1"}), ({"Nuovo_Utente", "ID", "", "Cognome", "Neri", "Nome", "Paola", "Indirizzo", "", "EMail", "", "Cellulare", "", "CodFisc", "NRIPLA",
+                                                                  "Citta", "", "Provincia", "", "Cap", "", "NoteD", "", "Sesso", "F", "Data_Nascita", "", "Luogo_Nascita", "", "IDUtente", "n1", "PwdUtente", "q1", "Tipo_Prov", "1"})}
             For Each c In calls
                 Dim r = down.Xml(c(0), c.Skip(1).ToArray())
                 Assert.Equal("0", r.Element("ESITO").Value)
