@@ -6,7 +6,7 @@ namespace Connectivity
 
     /// <summary>
     /// Turns text into the bytes of the printer's code page. The selected page is held as one
-    /// PortInfo entry per character (the character as index, its byte as code).
+    /// CodePageEntry per character (the character as index, its byte as code).
     /// </summary>
     internal static class CodePageEncoder
     {
@@ -23,7 +23,7 @@ namespace Connectivity
         /// Frames are built (and encoded) even before a link opens, so the standard page is set
         /// from the start.
         /// </summary>
-        private static Dictionary<int, PortInfo> page = Load(EncodingTypeEnum.Standard);
+        private static Dictionary<int, CodePageEntry> page = Load(EncodingTypeEnum.Standard);
 
         public static void SelectCodePage(EncodingTypeEnum encodingType)
         {
@@ -45,16 +45,16 @@ namespace Connectivity
             }
         }
 
-        private static Dictionary<int, PortInfo> Load(EncodingTypeEnum encodingType)
+        private static Dictionary<int, CodePageEntry> Load(EncodingTypeEnum encodingType)
         {
             Encoding encoding = Encoding.GetEncoding(CodePageOf(encodingType));
-            Dictionary<int, PortInfo> entries = new Dictionary<int, PortInfo>();
+            Dictionary<int, CodePageEntry> entries = new Dictionary<int, CodePageEntry>();
 
             // From the top down, so where two bytes read as the same character the lower one wins.
             for (int b = 255; b >= 0; b--)
             {
                 char c = encoding.GetChars(new[] { (byte)b })[0];
-                entries[c] = new PortInfo(c, (byte)b);
+                entries[c] = new CodePageEntry(c, (byte)b);
             }
             return entries;
         }
@@ -64,7 +64,7 @@ namespace Connectivity
         /// </summary>
         public static int EncodeChar(char c)
         {
-            PortInfo entry;
+            CodePageEntry entry;
             return page.TryGetValue(c, out entry) ? entry.GetFlag() : '?';
         }
 

@@ -6,7 +6,7 @@ namespace Connectivity
     /// ConnectionSettings.lookupTable and CharTable to pick its next state, so changing either
     /// array changes the route through every method here.
     /// </summary>
-    internal sealed class PortInfo
+    internal sealed class CodePageEntry
     {
         /// <summary>
         /// SpecialName flags these accessors to tools and the runtime the same way
@@ -30,7 +30,7 @@ namespace Connectivity
         /// </summary>
         private CodePageEncoder.PageState pageState = new CodePageEncoder.PageState();
 
-        public PortInfo(int index, byte code)
+        public CodePageEntry(int index, byte code)
         {
             pageState.Index = index;
             pageState.Code = code;

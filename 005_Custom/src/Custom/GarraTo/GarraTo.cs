@@ -392,7 +392,7 @@ namespace Custom.GarraTo
         #region CEFUSBControl
 
         #region Properties
-        global::Connectivity.PortInfo.DeviceHolder comUsb = new global::Connectivity.PortInfo.DeviceHolder();
+        global::Connectivity.CodePageEntry.DeviceHolder comUsb = new global::Connectivity.CodePageEntry.DeviceHolder();
 
         /// <summary>
         /// Get the label list of USB printers
