@@ -65,7 +65,7 @@ namespace Connectivity
         public static int EncodeChar(char c)
         {
             CodePageEntry entry;
-            return page.TryGetValue(c, out entry) ? entry.GetFlag() : '?';
+            return page.TryGetValue(c, out entry) ? entry.GetCode() : '?';
         }
 
         public static byte[] EncodeString(string text)

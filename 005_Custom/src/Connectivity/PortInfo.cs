@@ -20,7 +20,7 @@ namespace Connectivity
         }
 
         [System.Runtime.CompilerServices.SpecialName]
-        public byte GetFlag()
+        public byte GetCode()
         {
             return pageState.Code;
         }
