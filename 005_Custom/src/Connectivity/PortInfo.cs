@@ -1278,9 +1278,9 @@ namespace Connectivity
         {
             internal Custom.GarraTo.ComUSB UsbDevice;
 
-            internal char KeyChar;
+            internal char AckChar;
 
-            internal char Letter;
+            internal char NackChar;
 
             internal DeviceHolder()
             {

@@ -82,8 +82,8 @@ namespace Custom.GarraTo
         {
             // The ACK and NACK replacement characters are stored on the USB holder, not in fields
             // of this class.
-            get { return comUsb.KeyChar; }
-            set { comUsb.KeyChar = value; }
+            get { return comUsb.AckChar; }
+            set { comUsb.AckChar = value; }
         }
 
         /// <summary>
@@ -91,8 +91,8 @@ namespace Custom.GarraTo
         /// </summary>
         public Char CharNACK
         {
-            get { return comUsb.Letter; }
-            set { comUsb.Letter = value; }
+            get { return comUsb.NackChar; }
+            set { comUsb.NackChar = value; }
         }
 
         /// <summary>
