@@ -117,7 +117,7 @@ namespace Custom.GarraTo
         /// 99, so they fit the two-digit id field. After 99 is handed out, the counter starts again
         /// from 0.
         /// </summary>
-        internal Int32 NextPosition()
+        internal Int32 NextMessageId()
         {
             Int32 i;
             
@@ -545,7 +545,7 @@ namespace Custom.GarraTo
             Int32 determiner = 201;
             Boolean result = false;
             // Every write uses up one id, including writes that fail or find no open port.
-            Int32 mesageId = NextPosition();
+            Int32 mesageId = NextMessageId();
             Object sendData = CEFCreateCommandExtended(mesageId.ToString(), command);
 
             // The frame goes to the first open link, checked in the order serial, Ethernet, USB.
