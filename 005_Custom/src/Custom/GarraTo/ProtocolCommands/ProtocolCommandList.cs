@@ -238,18 +238,18 @@ namespace Custom.GarraTo.ProtocolCommands {
             if (LoadedCommands != null) {
                 if (LoadedCommands.Length > 0) {
                     for (int i = 0; i < LoadedCommands.Length; i++) {
-                        ProtocolCommand themis = LoadedCommands[i];
+                        ProtocolCommand entry = LoadedCommands[i];
 
                         // Every loaded entry must have a Command of at least four characters, or
                         // this Substring throws during the search.
-                        if (themis.Command.Substring(0, 4).ToUpper().Equals(cmdText.Substring(0, 4).ToUpper())) {
+                        if (entry.Command.Substring(0, 4).ToUpper().Equals(cmdText.Substring(0, 4).ToUpper())) {
                             AppLog.LogMessageOnFile(string.Format(ProtocolCommand.DecodeString(1, 1439403516, 7),
-                                                                  themis.Command, themis.ResponseLength,
-                                                                  themis.ResponseOnTimeout,
-                                                                  themis.Timeout));
+                                                                  entry.Command, entry.ResponseLength,
+                                                                  entry.ResponseOnTimeout,
+                                                                  entry.Timeout));
                             // The shared table instance is returned, so changes a caller makes to
                             // it affect every later lookup of the same command.
-                            return themis;
+                            return entry;
                         }
                     }
                 }
@@ -257,14 +257,14 @@ namespace Custom.GarraTo.ProtocolCommands {
 
             // The built-in table is searched in declaration order.
             for (int i = 0; i < Commands.Length; i++) {
-                ProtocolCommand themis = Commands[i];
+                ProtocolCommand entry = Commands[i];
 
-                if (themis.Command.Substring(0, 4).ToUpper().Equals(cmdText.Substring(0, 4).ToUpper())) {
+                if (entry.Command.Substring(0, 4).ToUpper().Equals(cmdText.Substring(0, 4).ToUpper())) {
                     AppLog.LogMessageOnFile(string.Format(ProtocolCommand.DecodeString(10, 1439403336, 7),
-                                                          themis.Command, themis.ResponseLength,
-                                                          themis.ResponseOnTimeout,
-                                                          themis.Timeout));
-                    return themis;
+                                                          entry.Command, entry.ResponseLength,
+                                                          entry.ResponseOnTimeout,
+                                                          entry.Timeout));
+                    return entry;
                 }
             }
 
