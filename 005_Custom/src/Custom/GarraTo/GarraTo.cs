@@ -273,13 +273,13 @@ namespace Custom.GarraTo
         {
             AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_OpenUnsafe, baudRate, dataBits, stopBits, parity, portName, handshake, dtr, rts));
 
-            Int32 determiner;
+            Int32 result;
 
             // The code page is selected on every open, so a change to EncodingType takes effect
             // only at the next open.
             EncodingInitialize();
 
-            determiner = 201;
+            result = 201;
             CEFInitComPorts();
 
             // Only one link may be open at a time. An open Ethernet link gives 102 and an open USB
@@ -289,21 +289,21 @@ namespace Custom.GarraTo
             {
                 if (USBPortIsOpened)
                 {
-                    determiner = 103;
+                    result = 103;
                 }
                 else if (comSerial.OpenPort(baudRate, dataBits, stopBits, parity, portName, handshake, dtr, rts))
                 {
-                    determiner = 0;
+                    result = 0;
                 }
             }
             else
             {
-                determiner = 102;
+                result = 102;
             }
 
-            AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_OpenUnsafeRes, determiner));
+            AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_OpenUnsafeRes, result));
 
-            return determiner;
+            return result;
         }
 
         /// <summary>
@@ -349,11 +349,11 @@ namespace Custom.GarraTo
         public int CEFOpenEthUnSafe(String ipAdress, Int32 port)
         {
             AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_OpenEthUnsafe, ipAdress, port));
-            Int32 determiner;
+            Int32 result;
 
             EncodingInitialize();
 
-            determiner = 201;
+            result = 201;
             CEFInitComPorts();
 
             comEthernet.Adress = ipAdress;
@@ -367,22 +367,22 @@ namespace Custom.GarraTo
                 {
                     if (comEthernet.Connect())
                     {
-                        determiner = 0;
+                        result = 0;
                     }
                 }
                 else
                 {
-                    determiner = 103;
+                    result = 103;
                 }
             }
             else
             {
-                determiner = 101;
+                result = 101;
             }
 
-            AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_OpenEthUnsafeRes, determiner));
+            AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_OpenEthUnsafeRes, result));
 
-            return determiner;
+            return result;
         }
 
         #endregion Methods
@@ -467,31 +467,31 @@ namespace Custom.GarraTo
         public int CEFOpenUSBUnSafe(String deviceLabel)
         {
             AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_OpenUsbUnsafe, deviceLabel));
-            Int32 determiner;
+            Int32 result;
 
             EncodingInitialize();
 
-            determiner = 201;
+            result = 201;
             CEFInitComPorts();
 
             // Checks serial first, then Ethernet, and only then tries the device. The codes are
             // 101 and 102, 0 on success, and 201 otherwise.
             if (SerialPortIsOpened)
             {
-                determiner = 101;
+                result = 101;
             }
             else if (EthernetPortIsOpened)
             {
-                determiner = 102;
+                result = 102;
             }
             else if (comUsb.UsbDevice.OpenDevice(deviceLabel) == 0)
             {
-                determiner = 0;
+                result = 0;
             }
 
-            AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_OpenUsbUnsafeRes, determiner));
+            AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_OpenUsbUnsafeRes, result));
 
-            return determiner;
+            return result;
         }
 
         #endregion Methods
@@ -508,7 +508,7 @@ namespace Custom.GarraTo
         {
             AppLog.LogMessageOnFile(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_Close);
 
-            Int32 determiner = 201;
+            Int32 result = 201;
 
             // Closes whichever link is open, checking serial, then Ethernet, then USB. With no
             // link open the result stays 201.
@@ -516,21 +516,21 @@ namespace Custom.GarraTo
             {
                 if (comSerial.ClosePort())
                 {
-                    determiner = 0;
+                    result = 0;
                 }
             }
             else if (EthernetPortIsOpened && comEthernet.CloseConnection())
             {
-                determiner = 0;
+                result = 0;
             }
             else if (USBPortIsOpened && comUsb.UsbDevice.CloseConnection())
             {
-                determiner = 0;
+                result = 0;
             }
 
-            AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_CloseRes, determiner));
+            AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_CloseRes, result));
 
-            return determiner;
+            return result;
         }
 
         /// <summary>
@@ -542,7 +542,7 @@ namespace Custom.GarraTo
         {
             AppLog.LogMessageOnFile(String.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_Write, command));
 
-            Int32 determiner = 201;
+            Int32 writeResult = 201;
             Boolean result = false;
             // Every write uses up one id, including writes that fail or find no open port.
             Int32 mesageId = NextMessageId();
@@ -564,17 +564,17 @@ namespace Custom.GarraTo
             }
             else
             {
-                determiner = 106;
+                writeResult = 106;
             }
 
             if (result)
             {
-                determiner = 0;
+                writeResult = 0;
             }
 
-            AppLog.LogMessageOnFile(String.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_WriteRes, determiner));
+            AppLog.LogMessageOnFile(String.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_WriteRes, writeResult));
 
-            return determiner;
+            return writeResult;
         }
 
         #endregion CEFWrite
