@@ -129,7 +129,7 @@ namespace Custom.GarraTo
 
             Int32 c = readByte();
             dataBuffer.Add(Convert.ToByte(c));
-            Boolean isSucceses = c == 6;
+            Boolean isSuccess = c == 6;
 
             start = DateTime.Now;
             if (prot == ProtocolTypeEnum.Custom)
@@ -155,12 +155,12 @@ namespace Custom.GarraTo
                 return dataBuffer.ToArray();
             }
 
-            if (isSucceses && protocolCommand == null)
+            if (isSuccess && protocolCommand == null)
             {
                 return dataBuffer.ToArray();
             }
 
-            Int32 wanted = isSucceses ? protocolCommand.ResponseLength : 5;
+            Int32 wanted = isSuccess ? protocolCommand.ResponseLength : 5;
             Int32 receivedCount = 0;
             Int32 idleCount = 0;
             while (receivedCount < wanted && (DateTime.Now - start).TotalMilliseconds < timeout)
@@ -180,7 +180,7 @@ namespace Custom.GarraTo
                     }
                 }
             }
-            if (isSucceses && dataBuffer.Count < wanted + 1 && !responseOnTimeout)
+            if (isSuccess && dataBuffer.Count < wanted + 1 && !responseOnTimeout)
             {
                 throw new Exception("Incomplete response received");
             }

@@ -355,7 +355,7 @@ namespace Custom.GarraTo
             {
                 OpenPort();
             }
-            Boolean isSucceses = false;
+            Boolean isSuccess = false;
             Int32 timeout = MINIMUM_TIMEOUT;
 
             List<Byte> dataBuffer = new List<Byte>();
@@ -402,7 +402,7 @@ namespace Custom.GarraTo
             // ResponseLength read in the default protocol.
             if (c == 6)
             {
-                isSucceses = true;
+                isSuccess = true;
             }
 
             // The timeout restarts here, so a reply can take up to twice the timeout in total:
@@ -443,7 +443,7 @@ namespace Custom.GarraTo
 
             Int32 receivedCount = 0;
             Int32 idleCount = 0;
-            if (isSucceses)
+            if (isSuccess)
             {
                 if (protocolCommand != null)
                 {
