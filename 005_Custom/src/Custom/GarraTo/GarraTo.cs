@@ -545,8 +545,8 @@ namespace Custom.GarraTo
             Int32 writeResult = 201;
             Boolean result = false;
             // Every write uses up one id, including writes that fail or find no open port.
-            Int32 mesageId = NextMessageId();
-            Object sendData = CEFCreateCommandExtended(mesageId.ToString(), command);
+            Int32 messageId = NextMessageId();
+            Object sendData = CEFCreateCommandExtended(messageId.ToString(), command);
 
             // The frame goes to the first open link, checked in the order serial, Ethernet, USB.
             // With none open the result is 106. A failed send keeps 201.
