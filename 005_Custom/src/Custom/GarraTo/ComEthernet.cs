@@ -129,7 +129,7 @@ namespace Custom.GarraTo
 
             Int32 c = readByte();
             dataBuffer.Add(Convert.ToByte(c));
-            Boolean isSuccess = c == 6;
+            Boolean isSuccess = c == (Int32)ReadReceivedDataEnum.ACK;
 
             start = DateTime.Now;
             if (prot == ProtocolTypeEnum.Custom)
@@ -146,7 +146,7 @@ namespace Custom.GarraTo
                     }
                     c = readByte();
                     dataBuffer.Add(Convert.ToByte(c));
-                } while (c != 3);
+                } while (c != (Int32)ReadReceivedDataEnum.ETX);
                 return dataBuffer.ToArray();
             }
 

@@ -400,7 +400,7 @@ namespace Custom.GarraTo
             dataBuffer.Add(Convert.ToByte(c));
             // A first byte of 6 (ASCII ACK) marks the command as accepted. Only then is the full
             // ResponseLength read in the default protocol.
-            if (c == 6)
+            if (c == (Int32)ReadReceivedDataEnum.ACK)
             {
                 isSuccess = true;
             }
@@ -427,7 +427,7 @@ namespace Custom.GarraTo
                     dataBuffer.Add(Convert.ToByte(c));
                     // Byte 3 (ASCII ETX) ends a Custom reply. Every byte up to and including it is
                     // returned.
-                    if (c == 3)
+                    if (c == (Int32)ReadReceivedDataEnum.ETX)
                     {
                         isEndOfText = true;
                     }
