@@ -279,7 +279,7 @@ namespace Custom.GarraTo
             // only at the next open.
             EncodingInitialize();
 
-            result = 201;
+            result = (Int32)Enums.ErrorListEnum.OPERATION_NOT_OK;
             CEFInitComPorts();
 
             // Only one link may be open at a time. An open Ethernet link gives 102 and an open USB
@@ -289,7 +289,7 @@ namespace Custom.GarraTo
             {
                 if (USBPortIsOpened)
                 {
-                    result = 103;
+                    result = (Int32)Enums.ErrorListEnum.USB_PORT_ALREADY_OPENED;
                 }
                 else if (comSerial.OpenPort(baudRate, dataBits, stopBits, parity, portName, handshake, dtr, rts))
                 {
@@ -298,7 +298,7 @@ namespace Custom.GarraTo
             }
             else
             {
-                result = 102;
+                result = (Int32)Enums.ErrorListEnum.ETH_PORT_ALREADY_OPENED;
             }
 
             AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_OpenUnsafeRes, result));
@@ -353,7 +353,7 @@ namespace Custom.GarraTo
 
             EncodingInitialize();
 
-            result = 201;
+            result = (Int32)Enums.ErrorListEnum.OPERATION_NOT_OK;
             CEFInitComPorts();
 
             comEthernet.Adress = ipAdress;
@@ -372,12 +372,12 @@ namespace Custom.GarraTo
                 }
                 else
                 {
-                    result = 103;
+                    result = (Int32)Enums.ErrorListEnum.USB_PORT_ALREADY_OPENED;
                 }
             }
             else
             {
-                result = 101;
+                result = (Int32)Enums.ErrorListEnum.SERIAL_PORT_ALREADY_OPENED;
             }
 
             AppLog.LogMessageOnFile(string.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_OpenEthUnsafeRes, result));
@@ -471,18 +471,18 @@ namespace Custom.GarraTo
 
             EncodingInitialize();
 
-            result = 201;
+            result = (Int32)Enums.ErrorListEnum.OPERATION_NOT_OK;
             CEFInitComPorts();
 
             // Checks serial first, then Ethernet, and only then tries the device. The codes are
             // 101 and 102, 0 on success, and 201 otherwise.
             if (SerialPortIsOpened)
             {
-                result = 101;
+                result = (Int32)Enums.ErrorListEnum.SERIAL_PORT_ALREADY_OPENED;
             }
             else if (EthernetPortIsOpened)
             {
-                result = 102;
+                result = (Int32)Enums.ErrorListEnum.ETH_PORT_ALREADY_OPENED;
             }
             else if (comUsb.UsbDevice.OpenDevice(deviceLabel) == 0)
             {
@@ -508,7 +508,7 @@ namespace Custom.GarraTo
         {
             AppLog.LogMessageOnFile(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_Close);
 
-            Int32 result = 201;
+            Int32 result = (Int32)Enums.ErrorListEnum.OPERATION_NOT_OK;
 
             // Closes whichever link is open, checking serial, then Ethernet, then USB. With no
             // link open the result stays 201.
@@ -542,7 +542,7 @@ namespace Custom.GarraTo
         {
             AppLog.LogMessageOnFile(String.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.LogCEF_Write, command));
 
-            Int32 writeResult = 201;
+            Int32 writeResult = (Int32)Enums.ErrorListEnum.OPERATION_NOT_OK;
             Boolean result = false;
             // Every write uses up one id, including writes that fail or find no open port.
             Int32 messageId = NextMessageId();
@@ -564,7 +564,7 @@ namespace Custom.GarraTo
             }
             else
             {
-                writeResult = 106;
+                writeResult = (Int32)Enums.ErrorListEnum.PORT_NOT_OPENED;
             }
 
             if (result)
@@ -607,7 +607,7 @@ namespace Custom.GarraTo
             StringBuilder fullResponseString = new StringBuilder();
             commandResponse = string.Empty;
             byte[] readData = null;
-            int readResult = 201;
+            int readResult = (Int32)Enums.ErrorListEnum.OPERATION_NOT_OK;
 
             try
             {
@@ -629,7 +629,7 @@ namespace Custom.GarraTo
                 {
                     readData = null;
                     commandResponse = string.Empty;
-                    readResult = 106;
+                    readResult = (Int32)Enums.ErrorListEnum.PORT_NOT_OPENED;
                     // Log file
                     AppLog.LogMessageOnFile(String.Format(Custom.GarraTo.ProtocolCommands.ProtocolCommand.Log_CEF_NullSouthBound, commandResponse, readResult));
 
@@ -640,7 +640,7 @@ namespace Custom.GarraTo
             {
                 readData = null;
                 commandResponse = string.Empty;
-                readResult = 203;
+                readResult = (Int32)Enums.ErrorListEnum.TIMEOUT;
 
                 AppLog.LogMessageOnFile(toutEx);
 
@@ -652,7 +652,7 @@ namespace Custom.GarraTo
             {
                 readData = null;
                 commandResponse = string.Empty;
-                readResult = 201;
+                readResult = (Int32)Enums.ErrorListEnum.OPERATION_NOT_OK;
 
                 AppLog.LogMessageOnFile(cefReadEx);
 
