@@ -546,21 +546,21 @@ namespace Custom.GarraTo
             Boolean result = false;
             // Every write uses up one id, including writes that fail or find no open port.
             Int32 messageId = NextMessageId();
-            Object sendData = CEFCreateCommandExtended(messageId.ToString(), command);
+            Byte[] sendData = CEFCreateCommandExtended(messageId.ToString(), command);
 
             // The frame goes to the first open link, checked in the order serial, Ethernet, USB.
             // With none open the result is 106. A failed send keeps 201.
             if (SerialPortIsOpened)
             {
-                result = comSerial.WriteData(sendData as Byte[]);
+                result = comSerial.WriteData(sendData);
             }
             else if (EthernetPortIsOpened)
             {
-                result = comEthernet.WriteData(sendData as Byte[]);
+                result = comEthernet.WriteData(sendData);
             }
             else if (USBPortIsOpened)
             {
-                result = comUsb.UsbDevice.WriteData((Byte[])sendData);
+                result = comUsb.UsbDevice.WriteData(sendData);
             }
             else
             {
