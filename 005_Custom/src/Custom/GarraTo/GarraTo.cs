@@ -418,7 +418,7 @@ namespace Custom.GarraTo
                         }
                     }
                 }
-                return usbList as List<string>;
+                return usbList;
             }
         }
 
