@@ -172,7 +172,7 @@ namespace Custom.GarraTo
 
             crc += SEPARATOR;
 
-            foreach (Char id in messageId.ToString())
+            foreach (Char id in messageId)
                 crc += id;
 
             foreach (Char c in command)
