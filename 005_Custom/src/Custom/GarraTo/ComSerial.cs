@@ -371,7 +371,6 @@ namespace Custom.GarraTo
                     String.Format("protocol coommand timeout is {0} sec ({1} msec)", protocolCommand.Timeout, timeout)
                     );
                 responseOnTimeout = protocolCommand.ResponseOnTimeout;
-                Int32 responseLength = protocolCommand.ResponseLength;
             }
 
             // A positive rxTimeout, in milliseconds, overrides both the default and the command
