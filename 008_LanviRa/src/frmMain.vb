@@ -262,7 +262,7 @@ Public Class frmMain
                 '  - l'aggiunta di nPrinterTYpe come riferimento in questa function non è necess in quanto alcune tipologie saranno rimosse dalla web 
                 '  e inoltre modifica stored SP_Print_Insert non ancora effettuata
                 ' Modifica dell'04.11.2020
-                oLanviRaServ.SetPrintingStatusByID(sIDCentro, 2, lPrintingID, Nothing)
+                oLanviRaServ.SetPrintingStatusByID(sIDCentro, INSTAMPA, lPrintingID, Nothing)
 
                 FS_WriteTextFile(AppFileLog, Now & ":Directory di lavoro della stampante -> " & sPrinterPath & vbCrLf, False, False)
                 ' Modifica del 14.05.2012
@@ -297,11 +297,11 @@ Public Class frmMain
                             ' (status 3); anything else is status 4. Either way the outcome is
                             ' reported, and no exception is raised.
                             If Avvia_Stampa_Ditron(nPrinterCOMPort, sPrinterPath, sScontr_txt_File, sScontr_log_File) = 0 Then
-                                nPrintingStause = 3
+                                nPrintingStause = STAMPATO
                                 err_msg = "Stampa scontrino eseguita correttamente."
                                 FS_WriteTextFile(AppFileLog, Now & ":" & err_msg & vbCrLf, False, False)
                             Else
-                                nPrintingStause = 4
+                                nPrintingStause = ERRORESTAMPA
                                 err_msg = "Errore durante la stampa dello scontrino."
                                 FS_WriteTextFile(AppFileLog, Now & ":" & err_msg & vbCrLf, False, False)
                             End If
@@ -427,7 +427,7 @@ Public Class frmMain
                         End If
                         ' Se l'invio dello scontrino è andato benone (in assenza di errori) significa che è in stato di PRINTED
                         ' quindi lo rendiamo disponibile per InCassiOnline
-                        oLanviRaServ.SetPrintingStatusByID(sIDCentro, 3, lPrintingID, "Scontrino inviato con successo nella directory di lavoro della stampante.")
+                        oLanviRaServ.SetPrintingStatusByID(sIDCentro, STAMPATO, lPrintingID, "Scontrino inviato con successo nella directory di lavoro della stampante.")
 
                     Case 4 ' Eth FTP
                         If (0 = 1) Then ' 14/12/2020 - attivata la stampa senza elaborazione risposta
@@ -550,7 +550,7 @@ Public Class frmMain
                                         ' Modifica dell'11.12.2017
                                         ' Aggiorna Log di stampa che il comando è stato eseguito con i relativi messaggi di log di stampa (LOG_Ditron.log oppure LOG_Ditron.err)
                                         ' Modifica dell'04.11.2020
-                                        oLanviRaServ.SetPrintingStatusByID(sIDCentro, 4, lPrintingID, sLineaComandoRead)
+                                        oLanviRaServ.SetPrintingStatusByID(sIDCentro, ERRORESTAMPA, lPrintingID, sLineaComandoRead)
                                         err_msg = "Errore durante la stampa dello scontrino."
                                         fPrintOK = False
                                         fKillApplication = True
@@ -560,7 +560,7 @@ Public Class frmMain
                                         ' Questo codice sotto non si dovrebbe mai verificare
                                         ' Se apre l'SP arrivano errore - quit o warning al massimo
                                         If fPrintOK Then
-                                            oLanviRaServ.SetPrintingStatusByID(sIDCentro, 3, lPrintingID, sLineaComandoRead)
+                                            oLanviRaServ.SetPrintingStatusByID(sIDCentro, STAMPATO, lPrintingID, sLineaComandoRead)
                                             ' Modifica dell'04.11.2020
                                             err_msg = "Stampa scontrino eseguita correttamente."
                                             FS_WriteTextFile(AppFileLog, Now & ":" & err_msg & vbCrLf, False, False)
@@ -630,14 +630,14 @@ Public Class frmMain
                             ' combined responses of all lines. One failing line marks the
                             ' whole job as failed.
                             If 0 < InStr(1, sKyoResponse, "ERR", CompareMethod.Binary) Then
-                                oLanviRaServ.SetPrintingStatusByID(sIDCentro, 4, lPrintingID, sKyoResponse)
+                                oLanviRaServ.SetPrintingStatusByID(sIDCentro, ERRORESTAMPA, lPrintingID, sKyoResponse)
                                 err_msg = "Errore durante la stampa dello scontrino. " & sKyoResponse
                                 fPrintOK = False
                                 fKillApplication = True
                                 Throw New ArgumentException(err_msg)
                             Else
                                 If fPrintOK Then
-                                    oLanviRaServ.SetPrintingStatusByID(sIDCentro, 3, lPrintingID, sKyoResponse)
+                                    oLanviRaServ.SetPrintingStatusByID(sIDCentro, STAMPATO, lPrintingID, sKyoResponse)
                                     ' Modifica dell'04.11.2020
                                     err_msg = "Stampa scontrino eseguita correttamente."
                                     FS_WriteTextFile(AppFileLog, Now & ":" & err_msg & vbCrLf, False, False)
@@ -668,7 +668,7 @@ Public Class frmMain
                 ' happens before any job is read, it is still 0 and status 4 is sent for ID 0.
                 ' A failure to report is only logged, so this handler cannot throw into
                 ' Finally.
-                oLanviRaServ.SetPrintingStatusByID(sIDCentro, 4, lPrintingID, ex.Message.ToString)
+                oLanviRaServ.SetPrintingStatusByID(sIDCentro, ERRORESTAMPA, lPrintingID, ex.Message.ToString)
             Catch ex2 As Exception
                 FS_WriteTextFile(AppFileLog, Now & ":" & ex2.Message.ToString & vbCrLf, False, False)
             End Try
