@@ -57,7 +57,7 @@ Public Class frmMain
 
         ' Poll every 2000 ms (2 s). The form is created minimized and hidden, so polling
         ' starts without user action.
-        Me.Timer1.Interval = 2000
+        Me.Timer1.Interval = TIMER_INTERVAL
         Me.Timer1.Enabled = True
     End Sub
 
