@@ -145,7 +145,7 @@ Public Class frmMain
 
         Dim ex As Exception
         Dim oPrintingInfoColl As Object = Nothing
-        Dim nPrintingStause% = 0
+        Dim nPrintingStatus% = 0
         Try
             ' Disabilita temporaneamente il Timer per eseguire il codice del timer stesso
             Me.Timer1.Enabled = False
@@ -297,11 +297,11 @@ Public Class frmMain
                             ' (status 3); anything else is status 4. Either way the outcome is
                             ' reported, and no exception is raised.
                             If Avvia_Stampa_Ditron(nPrinterCOMPort, sPrinterPath, sScontr_txt_File, sScontr_log_File) = 0 Then
-                                nPrintingStause = STAMPATO
+                                nPrintingStatus = STAMPATO
                                 err_msg = "Stampa scontrino eseguita correttamente."
                                 FS_WriteTextFile(AppFileLog, Now & ":" & err_msg & vbCrLf, False, False)
                             Else
-                                nPrintingStause = ERRORESTAMPA
+                                nPrintingStatus = ERRORESTAMPA
                                 err_msg = "Errore durante la stampa dello scontrino."
                                 FS_WriteTextFile(AppFileLog, Now & ":" & err_msg & vbCrLf, False, False)
                             End If
@@ -317,7 +317,7 @@ Public Class frmMain
                             ' Aggiorna Log di stampa che il comando è stato eseguito con i relativi messaggi di log di stampa (LOG_Ditron.log oppure LOG_Ditron.err)
                             ' Modifica dell'11.12.2017 per inserimento dti nel log di stampa
                             ' Modifica dell'04.11.2020
-                            oLanviRaServ.SetPrintingStatusByID(sIDCentro, nPrintingStause, lPrintingID, sLineaComandoRead)
+                            oLanviRaServ.SetPrintingStatusByID(sIDCentro, nPrintingStatus, lPrintingID, sLineaComandoRead)
                         End If
                     ' The printer reads files from a folder. The receipt is copied there
                     ' first, and the control file follows only when sync is on. Status 3 here
