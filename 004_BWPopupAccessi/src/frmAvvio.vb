@@ -303,7 +303,7 @@ Public Class frmAvvio
             Me.Timer1.Enabled = False
             Me.Timer1.Stop()
         Else
-            Me.Timer1.Interval = 1000
+            Me.Timer1.Interval = TIMER_INTERVAL
             Me.Timer1.Enabled = True
             Me.Timer1.Start()
         End If
