@@ -19,7 +19,7 @@ Public Class frmAvvio
         Dim wTipoOp As String
 
         Try
-            Me.Text = "*** ALDELIX Popup Accessi ***"
+            Me.Text = TITOLO
             Me.LabelVersion.Text = "Ver. " & GetAppVersion()
             Me.SospendiTimer(False)
             argomenti = Environment.GetCommandLineArgs
@@ -41,7 +41,7 @@ Public Class frmAvvio
             ' both required.
             If (Nullo_Vuoto(wServer) Or
                 Nullo_Vuoto(wDatabase)) Then
-                MsgBox("Impossibile avviare il Popup Accessi", vbCritical, "*** ALDELIX Popup Accessi ***")
+                MsgBox("Impossibile avviare il Popup Accessi", vbCritical, TITOLO)
                 Me.Close()
                 End
             End If
