@@ -315,15 +315,15 @@ Partial Public Class frmMain
                     'Aggiunge riga costruzione audience
                     r = MailChimpDataSet.Tables("tblAudience").NewRow
                     ' Both synthetic rows use ID "00000", so they can be told apart only by Name.
-                    r("ID") = "00000"
-                    r("Name") = "(Nuova Audience...)"
+                    r("ID") = MAILCHIMPNEWAUDIENCEID
+                    r("Name") = MAILCHIMPNEWAUDIENCETEXT
                     MailChimpDataSet.Tables("tblAudience").Rows.Add(r)
 
                     If (AddColumnShowAll) Then
                         'Aggiunge riga di tutte le audience
                         r = MailChimpDataSet.Tables("tblAudience").NewRow
-                        r("ID") = "00000"
-                        r("Name") = "(Tutte)"
+                        r("ID") = MAILCHIMPSHOWALLAUDIENCEID
+                        r("Name") = MAILCHIMPSHOWALLAUDIENCETEXT
                         MailChimpDataSet.Tables("tblAudience").Rows.Add(r)
                     End If
 

@@ -15,7 +15,7 @@ Partial Public Class frmMain
                 ' The empty new row at the bottom gets "(Nuovo Tag...)" in column 1 when the
                 ' cursor leaves it blank.
                 If .Rows(e.RowIndex).Cells(1).Value = Nothing Then
-                    .Rows(e.RowIndex).Cells(1).Value = "(Nuovo Tag...)"
+                    .Rows(e.RowIndex).Cells(1).Value = MAILCHIMPNEWTAGTEXT
                 End If
             End If
 
@@ -142,7 +142,7 @@ Partial Public Class frmMain
                 ' "(Nuova Audience...)" is a list item that starts creation of an audience instead
                 ' of selecting one. InputBox returns an empty string on Cancel, and the selection
                 ' then goes back to the first item.
-                If cmbAudienceList.Text = "(Nuova Audience...)" Then
+                If cmbAudienceList.Text = MAILCHIMPNEWAUDIENCETEXT Then
                     Dim mlist As String = InputBox("Inserire un nome per la nuova Audience", My.Application.Info.AssemblyName, "MiaLista_" & Today.ToString)
                     If mlist <> Nothing Then
                         ' The ID passed to NewList is always taken from the first item in the
@@ -368,7 +368,7 @@ Partial Public Class frmMain
             Dim ListID As String = Nothing
             If TabControl1.SelectedTab.Text = TabPage2.Text Then
                 ' Same creation flow as the first tab, but limited to the second tab.
-                If cmbAudienceList2.Text = "(Nuova Audience...)" Then
+                If cmbAudienceList2.Text = MAILCHIMPNEWAUDIENCETEXT Then
                     Dim mlist As String = InputBox("Inserire un nome per la nuova Audience", My.Application.Info.AssemblyName, "MyAudience_" & Now.ToString)
                     If mlist <> Nothing Then
                         ListID = CType(cmbAudienceList2.Items(0), DataRowView)("ID").ToString

@@ -432,7 +432,7 @@ Partial Public Class frmMain
 
             ' This item is an entry in the list, not a real audience; choosing it starts creation
             ' of a new audience.
-            If cmbAudienceList3.Text = "(Nuova Audience...)" Then
+            If cmbAudienceList3.Text = MAILCHIMPNEWAUDIENCETEXT Then
                 Dim pdInputBoxText As String = InputBox("Inserire un nome per la nuova Audience", My.Application.Info.AssemblyName, "MyAudience_" & Now.ToString)
                 ' In VB a String equal to "" also equals Nothing, so both Cancel and an empty name
                 ' fall back to the first item.
