@@ -168,7 +168,7 @@ Partial Public Class frmMain
                 ' The segment becomes "CAMPTMP_SEGM<stamp>" and the campaign
                 ' "CAMPTMP_<stamp>_AUTOCOM". Now is read separately for each name.
                 Dim nomeSegmentazione As String = nomeCampagna & "_SEGM" & Format(Now, "yyMMddHHmmss")
-                nomeCampagna &= "_" & Format(Now, "yyMMddHHmmss") & "_AUTOCOM"
+                nomeCampagna &= "_" & Format(Now, "yyMMddHHmmss") & AUTOCOMCAMPAIGNSUFFIX
 
                 ' With nobody eligible, no segment or campaign is created and the marks set in the
                 ' loop are cleared.

@@ -429,7 +429,7 @@ Partial Public Class frmMain
     ''' that row in tblCampaign. Other titles are returned unchanged.
     ''' </summary>
     Private Function GetAlternativeTitleIfCloned(pTitle As String) As String
-        If InStr(pTitle, "_CLONE") > 0 Then
+        If InStr(pTitle, CLONECAMPAIGNSUFFIX) > 0 Then
             Dim pID As String = Mid(pTitle, 1, InStr(pTitle, "_") - 1)
             Dim pResult As String = Nothing
 
