@@ -344,17 +344,17 @@ Partial Public Class frmMain
                 Select Case cmbDateViewList.Text
                     ' These labels must match, character for character, the items added in
                     ' LoadFilterCampaignDate. Any other text leaves sFilterData empty.
-                    Case "Ultimi 15 giorni", "Ultimo Mese", "Ultimi 3 Mesi"
+                    Case MAILCHIMPFILTERDATEOP1, MAILCHIMPFILTERDATEOP2, MAILCHIMPFILTERDATEOP3
                         'Carica data iniziale minima di ricerca.
-                        If cmbDateViewList.Text = "Ultimi 15 giorni" Then
+                        If cmbDateViewList.Text = MAILCHIMPFILTERDATEOP1 Then
                             dtLastDate = Today().AddDays(-15)
                         End If
 
-                        If cmbDateViewList.Text = "Ultimo Mese" Then
+                        If cmbDateViewList.Text = MAILCHIMPFILTERDATEOP2 Then
                             dtLastDate = Today().AddMonths(-1)
                         End If
 
-                        If cmbDateViewList.Text = "Ultimi 3 Mesi" Then
+                        If cmbDateViewList.Text = MAILCHIMPFILTERDATEOP3 Then
                             dtLastDate = Today().AddMonths(-3)
                         End If
 
@@ -364,7 +364,7 @@ Partial Public Class frmMain
                         sFilterData = "SendTime >= #" & Month(dtLastDate) & "/" & DateAndTime.Day(dtLastDate) & "/" & Year(dtLastDate) & " 00:00:00 AM#"
                         sFilterData = sFilterData & " AND SendTime <= #" & Month(Today()) & "/" & DateAndTime.Day(Today()) & "/" & Year(Today()) & " 11:59:59 PM#"
 
-                    Case "Intervallo di Date..."
+                    Case MAILCHIMPFILTERDATEOPRANGE
                         dtDaData = dtpDaData.Value
                         dtAData = dtpAData.Value
                         sFilterData = "SendTime >= #" & Month(dtDaData) & "/" & DateAndTime.Day(dtDaData) & "/" & Year(dtDaData) & " 00:00:00 AM#"
@@ -486,10 +486,10 @@ Partial Public Class frmMain
 
         ' ShowCampaignList and cmbDateViewList_SelectedIndexChanged compare against these exact
         ' strings.
-        cmbDateViewList.Items.Add("Ultimi 15 giorni")
-        cmbDateViewList.Items.Add("Ultimo Mese")
-        cmbDateViewList.Items.Add("Ultimi 3 Mesi")
-        cmbDateViewList.Items.Add("Intervallo di Date...")
+        cmbDateViewList.Items.Add(MAILCHIMPFILTERDATEOP1)
+        cmbDateViewList.Items.Add(MAILCHIMPFILTERDATEOP2)
+        cmbDateViewList.Items.Add(MAILCHIMPFILTERDATEOP3)
+        cmbDateViewList.Items.Add(MAILCHIMPFILTERDATEOPRANGE)
 
     End Sub
 
@@ -511,14 +511,14 @@ Partial Public Class frmMain
 
             ' Setting a default when the filter is switched on makes sure a range is always
             ' chosen.
-            cmbDateViewList.Text = "Ultimi 15 giorni"
+            cmbDateViewList.Text = MAILCHIMPFILTERDATEOP1
         Else
             cmbDateViewList.Enabled = False
         End If
     End Sub
 
     Private Sub cmbDateViewList_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbDateViewList.SelectedIndexChanged
-        If cmbDateViewList.Text = "Intervallo di Date..." Then
+        If cmbDateViewList.Text = MAILCHIMPFILTERDATEOPRANGE Then
             lbldtpAData.Enabled = True
             lbldtpDaData.Enabled = True
             dtpAData.Enabled = True
