@@ -128,8 +128,8 @@ Partial Public Class frmMain
                 End If
 
                 'Ricerco nell'audience in uso se esiste "CDTOMMYS" come custom field
-                If Not ExistMergeField(pIdAudience, "CDTOMMYS") Then
-                    AddCustomTextMergeField(pIdAudience, "CDTOMMYS", "CDTOMMYS", False, False)
+                If Not ExistMergeField(pIdAudience, MAILCHIMPMERGEFIELDTOMMYS) Then
+                    AddCustomTextMergeField(pIdAudience, "CDTOMMYS", MAILCHIMPMERGEFIELDTOMMYS, False, False)
                 End If
 
                 'Mi riposo
@@ -176,9 +176,9 @@ Partial Public Class frmMain
                                     'lo stato del contatto deve passare in subscribed se l'operazione va in buon fine 
                                     pErrorOnAdd = False
                                     If pIsAudit Then
-                                        pErrorOnAdd = UpdateSubscriber(pIdAudience, pEmailAddress, "CDTOMMYS", pCdAldelix, pFirstName, pLastName, pTags, MailChimpStatus.Subscribed)
+                                        pErrorOnAdd = UpdateSubscriber(pIdAudience, pEmailAddress, MAILCHIMPMERGEFIELDTOMMYS, pCdAldelix, pFirstName, pLastName, pTags, MailChimpStatus.Subscribed)
                                     Else
-                                        pErrorOnAdd = UpdateSubscriber_Async(pIdAudience, pEmailAddress, "CDTOMMYS", pCdAldelix, pFirstName, pLastName, pTags, MailChimpStatus.Subscribed)
+                                        pErrorOnAdd = UpdateSubscriber_Async(pIdAudience, pEmailAddress, MAILCHIMPMERGEFIELDTOMMYS, pCdAldelix, pFirstName, pLastName, pTags, MailChimpStatus.Subscribed)
                                     End If
                                     If Not pErrorOnAdd Then
                                         pMsg = "Impossibile modificare il contatto: " & pFirstName & " " & pLastName & ". Errore nell'aggiornamento dello stato del contatto. Stato attuale <" & UCase(GetContactStatusDescription(pStatus)) & ">"
@@ -225,9 +225,9 @@ Partial Public Class frmMain
                                         ' Wrapping the code as "#code#" stops it matching the
                                         ' lookup by code, so the same code can be given to the new
                                         ' address.
-                                        pErrorOnAdd = UpdateSubscriber(pIdAudience, pCdAldelixExistMc, "CDTOMMYS", "#" & pCdAldelix & "#", pFirstName, pLastName, Nothing, MailChimpStatus.Archived)
+                                        pErrorOnAdd = UpdateSubscriber(pIdAudience, pCdAldelixExistMc, MAILCHIMPMERGEFIELDTOMMYS, "#" & pCdAldelix & "#", pFirstName, pLastName, Nothing, MailChimpStatus.Archived)
                                     Else
-                                        pErrorOnAdd = UpdateSubscriber_Async(pIdAudience, pCdAldelixExistMc, "CDTOMMYS", "#" & pCdAldelix & "#", pFirstName, pLastName, Nothing, MailChimpStatus.Archived)
+                                        pErrorOnAdd = UpdateSubscriber_Async(pIdAudience, pCdAldelixExistMc, MAILCHIMPMERGEFIELDTOMMYS, "#" & pCdAldelix & "#", pFirstName, pLastName, Nothing, MailChimpStatus.Archived)
                                     End If
                                     If Not pErrorOnAdd Then
                                         pMsg = "Impossibile modificare il contatto: " & pCdAldelixExistMc & ". Impossibile impostare lo stato del contatto come <ARCHIVIATO>. Stato attuale <" & UCase(GetContactStatusDescription(pStatus)) & ">"
@@ -253,9 +253,9 @@ Partial Public Class frmMain
                                     'Se non esiste deve essere reimortato.
                                     pErrorOnAdd = False
                                     If pIsAudit Then
-                                        pErrorOnAdd = NewSubscriber(pIdAudience, pFirstName, pLastName, Nothing, Nothing, Nothing, pEmailAddress, "CDTOMMYS", pCdAldelix, pTags)
+                                        pErrorOnAdd = NewSubscriber(pIdAudience, pFirstName, pLastName, Nothing, Nothing, Nothing, pEmailAddress, MAILCHIMPMERGEFIELDTOMMYS, pCdAldelix, pTags)
                                     Else
-                                        pErrorOnAdd = NewSubscriber_Async(pIdAudience, pFirstName, pLastName, Nothing, Nothing, Nothing, pEmailAddress, "CDTOMMYS", pCdAldelix, pTags)
+                                        pErrorOnAdd = NewSubscriber_Async(pIdAudience, pFirstName, pLastName, Nothing, Nothing, Nothing, pEmailAddress, MAILCHIMPMERGEFIELDTOMMYS, pCdAldelix, pTags)
                                     End If
                                     If Not pErrorOnAdd Then
                                         pMsg = "Impossibile importare il contatto: " & pFirstName & " " & pLastName & ". Errore nella creazione del nuovo contatto."
