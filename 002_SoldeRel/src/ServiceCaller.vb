@@ -172,11 +172,11 @@ newToken:
             uri = serviceUrl & "CreateFacilityUserFromThirdParty"
 
             ' These counters are declared without an initializer after the newToken label, so
-            ' jumping back to newToken does not reset them. step1 counts rate-limit waits and
-            ' step2 counts token refreshes across the whole call, each capped at MaxStep. The same
+            ' jumping back to newToken does not reset them. nAttese429 counts rate-limit waits and
+            ' nRinnoviToken counts token refreshes across the whole call, each capped at MaxStep. The same
             ' holds in every method below that uses this pattern.
-            Dim step1 As Int16 '--> variabile per la spaziatura delle chiamate al servizio
-            Dim step2 As Int16 '--> variabile per la verifica validità token
+            Dim nAttese429 As Int16 '--> variabile per la spaziatura delle chiamate al servizio
+            Dim nRinnoviToken As Int16 '--> variabile per la verifica validità token
 anotherTry:
             Dim JsonResult = SendRequest(uri, data, "application/json", "POST", apiKey, token)
 
@@ -191,16 +191,16 @@ anotherTry:
                     sError = ResultData("errors")(0)("errorMessage")
 
                     '--- GESTIONE CHIAMATA MULTIPLA (MAGGIORE DI 30 SECONDI) error = {"status":"error","errors":[{"errorCode":"TooManyRequests","errorMessage":"HTTP/1.1 429 Too Many Request"}]}
-                    If (InStr(JsonResult, "429") <> 0) AndAlso (step1 < MaxStep) Then
+                    If (InStr(JsonResult, "429") <> 0) AndAlso (nAttese429 < MaxStep) Then
                         sError = ""
-                        step1 += 1
+                        nAttese429 += 1
                         Thread.Sleep(SleepTime)
                         GoTo anotherTry
                     End If
 
                     '--- LA SESSIONE E' SCADUTA - LA RICHIAMO E RICOMINCIO
-                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (step2 < MaxStep) Then
-                        step2 += 1
+                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (nRinnoviToken < MaxStep) Then
+                        nRinnoviToken += 1
                         sError = ""
                         ' With Refresh True this skips the cached row, signs in again, writes the
                         ' new token back to the database and replaces token through ByRef. The
@@ -280,8 +280,8 @@ newToken:
             Dim result As New TypeFacilityUser
 
 
-            Dim step1 As Int16 '--> variabile per la spaziatura delle chiamate al servizio
-            Dim step2 As Int16 '--> variabile per la verifica validità token
+            Dim nAttese429 As Int16 '--> variabile per la spaziatura delle chiamate al servizio
+            Dim nRinnoviToken As Int16 '--> variabile per la verifica validità token
 anotherTry:
             ' Here serviceUrl is the user's own address without a trailing slash, because
             ' "/details" supplies the separator.
@@ -297,16 +297,16 @@ anotherTry:
                     sError = ResultData("errors")(0)("errorMessage")
 
                     '--- GESTIONE CHIAMATA MULTIPLA (MAGGIORE DI 30 SECONDI) error = {"status":"error","errors":[{"errorCode":"TooManyRequests","errorMessage":"HTTP/1.1 429 Too Many Request"}]}
-                    If (InStr(JsonResult, "429") <> 0) AndAlso (step1 < MaxStep) Then
+                    If (InStr(JsonResult, "429") <> 0) AndAlso (nAttese429 < MaxStep) Then
                         sError = ""
-                        step1 += 1
+                        nAttese429 += 1
                         Thread.Sleep(SleepTime)
                         GoTo anotherTry
                     End If
 
                     '--- LA SESSIONE E' SCADUTA - LA RICHIAMO E RICOMINCIO
-                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (step2 < MaxStep) Then
-                        step2 += 1
+                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (nRinnoviToken < MaxStep) Then
+                        nRinnoviToken += 1
                         sError = ""
                         AccessIntegration(BaseUrlApplication, Username, Password, apiKey, token, facilityIdNew, sError, True)
                         If Nullo_Vuoto(sError) Then
@@ -407,8 +407,8 @@ newToken:
             Dim result As New TypeFacilityUser
 
 
-            Dim step1 As Int16 '--> variabile per la spaziatura delle chiamate al servizio
-            Dim step2 As Int16 '--> variabile per la verifica validità token
+            Dim nAttese429 As Int16 '--> variabile per la spaziatura delle chiamate al servizio
+            Dim nRinnoviToken As Int16 '--> variabile per la verifica validità token
 anotherTry:
             ' This posts to serviceUrl itself, so the caller supplies the full per-user address.
             uri = serviceUrl
@@ -423,16 +423,16 @@ anotherTry:
                     sError = ResultData("errors")(0)("errorMessage")
 
                     '--- GESTIONE CHIAMATA MULTIPLA (MAGGIORE DI 30 SECONDI) error = {"status":"error","errors":[{"errorCode":"TooManyRequests","errorMessage":"HTTP/1.1 429 Too Many Request"}]}
-                    If (InStr(JsonResult, "429") <> 0) AndAlso (step1 < MaxStep) Then
+                    If (InStr(JsonResult, "429") <> 0) AndAlso (nAttese429 < MaxStep) Then
                         sError = ""
-                        step1 += 1
+                        nAttese429 += 1
                         Thread.Sleep(SleepTime)
                         GoTo anotherTry
                     End If
 
                     '--- LA SESSIONE E' SCADUTA - LA RICHIAMO E RICOMINCIO
-                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (step2 < MaxStep) Then
-                        step2 += 1
+                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (nRinnoviToken < MaxStep) Then
+                        nRinnoviToken += 1
                         sError = ""
                         AccessIntegration(BaseUrlApplication, Username, Password, apiKey, token, facilityIdNew, sError, True)
                         If Nullo_Vuoto(sError) Then
@@ -487,8 +487,8 @@ newToken:
             Dim data As Byte() = UTF8.GetBytes(postDataJson)
 
 
-            Dim step1 As Int16 '--> variabile per la spaziatura delle chiamate al servizio
-            Dim step2 As Int16 '--> variabile per la verifica validità token
+            Dim nAttese429 As Int16 '--> variabile per la spaziatura delle chiamate al servizio
+            Dim nRinnoviToken As Int16 '--> variabile per la verifica validità token
 anotherTry:
             uri = serviceUrl
             Dim JsonResult = SendRequest(uri, data, "application/json", "POST", apiKey, token)
@@ -502,16 +502,16 @@ anotherTry:
                     sError = ResultData("errors")(0)("errorMessage")
 
                     '--- GESTIONE CHIAMATA MULTIPLA (MAGGIORE DI 30 SECONDI) error = {"status":"error","errors":[{"errorCode":"TooManyRequests","errorMessage":"HTTP/1.1 429 Too Many Request"}]}
-                    If (InStr(JsonResult, "429") <> 0) AndAlso (step1 < MaxStep) Then
+                    If (InStr(JsonResult, "429") <> 0) AndAlso (nAttese429 < MaxStep) Then
                         sError = ""
-                        step1 += 1
+                        nAttese429 += 1
                         Thread.Sleep(SleepTime)
                         GoTo anotherTry
                     End If
 
                     '--- LA SESSIONE E' SCADUTA - LA RICHIAMO E RICOMINCIO
-                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (step2 < MaxStep) Then
-                        step2 += 1
+                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (nRinnoviToken < MaxStep) Then
+                        nRinnoviToken += 1
                         sError = ""
                         AccessIntegration(BaseUrlApplication, Username, Password, apiKey, token, facilityIdNew, sError, True)
                         If Nullo_Vuoto(sError) Then
@@ -567,8 +567,8 @@ newToken:
             Dim result As New GetFacilityUserFromPermanentTokenResult
 
 
-            Dim step1 As Int16 '--> variabile per la spaziatura delle chiamate al servizio
-            Dim step2 As Int16 '--> variabile per la verifica validità token
+            Dim nAttese429 As Int16 '--> variabile per la spaziatura delle chiamate al servizio
+            Dim nRinnoviToken As Int16 '--> variabile per la verifica validità token
 anotherTry:
             uri = serviceUrl & "GetFacilityUserFromPermanentToken"
             Dim JsonResult = SendRequest(uri, data, "application/json", "POST", apiKey, token)
@@ -582,16 +582,16 @@ anotherTry:
                     sError = ResultData("errors")(0)("errorMessage")
 
                     '--- GESTIONE CHIAMATA MULTIPLA (MAGGIORE DI 30 SECONDI) error = {"status":"error","errors":[{"errorCode":"TooManyRequests","errorMessage":"HTTP/1.1 429 Too Many Request"}]}
-                    If (InStr(JsonResult, "429") <> 0) AndAlso (step1 < MaxStep) Then
+                    If (InStr(JsonResult, "429") <> 0) AndAlso (nAttese429 < MaxStep) Then
                         sError = ""
-                        step1 += 1
+                        nAttese429 += 1
                         Thread.Sleep(SleepTime)
                         GoTo anotherTry
                     End If
 
                     '--- LA SESSIONE E' SCADUTA - LA RICHIAMO E RICOMINCIO
-                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (step2 < MaxStep) Then
-                        step2 += 1
+                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (nRinnoviToken < MaxStep) Then
+                        nRinnoviToken += 1
                         sError = ""
                         AccessIntegration(BaseUrlApplication, Username, Password, apiKey, token, facilityIdNew, sError, True)
                         If Nullo_Vuoto(sError) Then
@@ -652,8 +652,8 @@ newToken:
             Dim data As Byte() = UTF8.GetBytes(postDataJson)
 
 
-            Dim step1 As Integer '--> variabile per la spaziatura delle chiamate al servizio
-            Dim step2 As Integer '--> variabile per la verifica validità token
+            Dim nAttese429 As Integer '--> variabile per la spaziatura delle chiamate al servizio
+            Dim nRinnoviToken As Integer '--> variabile per la verifica validità token
 anotherTry:
             uri = serviceUrl
             Dim JsonResult = SendRequest(uri, data, "application/json", "POST", apiKey, token)
@@ -667,16 +667,16 @@ anotherTry:
                     sError = ResultData("errors")(0)("errorMessage")
 
                     '--- GESTIONE CHIAMATA MULTIPLA (MAGGIORE DI 30 SECONDI) error = {"status":"error","errors":[{"errorCode":"TooManyRequests","errorMessage":"HTTP/1.1 429 Too Many Request"}]}
-                    If (InStr(JsonResult, "429") <> 0) AndAlso (step1 < MaxStep) Then
+                    If (InStr(JsonResult, "429") <> 0) AndAlso (nAttese429 < MaxStep) Then
                         sError = ""
-                        step1 += 1
+                        nAttese429 += 1
                         Thread.Sleep(SleepTime)
                         GoTo anotherTry
                     End If
 
                     '--- LA SESSIONE E' SCADUTA - LA RICHIAMO E RICOMINCIO
-                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (step2 < MaxStep) Then
-                        step2 += 1
+                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (nRinnoviToken < MaxStep) Then
+                        nRinnoviToken += 1
                         sError = ""
                         AccessIntegration(BaseUrlApplication, Username, Password, apiKey, token, facilityIdNew, sError, True)
                         If Nullo_Vuoto(sError) Then
@@ -707,8 +707,8 @@ anotherTry:
                               memberSince As Date, membershipStartOn As Date, membershipExpireOn As Date, membershipDescription As String, ByRef sError As String) As Boolean
         Try
 
-            Dim step1 As Integer        '--> variabile per la spaziatura delle chiamate al servizio
-            Dim step2 As Integer        '--> variabile per la verifica validità token
+            Dim nAttese429 As Integer        '--> variabile per la spaziatura delle chiamate al servizio
+            Dim nRinnoviToken As Integer        '--> variabile per la verifica validità token
 
 anotherTry:
             Dim serializerSend2 As New JavaScriptSerializer
@@ -757,16 +757,16 @@ anotherTry:
                     sError = ResultCreate2("errors")(0)("errorMessage")
 
                     '--- GESTIONE CHIAMATA MULTIPLA (MAGGIORE DI 30 SECONDI) error = {"status":"error","errors":[{"errorCode":"TooManyRequests","errorMessage":"HTTP/1.1 429 Too Many Request"}]}
-                    If (InStr(JsonResult, "429") <> 0) AndAlso (step1 < MaxStep) Then
+                    If (InStr(JsonResult, "429") <> 0) AndAlso (nAttese429 < MaxStep) Then
                         sError = ""
-                        step1 += 1
+                        nAttese429 += 1
                         Thread.Sleep(SleepTime)
                         GoTo anotherTry
                     End If
 
                     '--- LA SESSIONE E' SCADUTA - LA RICHIAMO E RICOMINCIO
-                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (step2 < MaxStep) Then
-                        step2 += 1
+                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (nRinnoviToken < MaxStep) Then
+                        nRinnoviToken += 1
                         sError = ""
                         AccessIntegration(BaseUrlApplication, Username, Password, apiKey, token, facilityIdNew, sError, True)
                         If Nullo_Vuoto(sError) Then
@@ -815,8 +815,8 @@ newToken:
             Dim data As Byte() = UTF8.GetBytes(postDataJson)
 
 
-            Dim step1 As Integer '--> variabile per la spaziatura delle chiamate al servizio
-            Dim step2 As Integer '--> variabile per la verifica validità token
+            Dim nAttese429 As Integer '--> variabile per la spaziatura delle chiamate al servizio
+            Dim nRinnoviToken As Integer '--> variabile per la verifica validità token
 anotherTry:
             ' The action name is appended directly, so serviceUrl must end with a separator.
             uri = serviceUrl & "staffs"
@@ -832,16 +832,16 @@ anotherTry:
                     sError = ResultData("errors")(0)("errorMessage")
 
                     '--- GESTIONE CHIAMATA MULTIPLA (MAGGIORE DI 30 SECONDI) error = {"status":"error","errors":[{"errorCode":"TooManyRequests","errorMessage":"HTTP/1.1 429 Too Many Request"}]}
-                    If (InStr(JsonResult, "429") <> 0) AndAlso (step1 < MaxStep) Then
+                    If (InStr(JsonResult, "429") <> 0) AndAlso (nAttese429 < MaxStep) Then
                         sError = ""
-                        step1 += 1
+                        nAttese429 += 1
                         Thread.Sleep(SleepTime)
                         GoTo anotherTry
                     End If
 
                     '--- LA SESSIONE E' SCADUTA - LA RICHIAMO E RICOMINCIO
-                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (step2 < MaxStep) Then
-                        step2 += 1
+                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (nRinnoviToken < MaxStep) Then
+                        nRinnoviToken += 1
                         sError = ""
                         AccessIntegration(BaseUrlApplication, Username, Password, apiKey, token, facilityIdNew, sError, True)
                         If Nullo_Vuoto(sError) Then
@@ -937,8 +937,8 @@ newToken:
 
             Dim data As Byte() = UTF8.GetBytes(postDataJson)
 
-            Dim step1 As Integer '--> variabile per la spaziatura delle chiamate al servizio
-            Dim step2 As Integer '--> variabile per la verifica validità token
+            Dim nAttese429 As Integer '--> variabile per la spaziatura delle chiamate al servizio
+            Dim nRinnoviToken As Integer '--> variabile per la verifica validità token
 
 anotherTry:
             uri = serviceUrl & "createstaffmember"
@@ -953,16 +953,16 @@ anotherTry:
                     sError = ResultData("errors")(0)("errorMessage")
 
                     '--- GESTIONE CHIAMATA MULTIPLA (MAGGIORE DI 30 SECONDI) error = {"status":"error","errors":[{"errorCode":"TooManyRequests","errorMessage":"HTTP/1.1 429 Too Many Request"}]}
-                    If (InStr(JsonResult, "429") <> 0) AndAlso (step1 < MaxStep) Then
+                    If (InStr(JsonResult, "429") <> 0) AndAlso (nAttese429 < MaxStep) Then
                         sError = ""
-                        step1 += 1
+                        nAttese429 += 1
                         Thread.Sleep(SleepTime)
                         GoTo anotherTry
                     End If
 
                     '--- LA SESSIONE E' SCADUTA - LA RICHIAMO E RICOMINCIO
-                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (step2 < MaxStep) Then
-                        step2 += 1
+                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (nRinnoviToken < MaxStep) Then
+                        nRinnoviToken += 1
                         sError = ""
                         AccessIntegration(BaseUrlApplication, Username, Password, apiKey, token, facilityIdNew, sError, True)
                         If Nullo_Vuoto(sError) Then
@@ -1034,8 +1034,8 @@ newToken:
 
             Dim data As Byte() = UTF8.GetBytes(postDataJson)
 
-            Dim step1 As Integer '--> variabile per la spaziatura delle chiamate al servizio
-            Dim step2 As Integer '--> variabile per la verifica validità token
+            Dim nAttese429 As Integer '--> variabile per la spaziatura delle chiamate al servizio
+            Dim nRinnoviToken As Integer '--> variabile per la verifica validità token
 
 anotherTry:
             ' serviceUrl is the staff member's own address without a trailing slash, because
@@ -1052,16 +1052,16 @@ anotherTry:
                     sError = ResultData("errors")(0)("errorMessage")
 
                     '--- GESTIONE CHIAMATA MULTIPLA (MAGGIORE DI 30 SECONDI) error = {"status":"error","errors":[{"errorCode":"TooManyRequests","errorMessage":"HTTP/1.1 429 Too Many Request"}]}
-                    If (InStr(JsonResult, "429") <> 0) AndAlso (step1 < MaxStep) Then
+                    If (InStr(JsonResult, "429") <> 0) AndAlso (nAttese429 < MaxStep) Then
                         sError = ""
-                        step1 += 1
+                        nAttese429 += 1
                         Thread.Sleep(SleepTime)
                         GoTo anotherTry
                     End If
 
                     '--- LA SESSIONE E' SCADUTA - LA RICHIAMO E RICOMINCIO
-                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (step2 < MaxStep) Then
-                        step2 += 1
+                    If (InStr(JsonResult, "TokenNotValid") <> 0) AndAlso (nRinnoviToken < MaxStep) Then
+                        nRinnoviToken += 1
                         sError = ""
                         AccessIntegration(BaseUrlApplication, Username, Password, apiKey, token, facilityIdNew, sError, True)
                         If Nullo_Vuoto(sError) Then
@@ -1095,7 +1095,7 @@ anotherTry:
 
         Dim OutputString As String
 
-        Dim step1 As Integer
+        Dim nAttese429 As Integer
 
 anotherTry:
         Try
@@ -1140,10 +1140,10 @@ anotherTry:
             ' Every failure is logged here, including the ones that are then retried.
             WriteToFile($"{Now.ToString} - Errore funzione {System.Reflection.MethodBase.GetCurrentMethod().ToString}:  {ex.Message}" & vbNewLine, LogFile)
             ' Only exceptions whose message contains 429 are retried, up to MaxStep times with a
-            ' 30 s wait each. This counter is separate from the callers' step1. Any other failure,
+            ' 30 s wait each. This counter is separate from the callers' nAttese429. Any other failure,
             ' or a 429 after the last retry, leaves OutputString as Nothing.
-            If (InStr(ex.Message, "429") <> 0) AndAlso (step1 < MaxStep) Then
-                step1 += 1
+            If (InStr(ex.Message, "429") <> 0) AndAlso (nAttese429 < MaxStep) Then
+                nAttese429 += 1
                 Thread.Sleep(SleepTime)
                 GoTo anotherTry
             End If
