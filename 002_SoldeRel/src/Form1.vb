@@ -203,13 +203,13 @@ Public Class Form1
             BaseUrlCoreFacilityUser = BaseUrl + "/" + FacilityUrl + "/core/facilityuser/"
             BaseUrlCoreStaff = BaseUrl + "/" + FacilityUrl + "/core/staff/"
             BaseUrlCoreUser = BaseUrl + "/" + FacilityUrl + "/core/user/"
-            Dim sw2 As New ServiceCaller
+            Dim caller As New ServiceCaller
             Dim ErroreDescrizione As String
             If Not Chain Then
                 ' token and facilityIdNew are read by every later call, and nothing else in this
                 ' file assigns them, so a login must come first. Without a chain it runs once
                 ' here; with one it runs inside each facility loop.
-                sw2.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
+                caller.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
                 If Not Nullo_Vuoto(ErroreDescrizione) Then
                     LblMessaggi.Text = "Sincronizzazione non riuscita."
                     WriteToFile(Now.ToString + " - Sincronizzazione non riuscita. - " + ErroreDescrizione + vbCrLf, LogFile)
@@ -251,7 +251,7 @@ Public Class Form1
                                     BaseUrlCoreFacilityUser = BaseUrl + "/" + FacilityUrl + "/core/facilityuser/"
                                     BaseUrlCoreStaff = BaseUrl + "/" + FacilityUrl + "/core/staff/"
                                     BaseUrlCoreUser = BaseUrl + "/" + FacilityUrl + "/core/user/"
-                                    sw2.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
+                                    caller.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
                                     If Not Nullo_Vuoto(ErroreDescrizione) Then
                                         LblMessaggi.Text = "Sincronizzazione non riuscita."
                                         Application.DoEvents()
@@ -283,7 +283,7 @@ Public Class Form1
                                 BaseUrlCoreFacilityUser = BaseUrl + "/" + FacilityUrl + "/core/facilityuser/"
                                 BaseUrlCoreStaff = BaseUrl + "/" + FacilityUrl + "/core/staff/"
                                 BaseUrlCoreUser = BaseUrl + "/" + FacilityUrl + "/core/user/"
-                                sw2.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
+                                caller.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
                                 If Not Nullo_Vuoto(ErroreDescrizione) Then
                                     LblMessaggi.Text = "Sincronizzazione non riuscita."
                                     Application.DoEvents()
@@ -384,7 +384,7 @@ Public Class Form1
                                     BaseUrlCoreFacilityUser = BaseUrl + "/" + FacilityUrl + "/core/facilityuser/"
                                     BaseUrlCoreStaff = BaseUrl + "/" + FacilityUrl + "/core/staff/"
                                     BaseUrlCoreUser = BaseUrl + "/" + FacilityUrl + "/core/user/"
-                                    sw2.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
+                                    caller.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
                                     If Not Nullo_Vuoto(ErroreDescrizione) Then
                                         LblMessaggi.Text = "Sincronizzazione non riuscita."
                                         Application.DoEvents()
@@ -534,7 +534,7 @@ Public Class Form1
                                     BaseUrlCoreFacilityUser = BaseUrl + "/" + FacilityUrl + "/core/facilityuser/"
                                     BaseUrlCoreStaff = BaseUrl + "/" + FacilityUrl + "/core/staff/"
                                     BaseUrlCoreUser = BaseUrl + "/" + FacilityUrl + "/core/user/"
-                                    sw2.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
+                                    caller.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
                                     If Nullo_Vuoto(ID_MyWellness) Then
                                         'sync creazione
                                         OpType = Gestione_Clienti(1, sCodice_Conto)
@@ -599,7 +599,7 @@ Public Class Form1
                             BaseUrlCoreFacility = BaseUrl + "/" + FacilityUrl + "/core/facility/"
                             BaseUrlCoreFacilityUser = BaseUrl + "/" + FacilityUrl + "/core/facilityuser/"
                             BaseUrlCoreUser = BaseUrl + "/" + FacilityUrl + "/core/user/"
-                            sw2.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
+                            caller.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
                             If Not Nullo_Vuoto(ErroreDescrizione) Then
                                 LblMessaggi.Text = "Sincronizzazione non riuscita."
                                 Application.DoEvents()
@@ -656,7 +656,7 @@ Public Class Form1
 
                                 ' ID_MyWellness holds the client's permanent token, which is what
                                 ' this lookup takes.
-                                facilityUser = sw2.GetFacilityUserFromPermanentToken(BaseUrl1, APIKey, token, ID_MyWellness, ErroreDescrizione)
+                                facilityUser = caller.GetFacilityUserFromPermanentToken(BaseUrl1, APIKey, token, ID_MyWellness, ErroreDescrizione)
                                 If Nullo_Vuoto(ErroreDescrizione) Then
                                     FacilityUserId = facilityUser.UserID
                                     If Not Nullo_Vuoto(FacilityUserId) Then
@@ -664,7 +664,7 @@ Public Class Form1
                                         ' The row is deleted only when the visit is accepted.
                                         ' Failed rows stay in wTmp_MyWellness with Selezionato=1
                                         ' and are sent again by the next command 6.
-                                        If sw2.Visit(Url, FacilityUrl, APIKey, token, VisitDate, ErroreDescrizione) Then
+                                        If caller.Visit(Url, FacilityUrl, APIKey, token, VisitDate, ErroreDescrizione) Then
                                             sSql_Pers = "DELETE FROM wTmp_MyWellness " & _
                                                         " WHERE IDK=" + CStr(IDK)
 
@@ -751,7 +751,7 @@ Public Class Form1
                                         BaseUrlCoreFacilityUser = BaseUrl + "/" + FacilityUrl + "/core/facilityuser/"
                                         BaseUrlCoreStaff = BaseUrl + "/" + FacilityUrl + "/core/staff/"
                                         BaseUrlCoreUser = BaseUrl + "/" + FacilityUrl + "/core/user/"
-                                        sw2.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
+                                        caller.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ErroreDescrizione, False)
                                         If Not Nullo_Vuoto(ErroreDescrizione) Then
                                             LblMessaggi.Text = "Sincronizzazione non riuscita."
                                             Application.DoEvents()
@@ -879,7 +879,7 @@ Public Class Form1
         Dim dbc As New SqlCommand
         Dim dbc1 As New SqlCommand
 
-        Dim sw2 As New ServiceCaller
+        Dim caller As New ServiceCaller
 
         Dim strOperazione As String
         Dim strUrl As String
@@ -1033,7 +1033,7 @@ Public Class Form1
                         facilityUser.birthDate = Format$(Data_Nascita, "yyyy-MM-dd")
                     End If
 
-                    Dim OutFacilityUserFromThirdPartyResult As CreateFacilityUserFromThirdPartyResult = sw2.CreateFacilityUserFromThirdParty(strUrl, APIKey, token, facilityUser, ErroreDescrizione)
+                    Dim OutFacilityUserFromThirdPartyResult As CreateFacilityUserFromThirdPartyResult = caller.CreateFacilityUserFromThirdParty(strUrl, APIKey, token, facilityUser, ErroreDescrizione)
 
                     If Not IsNothing(OutFacilityUserFromThirdPartyResult) And ErroreDescrizione = "ExternalIdAlreadyUsed" Then
                         WriteToFile(Now.ToString + " - Un cliente con lo stesso codice è già presente. Inserimento cliente " + Codice_Cliente + " " + Cognome + " " + Nome + " non riuscita." + vbCrLf, LogFile)
@@ -1072,7 +1072,7 @@ Public Class Form1
                     End If
 
                     'seleziono le info dell'utente
-                    Dim GetFacilityUserFromPermanentTokenResult As TypeFacilityUser = sw2.GetFacilityUserFromPermanentToken(strUrl, APIKey, token, ID_MyWellness, ErroreDescrizione)
+                    Dim GetFacilityUserFromPermanentTokenResult As TypeFacilityUser = caller.GetFacilityUserFromPermanentToken(strUrl, APIKey, token, ID_MyWellness, ErroreDescrizione)
                     If Not IsNothing(GetFacilityUserFromPermanentTokenResult) Then
                         Dim ListStaff As New List(Of TypeStaffList)
                         Dim lUserid As String
@@ -1194,7 +1194,7 @@ Public Class Form1
                         ' The update goes to core/facilityuser/<facility user ID>/update, not to
                         ' the facility base used for the lookup.
                         strUrl = BaseUrlCoreFacilityUser + lUserid + "/update"
-                        sw2.FacilityUserUpdate(strUrl, APIKey, token, facilityUserUpdate, ErroreDescrizione)
+                        caller.FacilityUserUpdate(strUrl, APIKey, token, facilityUserUpdate, ErroreDescrizione)
 
                         ' The stored ID stays even when this update fails, and membership is still
                         ' synchronised below.
@@ -1305,7 +1305,7 @@ Public Class Form1
 
                     ' An update needs a stored ID; without one the client is logged as failed.
                     If Not Nullo_Vuoto(ID_MyWellness) Then
-                        Dim GetFacilityUserFromPermanentTokenResult As TypeFacilityUser = sw2.GetFacilityUserFromPermanentToken(strUrl, APIKey, token, ID_MyWellness, ErroreDescrizione)
+                        Dim GetFacilityUserFromPermanentTokenResult As TypeFacilityUser = caller.GetFacilityUserFromPermanentToken(strUrl, APIKey, token, ID_MyWellness, ErroreDescrizione)
                         If Not IsNothing(GetFacilityUserFromPermanentTokenResult) Then
                             Dim ListStaff As New List(Of TypeStaffList)
                             Dim lUserid As String
@@ -1407,7 +1407,7 @@ Public Class Form1
                             facilityUserUpdate.AssignedStaffs = ListStaff
 
                             strUrl = BaseUrlCoreFacilityUser + lUserid + "/update"
-                            sw2.FacilityUserUpdate(strUrl, APIKey, token, facilityUserUpdate, ErroreDescrizione)
+                            caller.FacilityUserUpdate(strUrl, APIKey, token, facilityUserUpdate, ErroreDescrizione)
                             ' Data_MyWellness is cleared only after a successful update, so a
                             ' failed client stays pending and is retried by the next command 4.
                             If Nullo_Vuoto(ErroreDescrizione) Then
@@ -1454,13 +1454,13 @@ Public Class Form1
 
                     If Not Nullo_Vuoto(ID_MyWellness) Then
 
-                        Dim GetFacilityUserFromPermanentTokenResult As TypeFacilityUser = sw2.GetFacilityUserFromPermanentToken(strUrl, APIKey, token, ID_MyWellness, ErroreDescrizione)
+                        Dim GetFacilityUserFromPermanentTokenResult As TypeFacilityUser = caller.GetFacilityUserFromPermanentToken(strUrl, APIKey, token, ID_MyWellness, ErroreDescrizione)
                         If Nullo_Vuoto(ErroreDescrizione) Then
                             If Not IsNothing(GetFacilityUserFromPermanentTokenResult) Then
                                 Dim lUserId As String = GetFacilityUserFromPermanentTokenResult.facilityUserID
                                 If Not Nullo_Vuoto(lUserId.ToString) Then
                                     strUrl = BaseUrlCoreFacilityUser + lUserId + "/delete"
-                                    sw2.FacilityUserDelete(strUrl, FacilityUrl, APIKey, token, ErroreDescrizione)
+                                    caller.FacilityUserDelete(strUrl, FacilityUrl, APIKey, token, ErroreDescrizione)
                                     If Not Nullo_Vuoto(ErroreDescrizione) Then
                                         WriteToFile(Now.ToString + " - Eliminazione cliente non riuscita. - " + ErroreDescrizione + vbCrLf, LogFile)
                                         Gestione_Clienti = -1
@@ -1590,7 +1590,7 @@ Public Class Form1
             Dim Membership_FacilityId As String
             Dim Membership_Gruppi As String
 
-            Dim sw2 As New ServiceCaller
+            Dim caller As New ServiceCaller
 
             tmpUrl = BaseUrlCoreFacilityUser + facilityUserID + "/SaveMembership"
 
@@ -1691,12 +1691,12 @@ Public Class Form1
                 'Devo riattivare l'utente e aggiornare lo stato delle date
                 If Membership Then
 
-                    If Not sw2.SaveMembership("Update", tmpUrl, APIKey, token, facilityUserID, dDataScadenza, dDataInizio, dDataFine, Elenco_Gruppi_Abbonamento, ErroreDescrizione) Then
+                    If Not caller.SaveMembership("Update", tmpUrl, APIKey, token, facilityUserID, dDataScadenza, dDataInizio, dDataFine, Elenco_Gruppi_Abbonamento, ErroreDescrizione) Then
                         WriteToFile(Now.ToString + " - Aggiornamento stato membership del cliente " + Codice_Cliente + " non riuscito. - " + ErroreDescrizione + vbCrLf, LogFile)
                     End If
 
                 Else
-                    If Not sw2.SaveMembership("Subscribe", tmpUrl, APIKey, token, facilityUserID, dDataScadenza, dDataInizio, dDataFine, Elenco_Gruppi_Abbonamento, ErroreDescrizione) Then
+                    If Not caller.SaveMembership("Subscribe", tmpUrl, APIKey, token, facilityUserID, dDataScadenza, dDataInizio, dDataFine, Elenco_Gruppi_Abbonamento, ErroreDescrizione) Then
                         WriteToFile(Now.ToString + " - Aggiornamento stato membership del cliente " + Codice_Cliente + " non riuscito. - " + ErroreDescrizione + vbCrLf, LogFile)
                     End If
                 End If
@@ -1722,7 +1722,7 @@ Public Class Form1
                     drr.Close()
                     drr = Nothing
 
-                    If Not sw2.SaveMembership("UnSubscribe", tmpUrl, APIKey, token, facilityUserID, Nothing, Nothing, dDataFine, "", ErroreDescrizione) Then
+                    If Not caller.SaveMembership("UnSubscribe", tmpUrl, APIKey, token, facilityUserID, Nothing, Nothing, dDataFine, "", ErroreDescrizione) Then
                         WriteToFile(Now.ToString + " - Aggiornamento stato membership del cliente " + Codice_Cliente + " non riuscito. - " + ErroreDescrizione + vbCrLf, LogFile)
                     End If
 
@@ -1771,7 +1771,7 @@ Public Class Form1
             Dim drr As SqlDataReader
             Dim dbc As New SqlCommand
             Dim dbc1 As New SqlCommand
-            Dim sw2 As New ServiceCaller
+            Dim caller As New ServiceCaller
 
             Select Case op
                 'Sincronizzazione evento Aggiorna_Staff nel centro gestionale
@@ -1872,7 +1872,7 @@ Public Class Form1
                 strUrl = BaseUrlCoreFacility + facilityIdNew + "/"
                 ' Only page 0 of the staff list is requested, and all matching below looks only at
                 ' the members it returns.
-                staffList = sw2.Staffs(strUrl, FacilityUrl, APIKey, token, currentPage, ErroreDescrizione)
+                staffList = caller.Staffs(strUrl, FacilityUrl, APIKey, token, currentPage, ErroreDescrizione)
                 If Not Nullo_Vuoto(ErroreDescrizione) Then
                     WriteToFile(Now.ToString + " - Verifica elenco staff non riuscita." + ErroreDescrizione + vbCrLf, LogFile)
                     Gestione_Staff = -1
@@ -1980,7 +1980,7 @@ Public Class Form1
                                     ' A member found by data is updated and its staffId stored
                                     ' locally, so later runs outside a chain match it by ID.
                                     strUrl = BaseUrlCoreStaff + Staff_Id
-                                    sw2.UpdateStaffMember(strUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, EMail, ErroreDescrizione)
+                                    caller.UpdateStaffMember(strUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, EMail, ErroreDescrizione)
                                     If Not Nullo_Vuoto(ErroreDescrizione) Then
                                         WriteToFile(Now.ToString + " - Modifica staff " + Codice_Personale + " " + Cognome + " " + Nome + " non riuscita. - " + ErroreDescrizione + vbCrLf, LogFile)
                                         Gestione_Staff = -1
@@ -2023,14 +2023,14 @@ Public Class Form1
                                     ' With no match, the create call takes only basic fields, so
                                     ' the member is updated straight after with address and
                                     ' phones. strUrl here is still core/facility/<facilityIdNew>/.
-                                    Staff_Id = sw2.CreateStaffMember(strUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, EMail, OpType, ErroreDescrizione)
+                                    Staff_Id = caller.CreateStaffMember(strUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, EMail, OpType, ErroreDescrizione)
 
                                     If Not Nullo_Vuoto(ErroreDescrizione) Then
                                         WriteToFile(Now.ToString + " - Creazione staff " + Codice_Personale + " " + Cognome + " " + Nome + " non riuscita. - " + ErroreDescrizione + vbCrLf, LogFile)
                                         Gestione_Staff = -1
                                     Else
                                         strUrl = BaseUrlCoreStaff + Staff_Id
-                                        sw2.UpdateStaffMember(strUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, EMail, ErroreDescrizione)
+                                        caller.UpdateStaffMember(strUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, EMail, ErroreDescrizione)
                                         If Not Nullo_Vuoto(ErroreDescrizione) Then
                                             WriteToFile(Now.ToString + " - Modifica staff " + Codice_Personale + " " + Cognome + " " + Nome + " non riuscita. - " + ErroreDescrizione + vbCrLf, LogFile)
                                         Else
@@ -2068,7 +2068,7 @@ Public Class Form1
                                 ' mark.
                                 If Not Nullo_Vuoto(Data_MyWellness) Then
                                     strUrl = BaseUrlCoreStaff + Staff_Id
-                                    sw2.UpdateStaffMember(strUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, EMail, ErroreDescrizione)
+                                    caller.UpdateStaffMember(strUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, EMail, ErroreDescrizione)
                                     If Not Nullo_Vuoto(ErroreDescrizione) Then
                                         WriteToFile(Now.ToString + " - Modifica staff " + Codice_Personale + " " + Cognome + " " + Nome + " non riuscita. - " + ErroreDescrizione + vbCrLf, LogFile)
                                         Gestione_Staff = -1
