@@ -253,9 +253,9 @@ Public Class Form1
                     '       “W” – Rinnovo tesserato
                     Dim TT As String
                     '11-Giorno di apertura stagione sportiva
-                    Dim II As Integer
+                    Dim GiornoApertura As Integer
                     '12-Mese di apertura della stagione sportiva
-                    Dim MM As Integer
+                    Dim MeseApertura As Integer
                     Dim AA_Rinnovo As String
                     '13-Data limite entro cui effettuare il tesseramento (data_text + data_textg – se sono vuoti saranno completati in automatico)
                     Dim dateg As Date
@@ -278,15 +278,15 @@ Public Class Form1
                     Qualifica_Tess = QUALIFICA
 
                     TTT = "N"
-                    II = DateAndTime.Day(inistag)
-                    MM = Month(inistag)
+                    GiornoApertura = DateAndTime.Day(inistag)
+                    MeseApertura = Month(inistag)
 
                     ' dateg is the season opening in the year of DataScad. Example with the season
                     ' opening on 1 September: DataScad 15/03/2024 gives dateg 01/09/2024, which is
                     ' later, so the season is 2023. DataScad 10/10/2024 gives season 2024.
                     ' DateSerial rolls an invalid day forward, so 29 February in a non-leap year
                     ' becomes 1 March.
-                    dateg = DateSerial(Year(DataScad), MM, II)
+                    dateg = DateSerial(Year(DataScad), MeseApertura, GiornoApertura)
 
                     If DataScad < dateg Then
                         ' The year is converted implicitly to text for the query string.
