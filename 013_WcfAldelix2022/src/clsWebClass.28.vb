@@ -387,9 +387,9 @@ Partial Public Class clsWebClass
                                     If rsQry.HasRows = True Then
                                         Do While rsQry.Read
                                             SQL = "UPDATE wTmp_Bloccati_SQL " &
-                                CStr(" SET Livello=Livello+" & Num_SqlQ(rsQry("TotBiglietti"))) &
-                                CStr(" WHERE CodiceN=" & Num_SqlQ(rsQry("Fascia_Ingresso"))) &
-                                CStr(" AND ID_Sessione=" & ID_Sessione)
+                                " SET Livello=Livello+" & Num_SqlQ(rsQry("TotBiglietti")) &
+                                " WHERE CodiceN=" & Num_SqlQ(rsQry("Fascia_Ingresso")) &
+                                " AND ID_Sessione=" & ID_Sessione
 
                                             Call RunCommandFromSQL(SQL, Nothing, 30)
                                         Loop
@@ -418,9 +418,9 @@ Partial Public Class clsWebClass
                                     If rsQry.HasRows = True Then
                                         Do While rsQry.Read
                                             SQL = "UPDATE wTmp_Bloccati_SQL " &
-                                CStr(" SET Livello=Livello+" & Num_SqlQ(rsQry("TotBiglietti"))) &
-                                CStr(" WHERE CodiceN=" & Num_SqlQ(rsQry("Fascia_Ingresso"))) &
-                                CStr(" AND ID_Sessione=" & ID_Sessione)
+                                " SET Livello=Livello+" & Num_SqlQ(rsQry("TotBiglietti")) &
+                                " WHERE CodiceN=" & Num_SqlQ(rsQry("Fascia_Ingresso")) &
+                                " AND ID_Sessione=" & ID_Sessione
 
                                             Call RunCommandFromSQL(SQL, Nothing, 30)
                                         Loop
@@ -444,9 +444,9 @@ Partial Public Class clsWebClass
                                     If rsQry.HasRows = True Then
                                         Do While rsQry.Read()
                                             SQL = "UPDATE wTmp_Bloccati_SQL " &
-                                        CStr(" SET Livello=Livello+" & Num_SqlQ(rsQry("TotBiglietti"))) &
-                                        CStr(" WHERE CodiceN=" & Num_SqlQ(rsQry("Fascia_Ingresso"))) &
-                                        CStr(" AND ID_Sessione=" & ID_Sessione)
+                                        " SET Livello=Livello+" & Num_SqlQ(rsQry("TotBiglietti")) &
+                                        " WHERE CodiceN=" & Num_SqlQ(rsQry("Fascia_Ingresso")) &
+                                        " AND ID_Sessione=" & ID_Sessione
 
                                             Call RunCommandFromSQL(SQL, Nothing, 30)
                                         Loop
@@ -463,7 +463,7 @@ Partial Public Class clsWebClass
                         End If
 
                         SQL = "DELETE FROM wTmp_Bloccati_SQL " & _
-                        CStr(" WHERE ID_Sessione=" & ID_Sessione)
+                        " WHERE ID_Sessione=" & ID_Sessione
                         Call RunCommandFromSQL(SQL, Nothing, 30)
                     Loop
                 End If
