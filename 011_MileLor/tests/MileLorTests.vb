@@ -40,7 +40,7 @@ Public Class MileLorTests
         Return rc
     End Function
 
-    Private Shared Function Els(doc As XDocument, name As String) As List(Of XElement)
+    Private Shared Function Descendants(doc As XDocument, name As String) As List(Of XElement)
         Return doc.Descendants(name).ToList()
     End Function
 
@@ -59,32 +59,32 @@ Public Class MileLorTests
         Dim doc = XDocument.Load(Path.Combine(dir, name))
         Assert.Equal("http://ivaservizi.agenziaentrate.gov.it/docs/xsd/fatture/v1.2", doc.Root.Name.NamespaceName)
         Assert.Equal("FPR12", doc.Root.Attribute("versione").Value)
-        Assert.Equal("FPR12", Els(doc, "FormatoTrasmissione").Single().Value)
-        Assert.Equal("0000000", Els(doc, "CodiceDestinatario").Single().Value)
-        Assert.Equal("A15", Els(doc, "ProgressivoInvio").Single().Value)
-        Assert.Equal("Rossi", Els(doc, "Cognome").Single().Value)
+        Assert.Equal("FPR12", Descendants(doc, "FormatoTrasmissione").Single().Value)
+        Assert.Equal("0000000", Descendants(doc, "CodiceDestinatario").Single().Value)
+        Assert.Equal("A15", Descendants(doc, "ProgressivoInvio").Single().Value)
+        Assert.Equal("Rossi", Descendants(doc, "Cognome").Single().Value)
 
-        Dim gen = Els(doc, "DatiGeneraliDocumento").Single()
+        Dim gen = Descendants(doc, "DatiGeneraliDocumento").Single()
         Assert.Equal({"TD01", "EUR", "2024-03-05", "A_15", "148.69"},
                      {V(gen, "TipoDocumento"), V(gen, "Divisa"), V(gen, "Data"), V(gen, "Numero"), V(gen, "ImportoTotaleDocumento")})
         Assert.Equal("2.00", V(gen.Element("DatiBollo"), "ImportoBollo"))
 
         ' Lines numbered in order; the unit price comes from the taxable amount, rounded half up (24.69 / 2 = 12.345).
-        Dim lines = Els(doc, "DettaglioLinee")
+        Dim lines = Descendants(doc, "DettaglioLinee")
         Assert.Equal({"1", "2", "3"}, lines.Select(Function(l) V(l, "NumeroLinea")).ToArray())
         Assert.Equal({"50.00", "12.35", "2.00"}, lines.Select(Function(l) V(l, "PrezzoUnitario")).ToArray())
         Assert.Equal({Nothing, "N4", "N1"}, lines.Select(Function(l) V(l, "Natura")).ToArray())
         Assert.Equal("Bollo in fattura", V(lines(2), "Descrizione"))
 
         ' One summary row per rate and nature, the stamp line included.
-        Dim riep = Els(doc, "DatiRiepilogo").ToDictionary(Function(r) V(r, "AliquotaIVA") & "/" & V(r, "Natura"), Function(r) V(r, "ImponibileImporto") & "/" & V(r, "Imposta"))
+        Dim riep = Descendants(doc, "DatiRiepilogo").ToDictionary(Function(r) V(r, "AliquotaIVA") & "/" & V(r, "Natura"), Function(r) V(r, "ImponibileImporto") & "/" & V(r, "Imposta"))
         Assert.Equal(3, riep.Count)
         Assert.Equal("100.00/22.00", riep("22.00/"))
         Assert.Equal("24.69/0.00", riep("0.00/N4"))
         Assert.Equal("2.00/0.00", riep("0.00/N1"))
 
-        Dim pag = Els(doc, "DettaglioPagamento").Single()
-        Assert.Equal("TP02", Els(doc, "CondizioniPagamento").Single().Value)
+        Dim pag = Descendants(doc, "DettaglioPagamento").Single()
+        Assert.Equal("TP02", Descendants(doc, "CondizioniPagamento").Single().Value)
         Assert.Equal({"MP05", "2024-03-31", "148.69", "IT60X0542811101000000123456"},
                      {V(pag, "ModalitaPagamento"), V(pag, "DataScadenzaPagamento"), V(pag, "ImportoPagamento"), V(pag, "IBAN")})
     End Sub
@@ -125,9 +125,9 @@ Public Class MileLorTests
         Assert.Equal(0, RunOp(db, 1, log))
 
         Dim doc = XDocument.Load(Directory.GetFiles(dir).Single())
-        Dim pack = Els(doc, "DettaglioLinee").Last()
+        Dim pack = Descendants(doc, "DettaglioLinee").Last()
         Assert.Equal({"4", "Pacchetto estate", "45.00", "45.00"}, {V(pack, "NumeroLinea"), V(pack, "Descrizione"), V(pack, "PrezzoUnitario"), V(pack, "PrezzoTotale")})
-        Dim riep = Els(doc, "DatiRiepilogo").Where(Function(r) V(r, "AliquotaIVA") = "22.00").ToList()
+        Dim riep = Descendants(doc, "DatiRiepilogo").Where(Function(r) V(r, "AliquotaIVA") = "22.00").ToList()
         Assert.Equal(2, riep.Count)
         Dim split = riep.Single(Function(r) V(r, "EsigibilitaIVA") = "S")
         Assert.Equal({"100.00", "22.00"}, {V(split, "ImponibileImporto"), V(split, "Imposta")})
@@ -147,14 +147,14 @@ Public Class MileLorTests
         Assert.Equal(0, RunOp(db, 1, log))
 
         Dim doc = XDocument.Load(Path.Combine(dir, "IT" & CF_11 & "02401_00043.xml"))
-        Assert.Equal("TD04", Els(doc, "TipoDocumento").Single().Value)
-        Assert.Equal("61.00", Els(doc, "ImportoTotaleDocumento").Single().Value)
-        Dim coll = Els(doc, "DatiFattureCollegate").Single()
+        Assert.Equal("TD04", Descendants(doc, "TipoDocumento").Single().Value)
+        Assert.Equal("61.00", Descendants(doc, "ImportoTotaleDocumento").Single().Value)
+        Dim coll = Descendants(doc, "DatiFattureCollegate").Single()
         Assert.Equal({"A_15", "2024-03-05"}, {V(coll, "IdDocumento"), V(coll, "Data")})
-        Dim contr = Els(doc, "DatiContratto").Single()
+        Dim contr = Descendants(doc, "DatiContratto").Single()
         Assert.Equal({"ORD-7", "Z123456789"}, {V(contr, "IdDocumento"), V(contr, "CodiceCIG")})
         Assert.Equal("FPA12", doc.Root.Attribute("versione").Value)
-        Assert.Equal("FPA12", Els(doc, "FormatoTrasmissione").Single().Value)
+        Assert.Equal("FPA12", Descendants(doc, "FormatoTrasmissione").Single().Value)
     End Sub
 
     ' Missing buyer data skip the invoice (exit 1); payment conditions without an IBAN stop the batch (exit -1).
