@@ -44,7 +44,7 @@ Public Class MileLorTests
         Return doc.Descendants(name).ToList()
     End Function
 
-    Private Shared Function V(e As XElement, name As String) As String
+    Private Shared Function ChildValue(e As XElement, name As String) As String
         Dim c = e.Element(name)
         Return If(c Is Nothing, Nothing, c.Value)
     End Function
@@ -66,18 +66,18 @@ Public Class MileLorTests
 
         Dim gen = Descendants(doc, "DatiGeneraliDocumento").Single()
         Assert.Equal({"TD01", "EUR", "2024-03-05", "A_15", "148.69"},
-                     {V(gen, "TipoDocumento"), V(gen, "Divisa"), V(gen, "Data"), V(gen, "Numero"), V(gen, "ImportoTotaleDocumento")})
-        Assert.Equal("2.00", V(gen.Element("DatiBollo"), "ImportoBollo"))
+                     {ChildValue(gen, "TipoDocumento"), ChildValue(gen, "Divisa"), ChildValue(gen, "Data"), ChildValue(gen, "Numero"), ChildValue(gen, "ImportoTotaleDocumento")})
+        Assert.Equal("2.00", ChildValue(gen.Element("DatiBollo"), "ImportoBollo"))
 
         ' Lines numbered in order; the unit price comes from the taxable amount, rounded half up (24.69 / 2 = 12.345).
         Dim lines = Descendants(doc, "DettaglioLinee")
-        Assert.Equal({"1", "2", "3"}, lines.Select(Function(l) V(l, "NumeroLinea")).ToArray())
-        Assert.Equal({"50.00", "12.35", "2.00"}, lines.Select(Function(l) V(l, "PrezzoUnitario")).ToArray())
-        Assert.Equal({Nothing, "N4", "N1"}, lines.Select(Function(l) V(l, "Natura")).ToArray())
-        Assert.Equal("Bollo in fattura", V(lines(2), "Descrizione"))
+        Assert.Equal({"1", "2", "3"}, lines.Select(Function(l) ChildValue(l, "NumeroLinea")).ToArray())
+        Assert.Equal({"50.00", "12.35", "2.00"}, lines.Select(Function(l) ChildValue(l, "PrezzoUnitario")).ToArray())
+        Assert.Equal({Nothing, "N4", "N1"}, lines.Select(Function(l) ChildValue(l, "Natura")).ToArray())
+        Assert.Equal("Bollo in fattura", ChildValue(lines(2), "Descrizione"))
 
         ' One summary row per rate and nature, the stamp line included.
-        Dim riep = Descendants(doc, "DatiRiepilogo").ToDictionary(Function(r) V(r, "AliquotaIVA") & "/" & V(r, "Natura"), Function(r) V(r, "ImponibileImporto") & "/" & V(r, "Imposta"))
+        Dim riep = Descendants(doc, "DatiRiepilogo").ToDictionary(Function(r) ChildValue(r, "AliquotaIVA") & "/" & ChildValue(r, "Natura"), Function(r) ChildValue(r, "ImponibileImporto") & "/" & ChildValue(r, "Imposta"))
         Assert.Equal(3, riep.Count)
         Assert.Equal("100.00/22.00", riep("22.00/"))
         Assert.Equal("24.69/0.00", riep("0.00/N4"))
@@ -86,7 +86,7 @@ Public Class MileLorTests
         Dim pag = Descendants(doc, "DettaglioPagamento").Single()
         Assert.Equal("TP02", Descendants(doc, "CondizioniPagamento").Single().Value)
         Assert.Equal({"MP05", "2024-03-31", "148.69", "IT60X0542811101000000123456"},
-                     {V(pag, "ModalitaPagamento"), V(pag, "DataScadenzaPagamento"), V(pag, "ImportoPagamento"), V(pag, "IBAN")})
+                     {ChildValue(pag, "ModalitaPagamento"), ChildValue(pag, "DataScadenzaPagamento"), ChildValue(pag, "ImportoPagamento"), ChildValue(pag, "IBAN")})
     End Sub
 
     <Fact>
@@ -126,14 +126,14 @@ Public Class MileLorTests
 
         Dim doc = XDocument.Load(Directory.GetFiles(dir).Single())
         Dim pack = Descendants(doc, "DettaglioLinee").Last()
-        Assert.Equal({"4", "Pacchetto estate", "45.00", "45.00"}, {V(pack, "NumeroLinea"), V(pack, "Descrizione"), V(pack, "PrezzoUnitario"), V(pack, "PrezzoTotale")})
-        Dim riep = Descendants(doc, "DatiRiepilogo").Where(Function(r) V(r, "AliquotaIVA") = "22.00").ToList()
+        Assert.Equal({"4", "Pacchetto estate", "45.00", "45.00"}, {ChildValue(pack, "NumeroLinea"), ChildValue(pack, "Descrizione"), ChildValue(pack, "PrezzoUnitario"), ChildValue(pack, "PrezzoTotale")})
+        Dim riep = Descendants(doc, "DatiRiepilogo").Where(Function(r) ChildValue(r, "AliquotaIVA") = "22.00").ToList()
         Assert.Equal(2, riep.Count)
-        Dim split = riep.Single(Function(r) V(r, "EsigibilitaIVA") = "S")
-        Assert.Equal({"100.00", "22.00"}, {V(split, "ImponibileImporto"), V(split, "Imposta")})
-        Assert.NotNull(V(split, "RiferimentoNormativo"))
-        Dim plain = riep.Single(Function(r) V(r, "EsigibilitaIVA") Is Nothing)
-        Assert.Equal({"45.00", "9.90"}, {V(plain, "ImponibileImporto"), V(plain, "Imposta")})
+        Dim split = riep.Single(Function(r) ChildValue(r, "EsigibilitaIVA") = "S")
+        Assert.Equal({"100.00", "22.00"}, {ChildValue(split, "ImponibileImporto"), ChildValue(split, "Imposta")})
+        Assert.NotNull(ChildValue(split, "RiferimentoNormativo"))
+        Dim plain = riep.Single(Function(r) ChildValue(r, "EsigibilitaIVA") Is Nothing)
+        Assert.Equal({"45.00", "9.90"}, {ChildValue(plain, "ImponibileImporto"), ChildValue(plain, "Imposta")})
     End Sub
 
     ' A credit note is a TD04 linked to the invoice it reverses, and takes that invoice's order and CIG (FPA12).
@@ -150,9 +150,9 @@ Public Class MileLorTests
         Assert.Equal("TD04", Descendants(doc, "TipoDocumento").Single().Value)
         Assert.Equal("61.00", Descendants(doc, "ImportoTotaleDocumento").Single().Value)
         Dim coll = Descendants(doc, "DatiFattureCollegate").Single()
-        Assert.Equal({"A_15", "2024-03-05"}, {V(coll, "IdDocumento"), V(coll, "Data")})
+        Assert.Equal({"A_15", "2024-03-05"}, {ChildValue(coll, "IdDocumento"), ChildValue(coll, "Data")})
         Dim contr = Descendants(doc, "DatiContratto").Single()
-        Assert.Equal({"ORD-7", "Z123456789"}, {V(contr, "IdDocumento"), V(contr, "CodiceCIG")})
+        Assert.Equal({"ORD-7", "Z123456789"}, {ChildValue(contr, "IdDocumento"), ChildValue(contr, "CodiceCIG")})
         Assert.Equal("FPA12", doc.Root.Attribute("versione").Value)
         Assert.Equal("FPA12", Descendants(doc, "FormatoTrasmissione").Single().Value)
     End Sub
