@@ -16,7 +16,7 @@ Public Class SmallPayTests
              If(installment Is Nothing, "", ",""installmentId"":" & installment & ",""transactionStatus"":""" & state & """") & "}")
     End Sub
 
-    Private Shared Function Inst(db As String, n As Integer) As Object
+    Private Shared Function InstallmentId(db As String, n As Integer) As Object
         Return RemotePlan(db, 101)("installments")(n)("installmentId")
     End Function
 
@@ -44,10 +44,10 @@ Public Class SmallPayTests
     <Fact>
     Public Sub DeleteInstalments_OneUnpaidOrAllUnpaid()
         Dim db = PlanCreated()
-        SetPlan(db, "ATTIVO", Inst(db, 0), "PAGATO")
+        SetPlan(db, "ATTIVO", InstallmentId(db, 0), "PAGATO")
         Assert.Equal(0, DorveVex(db, "106 101 0 OP1"))
-        Dim second = Scalar(db, "SELECT ID FROM Gestione_Pagamenti WHERE ID_SmallPay=" & Inst(db, 1))
-        Dim first = Scalar(db, "SELECT ID FROM Gestione_Pagamenti WHERE ID_SmallPay=" & Inst(db, 0))
+        Dim second = Scalar(db, "SELECT ID FROM Gestione_Pagamenti WHERE ID_SmallPay=" & InstallmentId(db, 1))
+        Dim first = Scalar(db, "SELECT ID FROM Gestione_Pagamenti WHERE ID_SmallPay=" & InstallmentId(db, 0))
 
         Assert.Equal(256 - 101, DorveVex(db, "105 101 " & first & " OP1"))
         Assert.Equal(0, DorveVex(db, "105 101 " & second & " OP1"))
@@ -64,10 +64,10 @@ Public Class SmallPayTests
 
         Assert.Equal(0, DorveVex(db, "106 101 0 OP1"))
         Assert.Equal("2", Rows(db, "SELECT Stato_SmallPay FROM Gestione_Vendite"))
-        Assert.Equal(Inst(db, 0) & "|1|0;" & Inst(db, 1) & "|1|0;" & Inst(db, 2) & "|1|0",
+        Assert.Equal(InstallmentId(db, 0) & "|1|0;" & InstallmentId(db, 1) & "|1|0;" & InstallmentId(db, 2) & "|1|0",
                      Rows(db, "SELECT ID_SmallPay, Stato_SmallPay, Pagato FROM Gestione_Pagamenti ORDER BY Scadenza_Pagamento"))
 
-        SetPlan(db, installment:=Inst(db, 1), state:="PAGATO")
+        SetPlan(db, installment:=InstallmentId(db, 1), state:="PAGATO")
         Assert.Equal(0, DorveVex(db, "106 101 0 CASSA2"))
         Assert.Equal("1|0|;2|1|CASSA2;1|0|", Rows(db, "SELECT Stato_SmallPay, Pagato, Codice_Operatore FROM Gestione_Pagamenti ORDER BY Scadenza_Pagamento"))
     End Sub
@@ -78,7 +78,7 @@ Public Class SmallPayTests
         Assert.Equal(0, DorveVex(db, "111 101 0 OP1"))
         Assert.Equal(1, RemotePlan(db, 101)("regenerated"))
         ' the service answers 409 {"error": ...}: the run fails
-        SetPlan(db, "ATTIVO", Inst(db, 0), "PAGATO")
+        SetPlan(db, "ATTIVO", InstallmentId(db, 0), "PAGATO")
         Assert.Equal(256 - 1, DorveVex(db, "111 101 0 OP1"))
     End Sub
 
