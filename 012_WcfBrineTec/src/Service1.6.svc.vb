@@ -314,8 +314,8 @@ Partial Public Class Service1
                     ' Returns 1 even when the work table had no rows.
                     Cliente_Credito_Punti = 1
             End Select
-            ' Reader is only released here after a normal end; the Exit Function paths and
-            ' exceptions skip this line.
+            ' Reader is only set to Nothing here after a normal end. The Exit Function paths
+            ' leave after it is closed, and the Catch closes it after an exception.
             Reader = Nothing
 
         Catch ex As Exception
