@@ -118,7 +118,8 @@ Partial Public Class clsWebClass
 
         Catch ex As Exception
             TuttoOK = 0 : MsgErrore = ex.Message.ToString
-            ' The integer becomes the string "-1". TuttoOK is set to 0 only on this path.
+            ' The integer becomes the string "-1". TuttoOK is set to 0 only here and for a
+            ' WebException without a response.
             SendRequest = -1
 
             WriteLog("Funzione: " & NomeFunzione & " Numero errore: " & Err.Number & " Messaggio errore: " & MsgErrore)
