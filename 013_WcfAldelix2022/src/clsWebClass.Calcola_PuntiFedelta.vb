@@ -38,7 +38,7 @@ Partial Public Class clsWebClass
         strWhere = " ID_Sessione=" & ID_Sessione
 
         ' DaData is today without a time part.
-        Dim DaData As Date = CDate(Format(Today, "dd/MM/yyyy"))
+        Dim DaData As Date = Today
 
 
         xnRitorno = "<FEDELTA>"
