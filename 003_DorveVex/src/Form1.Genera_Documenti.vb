@@ -280,6 +280,10 @@ Partial Public Class Form1
                     AnaCognomeDoc = RagSocDoc
                 End If
 
+                ' Each payment starts with no document type (0): only its own header's flags set one.
+                Gest_FA = 0
+                Gest_RI = 0
+                TipoDoc_Finale = 0
                 strSQL = "SELECT Descrizione, Gestione_Fatture, Gestione_Ricevute " & _
                     " FROM Anagrafica_Intestazioni_FA " & _
                     " WHERE Cd_Intestazione=" & Cd_Intestazione

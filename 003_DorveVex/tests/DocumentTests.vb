@@ -122,6 +122,20 @@ Public Class DocumentTests
         Assert.DoesNotContain("Via", second)
     End Sub
 
+    <Fact>
+    Public Sub Receipts_ALetterheadWithoutAutomaticDocuments_GetsNoneAfterOneWithThem()
+        Dim db = PaidToday()
+        ' CL2's sale 102 is under letterhead 2, which makes neither receipts nor invoices here
+        SecondCustomer(db)
+        Seed(db, "INSERT INTO Anagrafica_Intestazioni_FA (Cd_Intestazione, Descrizione, Gestione_Fatture, Gestione_Ricevute) VALUES (2, 'Altra Srl', 0, 0)",
+                 "UPDATE Gestione_Vendite SET Cd_Intestazione=2 WHERE Cd_Transazione=102")
+
+        Assert.Equal(0, DorveVex(db, "7 0 0 OP1"))
+
+        Assert.Equal("CL1", Rows(db, "SELECT Codice_Cliente FROM Ricevute"))
+        Assert.Empty(MailsTo(db & "-2@example.it"))
+    End Sub
+
     ''' <summary>Customer CL2 (mail to the database name with "-2"), no street address, with a copy of sale 101 as 102
     ''' and of its payment: documented after CL1.</summary>
     Private Shared Sub SecondCustomer(db As String)
