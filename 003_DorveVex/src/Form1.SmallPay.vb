@@ -74,9 +74,14 @@ Partial Public Class Form1
                         IDRifTrans = reader("Cd_Transazione")
 
                         ' Descrizione is built by appending, and Esito_Transazione decides whether
-                        ' the request is sent, so both start fresh for each sale.
+                        ' the request is sent, so both start fresh for each sale. So do the client's
+                        ' code, names and address: a sale without a client found has none.
                         Descrizione = ""
                         Esito_Transazione = True
+                        CodiceCliente = ""
+                        Cognome = ""
+                        Nome = ""
+                        Mail_Address = ""
 
                         strSQL = "SELECT Codice_Cliente, Data_Transazione, DesVendita, ID_SmallPay, Stato_SmallPay " _
                             & " FROM Gestione_Vendite " _

@@ -33,6 +33,22 @@ Public Class SmallPayTests
     End Sub
 
     <Fact>
+    Public Sub CreatePlans_ASaleWithoutClient_IsNotSentToThePreviousSalesClient()
+        Dim db = NewShop(servicePay:=False)
+        Sale(db, 101, 4, "200 2026-02-10")
+        Sale(db, 102, 4, "200 2026-02-10")
+        Seed(db, "UPDATE Gestione_Vendite SET Codice_Cliente=NULL WHERE Cd_Transazione=102",
+                 "INSERT INTO wTmp_VenditeIncas_SQL (Cd_Transazione) VALUES (101)",
+                 "INSERT INTO wTmp_VenditeIncas_SQL (Cd_Transazione) VALUES (102)")
+
+        ' the queue is worked (sale 0): 101 is sent, 102 has no one to mail and stays queued
+        Assert.Equal(256 - 1, DorveVex(db, "101 0 0 OP1"))
+
+        Assert.Single(MailsTo(db & "@example.it"))
+        Assert.Equal("102", Rows(db, "SELECT Cd_Transazione FROM wTmp_VenditeIncas"))
+    End Sub
+
+    <Fact>
     Public Sub DeleteCheck_AllowedOnlyBeforeActivation()
         Dim db = PlanCreated()
         Assert.Equal(0, DorveVex(db, "102 101 0 OP1"))
