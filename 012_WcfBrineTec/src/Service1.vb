@@ -207,28 +207,28 @@ Partial Public Class Service1
                                     Cd_MoneyCard = Cursore("Cd_MoneyCard")
                                     Descrizi = Cursore("Descrizi")
                                     Credito = Cursore("Residuo") - ZeroSeNullo(DSumQ("Prezzo_Orig", "wTmp_ModPrezzi", "ID=" & Num_SqlQ(Cd_MoneyCard)))
+
+                                    'Accumulo di ogni mc di ogni tipo
+                                    Credito_Utilizzabile = Credito_Utilizzabile + Credito
+
+                                    If Credito > 0 And Credito_da_Usare > 0 Then
+                                        If Credito >= Credito_da_Usare Then  'Se il Saldo (del mc) è >= al Prezzo della Prestazione allora...
+                                            'Inserisco nella tabella temporanea l'importo da scalare
+                                            SQL = "INSERT INTO wTmp_ModPrezzi (ID, Prezzo_Orig, Codice, Descrizione) " &
+                                                  " VALUES (" & Num_SqlQ(Cd_MoneyCard) & ", " & Num_SqlQ(Credito_da_Usare) & ", " & CChrQ(Attivita) & ", " & CChrQ(Descrizi) & ")"
+                                            RunCommandFromSQL(SQL, 30)
+                                            Credito_da_Usare = 0                'Credito prezzo della prestazione da utilizzare viene azzerato
+                                        Else                                    'Se il Prezzo è > del credito della mc allora...
+                                            'Inserisco nella tabella temporanea l'importo da scalare
+                                            SQL = "INSERT INTO wTmp_ModPrezzi (ID, Prezzo_Orig, Codice, Descrizione) " &
+                                                  " VALUES (" & Num_SqlQ(Cd_MoneyCard) & ", " & Num_SqlQ(Credito) & ", " & CChrQ(Attivita) & ", " & CChrQ(Descrizi) & ")"
+                                            RunCommandFromSQL(SQL, 30)
+                                            Credito_da_Usare = Credito_da_Usare - Credito       'Quanto mi resta ancora da utilizzare del prezzo (Sottraggo il credito utilizzabile dalla mc dal prezzo della prestazione)
+                                        End If
+                                    End If
                                 End While
                             End If
                             Cursore.Close()
-
-                            'Accumulo di ogni mc di ogni tipo
-                            Credito_Utilizzabile = Credito_Utilizzabile + Credito
-
-                            If Credito > 0 Then
-                                If Credito >= Credito_da_Usare Then  'Se il Saldo (del mc) è >= al Prezzo della Prestazione allora...
-                                    'Inserisco nella tabella temporanea l'importo da scalare
-                                    SQL = "INSERT INTO wTmp_ModPrezzi (ID, Prezzo_Orig, Codice, Descrizione) " &
-                                          " VALUES (" & Num_SqlQ(Cd_MoneyCard) & ", " & Num_SqlQ(Credito_da_Usare) & ", " & CChrQ(Attivita) & ", " & CChrQ(Descrizi) & ")"
-                                    RunCommandFromSQL(SQL, 30)
-                                    Credito_da_Usare = 0                'Credito prezzo della prestazione da utilizzare viene azzerato
-                                Else                                    'Se il Prezzo è > del credito della mc allora...
-                                    'Inserisco nella tabella temporanea l'importo da scalare
-                                    SQL = "INSERT INTO wTmp_ModPrezzi (ID, Prezzo_Orig, Codice, Descrizione) " &
-                                          " VALUES (" & Num_SqlQ(Cd_MoneyCard) & ", " & Num_SqlQ(Credito) & ", " & CChrQ(Attivita) & ", " & CChrQ(Descrizi) & ")"
-                                    RunCommandFromSQL(SQL, 30)
-                                    Credito_da_Usare = Credito_da_Usare - Credito       'Quanto mi resta ancora da utilizzare del prezzo (Sottraggo il credito utilizzabile dalla mc dal prezzo della prestazione)
-                                End If
-                            End If
                         End If
 
                         ' The result is the total usable credit, not the price. In the example it

@@ -88,6 +88,24 @@ Public Class RegoleTests
     End Sub
 
     <Fact>
+    Public Sub Money_card_a_prestazioni_somma_il_credito_di_piu_carte()
+        ' entry 18 costs 5; two cards of a listed type without activity links hold 3 and 4: together they pay
+        S.Seed("INSERT INTO Tabella_MoneyCard (Descrizi, ID_TipoMC) VALUES ('RICARICA', 1)",
+               "INSERT INTO Anagrafica_Clienti (Codice_Cliente, Cognome, Nome, Stato, Fido_Cliente, Controlli_Cliente) VALUES ('CL30008', 'GIALLI', 'PIA', 2, 0, 0)",
+               "INSERT INTO Gestione_MoneyCard (Cd_MoneyCard, Codice_Cliente, ID_TipoMC, Data_Inizio, Importo, Importo_Omaggio, Importo_Usato) VALUES (81, 'CL30008', 1, DATEADD(day, -1, GETDATE()), 3, 0, 0)",
+               "INSERT INTO Gestione_MoneyCard (Cd_MoneyCard, Codice_Cliente, ID_TipoMC, Data_Inizio, Importo, Importo_Omaggio, Importo_Usato) VALUES (82, 'CL30008', 1, DATEADD(day, -1, GETDATE()), 4, 0, 0)",
+               "INSERT INTO Dettaglio_Terminali (Indirizzo, Descrizione, Codice_Struttura, Tipo_Terminale, Uscita, Segnale_Vai, Segnale_Stop) VALUES (18, 'INGRESSO A TARIFFA', 'ST001', 1, 0, -1, -1)",
+               "INSERT INTO Dettaglio_Terminali_Punti (ID_Terminale, Tipo, DDSettimana, Fascia_Ini, Fascia_Fin, Data_Validita, Importo) SELECT ID, 2, 0, '1899-12-30 00:00:00', '1899-12-30 23:59:59', DATEADD(day, -1, GETDATE()), 5 FROM Dettaglio_Terminali WHERE Indirizzo=18")
+        Try
+            Leggi("CL30008", 18)
+            Assert.Equal(1, Presenze("CL30008"))
+            Assert.Equal(5.0, CDbl(Scalar(S.Db, "SELECT Sum(Importo_Usato) FROM Gestione_MoneyCard WHERE Codice_Cliente='CL30008'")))
+        Finally
+            S.Seed("DELETE FROM Tabella_MoneyCard")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Gympass_convalida_solo_i_check_in_noti()
         S.Seed("UPDATE Impostazioni_Funzionamento SET URL_Gympass='http://127.0.0.1:18000/gympass/', APIKey_Gympass='KEY012', IDGym_Gympass='GYM1'",
                "INSERT INTO Anagrafica_Abbonamenti (Codice_Abbonamento, Descrizione, FrequenzaDD, ID_Intervallo, Tempo_Permanenza, Giornaliero, Gympass, IDGym_Gympass) VALUES ('AB006', 'GYMPASS', 0, 0, 0, 0, -1, '')")
