@@ -1212,9 +1212,9 @@ Partial Public Class Service1
 
 
                                 'UPDATE IN GESTIONE_USCITE
-                                If DExistsQ("*", "Gestione_Uscite", "Codice_Cliente=" & CChrQ(Codice_Cliente) & " AND Data_Uscita=" & Data_SqlQ(Data_Uscita) & " AND IndTerminale IN " & CodiciTerminaliUscita) = 0 Then
-                                    ' In grouped mode, an exit already stored today on any sibling
-                                    ' exit terminal counts as recorded, whatever its entry.
+                                If DExistsQ("*", "Gestione_Uscite", "Codice_Cliente=" & CChrQ(Codice_Cliente) & " AND Data_Uscita=" & Data_SqlQ(Data_Uscita) & " AND ID_Entrata=" & Num_SqlQ(IDEntrata) & " AND IndTerminale IN " & CodiciTerminaliUscita) = 0 Then
+                                    ' In grouped mode, an exit already stored today for the same
+                                    ' entry on any sibling exit terminal counts as recorded.
                                     SQL = "INSERT INTO Gestione_Uscite (Codice_Cliente, " &
                                                                       "                    Data_Uscita, " &
                                                                       "                  Ora_Uscita, " &

@@ -166,4 +166,18 @@ Public Class IngressiTests
         Assert.Equal("relay=1", Coda(22))
     End Sub
 
+    <Fact>
+    Public Sub Seconda_uscita_del_giorno_dal_terminale_raggruppato()
+        ' exit 24 grouped with entry 23: in, out, in again, out again; each exit is stored for its own entry
+        S.Seed("INSERT INTO Dettaglio_Terminali (Indirizzo, Descrizione, Codice_Struttura, Tipo_Terminale, Uscita, Segnale_Vai, Segnale_Stop, Gestione_Uscita) VALUES (23, 'INGRESSO RAGGRUPPATO', 'ST001', 1, 0, -1, -1, -1)",
+               "INSERT INTO Dettaglio_Terminali (Indirizzo, Descrizione, Codice_Struttura, Tipo_Terminale, Uscita, Segnale_Vai, Segnale_Stop, Gestione_Uscita) VALUES (24, 'USCITA RAGGRUPPATA', 'ST001', 1, -1, -1, -1, -1)",
+               "INSERT INTO Dettaglio_Terminali_Uscita (ID_Terminale, ID_Terminale_Entrata) VALUES ((SELECT ID FROM Dettaglio_Terminali WHERE Indirizzo=24), (SELECT ID FROM Dettaglio_Terminali WHERE Indirizzo=23))")
+        Dati.Cliente(S, "CL10008", "AB001")
+        For i = 1 To 2
+            Leggi("CL10008", 23)
+            Leggi("CL10008", 24)
+        Next
+        Assert.Equal(2, CInt(Scalar(S.Db, "SELECT Count(Distinct ID_Entrata) FROM Gestione_Uscite WHERE Codice_Cliente='CL10008' AND IndTerminale=24")))
+    End Sub
+
 End Class
