@@ -156,33 +156,33 @@ Partial Public Class Service1
                                     Descrizi = Cursore("Descrizi")
                                     'Credito tiene in conto ModPrezzi e viene sottratto del totale già utilizzato/sottratto al prezzo
                                     Credito = Cursore("Residuo") - ZeroSeNullo(DSumQ("Prezzo_Orig", "wTmp_ModPrezzi", "ID=" & Num_SqlQ(Cd_MoneyCard)))
+
+                                    'Credito Utilizzabile: accumulo di ogni mc di ogni tipo
+                                    Credito_Utilizzabile = Credito_Utilizzabile + Credito
+
+                                    If Credito > 0 And Credito_da_Usare > 0 Then
+                                        ' Each card gets the smaller of its credit and the price still
+                                        ' uncovered, and the uncovered price drops by that much. Price 15
+                                        ' with card credit 10 allots 10 and leaves 5.
+                                        If Credito >= Credito_da_Usare Then  'Se il Saldo (del mc) è >= al Prezzo della Prestazione allora...
+                                            'Inserisco nella tabella temporanea l'importo da scalare
+                                            SQL = "INSERT INTO wTmp_ModPrezzi (ID, Prezzo_Orig, Codice, Descrizione) " &
+                                                  " VALUES (" & Num_SqlQ(Cd_MoneyCard) & ", " & Num_SqlQ(Credito_da_Usare) & ", " & CChrQ(Attivita) & ", " & CChrQ(Descrizi) & ")"
+                                            RunCommandFromSQL(SQL, 30)
+
+                                            Credito_da_Usare = 0                'Credito prezzo della prestazione da utilizzare viene azzerato
+                                        Else                                    'Se il Prezzo è > del credito della mc allora...
+                                            'Inserisco nella tabella temporanea l'importo da scalare
+                                            SQL = "INSERT INTO wTmp_ModPrezzi (ID, Prezzo_Orig, Codice, Descrizione) " &
+                                                  " VALUES (" & Num_SqlQ(Cd_MoneyCard) & ", " & Num_SqlQ(Credito) & ", " & CChrQ(Attivita) & ", " & CChrQ(Descrizi) & ")"
+                                            RunCommandFromSQL(SQL, 30)
+
+                                            Credito_da_Usare = Credito_da_Usare - Credito       'Quanto mi resta ancora da utilizzare del prezzo (Sottraggo il credito utilizzabile dalla mc dal prezzo della prestazione)
+                                        End If
+                                    End If
                                 End While
                             End If
                             Cursore.Close()
-
-                            'Credito Utilizzabile: accumulo di ogni mc di ogni tipo
-                            Credito_Utilizzabile = Credito_Utilizzabile + Credito
-
-                            If Credito > 0 Then
-                                ' Each card gets the smaller of its credit and the price still
-                                ' uncovered, and the uncovered price drops by that much. Price 15
-                                ' with card credit 10 allots 10 and leaves 5.
-                                If Credito >= Credito_da_Usare Then  'Se il Saldo (del mc) è >= al Prezzo della Prestazione allora...
-                                    'Inserisco nella tabella temporanea l'importo da scalare
-                                    SQL = "INSERT INTO wTmp_ModPrezzi (ID, Prezzo_Orig, Codice, Descrizione) " &
-                                          " VALUES (" & Num_SqlQ(Cd_MoneyCard) & ", " & Num_SqlQ(Credito_da_Usare) & ", " & CChrQ(Attivita) & ", " & CChrQ(Descrizi) & ")"
-                                    RunCommandFromSQL(SQL, 30)
-
-                                    Credito_da_Usare = 0                'Credito prezzo della prestazione da utilizzare viene azzerato
-                                Else                                    'Se il Prezzo è > del credito della mc allora...
-                                    'Inserisco nella tabella temporanea l'importo da scalare
-                                    SQL = "INSERT INTO wTmp_ModPrezzi (ID, Prezzo_Orig, Codice, Descrizione) " &
-                                          " VALUES (" & Num_SqlQ(Cd_MoneyCard) & ", " & Num_SqlQ(Credito) & ", " & CChrQ(Attivita) & ", " & CChrQ(Descrizi) & ")"
-                                    RunCommandFromSQL(SQL, 30)
-
-                                    Credito_da_Usare = Credito_da_Usare - Credito       'Quanto mi resta ancora da utilizzare del prezzo (Sottraggo il credito utilizzabile dalla mc dal prezzo della prestazione)
-                                End If
-                            End If
 
                         End If
 
