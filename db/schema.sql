@@ -1847,7 +1847,7 @@ GO
 CREATE TABLE wTmp_ModPrezzi_SQL (
     Codice nvarchar(255),
     Descrizione nvarchar(255),
-    ID int IDENTITY(1,1),
+    ID int DEFAULT 0,
     Prezzo_Orig float DEFAULT 0
 )
 GO
