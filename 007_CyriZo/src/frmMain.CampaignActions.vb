@@ -41,6 +41,8 @@ Partial Public Class frmMain
             End If
         Next
 
+        lblShowSelected.Text = iQtaSelected
+
     End Sub
 
     Private Sub Button1_MouseDown(sender As Object, e As MouseEventArgs) Handles Button1.MouseDown
