@@ -1117,10 +1117,10 @@ Module modMain
                         ReturnDescr &= "<>" & oCampaign.Recipients.ListName
                         ReturnDescr &= "<>" & oCampaign.Recipients.RecipientCount
                     Else
-                        ' Empty placeholders keep every later field at the same position when
-                        ' Recipients is missing.
+                        ' Placeholders keep every later field at the same position when
+                        ' Recipients is missing; ListIsActive gets False, as its column is Boolean.
                         ReturnDescr &= "<>" & "" & Nothing
-                        ReturnDescr &= "<>" & "" & Nothing
+                        ReturnDescr &= "<>" & False
                         ReturnDescr &= "<>" & "" & Nothing
                         ReturnDescr &= "<>" & "" & Nothing
                     End If
@@ -1151,7 +1151,7 @@ Module modMain
                     ReturnDescr &= "<>" & oCampaign.Status
 
                     ' Check Segment Saved
-                    If Not IsNothing(oCampaign.Recipients.SegmentOptions) Then
+                    If Not IsNothing(oCampaign.Recipients) AndAlso Not IsNothing(oCampaign.Recipients.SegmentOptions) Then
                         ReturnDescr &= "<>" & oCampaign.Recipients.SegmentOptions.SavedSegmentId
                     Else
                         ReturnDescr &= "<>" & "" & Nothing
