@@ -575,6 +575,9 @@ Partial Public Class Form1
 
                             End If
 
+                        Else
+                            flag_abort = True
+                            Gestione_ServicePay = -1
                         End If
                     End If
 

@@ -65,8 +65,12 @@ Public Class ServicePayTests
 
         Assert.Equal(256 - 100, DorveVex(db, "2 101 0 OP1"))
         Assert.Equal("ACTIVE", RemoteSale(saleId)("sale_status"))
+        ' a read of the sale that comes back empty (gateway timeout) checks nothing, so nothing is cancelled
+        Post("servicepay/test/state", "{""sale_id"":" & saleId & ",""read_reply"":""empty""}")
+        Assert.Equal(255, DorveVex(db, "2 101 0 OP1"))
+        Assert.Equal("ACTIVE", RemoteSale(saleId)("sale_status"))
 
-        Post("servicepay/test/state", "{""sale_id"":" & saleId & ",""instalment_id"":" & Instalment(saleId, 0) & ",""instalment_status"":""PLANNED""}")
+        Post("servicepay/test/state", "{""sale_id"":" & saleId & ",""read_reply"":"""",""instalment_id"":" & Instalment(saleId, 0) & ",""instalment_status"":""PLANNED""}")
         Assert.Equal(0, DorveVex(db, "2 101 0 OP1"))
         Assert.Equal("CANCELED", RemoteSale(saleId)("sale_status"))
         Assert.Equal("5", Rows(db, "SELECT Stato_ServicePay FROM Gestione_Vendite"))

@@ -1,6 +1,8 @@
 """Stand-in for the ServicePay REST API (recurring card/SEPA payment plans) that 003_DorveVex calls under
 URL_ServicePay. It keeps the sales and instalments it is sent and answers their states. Nothing is ever paid by
-itself: a sale stays NEW and its instalments PLANNED until a test's own call (POST test/state) sets other states."""
+itself: a sale stays NEW and its instalments PLANNED until a test's own call (POST test/state) sets other states.
+The same call can make reads of a sale fail as the real service can: "read_reply" "empty" (a gateway timeout, no
+body) or "error" (outcome false); "" reads it again."""
 import datetime, json
 
 PREFIX = '/servicepay'
@@ -39,12 +41,15 @@ def handle(method, path, query, headers, body):
     except ValueError:
         return _fail(400, 'BAD_REQUEST', 'invalid JSON')
     if path == 'test/state' and method == 'POST':
-        # a test's own call: {"sale_id", "sale_status"?, "instalment_id"?, "instalment_status"?, "payment_method_type"?}
+        # a test's own call: {"sale_id", "sale_status"?, "instalment_id"?, "instalment_status"?, "payment_method_type"?,
+        # "read_reply"?}
         s = _sale(req.get('sale_id'))
         if s is None:
             return _fail(404, 'NOT_FOUND', 'sale not found')
         if req.get('sale_status'):
             s['sale_status'] = req['sale_status']
+        if 'read_reply' in req:
+            s['read_reply'] = req['read_reply']
         for i in s['instalments']:
             if str(i['instalment_id']) == str(req.get('instalment_id')):
                 if req.get('instalment_status'):
@@ -78,6 +83,10 @@ def handle(method, path, query, headers, body):
         s = _sale(path[5:])
         if s is None:
             return _fail(404, 'NOT_FOUND', 'sale not found')
+        if s.get('read_reply') == 'empty':
+            return 504, 'application/json', ''
+        if s.get('read_reply') == 'error':
+            return _fail(503, 'SERVICE_UNAVAILABLE', 'service temporarily unavailable')
         return _reply(200, _data(s))
     if path in ('sale/cancel', 'instalment/close') and method == 'POST':
         s = _sale(req.get('sale_id'))
