@@ -514,6 +514,7 @@ Partial Public Class Form1
                                 Outcome_Message = content("outcome")("message")
                                 Outcome_Details = content("outcome")("description")
                                 WriteToFile(dtNow.ToString & " - Errore: " & Outcome_Code & " " & Outcome_Message & " " & Outcome_Details & vbCrLf, LogFile)
+                                Gestione_ServicePay = -1
                             Else
                                 ' Only op 2 runs these state checks. op 22 is turned into 2
                                 ' just below, after this point, so it cancels the sale without

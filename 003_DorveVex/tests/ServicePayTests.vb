@@ -65,8 +65,10 @@ Public Class ServicePayTests
 
         Assert.Equal(256 - 100, DorveVex(db, "2 101 0 OP1"))
         Assert.Equal("ACTIVE", RemoteSale(saleId)("sale_status"))
-        ' a read of the sale that comes back empty (gateway timeout) checks nothing, so nothing is cancelled
+        ' a read of the sale that comes back empty (gateway timeout) or with an error outcome: a failure, nothing cancelled
         Post("servicepay/test/state", "{""sale_id"":" & saleId & ",""read_reply"":""empty""}")
+        Assert.Equal(255, DorveVex(db, "2 101 0 OP1"))
+        Post("servicepay/test/state", "{""sale_id"":" & saleId & ",""read_reply"":""error""}")
         Assert.Equal(255, DorveVex(db, "2 101 0 OP1"))
         Assert.Equal("ACTIVE", RemoteSale(saleId)("sale_status"))
 
