@@ -433,6 +433,7 @@ Partial Public Class Form1
                     body = SendRequest(url, data, "application/json", "GET", Token)
 
                     If Nullo_Vuoto(body) Then
+                        Gestione_ServicePay = -1
                     Else
                         content = New JavaScriptSerializer().Deserialize(Of Dictionary(Of [String], Object))(body)
                         Outcome_Success = content("outcome")("success")
@@ -442,6 +443,7 @@ Partial Public Class Form1
                             Outcome_Message = content("outcome")("message")
                             Outcome_Details = content("outcome")("description")
                             WriteToFile(dtNow.ToString & " - Errore: " & Outcome_Code & " " & Outcome_Message & " " & Outcome_Details & vbCrLf, LogFile)
+                            Gestione_ServicePay = -1
                         Else
                             ' controllo se la vendita è chiusa
                             strStatoServicePayVend = content("data")("sale_status").ToString()

@@ -55,6 +55,11 @@ Public Class ServicePayTests
         Assert.Equal(256 - 103, DorveVex(db, "4 101 " & rata & " OP1"))
         Post("servicepay/test/state", "{""sale_id"":" & saleId & ",""instalment_id"":" & Instalment(saleId, 0) & ",""instalment_status"":""ERROR""}")
         Assert.Equal(0, DorveVex(db, "4 101 " & rata & " OP1"))
+        ' nothing verified when the read of the sale comes back empty or with an error outcome
+        Post("servicepay/test/state", "{""sale_id"":" & saleId & ",""read_reply"":""empty""}")
+        Assert.Equal(255, DorveVex(db, "4 101 " & rata & " OP1"))
+        Post("servicepay/test/state", "{""sale_id"":" & saleId & ",""read_reply"":""error""}")
+        Assert.Equal(255, DorveVex(db, "4 101 " & rata & " OP1"))
     End Sub
 
     <Fact>
