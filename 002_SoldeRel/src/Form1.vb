@@ -1750,7 +1750,7 @@ Public Class Form1
             Dim Codice_Personale As String
             Dim Nome As String
             Dim Cognome As String
-            Dim Data_Nascita As Date
+            Dim Data_Nascita As Object
             Dim Indirizzo As String
             Dim Citta As String
             Dim CAP As String

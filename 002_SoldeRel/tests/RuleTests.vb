@@ -54,10 +54,13 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub Staff_RefusedWithoutEmail_ReusedWhenAlreadyOnPlatform()
+    Public Sub Staff_RefusedWithoutEmailOrBirthDate_ReusedWhenAlreadyOnPlatform()
         Dim db = NewClub()
         AddStaff(db, "IS3", email:=Nothing)
         Assert.Equal(Failed, SoldeRel(db, "1 IS3"))
+        AddStaff(db, "IS5")
+        Seed(db, "UPDATE Anagrafica_Istruttori SET Data_Nascita=NULL, Data_MyWellness='2024-05-05' WHERE Codice_Istruttore='IS5'")
+        Assert.Equal(0, SoldeRel(db, "2 IS5"))   ' an update lacking data is only logged
         Assert.Empty(PlatformStaff(db))
 
         Dim s = SignIn(db)
