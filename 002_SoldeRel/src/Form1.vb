@@ -2067,7 +2067,7 @@ Public Class Form1
                                 ' Data_MyWellness marks a pending change, and success clears the
                                 ' mark.
                                 If Not Nullo_Vuoto(Data_MyWellness) Then
-                                    strUrl = BaseUrlCoreStaff + Staff_Id
+                                    strUrl = BaseUrlCoreStaff + ID_MyWellness
                                     caller.UpdateStaffMember(strUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, EMail, ErroreDescrizione)
                                     If Not Nullo_Vuoto(ErroreDescrizione) Then
                                         WriteToFile(Now.ToString + " - Modifica staff " + Codice_Personale + " " + Cognome + " " + Nome + " non riuscita. - " + ErroreDescrizione + vbCrLf, LogFile)

@@ -55,7 +55,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub CreateInstructor_BecomesPlatformStaff()
+    Public Sub CreateInstructor_BecomesPlatformStaff_ThenUpdatedByItsId()
         Dim db = NewClub()
         AddStaff(db, "IS1")
         Seed(db, "UPDATE Anagrafica_Istruttori SET Data_MyWellness='2024-05-05'")
@@ -68,6 +68,12 @@ Public Class JobTests
         Dim row = Table(db, "SELECT ID_MyWellness, Data_MyWellness FROM Anagrafica_Istruttori WHERE Codice_Istruttore='IS1'").Rows(0)
         Assert.Equal(s("staffId"), row(0))
         Assert.IsType(Of DBNull)(row(1))
+
+        ' a pending change goes to the stored ID, also one the staff list does not match as written
+        Seed(db, "UPDATE Anagrafica_Istruttori SET ID_MyWellness=UPPER(ID_MyWellness), Indirizzo='Via Po 3', Data_MyWellness='2024-05-06'")
+        Assert.Equal(0, SoldeRel(db, "2 IS1"))
+        Assert.Equal("Via Po 3", Assert.Single(PlatformStaff(db))("address1"))
+        Assert.IsType(Of DBNull)(Scalar(db, "SELECT Data_MyWellness FROM Anagrafica_Istruttori WHERE Codice_Istruttore='IS1'"))
     End Sub
 
     <Fact>
