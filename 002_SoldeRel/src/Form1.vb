@@ -846,7 +846,7 @@ Public Class Form1
         Dim Nome As String
         Dim Cognome As String
         Dim Sesso As Integer
-        Dim Data_Nascita As Date
+        Dim Data_Nascita As Object
         Dim EMail As String
         Dim Indirizzo As String
         Dim CAP As String

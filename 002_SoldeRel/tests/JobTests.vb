@@ -28,13 +28,15 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub CreateClient_EnrolmentWithoutEnd_SubscribesWithNoExpiry()
+    Public Sub CreateClient_WithoutBirthDateOrEnrolmentEnd_SendsNeither()
         Dim db = NewClub()
         AddClient(db, "CL005")
-        Seed(db, "INSERT INTO Gestione_Iscrizioni (Codice_Iscrizione, Codice_Cliente, Codice_Abbonamento, Scaduta, Data_Inizio, Data_Fine) VALUES ('I5', 'CL005', 'AB1', 0, '2024-01-10', NULL)")
+        Seed(db, "UPDATE Anagrafica_Clienti SET Data_Nascita=NULL WHERE Codice_Cliente='CL005'",
+                 "INSERT INTO Gestione_Iscrizioni (Codice_Iscrizione, Codice_Cliente, Codice_Abbonamento, Scaduta, Data_Inizio, Data_Fine) VALUES ('I5', 'CL005', 'AB1', 0, '2024-01-10', NULL)")
 
         Assert.Equal(0, SoldeRel(db, "1 CL005"))
 
+        Assert.Null(PlatformUser(db, "CL005")("dateOfBirth"))
         Dim m = PlatformUser(db, "CL005")("membership")
         Assert.Equal("Subscribe|2024-01-10|", String.Join("|", m("operation"), m("startOn"), m("expiresOn")))
     End Sub
