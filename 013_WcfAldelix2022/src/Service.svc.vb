@@ -1260,7 +1260,7 @@ Public Class Service
                       "<tr>" +
                       "<td align=" & Chr(34) & "center" & Chr(34) & " style=" & Chr(34) & "padding-top: 40px; padding-right: 40px; padding-bottom: 0; padding-left: 40px" & Chr(34) & " valign=" & Chr(34) & "top" & Chr(34) & ">" +
                       "<table border=" & Chr(34) & "0" & Chr(34) & " cellpadding=" & Chr(34) & "0" & Chr(34) & " cellspacing=" & Chr(34) & "0" & Chr(34) & " width=" & Chr(34) & "100%" & Chr(34) & "><tr><td align=" & Chr(34) & "center" & Chr(34) & " style=" & Chr(34) & "text-align: center;" & Chr(34) & " valign=" & Chr(34) & "top" & Chr(34) & ">" +
-                      Chr(34) & Piattaforma & Chr(34) +
+                      Chr(34) & System.Net.WebUtility.HtmlEncode(Piattaforma) & Chr(34) +
                       "</td></tr><tr><td align=" & Chr(34) & "center" & Chr(34) & " style=" & Chr(34) & "padding-bottom: 40px; color: #606060; font-family: Helvetica,Arial,sans-serif; font-size: 15px; line-height: 150%; text-align: center" & Chr(34) & " valign=" & Chr(34) & "middle" & Chr(34) & ">" +
                       "<h1 style=" & Chr(34) & "color: #202020!important; font-family: Helvetica,Arial,sans-serif; font-size: 26px; font-weight: bold; letter-spacing: -1px; line-height: 115%; margin: 0; padding: 0; text-align: center" & Chr(34) & ">" +
                       "Verifica la tua Email</h1></td></tr></table></td></tr><tr><td align=" & Chr(34) & "center" & Chr(34) & " style=" & Chr(34) & "color: #606060; font-family: Helvetica,Arial,sans-serif; font-size: 15px; line-height: 150%; padding-top: 40px; padding-right: 40px; padding-bottom: 20px; padding-left: 40px; text-align: center" & Chr(34) & " valign=" & Chr(34) & "top" & Chr(34) & ">" +
@@ -1269,7 +1269,7 @@ Public Class Service
                       "<table border=" & Chr(34) & "0" & Chr(34) & " cellpadding=" & Chr(34) & "0" & Chr(34) & " cellspacing=" & Chr(34) & "0" & Chr(34) & " style=" & Chr(34) & "background-color:#1D6DC1; border-collapse: separate!important; border-radius: 3px" & Chr(34) & ">" +
                       "<tr>" +
                       "<td align=" & Chr(34) & "center" & Chr(34) & " style=" & Chr(34) & "color: #ffffff; font-family: Helvetica,Arial,sans-serif; font-size: 15px; font-weight: bold; line-height: 100%" & Chr(34) & " valign=" & Chr(34) & "middle" & Chr(34) & ">" +
-                      "<a href=" & Chr(34) & sURLAttiva &
+                      "<a href=" & Chr(34) & System.Net.WebUtility.HtmlEncode(sURLAttiva) &
                         "?cod=" & sAttiva &
                       Chr(34) & " style=" & Chr(34) & "color:white; text-decoration: none; padding-top: 15px; padding-right: 20px; padding-bottom: 15px; padding-left: 20px; display: block;" & Chr(34) & " target=" & Chr(34) & "_blank" & Chr(34) & ">" +
                       "Verifica Email</a>" +

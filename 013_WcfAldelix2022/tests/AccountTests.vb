@@ -90,6 +90,15 @@ Partial Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub Activation_mail_writes_the_platform_name_as_html_text()
+        Dim t = Tag()
+        Exec(S.Db, "INSERT INTO Registrazioni_Web (ID_Web, TipoOp, EMail) VALUES (77, 1, 'isola" & t & "@cliente.test')")
+        Dim c = S.Xml("EMail_Conferma", "EMail", "isola" & t & "@cliente.test", "URL_Attiva", "http://127.0.0.1:8013/attiva.html", "Piattaforma", "L'Isola")
+        Assert.Equal("1", c.Element("MAIL").Element("ESITO_MAIL").Value)
+        Assert.Contains("""L&#39;Isola""", Site.MailsTo("isola" & t & "@cliente.test").Single().Replace("=" & vbCrLf, "").Replace("=3D", "="))
+    End Sub
+
+    <Fact>
     Public Sub Login_of_client_staff_and_wrong_password()
         Dim t = Tag()
         AddClient("CL" & t, "u" & t, "p" & t)
