@@ -1,12 +1,12 @@
 Namespace VariabiliGlobali
 ''' <summary>
-''' The fields are Shared, so one copy serves every request in the application, and the instance
-''' properties below only read and write that copy.
+''' The fields are Shared per thread: a request runs on one thread, so it reads only its own mail status, and the
+''' instance properties below only read and write the running thread's copy.
 ''' </summary>
 Public Class Globals
-    Public Shared ChkInvioMail As Integer
-    Public Shared InvioMailErr As String
-    Public Shared InvioMailMessage As String
+    <ThreadStatic> Public Shared ChkInvioMail As Integer
+    <ThreadStatic> Public Shared InvioMailErr As String
+    <ThreadStatic> Public Shared InvioMailMessage As String
 
     Public Property valore_ChkInvioMail() As Integer
         Get
