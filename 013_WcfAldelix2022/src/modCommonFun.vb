@@ -5,12 +5,12 @@ Imports System.Web.HttpContext
 
 Module modCommonFun
     ''' <summary>
-    ''' Module fields are shared by all requests, so MsgErrore holds only the latest error from any
-    ''' caller.
+    ''' Ritorno, MsgErrore and TuttoOK are kept per thread: a request runs on one thread, so MsgErrore holds
+    ''' only the latest error of its own caller.
     ''' </summary>
-    Public Ritorno As Short
-    Public MsgErrore As String = Nothing
-    Public TuttoOK As Short = 0
+    <ThreadStatic> Public Ritorno As Short
+    <ThreadStatic> Public MsgErrore As String
+    <ThreadStatic> Public TuttoOK As Short
     Public PathDorveVex As String = HostingEnvironment.ApplicationPhysicalPath & "bin\DorveVex.exe"
     Public AppPath As String = HostingEnvironment.ApplicationPhysicalPath
     Public AppFileLog As String = HostingEnvironment.ApplicationPhysicalPath & HostingEnvironment.SiteName.ToString & ".log"
