@@ -1400,7 +1400,7 @@ CREATE TABLE Gestione_Biglietti (
     ID int IDENTITY(1,1),
     Scaduta int DEFAULT 0,
     Sedute int DEFAULT 0,
-    SeduteFatte int,
+    SeduteFatte int DEFAULT 0,
     Cd_Intestazione int NULL DEFAULT 0,
     Cd_Iva int NULL DEFAULT 0,
     Codice_Operatore nvarchar(255) NULL,
