@@ -97,6 +97,7 @@ Public Class Form1
                 Console.WriteLine(ex.InnerException.Message)
             End If
             System.Environment.ExitCode = -2
+            Me.Close()
             Exit Sub
         End Try
 
