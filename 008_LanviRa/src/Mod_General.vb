@@ -358,7 +358,7 @@ error_handler:
         Dim request As System.Net.FtpWebRequest
         Dim response As System.Net.FtpWebResponse
         Dim responseStream As System.IO.Stream
-        Dim writer As System.IO.StreamWriter
+        Dim writer As System.IO.FileStream
 
         Try
             'Create a request for the specified remote file name
@@ -378,12 +378,12 @@ error_handler:
 
             'Get the response stream itself to read from it
             responseStream = response.GetResponseStream()
-            ' StreamWriter replaces an existing local file. The contents pass through a text
-            ' reader and a UTF-8 writer, so the remote file is expected to be text.
-            writer = New StreamWriter(pFullFileNameToDownload)
+            ' FileMode.Create replaces an existing local file. The bytes are copied as they
+            ' arrive, so text in any encoding and binary files come through unchanged.
+            writer = New FileStream(pFullFileNameToDownload, FileMode.Create)
 
             'Read the file contents and write them to file
-            writer.Write(New System.IO.StreamReader(responseStream).ReadToEnd())
+            responseStream.CopyTo(writer)
 
             'Close the writer, the response stream and the response
             writer.Close()
@@ -437,18 +437,18 @@ error_handler:
             request.Credentials = New System.Net.NetworkCredential(pFTPusername, pFTPpassword)
 
             'Open the file to be uploaded
-            Using readerSource As New System.IO.StreamReader(pFullFileNameToUpload)
+            Using readerSource As New System.IO.FileStream(pFullFileNameToUpload, FileMode.Open, FileAccess.Read)
 
-                'convert the file contents to array of bytes
-                byteArray = System.Text.Encoding.UTF8.GetBytes(readerSource.ReadToEnd())
+                'read the file contents as array of bytes
+                byteArray = New System.IO.BinaryReader(readerSource).ReadBytes(CInt(readerSource.Length))
 
             End Using
 
             'assign the array of bytes length to request content length
             request.ContentLength = byteArray.Length
 
-            ' The file is read as text and sent as UTF-8 bytes; ContentLength was set to that byte
-            ' count, which must match what is written to this stream.
+            ' The file's bytes are sent as they are; ContentLength was set to that byte count,
+            ' which must match what is written to this stream.
             Using requestStream As System.IO.Stream = request.GetRequestStream()
 
                 'write the bytes to request stream
@@ -1112,9 +1112,8 @@ error_handler:
     End Enum
 
     ''' <summary>
-    ''' SHA1 and SHA384 hash the UTF-8 bytes of the FileSource text itself and return Base64; only
-    ''' MD5 reads the named file, and it returns hex. Any other Algorithm value leaves algo Nothing,
-    ''' so ComputeHash throws.
+    ''' Every method hashes the contents of the named file; SHA1 and SHA384 return Base64, MD5
+    ''' returns hex. Any other Algorithm value leaves algo Nothing, so ComputeHash throws.
     ''' </summary>
     Public Function GenerateHashDigest(ByVal FileSource As String, ByVal Algorithm As Mod_General.HashMethod) As String
         Dim algo As System.Security.Cryptography.HashAlgorithm = Nothing
@@ -1127,7 +1126,7 @@ error_handler:
                 Return GetFilesMD5Hash(FileSource)
         End Select
         Dim buffer() As Byte
-        buffer = System.Text.Encoding.UTF8.GetBytes(FileSource)
+        buffer = System.IO.File.ReadAllBytes(FileSource)
         ' A SHA1 digest is 20 bytes, giving 28 Base64 characters; a SHA384 digest is 48 bytes,
         ' giving 64 characters.
         Return Convert.ToBase64String(algo.ComputeHash(buffer))
