@@ -36,7 +36,7 @@ Partial Public Class Service1
         Dim rs As SqlDataReader
         Dim rst As SqlDataReader
         Dim wBySeduteGiorn As Integer
-        Dim wCodice_Struttura As String
+        Dim wCodice_Struttura As Object
         Dim CUntoDesc As String
         Dim UltimaDescrizione As String
         Dim TipoDoc As String
