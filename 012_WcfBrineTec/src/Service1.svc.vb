@@ -49,7 +49,7 @@ Partial Public Class Service1
         Dim TotIng As Integer
         Dim TotIngBiglietto As Integer
         Dim Ora_Tmp As String
-        Dim MaxIng As Integer
+        Dim MaxIng As Object
         Dim Giorno As Object
         Dim Esterna As Integer
         Dim Tempo_Permanenza As Object
@@ -118,7 +118,7 @@ Partial Public Class Service1
                       & Format(TimeOfDay, "h:mm")
             ' Setting 17 is the number of seconds added to the time written into Stato_Terminali
             ' after a read. A value Nullo_Vuoto treats as empty becomes 2.
-            MaxIng = CInt(Impostazioni(17))
+            MaxIng = Impostazioni(17)
             If Nullo_Vuoto(MaxIng) Then
                 MaxIng = 2
             End If
