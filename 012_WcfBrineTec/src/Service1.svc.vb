@@ -135,7 +135,7 @@ Partial Public Class Service1
 
                 Case 1 ' Controllo ingresso
                     AccessoConsentito = True    ' Reset variabile appoggio
-                    SQL = "SELECT Gestione_Biglietti.ID, Gestione_Biglietti.Codice_Biglietto, Gestione_Biglietti.Data_Acquisto, Gestione_Biglietti.Data_Inizio, Gestione_Biglietti.Data_Fine, Gestione_Biglietti.Sedute, Gestione_Biglietti.SeduteFatte, Anagrafica_Biglietti.Codice_Struttura, Anagrafica_Biglietti.Descrizione AS DesBiglietto, Anagrafica_Biglietti.Accessi_Multipli, Anagrafica_Biglietti.Utilizzo_AltriGiorni, Anagrafica_Biglietti.Tipo_Gestione, Anagrafica_Biglietti.Ingresso_Da, Anagrafica_Biglietti.Ingresso_A, Anagrafica_Biglietti.Tempo_Permanenza " _
+                    SQL = "SELECT Gestione_Biglietti.ID, Gestione_Biglietti.Codice_Cliente, Gestione_Biglietti.Codice_Biglietto, Gestione_Biglietti.Data_Acquisto, Gestione_Biglietti.Data_Inizio, Gestione_Biglietti.Data_Fine, Gestione_Biglietti.Sedute, Gestione_Biglietti.SeduteFatte, Anagrafica_Biglietti.Codice_Struttura, Anagrafica_Biglietti.Descrizione AS DesBiglietto, Anagrafica_Biglietti.Accessi_Multipli, Anagrafica_Biglietti.Utilizzo_AltriGiorni, Anagrafica_Biglietti.Tipo_Gestione, Anagrafica_Biglietti.Ingresso_Da, Anagrafica_Biglietti.Ingresso_A, Anagrafica_Biglietti.Tempo_Permanenza " _
                         & " FROM Gestione_Biglietti INNER JOIN Anagrafica_Biglietti ON Gestione_Biglietti.Codice_Biglietto = Anagrafica_Biglietti.Codice_Biglietto " _
                         & " WHERE ((Gestione_Biglietti.Scaduta=0) AND (Gestione_Biglietti.Data_Inizio<=" & Data_SqlQ(Today) _
                         & ") AND (Gestione_Biglietti.Codice_Cliente=" & CChrQ(wCodice_Cliente) _
@@ -160,6 +160,9 @@ Partial Public Class Service1
                             AccessoConsentito = True
 
                             ID_Biglietto = rs("ID")
+                            ' A card that is no client code stands for the client the ticket was
+                            ' sold to.
+                            If Left(wCodice_Cliente, 2) <> "CL" Then Codice_Cliente = rs("Codice_Cliente").ToString
                             wCodice_Struttura = rs("Codice_Struttura")
                             ' A ticket without its own structure is recorded under the structure
                             ' from setting 131.
@@ -637,7 +640,7 @@ Partial Public Class Service1
                     Consentita = 0
                     ' Unlike entry, this query does not filter on Scaduta, so a ticket that
                     ' expired on its last entry can still exit.
-                    SQL = "SELECT Gestione_Biglietti.ID, Gestione_Biglietti.Codice_Biglietto, Gestione_Biglietti.Data_Acquisto, Gestione_Biglietti.Data_Inizio, Gestione_Biglietti.Data_Fine, Gestione_Biglietti.Sedute, Gestione_Biglietti.SeduteFatte, Anagrafica_Biglietti.Codice_Struttura, Anagrafica_Biglietti.Descrizione AS DesBiglietto, Anagrafica_Biglietti.Accessi_Multipli, Anagrafica_Biglietti.Utilizzo_AltriGiorni, Anagrafica_Biglietti.Tipo_Gestione, Anagrafica_Biglietti.Ingresso_Da, Anagrafica_Biglietti.Ingresso_A, Anagrafica_Biglietti.Tempo_Permanenza " _
+                    SQL = "SELECT Gestione_Biglietti.ID, Gestione_Biglietti.Codice_Cliente, Gestione_Biglietti.Codice_Biglietto, Gestione_Biglietti.Data_Acquisto, Gestione_Biglietti.Data_Inizio, Gestione_Biglietti.Data_Fine, Gestione_Biglietti.Sedute, Gestione_Biglietti.SeduteFatte, Anagrafica_Biglietti.Codice_Struttura, Anagrafica_Biglietti.Descrizione AS DesBiglietto, Anagrafica_Biglietti.Accessi_Multipli, Anagrafica_Biglietti.Utilizzo_AltriGiorni, Anagrafica_Biglietti.Tipo_Gestione, Anagrafica_Biglietti.Ingresso_Da, Anagrafica_Biglietti.Ingresso_A, Anagrafica_Biglietti.Tempo_Permanenza " _
                         & " FROM Gestione_Biglietti INNER JOIN Anagrafica_Biglietti ON Gestione_Biglietti.Codice_Biglietto = Anagrafica_Biglietti.Codice_Biglietto " _
                         & " WHERE ((Gestione_Biglietti.Data_Inizio<=" & Data_SqlQ(Today) _
                         & ") AND (Gestione_Biglietti.Codice_Cliente=" & CChrQ(wCodice_Cliente) _
@@ -657,6 +660,7 @@ Partial Public Class Service1
                             Consentita = 0
 
                             ID_Biglietto = rs("ID")
+                            If Left(wCodice_Cliente, 2) <> "CL" Then Codice_Cliente = rs("Codice_Cliente").ToString
 
                             SQL = "SELECT TOP 1 ID_Presenza, AOre, ID_Entrata " _
                                     & " FROM Controllo_Fascia_Oraria " _
