@@ -111,6 +111,36 @@ Public Class IngressiTests
     End Sub
 
     <Fact>
+    Public Sub Biglietto_con_tessera_propria_registra_il_cliente_che_l_ha_comprato()
+        S.Seed("INSERT INTO Anagrafica_Biglietti (Codice_Biglietto, Descrizione, Codice_Struttura, Accessi_Multipli, Utilizzo_AltriGiorni, Tipo_Gestione, Tempo_Permanenza) VALUES ('BG04', 'INGRESSO SINGOLO', 'ST001', 1, 2, 0, 0)",
+               "INSERT INTO Gestione_Biglietti (Codice_Biglietto, Codice_Cliente, Codice_Tessera, Data_Acquisto, Data_Inizio, Sedute, SeduteFatte, Scaduta) VALUES ('BG04', 'CL10009', 'TK000703', GETDATE(), DATEADD(day, -1, GETDATE()), 1, 0, 0)")
+        Leggi("TK000703", 1)
+        Leggi("TK000703", 2)
+        Assert.Equal("CL10009", Scalar(S.Db, "SELECT Codice_Cliente FROM Presenze WHERE Codice_Tessera='TK000703'"))
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Count(*) FROM Gestione_Entrate WHERE Codice_Cliente='CL10009'")))
+        Assert.Equal("CL10009", Scalar(S.Db, "SELECT Codice_Cliente FROM Gestione_Uscite WHERE Codice_Tessera='TK000703'"))
+    End Sub
+
+    <Fact>
+    Public Sub Biglietto_senza_struttura_o_senza_tempo_di_attesa_entra()
+        ' an article with no structure enters in the tickets' structure of the settings; then no waiting time is set
+        S.Seed("UPDATE Impostazioni_Funzionamento SET Struttura_Biglietti='ST001'",
+               "INSERT INTO Anagrafica_Biglietti (Codice_Biglietto, Descrizione, Codice_Struttura, Accessi_Multipli, Utilizzo_AltriGiorni, Tipo_Gestione, Tempo_Permanenza) VALUES ('BG05', 'INGRESSO LIBERO', NULL, 1, 2, 0, 0)",
+               "INSERT INTO Gestione_Biglietti (Codice_Biglietto, Codice_Tessera, Data_Acquisto, Data_Inizio, Sedute, SeduteFatte, Scaduta) VALUES ('BG05', 'TK000704', GETDATE(), DATEADD(day, -1, GETDATE()), 1, 0, 0)",
+               "INSERT INTO Gestione_Biglietti (Codice_Biglietto, Codice_Tessera, Data_Acquisto, Data_Inizio, Sedute, SeduteFatte, Scaduta) VALUES ('BG05', 'TK000705', GETDATE(), DATEADD(day, -1, GETDATE()), 1, 0, 0)")
+        Try
+            Leggi("TK000704", 1)
+            Assert.Equal("ST001", Scalar(S.Db, "SELECT Codice_Struttura FROM Presenze_Strutture WHERE Codice_Tessera='TK000704'"))
+            Assert.Equal("relay=1", Coda(1))
+            S.Seed("DELETE FROM Stato_Terminali", "UPDATE Impostazioni_Funzionamento SET Tempo_Attesa=NULL")
+            Leggi("TK000705", 1)
+            Assert.Equal("relay=1", Coda(1))
+        Finally
+            S.Seed("UPDATE Impostazioni_Funzionamento SET Struttura_Biglietti=NULL, Tempo_Attesa=2")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Senza_riga_contatore_ogni_presenza_ha_il_suo_ID()
         ' no counter row of type 22 yet: a client, a fixed-term certificate and a day ticket, each admitted twice
         Dim s = New Sito()
