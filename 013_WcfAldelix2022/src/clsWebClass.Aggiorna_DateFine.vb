@@ -162,9 +162,8 @@ Partial Public Class clsWebClass
                                      " ORDER BY Utilita5"
                             rsTmp_Filtro = GetReaderFromSQL(strSQL, Nothing, 30)
                             If rsTmp_Filtro.HasRows Then
+                                Sospeso_Oggi = True
                                 While rsTmp_Filtro.Read()
-                                    Data2 = rsTmp_Filtro("Data_Fine")
-                                    Sospeso_Oggi = True
                                     If Not Sospeso_Oggi Then
                                         If rsTmp_Filtro("Data_Inizio") <= Data2 Then
                                             Data1 = DateAdd(DateInterval.Day, 1, CDate(Data2))
