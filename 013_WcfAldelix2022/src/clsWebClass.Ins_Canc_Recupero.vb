@@ -54,7 +54,6 @@ Partial Public Class clsWebClass
             End If
             RDR.Close()
 
-            MyStruct = Attivita
             MM = ParamSQL(1, "SELECT Descrizione FROM Anagrafica_Corsi WHERE Codice_Corso=@p0", Attivita)
             DOrario = ParamSQL(1, "SELECT DaOre FROM Orario_Istruttori_Corsi WHERE ID=@p0", ZeroSeNullo(IDOrario))
             DInst = Format(Today, "dd/MM/yyyy")
@@ -72,6 +71,7 @@ Partial Public Class clsWebClass
                                 CodA = DT.Item("Codice_Abbonamento")
                                 CodI = DT.Item("Codice_Iscrizione")
                                 CodS = DT.Item("Codice_Struttura")
+                                MyStruct = CodS
                                 CodSost = DT.Item("Codice_Struttura_Sost")
                                 DInizioA = DT.Item("Data_Inizio")
                                 If Nullo_Vuoto(DT.Item("Data_Scadenza")) Then
@@ -120,6 +120,7 @@ Partial Public Class clsWebClass
                                     CodP = DT.Item("Codice_Pacchetto")
                                     CodPM = DT.Item("Codice_PacchettoM")
                                     CodS = DT.Item("Codice_Struttura")
+                                    MyStruct = CodS
                                     CodSost = DT.Item("Codice_Struttura_Sost")
                                     DInizioA = DT.Item("Data_Inizio")
                                     If Nullo_Vuoto(DT.Item("Data_Scadenza")) Then
