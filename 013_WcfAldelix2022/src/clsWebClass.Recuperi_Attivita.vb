@@ -150,6 +150,7 @@ Partial Public Class clsWebClass
                                     & "FROM Iscrizioni_Strutture INNER JOIN Anagrafica_Corsi ON Iscrizioni_Strutture.Codice_Struttura=Anagrafica_Corsi.Codice_Corso  " _
                                     & "WHERE Iscrizioni_Strutture.ID=" & CLng(ID_Iscrizione) _
                                     & " AND Iscrizioni_Strutture.Codice_Cliente=" & CChrQ(Cliente)
+                        Codice_Iscrizione = ParamSQL(1, "SELECT Codice_Iscrizione FROM Iscrizioni_Strutture WHERE ID=@p0", CLng(ID_Iscrizione))
                     Else
                         If ID_Aggiunta > 0 Then
                             MySQL = "SELECT 2 AS Tipo, 0 AS ID_Iscrizione, ID AS ID_Aggiunta, Gestione_Aggiunte.Codice_Pacchetto AS Codice, " _
