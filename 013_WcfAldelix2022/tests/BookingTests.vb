@@ -353,6 +353,23 @@ Partial Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub Make_up_on_another_course_after_the_plan_end_keeps_to_the_make_up_days_of_the_plan_course()
+        Dim t = Tag(), cli = "CL" & t
+        Corso(t, 5)
+        Dim t2 = Tag(), cs2 = "CS" & t2
+        Dim id2 = Corso(t2, 5)
+        Dim idIscr = Piano(cli, "CS" & t, 10)
+        ' The plan ended three days before the make-up; its course allows make-ups up to 30 days after the end.
+        Exec(S.Db, "UPDATE Iscrizioni_Strutture SET Data_Fine='" & Giorno.AddDays(-3).ToString("yyyy-MM-dd") & "' WHERE ID=" & idIscr)
+        Exec(S.Db, "INSERT INTO Abbonamenti_Strutture (Codice_Abbonamento, Codice_Struttura, Limite_Rec, Max_Rec) VALUES ('AB" & cli & "', 'CS" & t & "', 30, 5)")
+        Dim rec = Function(dr As String) S.Xml("Ins_Canc_Recupero", "op", "1", "Cliente", cli, "Attivita", cs2, "Datarif", dr, "IDOrario", id2, "ID_Iscrizione", idIscr,
+                                                   "ID_Aggiunta", "0", "Data1", dr, "Data2", dr)
+        Assert.Contains("superato la data limite", rec(Giorno.AddDays(28).ToString("dd/MM/yyyy")).Element("ERRMSG").Value)
+        Assert.Equal("1", rec(GiornoTxt).Element("ESITO").Value)
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT COUNT(*) FROM Clienti_Recuperi_Corsi WHERE Codice_Cliente='" & cli & "'")))
+    End Sub
+
+    <Fact>
     Public Sub Suspension_moves_the_plan_end_drops_its_bookings_and_is_limited_and_undone()
         Dim t = Tag(), cs = "CS" & t, cli = "CL" & t
         Dim id = Corso(t, 5)
@@ -375,6 +392,23 @@ Partial Public Class ServiceTests
         Assert.Equal("1", sosp("2", Giorno, riga.Element("ID").Value).Element("ESITO").Value)
         Assert.Equal(fine, fineOra())
         Assert.Equal(1, CInt(Scalar(S.Db, "SELECT COUNT(*) FROM Log_Operatore WHERE Op=51 AND Codice_Cliente='" & cli & "'")))
+    End Sub
+
+    <Fact>
+    Public Sub Suspension_overlapping_a_closure_moves_the_plan_end_once_for_each_day()
+        Dim t = Tag(), cli = "CL" & t
+        Piano(cli, "CS" & t, 10)
+        ' The centre is closed for 8 days, the first 4 of them inside the 10-day suspension: 14 days in all.
+        Dim chiuso = "'" & Giorno.AddDays(5).ToString("yyyy-MM-dd") & "', '" & Giorno.AddDays(12).ToString("yyyy-MM-dd") & "'"
+        Exec(S.Db, "INSERT INTO Periodi_Esclusi (Inizio_Periodo, Fine_Periodo) VALUES (" & chiuso & ")")
+        Try
+            Dim r = S.Xml("Inserisci_Sospensione_Attiva", "op", "3", "Cliente", cli, "DataRif", Giorno.AddDays(-1).ToString("dd/MM/yyyy"), "NDay", "10", "DesSosp", "VACANZA",
+                          "Iscrizione", "I" & cli, "ID_Aggiunta", "0", "ID_Pacchetto", "0", "ID", "0")
+            Assert.Equal("1", r.Element("ESITO").Value)
+            Assert.Equal(New Date(Giorno.Year + 1, 6, 30).AddDays(14), CDate(Scalar(S.Db, "SELECT Data_Fine FROM Iscrizioni_Strutture WHERE Codice_Cliente='" & cli & "'")))
+        Finally
+            Exec(S.Db, "DELETE FROM Periodi_Esclusi WHERE Inizio_Periodo='" & Giorno.AddDays(5).ToString("yyyy-MM-dd") & "'")
+        End Try
     End Sub
 
     <Fact>
