@@ -1463,8 +1463,8 @@ Public Class Service
                         VariabiliGlobali.Globals.InvioMailMessage = "<MAIL>" + "<ESITO_MAIL>" + "0" + "</ESITO_MAIL>" + "<ERRMSG_MAIL>" + "<![CDATA[" + VariabiliGlobali.Globals.InvioMailErr + "]]>" + "</ERRMSG_MAIL></MAIL>"
                     End If
                     oReturnObject = StrRC + RispDLL + VariabiliGlobali.Globals.InvioMailMessage + StrRS
-                    Return oReturnObject
                 Next
+                Return oReturnObject
 
             End If
 
