@@ -4,6 +4,8 @@ Imports System.Web.Script.Serialization
 Partial Public Class clsWebClass
 
     Public cnGlob As New SqlClient.SqlConnection
+    ' Set while a method keeps its writes in one transaction: commands given none run in it.
+    Private TransGlob As SqlClient.SqlTransaction
 
     Private Function DCountQ(ByRef NomeCampo, ByRef NomeTabella, ByRef Condizione, Optional ByRef op = 0) As Integer
 
@@ -365,6 +367,7 @@ Partial Public Class clsWebClass
                 cnGlob.Open()
             End If
 
+            If IsNothing(pObjTrans) Then pObjTrans = TransGlob
             With objCommand
                 .Connection = cnGlob
                 .CommandType = CommandType.Text
@@ -409,6 +412,7 @@ Partial Public Class clsWebClass
                 cnGlob.Open()
             End If
 
+            If IsNothing(pObjTrans) Then pObjTrans = TransGlob
             With objCommand
                 .Connection = cnGlob
                 .CommandType = CommandType.Text

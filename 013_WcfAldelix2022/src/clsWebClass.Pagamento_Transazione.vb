@@ -53,6 +53,9 @@ Partial Public Class clsWebClass
                 cnGlob.ConnectionString = strConnection
                 cnGlob.Open()
             End If
+            ' Every write of the payment is kept in one transaction: an error midway leaves the
+            ' transaction open, and closing the connection in Finally rolls it back.
+            TransGlob = cnGlob.BeginTransaction()
 
 
             strSQL = "SELECT Cd_Pagamento_PayPal " & " FROM Impostazioni_Funzionamento"
@@ -591,6 +594,7 @@ Partial Public Class clsWebClass
                 Stringa_XML = Stringa_XML & "</body>]]>"
                 Stringa_XML = Stringa_XML & "</BODY>"
             End If 'SE TUTTO OK SUL CARRELLO
+            TransGlob.Commit()
 
         Catch ex As Exception
             TuttoOK = 0
