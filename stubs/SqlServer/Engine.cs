@@ -1,7 +1,8 @@
 // Stand-in for SQL Server, engine side: one SQLite file per database name, created from db/schema.sql on first use; T-SQL
 // batches parsed with ScriptDom and run statement by statement (variables, IF/WHILE, procedures and scalar functions of the
 // schema), queries translated to SQLite by Translator. Dates are kept as 'yyyy-MM-dd HH:mm:ss.fff' text so that they compare
-// and sort as SQL Server's do. Transactions are acknowledged but not isolated.
+// and sort as SQL Server's do. Transaction manager requests (SqlTransaction) begin, commit and roll back a SQLite transaction
+// of the session; T-SQL's own transaction statements are acknowledged only.
 using System.Text.RegularExpressions;
 using Microsoft.Data.Sqlite;
 using Microsoft.SqlServer.TransactSql.ScriptDom;
@@ -142,6 +143,15 @@ sealed class Session : IDisposable
     }
 
     public void Dispose() => Conn.Dispose();
+
+    bool inTran;
+    public void Transact(int req)
+    {
+        string sql = req == 5 ? (inTran ? null : "BEGIN IMMEDIATE") : !inTran ? null : req == 7 ? "COMMIT" : req == 8 ? "ROLLBACK" : null;
+        if (sql == null) return;
+        using (var c = Conn.CreateCommand()) { c.CommandText = sql; c.ExecuteNonQuery(); }
+        inTran = req == 5;
+    }
     Catalog Cat => server.Catalog;
 
     // ---- entry points ----

@@ -216,6 +216,7 @@ sealed class TdsConnection
     {
         int off = SkipHeaders(m);
         int req = BitConverter.ToUInt16(m, off);
+        session.Transact(req);
         var w = new TokenWriter();
         if (req == 5) w.EnvTransaction(8, true);
         else if (req == 7) w.EnvTransaction(9, false);
