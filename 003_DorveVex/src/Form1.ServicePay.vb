@@ -1168,8 +1168,8 @@ Partial Public Class Form1
                                 'multi punto cassa
                                 strSQL = "SELECT ID, Data_Apertura " &
                                     " FROM Gestione_Cassa " &
-                                    " WHERE Data_Apertura<GetDate() AND Data_Chiusura Is Null AND Operatore_Apertura=" & CChrQ(Codice_Operatore_Incassi) & " ORDER BY Data_Apertura"
-                                ' Every desk this operator opened before now and never closed
+                                    " WHERE Data_Apertura<" & Data_SqlQ(Date.Now) & " AND Data_Chiusura Is Null AND Operatore_Apertura=" & CChrQ(Codice_Operatore_Incassi) & " ORDER BY Data_Apertura"
+                                ' Every desk this operator opened before today and never closed
                                 ' gets closed here, one at a time in opening order.
                                 drTemp2 = GetReaderFromSQL(strSQL, 30)
                                 If drTemp2.HasRows Then
