@@ -1317,10 +1317,10 @@ Partial Public Class Form1
                             If Nullo_Vuoto(Codice_Operatore_Incassi) = False Then
 
                                 ' Multi-register mode closes, oldest first, every session this
-                                ' operator left open with an opening before now.
+                                ' operator left open with an opening before today.
                                 strSQL = "SELECT ID, Data_Apertura " _
                                     & " FROM Gestione_Cassa " _
-                                    & " WHERE Data_Apertura<GetDate() AND Data_Chiusura Is Null AND Operatore_Apertura=" & CChrQ(Codice_Operatore_Incassi) _
+                                    & " WHERE Data_Apertura<" & Data_SqlQ(Date.Now) & " AND Data_Chiusura Is Null AND Operatore_Apertura=" & CChrQ(Codice_Operatore_Incassi) _
                                     & " ORDER BY Data_Apertura"
                                 reader = GetReaderFromSQL(strSQL, 30)
 
