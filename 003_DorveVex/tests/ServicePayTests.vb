@@ -163,6 +163,8 @@ Public Class ServicePayTests
                  "INSERT INTO Gestione_Pagamenti (Cd_Transazione, Codice_Cliente, Tipo_Scadenza, Costo_Pagamento, Pagato, Data_Pagamento) VALUES (101, 'CL1', 2, 50, 1, '2026-01-05')")
 
         Assert.Equal(0, DorveVex(db, "7 0 0 OP1"))
+        ' a later run of the same day leaves today's desk open
+        Assert.Equal(0, DorveVex(db, "7 0 0 OP1"))
 
         Assert.Equal("1|50|50;1|0|0;0|0|0",
                      Rows(db, "SELECT CASE WHEN Data_Chiusura=Data_Apertura THEN 1 ELSE 0 END, Importo_Movimenti, Importo_Chiusura FROM Gestione_Cassa ORDER BY ID"))

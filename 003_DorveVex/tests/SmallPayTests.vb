@@ -89,6 +89,19 @@ Public Class SmallPayTests
     End Sub
 
     <Fact>
+    Public Sub CashDesk_MultiDeskClosesEarlierSessions_TodaysStaysOpenThroughTheDay()
+        Dim db = NewShop(servicePay:=False)
+        Seed(db, "UPDATE Impostazioni_Funzionamento SET Multi_Cassa=-1",
+                 "INSERT INTO Gestione_Cassa (Data_Apertura, Ora_Apertura, Operatore_Apertura, Multi_Cassa) VALUES ('2026-01-05', '1900-01-01 00:00:00', 'OP1', -1)",
+                 "INSERT INTO Gestione_Pagamenti (Cd_Transazione, Codice_Cliente, Tipo_Scadenza, Costo_Pagamento, Pagato, Data_Pagamento) VALUES (101, 'CL1', 4, 40, 1, '2026-01-05')")
+
+        Assert.Equal(0, DorveVex(db, "107 0 0 OP1"))
+        Assert.Equal(0, DorveVex(db, "107 0 0 OP1"))
+
+        Assert.Equal("1|40;0|0", Rows(db, "SELECT CASE WHEN Data_Chiusura=Data_Apertura THEN 1 ELSE 0 END, Importo_Chiusura FROM Gestione_Cassa ORDER BY ID"))
+    End Sub
+
+    <Fact>
     Public Sub RegenerateFirstPayment_RefusedOnceItIsPaid()
         Dim db = PlanCreated()
         Assert.Equal(0, DorveVex(db, "111 101 0 OP1"))
