@@ -82,6 +82,7 @@ Partial Public Class Form1
                         Cognome = ""
                         Nome = ""
                         Mail_Address = ""
+                        Servizio = ""
 
                         strSQL = "SELECT Codice_Cliente, Data_Transazione, DesVendita, ID_SmallPay, Stato_SmallPay " _
                             & " FROM Gestione_Vendite " _
