@@ -249,7 +249,7 @@ Partial Public Class Form1
                     If Not IsDBNull(drLettura2("Nome_G")) Then AnaNomeDoc_G = drLettura2("Nome_G") Else AnaNomeDoc_G = ""
                     If Not IsDBNull(drLettura2("Codice_Fisc_G")) Then AnaCodFiscDoc_G = drLettura2("Codice_Fisc_G") Else AnaCodFiscDoc_G = ""
                     If Not IsDBNull(drLettura2("Rag_Soc")) Then RagSocDoc = drLettura2("Rag_Soc") Else RagSocDoc = ""
-                    If Not IsDBNull(drLettura2("Invio_Doc")) Then Invio_Documenti = drLettura2("Invio_Doc")
+                    If Not IsDBNull(drLettura2("Invio_Doc")) Then Invio_Documenti = drLettura2("Invio_Doc") Else Invio_Documenti = 0
                     ' The address is checked only while sending is on. A missing or invalid
                     ' address turns sending off for this payment.
                     If Conferma_Email = True Then
@@ -1198,7 +1198,7 @@ Partial Public Class Form1
                                     DesTipoDoc = "ricevuta"
                                     OggettoMex = "Invio " & DesTipoDoc & " n. " & CodiceDoc & " del " & Format(DataReg, "dd/MM/yyyy")
                                     DesMailing = DesModello
-                                    If InStr(1, DesModello, "%nome%") > 1 Or InStr(1, DesModello, "%cognome%") Then
+                                    If InStr(1, DesModello, "%nome%") > 0 Or InStr(1, DesModello, "%cognome%") Then
                                         DesMailing = Replace(DesModello, "%nome%", AnaNomeDoc)
                                         DesMailing = Replace(DesMailing, "%cognome%", AnaCognomeDoc)
                                     End If
@@ -1591,7 +1591,7 @@ Partial Public Class Form1
                                     DesTipoDoc = "fattura"
                                     OggettoMex = "Invio " & DesTipoDoc & " n. " & CodiceContatoreDoc & " del " & Format(DataReg_FA, "dd/MM/yyyy")
                                     DesMailing = DesModello
-                                    If InStr(1, DesModello, "%nome%") > 1 Or InStr(1, DesModello, "%cognome%") Then
+                                    If InStr(1, DesModello, "%nome%") > 0 Or InStr(1, DesModello, "%cognome%") Then
                                         DesMailing = Replace(DesModello, "%nome%", AnaNomeDoc)
                                         DesMailing = Replace(DesMailing, "%cognome%", AnaCognomeDoc)
                                     End If
