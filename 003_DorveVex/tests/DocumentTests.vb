@@ -136,6 +136,21 @@ Public Class DocumentTests
         Assert.Empty(MailsTo(db & "-2@example.it"))
     End Sub
 
+    <Fact>
+    Public Sub Receipts_NameFirstTemplateFilledIn_CustomerWithoutSendFlagGetsNoMail()
+        Dim db = PaidToday()
+        ' CL2, documented after CL1, has no Invio_Doc set
+        SecondCustomer(db)
+        Seed(db, "UPDATE Anagrafica_Clienti SET Invio_Doc=NULL WHERE Codice_Cliente='CL2'",
+                 "UPDATE Tabella_Modelli_SMS SET DesModello_SMS='%nome%, in allegato il documento.'")
+
+        Assert.Equal(0, DorveVex(db, "7 0 0 OP1"))
+
+        Assert.Equal("CL1|1;CL2|2", Rows(db, "SELECT Codice_Cliente, Numero FROM Ricevute ORDER BY Numero"))
+        Assert.Equal("CL1|Anna, in allegato il documento.", Rows(db, "SELECT Codice_Cliente, TestoSMS FROM Clienti_Mailing"))
+        Assert.Empty(MailsTo(db & "-2@example.it"))
+    End Sub
+
     ''' <summary>Customer CL2 (mail to the database name with "-2"), no street address, with a copy of sale 101 as 102
     ''' and of its payment: documented after CL1.</summary>
     Private Shared Sub SecondCustomer(db As String)

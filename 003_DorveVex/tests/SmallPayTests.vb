@@ -49,6 +49,22 @@ Public Class SmallPayTests
     End Sub
 
     <Fact>
+    Public Sub CreatePlans_ASaleWithoutSmallPayInstalments_IsNotSentWithThePreviousSalesService()
+        Dim db = NewShop(servicePay:=False)
+        Sale(db, 101, 4, "200 2026-02-10")
+        ' sale 102 is paid in cash: it has no instalment of a SmallPay payment type, so no service
+        Sale(db, 102, 1, "50 2026-02-10")
+        Seed(db, "INSERT INTO wTmp_VenditeIncas_SQL (Cd_Transazione) VALUES (101)",
+                 "INSERT INTO wTmp_VenditeIncas_SQL (Cd_Transazione) VALUES (102)")
+
+        Assert.Equal(256 - 1, DorveVex(db, "101 0 0 OP1"))
+
+        Assert.False(Billing("smallpay")("plans").ContainsKey(db & "/102"))
+        Assert.Equal("101|1;102|0", Rows(db, "SELECT Cd_Transazione, Stato_SmallPay FROM Gestione_Vendite ORDER BY Cd_Transazione"))
+        Assert.Equal("102", Rows(db, "SELECT Cd_Transazione FROM wTmp_VenditeIncas"))
+    End Sub
+
+    <Fact>
     Public Sub DeleteCheck_AllowedOnlyBeforeActivation()
         Dim db = PlanCreated()
         Assert.Equal(0, DorveVex(db, "102 101 0 OP1"))
