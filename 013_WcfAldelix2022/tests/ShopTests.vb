@@ -264,6 +264,15 @@ Public Class ShopTests
         Assert.Equal(20, Num(Scalar(S.Db, "SELECT Importo_Usato FROM Gestione_MoneyCard WHERE Cd_MoneyCard=" & card)))
         Assert.Contains("V1" & t, Site.MailsTo(cli.ToLower() & "@cliente.test").Single())
         Assert.Equal("0", Area(S.Xml("Elenco_Biglietti_Disp", "Cliente", cli, "Datarif", day), t).Element("BIGLIETTO").Element("DISP").Value)
+
+        ' A payment failing on the cart's second ticket (a ticket type with no duration) writes nothing.
+        Seed("INSERT INTO Anagrafica_Biglietti (Codice_Biglietto, Descrizione, Descrizione_E, Codice_Struttura, EasyT, Validita, Tipo_Gestione, Importo, MaxClienti, Fascia_Ingresso, Cd_Iva, Emissione_Da, Emissione_A, TipoDurata, Durata) " &
+             "VALUES ('BN" & t & "', 'INGRESSO', 'SENZA DURATA', 'ST" & t & "', -1, 1, 0, 10, 1, 0, '22', '1900-01-01 00:00:00', '1900-01-01 23:59:00', 1, NULL)")
+        Assert.Equal("1", S.Xml("Registra_Transazione", "Cliente", cli, "Codice_Vendita", "V3" & t, "Datarif", Date.Today.AddDays(4).ToString("dd/MM/yyyy"), "Stato", "1", "Importo", "20", "Acquisti", line & "[A" & t & "][0][BN" & t & "][10][]").Element("ESITO").Value)
+        Assert.StartsWith("<RISPO><PAGAMENTO><ESITO>0</ESITO>", S.CallOp("Pagamento_Transazione", "Cliente", cli, "Codice_Vendita", "V3" & t, "Codice_PayP", "creditomc", "EMail_PayP", CStr(card), "Importo_PayP", "80", "Data_PayP", Date.Today.ToString("dd/MM/yyyy")))
+        Assert.Equal(1, CInt(Scalar(S.Db, "SELECT Stato FROM Bigliettazione_Carrello WHERE Codice_Vendita='V3" & t & "'")))
+        Assert.Equal(0, CInt(Scalar(S.Db, "SELECT COUNT(*) FROM Gestione_Biglietti WHERE Codice_Vendita='V3" & t & "'")))
+        Assert.Equal(20, Num(Scalar(S.Db, "SELECT Importo_Usato FROM Gestione_MoneyCard WHERE Cd_MoneyCard=" & card)))
     End Sub
 
     <Fact>
