@@ -147,7 +147,7 @@ sealed class Session : IDisposable
     bool inTran;
     public void Transact(int req)
     {
-        string sql = req == 5 ? (inTran ? null : "BEGIN IMMEDIATE") : !inTran ? null : req == 7 ? "COMMIT" : req == 8 ? "ROLLBACK" : null;
+        string sql = req switch { 5 when !inTran => "BEGIN IMMEDIATE", 7 when inTran => "COMMIT", 8 when inTran => "ROLLBACK", _ => null };
         if (sql == null) return;
         using (var c = Conn.CreateCommand()) { c.CommandText = sql; c.ExecuteNonQuery(); }
         inTran = req == 5;
